@@ -1,0 +1,192 @@
+Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
+ Public FXTable As DataTable
+ Public accountsTable As DataTable
+ Public startDate As String
+ Public endDate As String
+ Private _tickTime As Integer
+ Private _HasFocus As Boolean, tt As ToolTip  ' fancy buttons
+
+ Friend WithEvents SplitContainer1 As System.Windows.Forms.SplitContainer
+ Friend WithEvents Button2 As System.Windows.Forms.Button
+ Friend WithEvents xwrk As System.ComponentModel.BackgroundWorker
+
+ Public Function GetDetailsPayload(tranID As String) As String
+   Dim xml As XDocument = <?xml version="1.0" encoding="UTF-8"?>
+                           <SOAP-ENV:Envelope xmlns:SOAP-ENV="http://schemas.xmlsoap.org/soap/envelope/" xmlns:ns1="urn:ebay:apis:eBLBaseComponents" xmlns:ns2="urn:ebay:api:PayPalAPI">
+                             <SOAP-ENV:Header>
+                               <ns2:RequesterCredentials>
+                                 <ns1:Credentials>
+                                   <ns1:Username><%= UserID %></ns1:Username>
+                                   <ns1:Password><%= UserWord %></ns1:Password>
+                                   <ns1:Signature><%= UserSig %></ns1:Signature>
+                                 </ns1:Credentials>
+                               </ns2:RequesterCredentials>
+                             </SOAP-ENV:Header>
+                             <SOAP-ENV:Body>
+                               <ns2:GetTransactionDetailsReq>
+                                 <ns2:GetTransactionDetailsRequest>
+                                   <ns1:Version>65.1</ns1:Version>
+                                   <ns2:TransactionID><%= tranID %></ns2:TransactionID>
+                                 </ns2:GetTransactionDetailsRequest>
+                               </ns2:GetTransactionDetailsReq>
+                             </SOAP-ENV:Body>
+                           </SOAP-ENV:Envelope>
+   Return xml.ToString
+ End Function
+
+ Public Function GetPayload(stDate As String, enDate As String) As String
+   Dim xml As XElement = <soapenv:Envelope xmlns:soapenv="http://schemas.xmlsoap.org/soap/envelope/" xmlns:ns="urn:ebay:api:PayPalAPI" xmlns:ebl="urn:ebay:apis:eBLBaseComponents" xmlns:cc="urn:ebay:apis:CoreComponentTypes" xmlns:ed="urn:ebay:apis:EnhancedDataTypes">
+                            <soapenv:Header>
+                              <ns:RequesterCredentials>
+                                <ebl:Credentials>
+                                  <ebl:Username><%= UserID.Trim %></ebl:Username>
+                                  <ebl:Password><%= UserWord.Trim %></ebl:Password>
+                                  <ebl:Signature><%= UserSig.Trim %></ebl:Signature>
+                                </ebl:Credentials>
+                              </ns:RequesterCredentials>
+                            </soapenv:Header>
+                            <soapenv:Body>
+                              <ns:TransactionSearchReq>
+                                <ns:TransactionSearchRequest>
+                                  <ns:StartDate><%= stDate %></ns:StartDate>
+                                  <ns:EndDate><%= enDate %></ns:EndDate>
+                                  <ebl:DetailLevel>ReturnAll</ebl:DetailLevel>
+                                  <ebl:ErrorLanguage>en_US</ebl:ErrorLanguage>
+                                  <ebl:Version>94.0</ebl:Version>
+                                </ns:TransactionSearchRequest>
+                              </ns:TransactionSearchReq>
+                            </soapenv:Body>
+                          </soapenv:Envelope>
+   Return xml.ToString
+ End Function
+
+ Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
+   ' Progress is ticks as a percentage of My.Settings.Over100, or of 37 when that is 0. For
+   ' example, tick 10 of 37 gives CInt(27.03) = 27.
+   _tickTime += 1 : Dim pv As Integer = CInt(_tickTime / If(My.Settings.Over100 = 0, 37, My.Settings.Over100) * 100)
+   ' The bar stays hidden until the percentage is above 0, and ticks alone never push it past 99.
+   ProgressBar1.Visible = 0 < pv : ProgressBar1.Value = If(99 < pv, 99, pv)
+ End Sub
+
+ Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+   ' The end date must not be before the start date or later than now. The message names
+   ' whichever rule failed.
+   If calEndDate.Value.ToOADate < calStartDate.Value.ToOADate OrElse calEndDate.Value.ToOADate > DateTime.Now.ToOADate Then
+    ErrorProvider1.SetError(calEndDate, "End date should " & If(calEndDate.Value.ToOADate < calStartDate.Value.ToOADate, "be AFTER start date.", "NOT be in the future.")) : Exit Sub
+   End If
+   ' Each Panel2 error is cleared on its own, so one failing control does not stop the rest.
+   For Each p As Control In SplitContainer1.Panel2.Controls : Try : ErrorProvider1.SetError(p, Nothing) : Catch ex As Exception : End Try : Next
+  FXTable.Rows.Clear() : accountsTable.Rows.Clear() : ErrorProvider1.SetError(Label5, Nothing) ' refresh on button click
+  ' The "u" pattern gives "yyyy-MM-dd HH:mm:ssZ" text. These fields hold the values captured at
+  ' the moment Connect is clicked.
+  startDate = calStartDate.Value.ToString("u") : endDate = calEndDate.Value.ToString("u") : accountValue = CStr(ComboBox1.SelectedItem)
+  ' Both buttons are disabled before the worker starts, because RunWorkerAsync throws if the
+  ' worker is still busy.
+  Button1.Enabled = False : Button2.Enabled = False : xwrk.RunWorkerAsync()
+ End Sub
+
+ Private Sub RadioButton_CheckedChanged(sender As Object, e As EventArgs) Handles _
+   RadioButton1.CheckedChanged, RadioButton2.CheckedChanged, RadioButton3.CheckedChanged
+  Dim rb As RadioButton = TryCast(sender, RadioButton)
+  ' Labels starting "Fee" map to 0 and "Gross" to 1; any other label maps to 2. The choice is
+  ' saved on every change event.
+  If rb IsNot Nothing Then My.Settings.PPDFees = If(rb.Text.StartsWith("Fee"), 0, If(rb.Text.StartsWith("Gross"), 1, 2)) : My.Settings.Save()
+ End Sub
+
+ Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox1.SelectedIndexChanged
+  ' Connect is enabled only for a real account, not for an empty entry or the "Add New Account"
+  ' item.
+  Button1.Enabled = Not String.IsNullOrEmpty(DirectCast(sender, ComboBox).Text) AndAlso
+   Not DirectCast(sender, ComboBox).Text.Equals("Add New Account")
+  ' The "Add New Account" item opens the account dialog. Any other choice is remembered as
+  ' pdaccount.
+  If DirectCast(sender, ComboBox).Text.Equals("Add New Account") Then
+   Using s As New AccountSettings : With s
+     ' This form stays disabled while the modal dialog is open and is re-enabled after the dialog
+     ' is disposed.
+     .PayPalDirectCombo = Me.ComboBox1 : Me.Enabled = False
+     If s.ShowDialog() = DialogResult.OK Then ' assume someone wants to add new account
+      ' The list is rebuilt from pdsettings. Each name is the trimmed text before the first "^",
+      ' so "Main^x" lists as "Main"; empty and repeated names are skipped.
+      ComboBox1.Items.Clear() : Dim sa As Specialized.StringEnumerator = My.Settings.pdsettings.GetEnumerator
+      Do While sa.MoveNext
+       With sa.Current : If Not String.IsNullOrEmpty(.ToString) AndAlso
+           Not ComboBox1.Items.Contains(.ToString.Split("^"c).First.Trim) Then _
+           ComboBox1.Items.Add(.ToString.Split("^"c).First.Trim)
+       End With : Loop : ComboBox1.Items.Add("Sandbox") : ComboBox1.Items.Add("Add New Account")
+      ' Setting SelectedItem to a new index raises this handler again, which saves the name as
+      ' pdaccount.
+      ComboBox1.SelectedItem = .ComboBox1.Text
+     Else ' default back to last account if any 
+      If String.IsNullOrEmpty(My.Settings.pdaccount) Then
+       ComboBox1.SelectedIndex = -1
+      Else : ComboBox1.SelectedIndex = ComboBox1.Items.IndexOf(My.Settings.pdaccount) : End If
+     End If : End With
+   End Using
+   Me.Enabled = True
+  Else : My.Settings.pdaccount = ComboBox1.Text : End If
+ End Sub
+
+ Private Sub Button2_Click(sender As Object, e As EventArgs) Handles Button2.Click
+  ' Setting DialogResult on a modal form closes it.
+  Try : Me.DialogResult = DialogResult.Cancel : Catch : End Try
+ End Sub
+
+ Private Sub SplitContainer1_Paint(sender As Object, e As PaintEventArgs) Handles SplitContainer1.Paint
+  SplitContainer1.Panel1.BackColor = Color.Transparent : SplitContainer1.Panel2.BackColor = Color.Transparent
+  ' Width and height are swapped because the brush is rotated 90 degrees, so the gradient runs
+  ' top to bottom.
+  Dim g As New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, SplitContainer1.Height, SplitContainer1.Width),
+   Color.Khaki, Color.SaddleBrown, 0.0F, False)
+  ' The top half stays Khaki, then it fades to SaddleBrown.
+  With g : .InterpolationColors = New Drawing2D.ColorBlend With {.Positions = {0.0F, 0.5F, 1.0F},
+   .Colors = {Color.Khaki, Color.Khaki, Color.SaddleBrown}} : .GammaCorrection = True : .RotateTransform(90.0F) : End With
+  e.Graphics.FillRectangle(g, New Rectangle(0, 0, DirectCast(sender, SplitContainer).Width, DirectCast(sender, SplitContainer).Height))
+  e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.Default
+  ' The white "P" is drawn first, offset, so it shows as a shadow behind the blue one.
+  e.Graphics.DrawString("P", New Font("Tahoma", 34, FontStyle.Italic Or FontStyle.Bold), New SolidBrush(Color.White), New Point(1, 51))
+  e.Graphics.DrawString("P", New Font("Tahoma", 34, FontStyle.Italic Or FontStyle.Bold), New SolidBrush(Color.Blue), New Point(0, 53))
+  e.Graphics.DrawString("API", New Font("Tahoma", 10, FontStyle.Bold), New SolidBrush(Color.Orange), New Point(7, 110))
+ End Sub
+
+ Private Sub Button1_MouseHover(sender As System.Object, e As System.EventArgs) Handles Button1.MouseHover, Button2.MouseHover
+  ' _HasFocus is shared by both buttons; only the sender is repainted.
+  _HasFocus = True : DirectCast(sender, Control).Refresh()
+ End Sub
+
+ Private Sub Button1_MouseLeave(sender As System.Object, e As System.EventArgs) Handles Button1.MouseLeave, Button2.MouseLeave
+  _HasFocus = False : DirectCast(sender, Control).Refresh()
+ End Sub
+
+ Private Sub Button1_Paint(sender As System.Object, e As System.Windows.Forms.PaintEventArgs) Handles Button1.Paint, Button2.Paint
+  Dim g As Graphics = e.Graphics, rect As New Rectangle(Point.Empty, DirectCast(sender, Control).Size), br1 As Color, br2 As Color
+  br1 = If(_HasFocus, Color.DarkOrange, Color.Khaki) : br2 = If(_HasFocus, Color.LemonChiffon, Color.SaddleBrown)
+  ' The disabled grey colours take precedence over the hover colours.
+  If Not DirectCast(sender, Control).Enabled Then br1 = Color.LightGray : br2 = Color.Gray
+  Using gBrush As Drawing.Brush = New Drawing2D.LinearGradientBrush(rect, br1, br2, Drawing2D.LinearGradientMode.Vertical)
+   Dim sFormat As Drawing.StringFormat = New Drawing.StringFormat() With {.Alignment = Drawing.StringAlignment.Center, .LineAlignment = Drawing.StringAlignment.Center}
+   g.FillRectangle(gBrush, rect)
+   ' The caption is chosen by control Name, so renaming a button leaves it with no text.
+   Select Case DirectCast(sender, Control).Name
+    Case "Button1" : e.Graphics.DrawString("Connect", New Font("Tahoma", 11, If(DirectCast(sender, Control).Enabled, FontStyle.Bold, FontStyle.Italic)), New SolidBrush(If(DirectCast(sender, Control).Enabled, Color.DarkGreen, Color.Gray)), DirectCast(sender, Control).ClientRectangle, sFormat)
+    Case "Button2" : e.Graphics.DrawString("Exit / Close", New Font("Tahoma", 10, If(DirectCast(sender, Control).Enabled, FontStyle.Bold, FontStyle.Italic)), New SolidBrush(Color.Black), DirectCast(sender, Control).ClientRectangle, sFormat)
+   End Select
+   ' The 2-pixel border is drawn only on enabled buttons.
+   If DirectCast(sender, Control).Enabled Then e.Graphics.DrawRectangle(New Pen(Color.SaddleBrown, 2), 1, 1, DirectCast(sender, Control).Width - 2, DirectCast(sender, Control).Height - 2)
+  End Using
+ End Sub
+
+ Private Sub PictureBox1_Click(sender As Object, e As EventArgs) Handles PictureBox1.Click
+  ' A failure to start the browser is ignored.
+  Try : Process.Start("https://www.softwarehouse.example/products/paypalapi/apihelp.php") : Catch : End Try
+ End Sub
+
+ Private Sub PictureBox1_MouseHover(sender As Object, e As EventArgs) Handles PictureBox1.MouseHover
+  tt.Show("Click to open browser for help", PictureBox1)
+ End Sub
+
+ Private Sub PictureBox1_MouseLeave(sender As Object, e As EventArgs) Handles PictureBox1.MouseLeave
+  tt.Hide(PictureBox1)
+ End Sub
+
+End Class

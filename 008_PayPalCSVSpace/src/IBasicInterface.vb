@@ -1,0 +1,7 @@
+''' <summary>
+''' Plug-in contract; arguments and results are passed by string key.
+''' </summary>
+Public Interface IBasicInterface
+    Function LoadFile(args As Dictionary(Of String, Object)) As Dictionary(Of String, Object)
+    Function GetButton(args As Dictionary(Of String, Object)) As ToolStripButton
+End Interface

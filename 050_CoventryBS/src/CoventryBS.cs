@@ -1,0 +1,310 @@
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using Microsoft.VisualBasic.FileIO;
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Drawing;
+using System.Globalization;
+using System.Linq;
+using System.Text;
+using System.Windows.Forms;
+
+namespace CoventryBS
+{
+    /// <summary>
+    /// Plugin that parses a building society CSV statement into the host's transaction and account
+    /// tables.
+    /// </summary>
+    public class CoventryBS : IBasicInterface
+    {
+        public CoventryBS()
+        {
+        }
+
+        /// <summary>
+        /// Returns null when no non-zero transaction row was parsed, after showing up to five
+        /// distinct error messages.
+        /// </summary>
+        public Dictionary<string, object> LoadFile(Dictionary<string, object> args)
+        {
+            Dictionary<string, object> result;
+            DataTable table = (DataTable)args["table"];
+            string filePath = Conversions.ToString(args["filePath"]);
+            string currency = Conversions.ToString(args["currency"]);
+            string dateFormat = Conversions.ToString(args["dateFormat"]);
+            DataTable accounts = (DataTable)args["accounts"];
+            DataTable payeetable = (DataTable)args["payeeTable"];
+            Dictionary<string, Dictionary<DateTime, decimal>> fxDictionary = (Dictionary<string, Dictionary<DateTime, decimal>>)args["FXDictionary"];
+            string defAccount = Conversions.ToString(args["defAccount"]);
+            ToolStripStatusLabel progress = (ToolStripStatusLabel)args["progress"];
+            Dictionary<string, double> balances = (Dictionary<string, double>)args["balances"];
+            Dictionary<DateTime, int> statementFitIdTable = new Dictionary<DateTime, int>();
+            DataRow dataRow = null;
+            string[] values = null;
+            Dictionary<string, int> errors = new Dictionary<string, int>();
+            DateTime tradeDate = DateTime.MinValue;
+            decimal num = default(decimal);
+            string acType = "Current / Checking";
+            table.Rows.Clear();
+            accounts.Rows.Clear();
+            TextFieldParser parser = new TextFieldParser(filePath, Encoding.GetEncoding(1252))
+            {
+                HasFieldsEnclosedInQuotes = true,
+                Delimiters = new[] { "," }
+            };
+            try
+            {
+                while (true)
+                {
+                    try
+                    {
+                        values = parser.ReadFields();
+                        if (values[0].StartsWith("Transactions"))
+                        {
+                            // Keeps the last space-separated word before the first '-' of the
+                            // "Transactions" line and left-pads it with '*' to 13 characters, e.g.
+                            // "12345678" becomes "*****12345678".
+                            defAccount = values[0].Split('-').First().Trim().Split(' ').Last().Trim().PadLeft(13, '*');
+                        }
+                    }
+                    catch (Exception ex)
+                    {
+                        ProjectData.SetProjectError(ex);
+                        Exception ex2 = ex;
+                        if (errors.ContainsKey(ex2.Message))
+                        {
+                            Dictionary<string, int> dictionary2 = errors;
+                            string message;
+                            string text = message = ex2.Message;
+                            int num2 = dictionary2[text];
+                            dictionary2[message] = checked(num2 + 1);
+                        }
+                        else
+                        {
+                            errors.Add(ex2.Message, 1);
+                        }
+                        ProjectData.ClearProjectError();
+                    }
+                    // The header scan stops at the "Date" column row or at end of file. If
+                    // ReadFields threw on the first line, values is still null and this line
+                    // throws outside the inner catch.
+                    int num3 = (values[0].Trim().Equals("Date") || parser.EndOfData) ? 1 : 0;
+                    bool flag = num3 != 0;
+                    if (flag)
+                    {
+                        break;
+                    }
+                }
+                // A null or placeholder account number is replaced by the placeholder with the
+                // currency code appended, e.g. "1234567890GBP".
+                defAccount = ((Information.IsNothing(defAccount) || defAccount.Equals("1234567890")) ? string.Format("1234567890{0}", currency) : defAccount);
+                while (!parser.EndOfData)
+                {
+                    try
+                    {
+                        values = parser.ReadFields();
+                        bool flag;
+                        // "Default" maps to "dd/M/yyyy". Rows whose first field is not a date in
+                        // that format are skipped silently, not counted as errors.
+                        bool flag2 = DateTime.TryParseExact(values[0].Trim(), (Operators.CompareString(dateFormat, "Default", false) == 0) ? "dd/M/yyyy" : dateFormat, null, DateTimeStyles.None, out tradeDate);
+                        if (flag2)
+                        {
+                            dataRow = table.NewRow();
+                            dataRow.BeginEdit();
+                            // Counts rows per date so each row on the same date gets its own FITID
+                            // sequence number.
+                            bool flag3 = statementFitIdTable.ContainsKey(tradeDate);
+                            if (flag3)
+                            {
+                                Dictionary<DateTime, int> dictionary3 = statementFitIdTable;
+                                DateTime key;
+                                DateTime text2 = key = tradeDate;
+                                int num4 = dictionary3[key];
+                                dictionary3[key] = checked(num4 + 1);
+                            }
+                            else
+                            {
+                                statementFitIdTable.Add(tradeDate, 1);
+                            }
+                            // Column 4 is parsed on every dated row and the last value is kept as
+                            // the account's closing balance. It must parse as a decimal or the row
+                            // is recorded as an error.
+                            num = decimal.Parse(values[4].Trim());
+                            dataRow["Date"] = tradeDate;
+                            // Example: the third row dated 5 March 2024 gets "FITID20240305003".
+                            // The counter is incremented before the zero-amount check, so skipped
+                            // rows still consume a number.
+                            dataRow["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", tradeDate, statementFitIdTable[tradeDate]);
+                            // A non-blank, non-zero column 2 is used as a positive amount.
+                            // Otherwise column 3 is used and negated, so 12.50 in column 3 becomes
+                            // -12.50.
+                            dataRow["Amount"] = decimal.Multiply(decimal.Parse(values[(string.IsNullOrEmpty(values[2].Trim()) || decimal.Compare(Conversions.ToDecimal(values[2]), 0m) == 0) ? 3 : 2]), (!string.IsNullOrEmpty(values[2].Trim()) && decimal.Compare(Conversions.ToDecimal(values[2]), 0m) != 0) ? 1 : (-1));
+                            // Zero is never reached here as a kept row, so only positive amounts
+                            // are CREDIT.
+                            dataRow["TRNTYPE"] = ((decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) > 0) ? "CREDIT" : "DEBIT");
+                            dataRow["Memo"] = values[1].Trim();
+                            dataRow["Payee"] = values[1].Trim();
+                            dataRow["Account"] = defAccount;
+                            dataRow["Currency"] = currency;
+                            dataRow.EndEdit();
+                            // Rows with a zero amount are dropped.
+                            flag = (decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) != 0);
+                            bool flag4 = flag;
+                            if (flag4)
+                            {
+                                table.Rows.Add(dataRow);
+                            }
+                        }
+                    }
+                    catch (Exception ex3)
+                    {
+                        ProjectData.SetProjectError(ex3);
+                        Exception ex4 = ex3;
+                        // Identical exception messages are merged and counted, so the error
+                        // summary lists distinct messages.
+                        if (errors.ContainsKey(ex4.Message))
+                        {
+                            Dictionary<string, int> dictionary4 = errors;
+                            string message;
+                            string text3 = message = ex4.Message;
+                            int num5 = dictionary4[text3];
+                            dictionary4[message] = checked(num5 + 1);
+                        }
+                        else
+                        {
+                            errors.Add(ex4.Message, 1);
+                        }
+                        ProjectData.ClearProjectError();
+                    }
+                }
+            }
+            finally
+            {
+                bool flag5 = parser != null;
+                bool flag6 = flag5;
+                if (flag6)
+                {
+                    ((IDisposable)parser).Dispose();
+                }
+            }
+            bool flag7 = table.Rows.Count > 0;
+            bool flag8 = flag7;
+            if (flag8)
+            {
+                DataRow dataRow2 = null;
+                progress.Text = "Ready ... ";
+                // Sorting by Date then FITID keeps same-day rows in file order, because FITID
+                // sequence numbers are zero-padded to three digits.
+                table.DefaultView.Sort = "Date, FITID ASC";
+                dataRow2 = accounts.NewRow();
+                // Column order must match the accounts table: number, name, type, currency,
+                // balance.
+                dataRow2.ItemArray = new object[]
+                {
+                    defAccount,
+                    defAccount,
+                    acType,
+                    currency,
+                    num
+                };
+                accounts.Rows.Add(dataRow2);
+                // The list is non-empty here because at least one row was added, so First and Last
+                // below cannot throw.
+                List<DateTime> second = table.Rows.Cast<object>().Where((object x) => !Information.IsDBNull(((DataRow)x)["Date"])).Select((object x) => Conversions.ToDate(((DataRow)x)["Date"])).OrderBy((DateTime q) => q).ToList<DateTime>();
+                List<string> list = (from x in table.Rows.Cast<object>().Where((object x) => !Information.IsDBNull(((DataRow)x)["Currency"])).Select((object x) => Conversions.ToString(((DataRow)x)["Currency"])).ToArray<string>()
+                             select x).Distinct<string>().ToList<string>();
+                // If every row carries one currency that differs from the requested one, that
+                // currency is reported as primary. Every row is written with the requested
+                // currency, so this branch only matters if the table changes values.
+                bool flag9 = list.Count == 1 && !list.First<string>().Equals(currency);
+                bool flag10 = flag9;
+                if (flag10)
+                {
+                    currency = list.First<string>();
+                }
+                GC.WaitForPendingFinalizers();
+                GC.Collect();
+                result = new Dictionary<string, object>
+                {
+                    {
+                        "startDate",
+                        second.First<DateTime>()
+                    },
+                    {
+                        "endDate",
+                        second.Last<DateTime>()
+                    },
+                    {
+                        "rates",
+                        null
+                    },
+                    {
+                        "acType",
+                        acType.StartsWith("Current") ? "CR" : "CC"
+                    },
+                    {
+                        "priCur",
+                        currency
+                    },
+                    {
+                        "multiCurrency",
+                        list.Union(new[] { currency }).Distinct<string>().Count<string>() > 1
+                    },
+                    {
+                        "accountNumber",
+                        null
+                    }
+                };
+            }
+            else
+            {
+                try
+                {
+                    bool flag11 = errors.Keys.Count > 0;
+                    bool flag12 = flag11;
+                    if (flag12)
+                    {
+                        string text4 = "The following errors occured:{0}{1}{2}{3}";
+                        string text5 = "\r\n";
+                        string text6 = "\r\n";
+                        // Shows at most five distinct messages. Their counts are not shown.
+                        IEnumerable<string> value = errors.Keys.ToArray<string>().Take(5);
+                        string value2 = string.Join("\r\n", value);
+                        string arg = "\r\n";
+                        MessageBox.Show(string.Format(text4, new object[]
+                        {
+                            text5,
+                            text6,
+                            value2,
+                            arg
+                        }), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                    }
+                }
+                catch (Exception ex5)
+                {
+                    ProjectData.SetProjectError(ex5);
+                    Exception ex6 = ex5;
+                    ProjectData.ClearProjectError();
+                }
+                result = null;
+            }
+            return result;
+        }
+
+        public ToolStripButton GetButton(Dictionary<string, object> args)
+        {
+            // Tag carries the host-supplied version string. Fixed 140x35 size with AutoSize off.
+            return new ToolStripButton
+            {
+                Text = "Coventry BS (UK)",
+                DisplayStyle = ToolStripItemDisplayStyle.Text,
+                Tag = Conversions.ToString(args["version"]),
+                Size = new Size(140, 35),
+                AutoSize = false,
+                ForeColor = Color.Transparent,
+                AutoToolTip = false
+            };
+        }
+    }
+}
