@@ -1,0 +1,96 @@
+Imports System.IO
+Imports System.Reflection
+
+' Tests run one at a time: every test starts the program's own window.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts the program as My.MyApplication does and loads files through its own plug-in path;
+''' message boxes and file dialogs that appear meanwhile are answered.
+''' </summary>
+Public Module TheProgram
+    Public ReadOnly Dialogs As New List(Of String)
+    Private answerFile As String
+
+    Public Function Start() As Form1
+        Dim form As Form1 = OFX_and_QIF_Writer.My.MyProject.Forms.Form1
+        Dim checked As Boolean = False
+        AddHandler form.V5Worker.RunWorkerCompleted, Sub() checked = True
+        Using answerer As New Timer With {.Interval = 100}
+            AddHandler answerer.Tick, AddressOf Answer
+            answerer.Start()
+            form.Show()
+            Pump(Function() checked)
+        End Using
+        Return form
+    End Function
+
+    Public Function Load(form As Form1, dll As String, file As String) As ToolStripButton
+        Dialogs.Clear()
+        Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins", dll))
+        Dim type As Type = AppDomain.CurrentDomain.GetAssemblies.Where(Function(a) a.FullName = CStr(button.Tag)).First.GetTypes.First(Function(t) t.IsClass AndAlso t.GetInterface("IBasicInterface") IsNot Nothing)
+        Dim own As Boolean = type.GetField("ownDialog") IsNot Nothing
+        answerFile = If(own, file, Nothing)
+        Using answerer As New Timer With {.Interval = 100}
+            AddHandler answerer.Tick, AddressOf Answer
+            answerer.Start()
+            GetType(Form1).GetMethod("FinalLoad", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {button, type, If(own, Nothing, file)})
+            Pump(Function() True)
+        End Using
+        answerFile = Nothing
+        Return button
+    End Function
+
+    Public Function Rows(form As Form1) As DataTable
+        Return CType(form.DataGridView1.DataSource, DataTable)
+    End Function
+
+    Public Function Accounts(form As Form1) As DataTable
+        Return CType(form.DataGridView3.DataSource, DataTable)
+    End Function
+
+    Public Function Status(form As Form1) As String
+        Return form.StatusStrip1.Items(0).Text
+    End Function
+
+    Public Function Data(relativePath As String) As String
+        Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "data", relativePath))
+    End Function
+
+    Private Sub Pump(done As Func(Of Boolean))
+        Dim until As Date = Date.Now.AddSeconds(60)
+        Do
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop Until done() OrElse Date.Now > until
+        For i = 1 To 10
+            Application.DoEvents()
+        Next
+    End Sub
+
+    ''' <summary>Closes the topmost modal dialog; a file dialog gets the file the test chose.</summary>
+    Private Sub Answer(sender As Object, e As EventArgs)
+        For Each dialog As Form In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList
+            Dim text = dialog.GetType.GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+            Dialogs.Add(dialog.Text & If(text Is Nothing, "", ": " & CStr(text.GetValue(dialog))))
+            Dim controls = All(dialog)
+            Dim fileName = controls.OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+            If answerFile IsNot Nothing AndAlso fileName IsNot Nothing Then
+                fileName.Text = answerFile
+                answerFile = Nothing
+                controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+            Else
+                dialog.Close()
+            End If
+        Next
+    End Sub
+
+    Private Function All(parent As Control) As List(Of Control)
+        Dim found As New List(Of Control)
+        For Each child As Control In parent.Controls
+            found.Add(child)
+            found.AddRange(All(child))
+        Next
+        Return found
+    End Function
+End Module
