@@ -223,9 +223,8 @@ namespace DBS_SG
                 return null;
             }
 
-            // The last date parsed is appended, so First() and Last() below come from the two ends
-            // of the list.
-            transactionDates.Add(transactionDate);
+            // The dates of the loaded rows are appended, so Min() and Max() below span the file.
+            transactionDates.AddRange(transactionList.Rows.Cast<DataRow>().Select(r => (DateTime)r["Date"]));
             transactionList.DefaultView.Sort = "Date, FITID ASC";
 
             var arow = accountList.NewRow();
@@ -245,8 +244,8 @@ namespace DBS_SG
 
             return new Dictionary<string, object>
             {
-                { "startDate", transactionDates.Last() },
-                { "endDate", transactionDates.First() },
+                { "startDate", transactionDates.Min() },
+                { "endDate", transactionDates.Max() },
                 { "acType", "SA" },
                 { "multiCurrency", false },
                 { "accountNumber", accountNumber },

@@ -98,19 +98,18 @@ namespace direktde
                             nr = table.NewRow();
                             // Counting happens after the opening balance check, so skipped rows
                             // never use up a sequence number.
-                            if (currentDays.ContainsKey(dt))
+                            if (currentDays.ContainsKey(dt.Date))
                             {
-                                currentDays[dt] += 1;
+                                currentDays[dt.Date] += 1;
                             }
                             else
                             {
-                                currentDays.Add(dt, 1);
+                                currentDays.Add(dt.Date, 1);
                             }
                             nr["Date"] = dt;
-                            // The counter is per exact timestamp, so the third booking at the same
-                            // minute gives a suffix like 003; IDs depend on file order and repeat
-                            // across files.
-                            nr["FITID"] = "FITID" + Strings.Format(dt, "yyyyMMdd") + currentDays[dt].ToString("D3");
+                            // The counter is per day, so the third booking on a day gives a suffix
+                            // like 003; IDs depend on file order and repeat across files.
+                            nr["FITID"] = "FITID" + Strings.Format(dt, "yyyyMMdd") + currentDays[dt.Date].ToString("D3");
                             // Zero counts as a debit.
                             nr["TRNTYPE"] = amount.CompareTo(0.0m) > 0 ? "CREDIT" : "DEBIT";
                             // When all 18 Vwz columns are present the memo joins the non-blank

@@ -67,17 +67,17 @@ Public Class FairFX
                     If DateTime.TryParse(dataArr(3).Trim, culture, DateTimeStyles.None, tstamp) OrElse
                         DateTime.TryParse(dataArr(3).Trim, CultureInfo.CurrentCulture, DateTimeStyles.None, tstamp) Then
                         Try
-                            ' The counter is keyed by the full timestamp, not the day. The third
-                            ' row with one timestamp gets FITID, the yyyyMMdd date and 003.
-                            If TransCounter.ContainsKey(tstamp) Then
-                                TransCounter(tstamp) += 1
+                            ' The counter is keyed by the day. The third row on one day gets
+                            ' FITID, the yyyyMMdd date and 003.
+                            If TransCounter.ContainsKey(tstamp.Date) Then
+                                TransCounter(tstamp.Date) += 1
                             Else
-                                TransCounter.Add(tstamp, 1)
+                                TransCounter.Add(tstamp.Date, 1)
                             End If
 
                             transRow = OFXTable.NewRow
                             transRow("Date") = tstamp
-                            transRow("FITID") = "FITID" & Format(tstamp, "yyyyMMdd") & TransCounter(tstamp).ToString("D3")
+                            transRow("FITID") = "FITID" & Format(tstamp, "yyyyMMdd") & TransCounter(tstamp.Date).ToString("D3")
                             ' Column 11 holds the amount, negated when column 9 is blank. For
                             ' example, "12.50" with column 9 empty becomes -12.50.
                             transRow("Amount") = Decimal.Parse(dataArr(11).Trim) * If(String.IsNullOrEmpty(dataArr(9).Trim()), -1, 1)
@@ -96,13 +96,13 @@ Public Class FairFX
                             If Not String.IsNullOrEmpty(dataArr(12).Trim) Then
                                 transRow = OFXTable.NewRow
                                 transRow("Date") = tstamp
-                                transRow("FITID") = String.Format("FITID{0}_FEE", Format(tstamp, "yyyyMMdd") & TransCounter(tstamp).ToString("D3"))
+                                transRow("FITID") = String.Format("FITID{0}_FEE", Format(tstamp, "yyyyMMdd") & TransCounter(tstamp.Date).ToString("D3"))
                                 transRow("Amount") = Decimal.Parse(dataArr(12).Trim) * If(String.IsNullOrEmpty(dataArr(9).Trim()), -1, 1)
                                 transRow("TRNTYPE") = "FEE"
                                 transRow("Currency") = dataArr(8).Trim()
                                 transRow("Account") = clscoma.Match(Regex.Replace(dataArr(2).Trim, "\s+", " ")).Value.Trim
                                 transRow("Memo") = String.Format("Fees - {0}", dataArr(4).Trim)
-                                transRow("Reference") = String.Format("FITID{0}", Format(tstamp, "yyyyMMdd") & TransCounter(tstamp).ToString("D3"))
+                                transRow("Reference") = String.Format("FITID{0}", Format(tstamp, "yyyyMMdd") & TransCounter(tstamp.Date).ToString("D3"))
                                 OFXTable.Rows.Add(transRow)
                             End If
                         Catch ex As Exception

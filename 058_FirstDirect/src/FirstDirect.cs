@@ -307,9 +307,8 @@ namespace FirstDirect
                 var abc = dataTable.AsEnumerable().Select(x => Conversions.ToDate(x[1])).OrderBy(q => q).ToList();
                 dataTable.DefaultView.Sort = "Date, FITID ASC";
                 var act = accounts.NewRow();
-                // Throws KeyNotFoundException if no balance was read, as happens when the file has
-                // no balance column and the caller passed an empty dictionary.
-                act.ItemArray = new object[] { defAccount, defAccount, acType, priCur, balances[priCur] };
+                // A file with no balance column reads no balance, and the account starts at 0.
+                act.ItemArray = new object[] { defAccount, defAccount, acType, priCur, balances.ContainsKey(priCur) ? balances[priCur] : 0 };
                 accounts.Rows.Add(act);
                 progress.Text = "Ready ...";
                 result = new Dictionary<string, object>()

@@ -148,6 +148,7 @@ Public Class TalvaVia
 
                         drNew = dtMain.NewRow
                         drNew("Date") = r(headers("Date"))
+                        tDate = CDate(drNew("Date"))
                         drNew("Amount") = amount
                         drNew("Account") = If(headers.ContainsKey("Account Name"), CType(r(headers("Account Name")), Object), defAccount)
 

@@ -240,11 +240,11 @@ Public Class DALLALIN
                         parser.HasFieldsEnclosedInQuotes = True
                         testDateSplit = parser.ReadFields
 
-                        ' number holds field 3 if it parses, otherwise field 4. Lines where
-                        ' neither parses, or where the date fails below, are skipped without being
-                        ' counted as errors.
-                        If Decimal.TryParse(testDateSplit(3).Trim, NumberStyles.Any, NumberFormatInfo.GetInstance(fileCulture), number) OrElse
-                           Decimal.TryParse(testDateSplit(4).Trim, NumberStyles.Any, NumberFormatInfo.GetInstance(fileCulture), number) Then
+                        ' number holds the Debit field if it parses, otherwise the Credit field.
+                        ' Lines where neither parses, or where the date fails below, are skipped
+                        ' without being counted as errors.
+                        If Decimal.TryParse(testDateSplit(columns("Debit")).Trim, NumberStyles.Any, NumberFormatInfo.GetInstance(fileCulture), number) OrElse
+                           Decimal.TryParse(testDateSplit(columns("Credit")).Trim, NumberStyles.Any, NumberFormatInfo.GetInstance(fileCulture), number) Then
                             ' A Nothing provider means the current culture is used along with the
                             ' four fixed patterns.
                             If Date.TryParseExact(testDateSplit(0), dateFormats.Union({"M/d/yyyy", "M/dd/yyyy", "d/M/yyyy", "dd,M/yyyy"}).ToArray, Nothing, DateTimeStyles.None, testDate) Then

@@ -167,11 +167,12 @@ Public Class DALTAZA_FR
 
             ' Reads code page 1252 text split on '|', with quoted fields allowed.
             Using tfp As New Microsoft.VisualBasic.FileIO.TextFieldParser(filePath, System.Text.Encoding.GetEncoding(1252)) With {.HasFieldsEnclosedInQuotes = True, .Delimiters = New String() {"|"}}
-                While Not tfp.EndOfData
+                While Not tfp.EndOfData OrElse Not forwardCheck
                     Try
                         If forwardCheck Then
                             line = tfp.ReadFields
                         End If
+                        forwardCheck = True
 
                         lastReaded.ToString()
                         ' Lines with neither a date nor memo text are ignored.
@@ -179,7 +180,7 @@ Public Class DALTAZA_FR
                             Continue While
 
 
-                        ElseIf lastReaded.ToString = "01/01/0001 00:00:00" AndAlso Date.TryParse(line(0), lastReaded) Then
+                        ElseIf lastReaded = Date.MinValue AndAlso Date.TryParse(line(0), lastReaded) Then
                             ' A new entry starts only when none is in progress and column 0 parses
                             ' as a date.
                             tRow = table.NewRow
@@ -214,8 +215,8 @@ Public Class DALTAZA_FR
 
                             Else
 
-                                ' A dated line closes the current entry. The next pass re-reads
-                                ' that same line and starts a new entry from it.
+                                ' A dated line closes the current entry. The next pass takes
+                                ' that same line again, once, and starts a new entry from it.
                                 forwardCheck = False
                                 lastReaded = Nothing
 
@@ -237,6 +238,8 @@ Public Class DALTAZA_FR
             End Using
 
         End If
+        ' Adds the last entry, which no following dated line has closed.
+        If Not IsNothing(tRow) Then table.Rows.Add(tRow)
 
         If table.Rows.Count = 0 Then
             progress.Text = "ERROR: File does not contain any transactions."

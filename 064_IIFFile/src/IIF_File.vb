@@ -25,7 +25,7 @@ Public Class IIF_File
         ' Both counters are created per load, so generated IDs restart their numbering on every
         ' load.
         Dim counterDict As Dictionary(Of System.DateTime, Integer) = New Dictionary(Of DateTime, Integer)
-        Dim fileCounterDict As Dictionary(Of System.DateTime, Integer) = New Dictionary(Of DateTime, Integer)
+        Dim fileCounterDict As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)
         Dim jeRow As DataRow = Nothing
         Dim trnsLine As String() = Nothing
         Dim currentDate As DateTime = Nothing
@@ -221,7 +221,7 @@ Public Class IIF_File
         End Using
     End Function
 
-    Public Function getRow(drow As DataRow, values As String(), dict As Dictionary(Of String, Integer), FIDict As Dictionary(Of DateTime, Integer), fileDICT As Dictionary(Of DateTime, Integer)) As DataRow
+    Public Function getRow(drow As DataRow, values As String(), dict As Dictionary(Of String, Integer), FIDict As Dictionary(Of DateTime, Integer), fileDICT As Dictionary(Of String, Integer)) As DataRow
         drow("Date") = values(dict("DATE"))
         ' Double.Parse uses the current culture and throws on a blank or malformed amount, which
         ' the caller's Try turns into a skipped row.
@@ -251,13 +251,12 @@ Public Class IIF_File
 
             If Not String.IsNullOrEmpty(values(dict(key)).Trim) Then
                 If fileDICT.ContainsKey(values(dict(key)).Trim) Then
-                    ' fileDICT is keyed by date, so a non-empty TRNSID or SPLID must convert to a
-                    ' date, or CDate throws and the caller drops the row. The first occurrence
-                    ' keeps the bare ID, the second gets "_002" and the third "_003".
-                    fileDICT(CDate(values(dict(key)).Trim)) += 1
-                    drow("FITID") = values(dict(key)).Trim & "_" & fileDICT(CDate(values(dict(key)).Trim)).ToString("D3")
+                    ' fileDICT is keyed by the ID. The first occurrence keeps the bare ID, the
+                    ' second gets "_002" and the third "_003".
+                    fileDICT(values(dict(key)).Trim) += 1
+                    drow("FITID") = values(dict(key)).Trim & "_" & fileDICT(values(dict(key)).Trim).ToString("D3")
                 Else
-                    fileDICT.Add(CDate(values(dict(key)).Trim), 1)
+                    fileDICT.Add(values(dict(key)).Trim, 1)
                     drow("FITID") = values(dict(key)).Trim
                 End If
             End If

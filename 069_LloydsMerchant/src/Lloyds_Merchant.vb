@@ -277,7 +277,7 @@ Public Class Lloyds_Merchant
                                         ' order. The FITID is column 3 without spaces followed by
                                         ' the account. The date range later excludes rows whose
                                         ' FITID contains "Closing".
-                                        balRow.ItemArray = {True, transactionDate, String.Format("{0}{1}", currentRow(3).Replace(" ", String.Empty).Trim, currentRow(0).Trim),
+                                        balRow.ItemArray = {True, transactionDate, Nothing, String.Format("{0}{1}", currentRow(3).Replace(" ", String.Empty).Trim, currentRow(0).Trim),
                                         currentRow(3).Trim, currentRow(3).Trim, Nothing, If(CDbl(balance) > 0, "CREDIT", "DEBIT"), balance, currencyResult, 1, currentRow(0).Trim}
                                         activeTable.Rows.Add(balRow)
                                     End If
