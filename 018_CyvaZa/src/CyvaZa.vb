@@ -115,7 +115,7 @@ Public Class CyvaZa
                                         row.Item("Amount") = Decimal.Parse(currentLine(4), Globalization.NumberStyles.Any, New CultureInfo("pt-BR")) * -1
                                         row.Item("Currency") = "USD"
                                         row.Item("cb") = True
-                                        row.Item("TRNTYPE") = If(CDec(row.Item("Amount")) * -1 > 0, "CREDIT", "DEBIT")
+                                        row.Item("TRNTYPE") = If(CDec(row.Item("Amount")) > 0, "CREDIT", "DEBIT")
                                         ' The ID is "FITID", then the date as yyyyMMdd, then the
                                         ' per-date counter padded to three digits. For example,
                                         ' the third item on 5 March 2024 becomes FITID20240305003.

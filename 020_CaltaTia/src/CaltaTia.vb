@@ -276,8 +276,8 @@ exitThis:
                         End Try
                     End If
                 Next
-                ' Only rows whose amount, converted to Integer, is non-zero are added.
-                If IsNothing(tRow) = False AndAlso CType(tRow("Amount"), Integer) <> 0 Then
+                ' Only rows with a non-zero amount are added.
+                If IsNothing(tRow) = False AndAlso CDec(tRow("Amount")) <> 0 Then
 
                     Try
                         If IsDBNull(tRow("FITID")) Then

@@ -69,9 +69,7 @@ namespace BankOfAmerica
                             try
                             {
                                 // The closing date is taken from the last space-separated word of
-                                // the "Ending balance" label and added first, so it becomes the
-                                // start date returned at the end unless an earlier row is read
-                                // before it.
+                                // the "Ending balance" label.
                                 stmtDates.Add(DateTime.ParseExact(splData[0].Split(' ').Last().Trim(), dftsToTry, CultureInfo.InvariantCulture, DateTimeStyles.None));
                                 // The balance is read from the second field, or from the third
                                 // when the second is blank. Adding it throws if the currency key
@@ -214,6 +212,7 @@ namespace BankOfAmerica
                 msgText.Length = 0;
             }
 
+            stmtDates.Sort();
             return new Dictionary<string, object>
             {
                 { "startDate", stmtDates.First() },

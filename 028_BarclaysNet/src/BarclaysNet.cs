@@ -135,7 +135,7 @@ namespace BarclaysNet
                                         fitidTally.Add(tDate, 1);
                                     }
                                     transaction = table.NewRow();
-                                    transaction["Date"] = row[0];
+                                    transaction["Date"] = tDate;
                                     // A date plus a three-digit daily count: the third transaction
                                     // on a day ends in "003". The ID therefore depends on row
                                     // order within the file.

@@ -190,8 +190,8 @@ public class BBandT
     }
 
     /// <summary>
-    /// Keeps only digits, commas and dots, so signs, symbols and parentheses are dropped; the
-    /// caller reapplies the sign. Returns -1 when nothing parses, including on an empty string.
+    /// Keeps only digits, commas, dots and the minus sign, so symbols and parentheses are dropped;
+    /// the caller reapplies the sign of parentheses. Returns -1 when nothing parses, including on an empty string.
     /// </summary>
     private double CurrencyToDouble(string CurrencyString, CultureInfo cult)
     {
@@ -201,7 +201,7 @@ public class BBandT
         int num = CurrencyString.Length - 1;
         for (int index = 0; index <= num; ++index)
         {
-          if (Operators.CompareString(Conversions.ToString(CurrencyString[index]), ",", false) == 0 | Operators.CompareString(Conversions.ToString(CurrencyString[index]), ".", false) == 0 | Operators.CompareString(Conversions.ToString(CurrencyString[index]), "0", false) >= 0 & Operators.CompareString(Conversions.ToString(CurrencyString[index]), "9", false) <= 0)
+          if (Operators.CompareString(Conversions.ToString(CurrencyString[index]), ",", false) == 0 | Operators.CompareString(Conversions.ToString(CurrencyString[index]), ".", false) == 0 | CurrencyString[index] == '-' | Operators.CompareString(Conversions.ToString(CurrencyString[index]), "0", false) >= 0 & Operators.CompareString(Conversions.ToString(CurrencyString[index]), "9", false) <= 0)
             stringBuilder.Append(CurrencyString[index]);
         }
       }

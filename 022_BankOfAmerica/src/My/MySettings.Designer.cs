@@ -26,4 +26,9 @@ namespace BankOfAmerica.My {
             }
         }
     }
+    
+    // The VB-style accessor the importer reads (My.Settings).
+    internal static class MySettingsProperty {
+        internal static MySettings Settings => MySettings.Default;
+    }
 }

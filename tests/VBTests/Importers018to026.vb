@@ -1,0 +1,75 @@
+''' <summary>
+''' The Visual Basic importers 018 (Banco do Brasil CC), 020 (CaltaTia, Excel only) and 026
+''' (Barclays) loaded through the program's own plug-in path.
+''' </summary>
+Public Class Importers018to026
+
+    Private Shared Function ByFitid(form As Form1) As Dictionary(Of String, DataRow)
+        Return TheProgram.Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
+    End Function
+
+    ''' <summary>
+    ''' The header line is skipped; a dollar item (empty R$ column) takes its amount from the US$
+    ''' column and the next record ("COTACAO") as its memo, and is a DEBIT like the R$ charge.
+    ''' </summary>
+    <Fact>
+    Public Sub CyvaZaLoadsRealAndDollarCharges()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "CyvaZa.dll", TheProgram.Data("018/bb.csv"))
+            Dim rows = ByFitid(form)
+            Assert.Equal(2, rows.Count)
+            Dim brl As DataRow = rows("FITID20230315001")
+            Assert.Equal(New Date(2023, 3, 15), CDate(brl("Date")))
+            Assert.Equal(-12.5D, CDec(brl("Amount")))
+            Assert.Equal("DEBIT", CStr(brl("TRNTYPE")))
+            Assert.Equal("BRL", CStr(brl("Currency")))
+            Assert.Equal("LOJA EXEMPLO", CStr(brl("Payee")))
+            Assert.Equal("SAO PAULO", CStr(brl("Memo")))
+            Dim usd As DataRow = rows("FITID20230316001")
+            Assert.Equal(-10D, CDec(usd("Amount")))
+            Assert.Equal("DEBIT", CStr(usd("TRNTYPE")))
+            Assert.Equal("USD", CStr(usd("Currency")))
+            Assert.Equal("AMAZON WEB SERVICES SEATTLE", CStr(usd("Payee")))
+            Assert.Equal("COTACAO USD 5,20", CStr(usd("Memo")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single()
+            Assert.Equal("1234567890", CStr(account("Name")))
+            Assert.Equal("Credit Card", CStr(account("AcType")))
+            Assert.Equal("BRL", CStr(account("Currency")))
+            Assert.Equal(0D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>Without the ACE/Jet OLE DB provider the Excel-only importer reports its driver message and loads nothing.</summary>
+    <Fact>
+    Public Sub CaltaTiaReportsTheMissingExcelDriver()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "CaltaTia.dll", TheProgram.Data("026/barclays.csv"))
+            Assert.Contains(TheProgram.Dialogs, Function(d) d.Contains("Cannot load Excel file"))
+            Assert.Equal(0, TheProgram.Rows(form).Rows.Count)
+        End Using
+    End Sub
+
+    ''' <summary>The GnuCash layout: PAYMENT passes through, the payee is the text before "REF ".</summary>
+    <Fact>
+    Public Sub BarclaysLoadsGnuCashLayout()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "Barclays.dll", TheProgram.Data("026/barclays.csv"))
+            Dim rows = ByFitid(form)
+            Assert.Equal(2, rows.Count)
+            Dim payment As DataRow = rows("FITID20230315001")
+            Assert.Equal(New Date(2023, 3, 15), CDate(payment("Date")))
+            Assert.Equal(-12.5D, CDec(payment("Amount")))
+            Assert.Equal("PAYMENT", CStr(payment("TRNTYPE")))
+            Assert.Equal("TESCO STORES", CStr(payment("Payee")))
+            Assert.Equal("TESCO STORES  REF 1234", CStr(payment("Memo")))
+            Dim salary As DataRow = rows("FITID20230316001")
+            Assert.Equal(1000D, CDec(salary("Amount")))
+            Assert.Equal("CREDIT", CStr(salary("TRNTYPE")))
+            Assert.Equal("ACME PAYROLL", CStr(salary("Payee")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single()
+            Assert.Equal("20-32-06 12345678", CStr(account("Name")))
+            Assert.Equal("Credit Card", CStr(account("AcType")))
+        End Using
+    End Sub
+
+End Class
