@@ -378,7 +378,7 @@ Public Class QIFFile : Implements IBasicInterface
                                         Select Case line(0).ToString
                                             Case "L"
                                                 defAccount = line.Substring(2).Replace("]", String.Empty).Trim
-                                                If pboj.ContainsKey("") Then
+                                                If pboj.ContainsKey("balancelist") Then
                                                     Dim ob = CType(pboj("balancelist"), Dictionary(Of Integer, Dictionary(Of String, Object)))
                                                     ob.Add(ob.Keys.Count + 1, New Dictionary(Of String, Object) From {{"accnt", defAccount}, {"obal", oqitems("Amount")}})
                                                 Else

@@ -17,7 +17,7 @@ Public Class OFXFile : Implements IBasicInterface
 	Private EDate As Date = Nothing
 	Private BAmt As String = Nothing
 	Private DWork As String = Nothing
-	Private TextOut As Text.StringBuilder = Nothing
+	Private TextOut As System.Text.StringBuilder = Nothing
 	Private CDef As String = Nothing
 	Private TBox1 As String = Nothing
 	Private TBox2 As String = Nothing
@@ -355,9 +355,9 @@ Public Class OFXFile : Implements IBasicInterface
                         ' Check if entry has valuedate
                         If tbl.Columns.Contains("valueDate") AndAlso
                     Not IsNothing(Trn.Element("DTAVAIL")) Then
-                            ' Only a direct DTAVAIL child is checked. Its raw text is stored
-                            ' unparsed.
-                            firstRow("valueDate") = Trn...<DTAVAIL>.Value
+                            ' Only a direct DTAVAIL child is checked. Its date part is read
+                            ' as yyyyMMdd, like DTPOSTED's fallback.
+                            firstRow("valueDate") = Date.ParseExact(Trn...<DTAVAIL>.Value.Trim.Substring(0, 8), "yyyyMMdd", Nothing)
                         End If
                         firstRow("FITID") = Trn...<FITID>.Value.Trim.ToString
                         ' An amount that fails every parse comes back as 0, so the row is counted

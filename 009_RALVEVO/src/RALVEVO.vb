@@ -138,10 +138,10 @@ Public Class RALVEVO
                                                 End If 'if splitmemo-dic.count>0
                                             Case "Amount"
                                                 ' nl-NL parsing turns "1.234,56" into 1234.56. The
-                                                ' sign is kept only when a DRCRflag column exists
-                                                ' and reads "Bij". In the map without DRCRflag every
-                                                ' parsed amount is negated.
-                                                dr("Amount") = Double.Parse(cells(Array.IndexOf(head, item)).Trim, nlFormat) * If(head.Contains("DRCRflag") AndAlso cells(Array.IndexOf(head, "DRCRflag")).Trim = "Bij", 1, -1)
+                                                ' amount is negated only when a DRCRflag column exists
+                                                ' and does not read "Bij". A map without DRCRflag keeps
+                                                ' the parsed sign.
+                                                dr("Amount") = Double.Parse(cells(Array.IndexOf(head, item)).Trim, nlFormat) * If(head.Contains("DRCRflag") AndAlso cells(Array.IndexOf(head, "DRCRflag")).Trim <> "Bij", -1, 1)
                                                 dr("TRNTYPE") = If(CType(dr("Amount"), Decimal) > 0, "CREDIT", "DEBIT")
                                             Case "Balance"
                                                 ' Only the first balance seen per account is kept.

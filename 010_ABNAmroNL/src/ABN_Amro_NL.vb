@@ -263,13 +263,13 @@ Click on the help button below to download and install the Microsoft Access Data
 
                                     If Not dates.Contains(transDate) Then dates.Add(transDate)
 
-                                    ' The tab layout takes the balance from column 4 and parses it
+                                    ' The tab layout takes the balance from column 5 and parses it
                                     ' with Dutch number rules. If that parse throws, the
                                     ' transaction row has already been added and is kept.
                                     If balances.ContainsKey(parsedText(0).Trim) Then
-                                        balances(parsedText(0).Trim) = Convert.ToDouble(Decimal.Parse(parsedText(4).Trim, Globalization.NumberStyles.Any, cultureInfo))
+                                        balances(parsedText(0).Trim) = Convert.ToDouble(Decimal.Parse(parsedText(5).Trim, Globalization.NumberStyles.Any, cultureInfo))
                                     Else
-                                        balances.Add(parsedText(0).Trim, Convert.ToDouble(Decimal.Parse(parsedText(4).Trim, Globalization.NumberStyles.Any, cultureInfo)))
+                                        balances.Add(parsedText(0).Trim, Convert.ToDouble(Decimal.Parse(parsedText(5).Trim, Globalization.NumberStyles.Any, cultureInfo)))
                                     End If
                                 Catch ex As Exception
                                     ' Any failure on a text line skips that line without a

@@ -126,11 +126,16 @@ namespace AmazonCSV
                     }
                     else
                     {
-                        while (!tp.EndOfData)
+                        bool closeLast = false;
+                        while (!tp.EndOfData || !closeLast && data != null)
                         {
                             try
                             {
-                                data = tp.ReadFields();
+                                // The last record is read once more with a changed key in column 6,
+                                // so that the last group is closed and written like the others (a
+                                // one-row last group takes its own posted date).
+                                if (tp.EndOfData) { closeLast = true; data[6] += " "; postedDate = string.IsNullOrEmpty(postedDate) ? data[17] : postedDate; }
+                                else data = tp.ReadFields();
                                 // Rows whose first cell is the "settlement-id" header or empty are
                                 // ignored here. The first other first cell becomes the account
                                 // name and the default for the "Account" column.
