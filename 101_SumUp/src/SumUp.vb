@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports SumUp.IBasicInterface
 Imports System.Globalization
 Imports Microsoft.VisualBasic.FileIO
 

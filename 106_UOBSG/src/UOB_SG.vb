@@ -108,7 +108,7 @@ Public Class UOB_SG
                                                     Else
                                                         date_ = String.Join(" ", {line(actionDictionary("Date")).Trim, line(actionDictionary("Time")).Trim})
                                                     End If
-                                                    If Date.TryParseExact([date_], {"dd/MM/yyyy HH:mm:ss tt"},
+                                                    If Date.TryParseExact([date_], {"dd/MM/yyyy HH:mm:ss tt", "dd/MM/yyyy hh:mm:ss tt"},
                                                                            Globalization.CultureInfo.InvariantCulture,
                                                                            Globalization.DateTimeStyles.None, dt_) Then
                                                         Try

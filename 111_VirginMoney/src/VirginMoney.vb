@@ -150,8 +150,8 @@ Public Class VirginMoney
                             ' A debit/credit flag starting with "D" makes the amount negative.
                             row.Item("Amount") = Decimal.Parse(parsedFields(2).Trim, Globalization.CultureInfo.GetCultureInfo("en-GB")) * If(parsedFields(8).Trim.ToUpper.StartsWith("D"), -1, 1)
                             row("TRNTYPE") = If(CDec(row.Item("Amount")) > 0, "CREDIT", "DEBIT")
-                            ' cb is True when column 10 starts with "P".
-                            row("cb") = parsedFields(10).Trim?.StartsWith("P")
+                            ' cb is True when column 10 starts with "Pending".
+                            row("cb") = parsedFields(10).Trim?.StartsWith("Pending")
 
                             ' Only outgoing payments add payees. The name is compared after
                             ' truncation, so it matches what the payee table stores.

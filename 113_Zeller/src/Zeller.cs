@@ -239,7 +239,7 @@ namespace Zeller
                         newAccount.ItemArray = new object[] {
                             account,
                             account,
-                            "Current / Chacking",
+                            "Current / Checking",
                             currency,
                             (from w in transactions.Rows.Cast<DataRow>() select Conversions.ToDouble(w["Amount"])).Sum()};
                         accounts.Rows.Add(newAccount);

@@ -1,0 +1,86 @@
+''' <summary>
+''' The Visual Basic importers 101 to 111 (SumUp, UOB (SG), USAA, Virgin Money) load their samples
+''' through their buttons in the program.
+''' </summary>
+Public Class Importers101to111
+
+    ''' <summary>The failed sale TX002 and the "Card:" line give no rows; the sale's fee is a row of its own.</summary>
+    <Fact>
+    Public Sub SumUpLoadsSuccessfulSaleAndItsFee()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "SumUp.dll", TheProgram.Data("101/101.csv"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Assert.Equal({"TX001", "TX001_FEE"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
+            Assert.Equal(New Date(2024, 3, 5, 14, 30, 0), CDate(rows(0)("Date")))
+            Assert.Equal(12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("CREDIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal(-0.24D, CDec(rows(1)("Amount")))
+            Assert.Equal("FEE", CStr(rows(1)("TRNTYPE")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("Current / Checking", CStr(account("AcType")))
+            Assert.Equal(12.26D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>Times are 12-hour ("02:30:00 PM") or 24-hour with a marker ("14:30:00 PM"); both rows load.</summary>
+    <Fact>
+    Public Sub UobLoadsBothTimeForms()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "UOBSG.dll", TheProgram.Data("106/106a.csv"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Assert.Equal(2, rows.Count)
+            Assert.Equal(New Date(2024, 3, 5, 14, 30, 0), CDate(rows(0)("Date")))
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal("SHOP A", CStr(rows(0)("Payee")))
+            Assert.Equal("YREF1", CStr(rows(0)("Reference")))
+            Assert.Equal(New Date(2024, 3, 6, 14, 30, 0), CDate(rows(1)("Date")))
+            Assert.Equal(1000D, CDec(rows(1)("Amount")))
+            Assert.Equal("DIRECTDEP", CStr(rows(1)("TRNTYPE")))
+            Assert.Equal("EMPLOYER", CStr(rows(1)("Payee")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("1234567890", CStr(account("Name")))
+            Assert.Equal("SGD", CStr(account("Currency")))
+            Assert.Equal(1987.5D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>The header is no row; amounts are inverted ("($100.00)" is a payment in); the first line's balance is the account's.</summary>
+    <Fact>
+    Public Sub UsaaLoadsCardStatement()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "USAA.dll", TheProgram.Data("107/107a.csv"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Assert.Equal({"TX0001", "TX0002"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
+            Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
+            Assert.Equal(-4.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal("Coffee", CStr(rows(0)("Payee")))
+            Assert.Equal(100D, CDec(rows(1)("Amount")))
+            Assert.Equal("CREDIT", CStr(rows(1)("TRNTYPE")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("Credit Card", CStr(account("AcType")))
+            Assert.Equal(1234.56D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>Only the "Pending" row is excluded; "Posted" and "Authorised" rows stay in.</summary>
+    <Fact>
+    Public Sub VirginMoneyExcludesOnlyPendingRows()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "VirginMoney.dll", TheProgram.Data("111/111b.csv"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Assert.Equal({False, False, True}, rows.Select(Function(r) CBool(r("cb"))).ToArray)
+            Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
+            Assert.Equal(New Date(2024, 3, 6), CDate(rows(0)("valueDate")))
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal("TESCO STORES", CStr(rows(0)("Payee")))
+            Assert.Equal(100D, CDec(rows(1)("Amount")))
+            Assert.Equal("CREDIT", CStr(rows(1)("TRNTYPE")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("*****1234", CStr(account("Name")))
+            Assert.Equal(82.5D, CDec(account("Balance")))
+        End Using
+    End Sub
+End Class
