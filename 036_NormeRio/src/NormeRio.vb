@@ -256,7 +256,7 @@ Public Class NormeRio
             End Using
 
             If table.Rows.Count > 0 AndAlso closeBalance = -9999999999D Then
-                closeBalance = (From x As DataRow In table.Rows Select CDec(x("Total"))).Sum
+                closeBalance = (From x As DataRow In table.Rows Select CDec(x("Amount"))).Sum
             End If
 
         End If

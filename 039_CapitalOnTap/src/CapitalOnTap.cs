@@ -221,11 +221,11 @@ namespace CapitalOnTap
 				{
 					{
 						"startDate",
-						list.First<DateTime>()
+						list.Min()
 					},
 					{
 						"endDate",
-						list.Last<DateTime>()
+						list.Max()
 					},
 					{
 						"acType",

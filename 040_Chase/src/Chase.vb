@@ -63,12 +63,12 @@ Public Class Chase
                             ' example, the third row dated a given day gets the suffix "003".
                             ' Above 999 the suffix grows to four digits.
                             row("FITID") = "FITID" & Format(parsedDate, "yyyyMMdd") & fitids(parsedDate).ToString("D3")
-                            row("Memo") = If(Not String.IsNullOrEmpty(line(7).Trim), line(7).Trim, String.Join(" - ", {line(2).Trim, line(3).Trim, line(4).Trim}.Where(Function(x) Not String.IsNullOrEmpty(x)).Select(Function(x) x).ToArray))
+                            row("Memo") = If(Not String.IsNullOrEmpty(line(7).Trim), line(7).Trim, String.Join(" - ", {line(3).Trim, line(4).Trim, line(5).Trim}.Where(Function(x) Not String.IsNullOrEmpty(x)).Select(Function(x) x).ToArray))
                             row("Payee") = line(3).Trim
                             ' The sign is flipped, so the export's value and the stored amount are
                             ' opposite. TRNTYPE below reads the flipped value.
                             row("Amount") = Decimal.Parse(line(6).Trim, CultureInfo.GetCultureInfo("en-US")) * -1D
-                            row("TRNTYPE") = If(line(4).Trim.Equals("Fee"), "FEE", If(CDec(row("Amount")) > 0, "CREDIT", "DEBIT"))
+                            row("TRNTYPE") = If(line(5).Trim.Equals("Fee"), "FEE", If(CDec(row("Amount")) > 0, "CREDIT", "DEBIT"))
                             thetable.Rows.Add(row)
                         Catch ex As Exception
 

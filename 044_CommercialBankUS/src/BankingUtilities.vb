@@ -62,7 +62,6 @@ Public Class CommercialBankUS
         ' Both caller tables are emptied first, so a failed load leaves them empty.
         accountTable.Rows.Clear()
         accountList.Rows.Clear()
-        currency = "NOK"
         Dim lineFields() As String = Nothing
         Dim currentRow As DataRow = Nothing
         Dim transDate As Date = Nothing

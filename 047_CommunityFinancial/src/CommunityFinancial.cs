@@ -112,10 +112,10 @@ namespace CommunityFinancial
 
                             table.Rows.Add(dr);
                             
-                            // Only the first occurrence of a column 7 value is kept. Rows with
+                            // Only the first column 7 balance of each account is kept. Rows with
                             // fewer than eight fields add nothing here.
-                            if (fields.Length >= 8 && !String.IsNullOrEmpty(fields[7].Trim()) && !accts.ContainsKey(fields[7].Trim()))
-                                accts.Add(fields[7].Trim(), Double.Parse(fields[7].Trim(), NumberStyles.Currency, fileRC));
+                            if (fields.Length >= 8 && !String.IsNullOrEmpty(fields[7].Trim()) && !accts.ContainsKey((string)dr["Account"]))
+                                accts.Add((string)dr["Account"], Double.Parse(fields[7].Trim(), NumberStyles.Currency, fileRC));
                         }
                         
                     }
