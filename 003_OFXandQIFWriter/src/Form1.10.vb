@@ -15,7 +15,9 @@ Partial Public Class Form1
 
         ' Update the account grid and FX button with the settings for default currency and FX rates
 
-        If e.ColumnIndex = 1 AndAlso e.RowIndex = 2 Then ' If user changes currency code on sheet
+        ' Mono also raises this from Rows.Add in Form1_Load, before the accounts grid is bound;
+        ' that call is skipped.
+        If e.ColumnIndex = 1 AndAlso e.RowIndex = 2 AndAlso DataGridView3.DataSource IsNot Nothing Then ' If user changes currency code on sheet
 
             Dim currency As String = CStr(DirectCast(sender, DataGridView).Rows(2).Cells(1).Value) ' Save Currency code
 

@@ -367,7 +367,7 @@ Partial Public Class Form1
                 Me.HostTable.Dispose()
                 Me.ActsTable.Dispose()
                 Me.payeeTable.Dispose()
-                Me.workRow.Dispose()
+                Me.workRow?.Dispose()
                 Me.frmToolTip.Dispose()
 
             End If

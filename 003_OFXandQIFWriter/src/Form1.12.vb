@@ -18,4 +18,12 @@ Partial Public Class Form1
         Process_Per_Monitor_DPI_Aware = 2
     End Enum
 
+    ''' <summary>
+    ''' Shows the transactions grid's column while the FX button still reads "Show FX" (its text
+    ''' flips after this), and hides it otherwise.
+    ''' </summary>
+    Private Sub UpdateGridFX(sender As Object, columnName As String)
+        DataGridView1.Columns(columnName).Visible = DirectCast(sender, ToolStripButton).Text = "Show FX"
+    End Sub
+
 End Class

@@ -124,7 +124,7 @@ Partial Public Class Form1
         DataGridView3.Columns("cb").AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
         DataGridView3.Columns("cb").MinimumWidth = 15
         ' Columns(3) is Currency because the grid's columns follow the table's column order.
-        GroupBox2.Width = DataGridView3.Columns.GetColumnsWidth(DataGridViewElementStates.None) - DataGridView3.Columns(3).Width + 47
+        GroupBox2.Width = DataGridView3.Columns.Cast(Of DataGridViewColumn).Sum(Function(c) c.Width) - DataGridView3.Columns(3).Width + 47
         ToolStrip3.Enabled = False
         ToolStrip2.Enabled = False
 
@@ -256,7 +256,10 @@ Partial Public Class Form1
                 OFXVersion = CType(sender, RadioButton).Text
                 SGMB.Enabled = CType(sender, RadioButton).Text.Equals("1.02")
                 My.Settings.OFXVersionSetting = OFXVersion
-                My.Settings.Save()
+                ' Form1_Shown gets here while StartWorker's plug-ins save their own settings to the
+                ' same user.config; saving then can leave them a half-written file, so the value
+                ' waits for the next save (at the latest on exit).
+                If Not StartWorker.IsBusy Then My.Settings.Save()
             End If
         Catch ex As Exception
         End Try

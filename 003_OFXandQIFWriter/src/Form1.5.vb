@@ -44,8 +44,8 @@ Partial Public Class Form1
             OFXIP = New V5FX.OFXIP(PKGen.PKFunction("galriNor Basic", PKGen.GetMB))
 
             'NEW V5 User
-            Dim ConfigDir As String = My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData.Replace("\" & String.Join(".", {My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.MinorRevision}), String.Empty)
-            Dim BinDir As String = String.Join(".", {My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.MinorRevision})
+            Dim ConfigDir As String = My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData.Replace("\" & String.Join(Of Integer)(".", {My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.MinorRevision}), String.Empty)
+            Dim BinDir As String = String.Join(Of Integer)(".", {My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.MinorRevision})
             ' If the stripped path does not exist, the versioned all-users folder is used instead.
             If Not Directory.Exists(ConfigDir) Then ConfigDir = My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData
             ' SortedSet keeps the dates ascending and drops duplicates, so First is always the

@@ -171,9 +171,9 @@ Partial Public Class Form1
             ' Get assembly version for display on splashscreen etc.
             Dim asm As AssemblyName = AssemblyName.GetAssemblyName(AssemblyPath)
             Dim LoadedScript As Assembly = Assembly.LoadFile(AssemblyPath)
-            ' The first public class whose full name ends in "Plugin" is taken as the script entry
-            ' point.
-            Dim theType As Type = LoadedScript.GetTypes.Where(Function(x) x.IsClass AndAlso x.IsPublic AndAlso x.FullName.EndsWith("Plugin")).Select(Function(xType) xType).FirstOrDefault
+            ' The first public class implementing the script's IBasicInterface is taken as the
+            ' script entry point.
+            Dim theType As Type = LoadedScript.GetTypes.Where(Function(x) x.IsClass AndAlso x.IsPublic AndAlso Not IsNothing(x.GetInterface("IBasicInterface"))).Select(Function(xType) xType).FirstOrDefault
 
             If IsNothing(theType) Then
                 Return Nothing
@@ -361,7 +361,7 @@ Partial Public Class Form1
                     If HostTable.Columns.Contains("valueDate") Then
                         ' The value date column is shown only when at least one loaded row has a
                         ' value date.
-                        DataGridView1.Columns("valuedate").Visible = HostTable.Rows.Cast(Of Object).Where(Function(x) Not IsDBNull(DirectCast(x, DataRow)("valueDate"))).Select(Function(x) x).Count > 0
+                        DataGridView1.Columns("valueDate").Visible = HostTable.Rows.Cast(Of Object).Where(Function(x) Not IsDBNull(DirectCast(x, DataRow)("valueDate"))).Select(Function(x) x).Count > 0
                     End If
 
                     Me.ToolStripStatusLabel1.Text = "Ready ..."

@@ -122,7 +122,7 @@ Partial Public Class Form1
             End Try
         Next
 
-        GroupBox2.Width = DataGridView3.Columns.GetColumnsWidth(DataGridViewElementStates.None) - DataGridView3.Columns(3).Width + 52
+        GroupBox2.Width = DataGridView3.Columns.Cast(Of DataGridViewColumn).Sum(Function(c) c.Width) - DataGridView3.Columns(3).Width + 52
 
         Dim priCur As String = CStr(DataGridView2.Rows(2).Cells(1).Value)
 

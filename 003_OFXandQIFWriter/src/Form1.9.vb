@@ -24,8 +24,8 @@ Partial Public Class Form1
                 ' Each importer button's Tag holds the FullName of its assembly. If a button has
                 ' no Tag, this test never skips, so every loaded assembly is searched.
                 If Not CType(sender, ToolStripButton).Tag?.ToString.Equals(asm.FullName) Then Continue For
-                ' The importer type is found by name: the button Text followed by "load".
-                targ = (From t In asm.GetTypes Where t.Name.Equals(CType(sender, ToolStripButton).Text & "load")).FirstOrDefault
+                ' The importer type is the assembly's class implementing its IBasicInterface.
+                targ = (From t In asm.GetTypes Where t.IsClass AndAlso Not IsNothing(t.GetInterface("IBasicInterface"))).FirstOrDefault
                 If targ IsNot Nothing Then
                     ' A public "ownDialog" field means the importer picks its own input, so no
                     ' file name is passed.
@@ -120,12 +120,11 @@ Partial Public Class Form1
             ' the list is bound.
             CType(sender, BackgroundWorker).ReportProgress(1, ci.DateTimeFormat.GetAllDateTimePatterns("d"c))
         Next
-        Array.ForEach(IO.Directory.GetFiles(IO.Path.Combine(My.Application.Info.DirectoryPath, "plugins")), Sub(s)
-                                                                                                               ' Every file in the plugins folder must be an
-                                                                                                               ' assembly whose first type has a static "ownButton"
-                                                                                                               ' field holding a ToolStripButton.
-                                                                                                               CType(sender, BackgroundWorker).ReportProgress(3, DirectCast(Reflection.Assembly.LoadFile(s).GetTypes.FirstOrDefault().GetField("ownButton").GetValue(Nothing), ToolStripButton))
-                                                                                                           End Sub)
+        ' Each DLL in the plugins folder reports the button LoadPlugins makes for it (Nothing when
+        ' it holds no importer).
+        Array.ForEach(IO.Directory.GetFiles(IO.Path.Combine(My.Application.Info.DirectoryPath, "plugins"), "*.dll"), Sub(s)
+                                                                                                                        CType(sender, BackgroundWorker).ReportProgress(3, LoadPlugins(s))
+                                                                                                                    End Sub)
         ' Scripts are reported after all plugins, so the "Common CSV" Tag is already in GenScr
         ' when script buttons are made.
         Array.ForEach(My.Settings.CommonScripts.Cast(Of String).ToArray, Sub(s)

@@ -21,10 +21,9 @@ Public Class Scripts
         If (From tlStrip In Form1.ToolStrip2.Items.Cast(Of Object)() Where TypeOf tlStrip Is ToolStripButton AndAlso DirectCast(tlStrip, ToolStripButton).Visible Select tlStrip).ToList.Count = 0 Then
             MessageBox.Show("Install at least one script before continuing.", "Script error.", MessageBoxButtons.OK, MessageBoxIcon.Error) : Exit Sub
         End If
-        Enabled = False
         My.Settings.InstalledScripts.Clear()
 
-        My.Settings.InstalledScripts.AddRange((From rv In DataGridView1.Rows.Cast(Of Object)() Where CStr(DirectCast(rv, DataGridViewRow).Cells.Item(3).Value) = "Un Install" Select CStr(DirectCast(rv, DataGridViewRow).Cells.Item(0).Value)).ToArray)
+        My.Settings.InstalledScripts.AddRange((From rv In DataGridView1.Rows.Cast(Of Object)() Where CStr(DirectCast(rv, DataGridViewRow).Cells.Item(3).Value) = "Hide" Select CStr(DirectCast(rv, DataGridViewRow).Cells.Item(0).Value)).ToArray)
 
         My.Settings.Save()
         Close()
@@ -205,7 +204,7 @@ Public Class Scripts
     Private Sub DownloadFileCallback2(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
         Try
             Dim DownloadArgs As String() = CType(e.UserState, String())
-            Dim nwButton = NewPlugins(DownloadArgs.First)
+            Dim nwButton = Form1.LoadPlugins(DownloadArgs.First)
             If Not IsNothing(nwButton) Then
                 Dim pluginBtn = (From x As Object In Form1.ToolStrip2.Items Where TypeOf x Is ToolStripButton AndAlso DirectCast(x, ToolStripButton).Text = DownloadArgs.Last Select DirectCast(x, ToolStripButton)).FirstOrDefault
                 Dim scrptRow = (From scrp As Object In DataGridView1.Rows Where CStr(DirectCast(scrp, DataGridViewRow).Cells.Item(0).Value).Equals(DownloadArgs.Last) Select DirectCast(scrp, DataGridViewRow)).FirstOrDefault

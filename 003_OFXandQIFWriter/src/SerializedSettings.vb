@@ -91,7 +91,6 @@ Public Class SerializedSettings
             Dim jssr As Runtime.Serialization.Json.DataContractJsonSerializer = Nothing
 
             If _fxDictionary Is Nothing Then 'Initialise Currency Exchange rate list
-                My.Settings.SerialFX = Nothing
                 'if nothing was loaded from settings then recreate the list from persisted storage
                 If String.IsNullOrEmpty(My.Settings.SerialFX) Then
                     _fxDictionary = New Dictionary(Of String, Dictionary(Of Date, Decimal))

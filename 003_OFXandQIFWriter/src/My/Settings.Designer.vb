@@ -81,6 +81,162 @@ Namespace My
                 Me("SerializedAcs") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<?xml version=""1.0"" encoding=""utf-16""?><ArrayOfString xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" />")>  _
+        Public Property InstalledScripts() As Global.System.Collections.Specialized.StringCollection
+            Get
+                Return CType(Me("InstalledScripts"),Global.System.Collections.Specialized.StringCollection)
+            End Get
+            Set
+                Me("InstalledScripts") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<?xml version=""1.0"" encoding=""utf-16""?><ArrayOfString xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" />")>  _
+        Public Property CommonScripts() As Global.System.Collections.Specialized.StringCollection
+            Get
+                Return CType(Me("CommonScripts"),Global.System.Collections.Specialized.StringCollection)
+            End Get
+            Set
+                Me("CommonScripts") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property Currency() As String
+            Get
+                Return CType(Me("Currency"),String)
+            End Get
+            Set
+                Me("Currency") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property QIFDate() As String
+            Get
+                Return CType(Me("QIFDate"),String)
+            End Get
+            Set
+                Me("QIFDate") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property OFXVersionSetting() As String
+            Get
+                Return CType(Me("OFXVersionSetting"),String)
+            End Get
+            Set
+                Me("OFXVersionSetting") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property OFXTypeSetting() As String
+            Get
+                Return CType(Me("OFXTypeSetting"),String)
+            End Get
+            Set
+                Me("OFXTypeSetting") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property QFXFlag() As String
+            Get
+                Return CType(Me("QFXFlag"),String)
+            End Get
+            Set
+                Me("QFXFlag") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property QIFFlag() As String
+            Get
+                Return CType(Me("QIFFlag"),String)
+            End Get
+            Set
+                Me("QIFFlag") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property UpdateFlag() As String
+            Get
+                Return CType(Me("UpdateFlag"),String)
+            End Get
+            Set
+                Me("UpdateFlag") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property UpdateCheck() As String
+            Get
+                Return CType(Me("UpdateCheck"),String)
+            End Get
+            Set
+                Me("UpdateCheck") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property OtherScripts() As String
+            Get
+                Return CType(Me("OtherScripts"),String)
+            End Get
+            Set
+                Me("OtherScripts") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property QIFHead() As Boolean
+            Get
+                Return CType(Me("QIFHead"),Boolean)
+            End Get
+            Set
+                Me("QIFHead") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property QIFNum() As Boolean
+            Get
+                Return CType(Me("QIFNum"),Boolean)
+            End Get
+            Set
+                Me("QIFNum") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
