@@ -163,9 +163,9 @@ namespace MetroUK
                                     // no per-day counter is needed here.
                                     row["FITID"] = currentRow[3].Trim();
                                     // split memo and reference
-                                    row["Memo"] = currentRow[4].Trim();
+                                    row["Memo"] = currentRow[5].Trim();
                                     row["Reference"] = currentRow[2].Trim();
-                                    row["Payee"] = currentRow[5].Trim();
+                                    row["Payee"] = currentRow[4].Trim();
                                     // Parsed with en-GB rules and any number style, so a pound
                                     // sign, thousands separators or a leading minus are accepted.
                                     row["Amount"] = decimal.Parse(currentRow[6].Trim(), System.Globalization.NumberStyles.Any, new System.Globalization.CultureInfo("en-GB"));

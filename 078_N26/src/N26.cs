@@ -160,9 +160,8 @@ namespace N26
                             System.Windows.Forms.MessageBox.Show(msg.ToString(), "Errors loading file.", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information);
                             msg.Length = 0;
                         }
-                        // Results are written into the passed tables, so the return value carries
-                        // nothing.
-                        return null; // No need to return all objects since they come as pointers.
+                        // Nothing loaded: no result, so the program reports the error.
+                        return null;
                     }
 
                     // Sort table.
@@ -174,6 +173,8 @@ namespace N26
                     // text back to decimal. The column order must match the accounts table layout.
                     ar.ItemArray = new object[] { defAccount, defAccount, "Current / Checking", "EUR", System.Linq.Enumerable.Sum(from x in System.Linq.Enumerable.Cast<object>((System.Collections.IEnumerable)table.Rows) select (System.Data.DataRow)x, x => Microsoft.VisualBasic.CompilerServices.Conversions.ToDecimal(x["Amount"])) };
                     accounts.Rows.Add(ar);
+                    var dates = table.Rows.Cast<System.Data.DataRow>().Select(x => (DateTime)x["Date"]).ToList();
+                    return new System.Collections.Generic.Dictionary<string, object> { { "startDate", dates.Min() }, { "endDate", dates.Max() }, { "acType", "CR" }, { "multiCurrency", false } };
                 }
             }
 

@@ -288,8 +288,8 @@ Public Class PayPlug
                             ' custom dateFormat replaces both masks and must also cover the time
                             ' part when a Time or Heure column exists.
                             Dim dateMasks = If(dateFormat.Equals("Default"),
-                                               {$"yyyy-M-d {If(timeExists, "HH:mm:ss", Nothing)}",
-                                                $"yyyy-MM-dd {If(timeExists, "HH:mm:ss", Nothing)}"}, {dateFormat})
+                                               {$"yyyy-M-d{If(timeExists, " HH:mm:ss", Nothing)}",
+                                                $"yyyy-MM-dd{If(timeExists, " HH:mm:ss", Nothing)}"}, {dateFormat})
                             Dim timeStr As String
                             While Not parser.EndOfData
                                 splated = parser.ReadFields

@@ -139,7 +139,7 @@ Public Class Quicken
                                     newRow.Item("Account") = "1234567890"
                                     If currentLine.Contains("SPLIT") Then 'multiple categories
                                         splits = True
-                                        ' Later code reads ItemArray indexes 1, 3, 4, 5 and 6 as
+                                        ' Later code reads ItemArray indexes 1, 4, 5, 6 and 7 as
                                         ' Date, Memo, Payee, Reference and TRNTYPE, so the table's
                                         ' column order must match.
                                         Dim originaltrans As Object() = newRow.ItemArray
@@ -164,12 +164,12 @@ Public Class Quicken
                                                 newRow = transTable.NewRow
                                                 newRow.Item("FITID") = "FITID" & Format(CDate(originaltrans(1)), "yyyyMMdd") & fitidCounter(CDate(originaltrans(1))).ToString("D3")
                                                 newRow.Item("Amount") = Decimal.Parse(currentLine(If(String.IsNullOrEmpty(currentLine(5).Trim), 3, 5)), Globalization.NumberStyles.Any, Globalization.CultureInfo.GetCultureInfo("en-GB"))
-                                                newRow.Item("Memo") = String.Join(" ", originaltrans(3), newMemo)
-                                                newRow.Item("TRNTYPE") = originaltrans(6)
+                                                newRow.Item("Memo") = String.Join(" ", originaltrans(4), newMemo)
+                                                newRow.Item("TRNTYPE") = originaltrans(7)
                                                 newRow.Item("Currency") = currencyAbbr
                                                 newRow.Item("Account") = "1234567890"
                                                 newRow.Item("Date") = CDate(originaltrans(1))
-                                                newRow.Item("Reference") = originaltrans(5)
+                                                newRow.Item("Reference") = originaltrans(6)
                                                 currentLine = parser.ReadFields
                                                 ' A non-empty first column means a new transaction,
                                                 ' so the pending child is stored and the group ends.
@@ -183,7 +183,7 @@ Public Class Quicken
                                                 ' child, adding the parent's payee and more memo
                                                 ' text.
                                                 If Not IsNothing(newRow) Then
-                                                    newRow.Item("Payee") = originaltrans(4)
+                                                    newRow.Item("Payee") = originaltrans(5)
                                                     newRow.Item("Memo") = String.Join(" ", {CStr(newRow.Item("Memo")), currentLine(2).Trim})
                                                     newRows.Add(newRow)
                                                     newRow = Nothing

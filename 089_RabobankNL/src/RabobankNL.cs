@@ -159,8 +159,9 @@ namespace RabobankNL
                                     row["Account"] = fields[0].Trim();
                                     // The new layout uses a decimal comma and is parsed as de-DE.
                                     // The old layout uses a decimal point and is parsed as en-US.
-                                    // For example, "-12,50" in the new layout gives -12.50.
-                                    row["Amount"] = decimal.Parse(fields[newFormat ? 6 : 4].Trim(), NumberStyles.Any, new CultureInfo(newFormat ? "de-DE" : "en-US"));
+                                    // For example, "-12,50" in the new layout gives -12.50; an
+                                    // old-layout "D" row is negated.
+                                    row["Amount"] = decimal.Parse(fields[newFormat ? 6 : 4].Trim(), NumberStyles.Any, new CultureInfo(newFormat ? "de-DE" : "en-US")) * (!newFormat && fields[3] == "D" ? -1 : 1);
                                     // The new layout takes the direction from the amount's sign.
                                     // The old layout reads a "D" flag in column 3.
                                     row["TRNTYPE"] = newFormat ? (Conversions.ToDecimal(row["Amount"]) < 0m ? "DEBIT" : "CREDIT") : Operators.CompareString(fields[3], "D", false) == 0 ? "DEBIT" : "CREDIT";

@@ -147,7 +147,7 @@ Public Class Revolt
                                 nr("Memo") = parse(4).Trim
                                 Select Case parse(0).Trim()
                                     Case "ATM", "FEE"
-                                        nr("TRNTYPE") = parse(7).Trim()
+                                        nr("TRNTYPE") = parse(0).Trim()
                                     Case "CARD_PAYMENT", "CARD_REFUND"
                                         nr("TRNTYPE") = "POS"
                                     Case "TRANSFER"
@@ -253,7 +253,7 @@ Public Class Revolt
                                 nr("TRNTYPE") = If(nr("Amount") > 0, "CREDIT", "DEBIT")
                                 ' Short account values are padded with '*' to nine characters, so
                                 ' "1234" becomes "*****1234". Longer values are unchanged.
-                                nr("Account") = parse(17).Trim.PadLeft(9, "*")
+                                nr("Account") = parse(19).Trim.PadLeft(9, "*")
                                 nr("Currency") = parse(15).Trim
                                 nr("Memo") = parse(8).Trim
                                 nr("Payee") = parse(9).Trim

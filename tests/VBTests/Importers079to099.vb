@@ -1,0 +1,179 @@
+''' <summary>
+''' The Visual Basic importers 079 to 099 (Nationwide, NatWest, PayPlug, Quicken, Revolut, FENSANOR,
+''' StarMoney; the Excel-only SabadellEN and ServiceOne) load through their buttons in the program.
+''' </summary>
+Public Class Importers079to099
+
+    Private Shared Function LoadRows(form As Form1, dll As String, file As String) As List(Of DataRow)
+        TheProgram.Load(form, dll, TheProgram.Data(file))
+        Return TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+    End Function
+
+    ''' <summary>The account lines above the header give account and balance, not rows; "£" amounts load.</summary>
+    <Fact>
+    Public Sub NationwideLoadsStatement()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "Nationwide.dll", "079/079.csv")
+            Assert.Equal({"20240305001", "20240306001", "20240307001"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
+            Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("POS", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal(-40D, CDec(rows(1)("Amount")))
+            Assert.Equal("DIRECTDEBIT", CStr(rows(1)("TRNTYPE")))
+            Assert.Equal(1000D, CDec(rows(2)("Amount")))
+            Assert.Equal("DIRECTDEP", CStr(rows(2)("TRNTYPE")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("****12345", CStr(account("Name")))
+            Assert.Equal(1234.56D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>The account number comes from the rows; the header line gives no row.</summary>
+    <Fact>
+    Public Sub NatWestLoadsStatement()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "NatWest.dll", "080/080.csv")
+            Assert.Equal(3, rows.Count)
+            Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal("R1", CStr(rows(0)("Reference")))
+            Assert.Equal(1000D, CDec(rows(1)("Amount")))
+            Assert.Equal("CREDIT", CStr(rows(1)("TRNTYPE")))
+            Assert.Equal(-40D, CDec(rows(2)("Amount")))
+            Assert.Equal("DIRECTDEBIT", CStr(rows(2)("TRNTYPE")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("12345678", CStr(account("Name")))
+            Assert.Equal(947.5D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>Amounts are inverted, less refunds; a failed payment is excluded; a file without a Time column loads too.</summary>
+    <Fact>
+    Public Sub PayPlugLoadsWithAndWithoutTime()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "PayPlug.dll", "084/084.csv")
+            Assert.Equal({"pay_001", "pay_002", "pay_003"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
+            Assert.Equal(New Date(2024, 3, 5, 14, 30, 0), CDate(rows(0)("Date")))
+            Assert.Equal(-20D, CDec(rows(0)("Amount")))
+            Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal("Jean Dupont", CStr(rows(0)("Payee")))
+            Assert.Equal("Order 42", CStr(rows(0)("Memo")))
+            Assert.Equal({False, True, False}, rows.Select(Function(r) CBool(r("cb"))).ToArray)
+            Assert.Equal(-25D, CDec(rows(2)("Amount")))
+            Assert.Equal(-60D, CDec(TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single()("Balance")))
+
+            Dim row As DataRow = LoadRows(form, "PayPlug.dll", "084/084b.csv").Single
+            Assert.Equal(New Date(2024, 3, 5), CDate(row("Date")))
+            Assert.Equal(-20D, CDec(row("Amount")))
+            Assert.Equal("Jean Dupont", CStr(row("Payee")))
+        End Using
+    End Sub
+
+    ''' <summary>The test answers "Yes" to the split question: split rows keep the parent's payee, memo, type and reference.</summary>
+    <Fact>
+    Public Sub QuickenLoadsSplitTransactions()
+        Using form As Form1 = TheProgram.Start(), yes As New Timer With {.Interval = 1}
+            AddHandler yes.Tick, Sub()
+                                     For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal AndAlso f.Text = "Split transactions").ToList
+                                         box.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick()
+                                     Next
+                                 End Sub
+            yes.Start()
+            Dim rows = LoadRows(form, "Quicken.dll", "088/088b.txt")
+            yes.Stop()
+            Dim gas As DataRow = rows.Single(Function(r) CStr(r("FITID")) = "FITID20240308001")
+            Assert.Equal(-5D, CDec(gas("Amount")))
+            Assert.Equal("PAYMENT", CStr(gas("TRNTYPE")))
+            Dim food As DataRow = rows.Single(Function(r) CStr(r("FITID")) = "FITID20240307002")
+            Assert.Equal(New Date(2024, 3, 7), CDate(food("Date")))
+            Assert.Equal("SHOP", CStr(food("Payee")))
+            Assert.Equal("DIRECTDEBIT", CStr(food("TRNTYPE")))
+            Assert.StartsWith("parent", CStr(food("Memo")))
+            Assert.EndsWith("[Food]", CStr(food("Memo")))
+            Assert.EndsWith("[Home]", CStr(rows.Single(Function(r) CStr(r("FITID")) = "FITID20240307003")("Memo")))
+            Dim misc As DataRow = rows.Single(Function(r) CStr(r("FITID")) = "FITID20240309002")
+            Assert.Equal("CHEQUE PAYEE", CStr(misc("Payee")))
+            Assert.Equal("CHECK", CStr(misc("TRNTYPE")))
+            Assert.Equal("102", CStr(misc("Reference")))
+            Assert.DoesNotContain(rows, Function(r) CStr(r("FITID")) = "FITID20240307001")
+        End Using
+    End Sub
+
+    ''' <summary>Layout A: an ATM row is typed ATM and its fee is a row of its own; layout B: the account is the Account column.</summary>
+    <Fact>
+    Public Sub RevolutLoadsBothLayouts()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "Revolt.dll", "091/091a.csv")
+            Assert.Equal({"POS", "ATM", "FEE", "DEP"}, rows.Select(Function(r) CStr(r("TRNTYPE"))).ToArray)
+            Assert.Equal(New Date(2024, 3, 5, 10, 15, 0), CDate(rows(0)("Date")))
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal(-50D, CDec(rows(1)("Amount")))
+            Assert.Equal("Cash at ATM", CStr(rows(1)("Memo")))
+            Assert.True(CBool(rows(3)("cb")))
+
+            Dim row As DataRow = LoadRows(form, "Revolt.dll", "091/091b.csv").Single
+            Assert.Equal(New Date(2024, 3, 5, 10, 16, 0), CDate(row("Date")))
+            Assert.Equal(-12.5D, CDec(row("Amount")))
+            Assert.Equal("GB00REVO12345678", CStr(row("Account")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("GB00REVO12345678", CStr(account("Name")))
+            Assert.Equal(987.5D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>The account line gives the account; debits, credits, cheques and interest are typed; the newest balance closes.</summary>
+    <Fact>
+    Public Sub FensanorLoadsStatement()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "FENSANOR.dll", "095/095.csv")
+            Assert.Equal({"XFER", "CHECK", "INT"}, rows.Select(Function(r) CStr(r("TRNTYPE"))).ToArray)
+            Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
+            Assert.Equal(1000D, CDec(rows(0)("Amount")))
+            Assert.Equal(-500D, CDec(rows(1)("Amount")))
+            Assert.Equal("000123", CStr(rows(1)("Reference")))
+            Assert.Equal(12D, CDec(rows(2)("Amount")))
+            Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal("12345678901", CStr(account("Name")))
+            Assert.Equal(4512D, CDec(account("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>German amounts, as StarMoney writes them for a German user; both line forms load.</summary>
+    <Fact>
+    Public Sub StarMoneyLoadsBothLineForms()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Using form As Form1 = TheProgram.Start()
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Try
+                Dim rows = LoadRows(form, "StarMoney.dll", "099/099.csv")
+                Assert.Equal(3, rows.Count)
+                Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
+                Assert.Equal(-23.45D, CDec(rows(0)("Amount")))
+                Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
+                Assert.Equal("REWE Markt", CStr(rows(0)("Payee")))
+                Assert.Equal("Einkauf", CStr(rows(0)("Memo")))
+                Assert.Equal(1500D, CDec(rows(1)("Amount")))
+                Assert.Equal("CREDIT", CStr(rows(1)("TRNTYPE")))
+                Assert.Equal("TX0001", CStr(rows(2)("FITID")))
+                Assert.Equal(New Date(2024, 3, 7), CDate(rows(2)("Date")))
+                Assert.Equal(-10D, CDec(rows(2)("Amount")))
+                Assert.Equal("DE12345678901234567890", CStr(rows(2)("Account")))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Excel-only importers: without the ACE/Jet driver the importer says so and nothing loads.</summary>
+    <Theory>
+    <InlineData("SabadellEN.dll")>
+    <InlineData("ServiceOne.dll")>
+    Public Sub ExcelOnlyImporterReportsMissingDriver(dll As String)
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, dll, "statement.xlsx")
+            Assert.Empty(rows)
+            Assert.Contains(TheProgram.Dialogs, Function(d) d.StartsWith("Excel Error"))
+        End Using
+    End Sub
+End Class
