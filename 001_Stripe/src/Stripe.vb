@@ -250,7 +250,7 @@ Public Class Stripe
                 spls = (From s In tList Where s.StartsWith("TRNS") Select s).FirstOrDefault.Split(vbTab)
 
                 ' Rows whose date fails every format are skipped without an error entry.
-                If DateTime.TryParseExact(spls(Array.IndexOf(splHdrs, "DATE")).Trim,
+                If DateTime.TryParseExact(spls(Array.IndexOf(hdrs, "DATE")).Trim,
                                           {"M/dd/yyyy", "M/d/yyyy"}.Union(dateFormat).ToArray,
                                           Nothing, DateTimeStyles.None, ddt) Then
 
@@ -354,7 +354,7 @@ Public Class Stripe
                                 FXRow("TRNTYPE") = If(CDec(FXRow("Amount")) > 0, "CREDIT", "DEBIT")
                                 FXRow("Payee") = If(hdrs.Contains("NAME"), spls(Array.IndexOf(hdrs, "NAME")),
                                                     If(hdrs.Contains("MEMO") AndAlso spls(Array.IndexOf(hdrs, "MEMO")).Contains("|"), spls(Array.IndexOf(hdrs, "MEMO")).Split("|").Last.Trim, Nothing))
-                                FXRow("Memo") = If(splHdrs.Contains("ACCNT"), spls(Array.IndexOf(splHdrs, "ACCNT")), If(splHdrs.Contains("NAME"), spls(Array.IndexOf(splHdrs, "NAME")), Nothing))
+                                FXRow("Memo") = If(hdrs.Contains("ACCNT"), spls(Array.IndexOf(hdrs, "ACCNT")), If(hdrs.Contains("NAME"), spls(Array.IndexOf(hdrs, "NAME")), Nothing))
                                 FXTable.Rows.Add(FXRow)
 
                             Catch ex As Exception
@@ -493,6 +493,11 @@ Public Class Stripe
     End Sub
 
 #Region "Background Worker"
+
+    Private Sub NewLicWork(sender As Object, e As DoWorkEventArgs) Handles Worker.DoWork
+        ' No business licence can be verified here, so the trial stays in force.
+        Worker.ReportProgress(0, "Un Licensed")
+    End Sub
 
     Private Sub NewLicProgress(sender As Object, e As ProgressChangedEventArgs) Handles Worker.ProgressChanged
         ' The licence string is overwritten with whatever the worker reports.

@@ -182,7 +182,7 @@ Partial Public Class Form1
                                 ' The looked-up rate replaces the Rate cell only when that cell
                                 ' holds exactly 1. Empty cells and other rates are written as they
                                 ' stand.
-                                sv = If(Not i.Equals(RateCol) OrElse String.IsNullOrEmpty(TmpRow.ItemArray(RateCol).ToString) OrElse Not CDec(TmpRow.ItemArray(RateCol)).Equals(1D), TmpRow.ItemArray(i), RateValue)
+                                sv = If(Not i.Equals(DataGridView1.Columns("Rate").Index) OrElse String.IsNullOrEmpty(TmpRow.ItemArray(i).ToString) OrElse Not CDec(TmpRow.ItemArray(i)).Equals(1D), TmpRow.ItemArray(i), RateValue)
                                 pArr.Add(PrepForCSV(sv, i.Equals(DataGridView1.Columns("Amount").Index), i.Equals(DataGridView1.Columns("Rate").Index)))
                             End If
                         Next

@@ -14,7 +14,7 @@ Partial Public Class Form1
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
 
-            My.Settings.InstalledScripts.Clear()
+            My.Settings.InstalledScripts = New System.Collections.Specialized.StringCollection
             My.Settings.InstalledScripts.AddRange((From x In ToolStrip2.Items Where TypeOf x Is ToolStripButton AndAlso CType(x, ToolStripButton).Visible Select CType(x, ToolStripButton).Text).ToArray)
             My.Settings.Save()
             If File.Exists(Path.Combine(downDir, "update.exe")) Then

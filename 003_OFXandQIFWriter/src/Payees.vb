@@ -14,6 +14,8 @@ Public Class Payees
     Private Sub Payees_Load(sender As Object, e As EventArgs) Handles Me.Load
         StartPosition = FormStartPosition.CenterParent
         TransparentDGV1.DataSource = SerializedSettings.PayeeTable
+        ' Set once the columns are bound: Mono sizes a column at once, before the new row has all its cells.
+        For Each col As DataGridViewColumn In TransparentDGV1.Columns : col.AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells : Next
         TransparentDGV1.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
         TransparentDGV1.AutoResizeColumns(DataGridViewAutoSizeColumnsMode.AllCells)
         TransparentDGV1.DefaultCellStyle.SelectionBackColor = Color.Gainsboro
@@ -174,7 +176,6 @@ Public Class Payees
             .HeaderText = CType(DirectCast(sender, DataGridView).DataSource, DataTable).Columns(e.Column.Index).Caption
             ' Column 0 is always hidden and is never length-checked.
             .Visible = If(e.Column.Index = 0, False, True)
-            .AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
         End With
 
         ' Records each visible column only once, matched by name, even if ColumnAdded fires again
@@ -284,6 +285,7 @@ Public Class Payees
                         ' appears twice in the file but is not yet in the table is added as two
                         ' rows.
                         Dim lst = SerializedSettings.PayeeTable.Rows.Cast(Of Object).Select(Function(x) CStr(DirectCast(x, DataRow)(1))).ToArray
+                        TransparentDGV1.DataSource = Nothing
                         While Not .EndOfData
                             Try
                                 fields = .ReadFields
@@ -339,6 +341,8 @@ Public Class Payees
                                 If Not ie.Contains(nnae.Message) Then ie.Add(nnae.Message)
                             End Try
                         End While
+                        ' Mono's grid fails on rows added to its bound, sorted view: it is unbound while they are read, then bound again.
+                        Payees_Load(Me, EventArgs.Empty)
                     Finally
                         .Dispose()
                     End Try
@@ -417,6 +421,13 @@ Public Class Payees
         End If
     End Sub
 
+    ' Mono's grid takes Delete and F4 for itself before the form's KeyPreview sees them.
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If keyData <> Keys.Delete AndAlso keyData <> Keys.F4 Then Return MyBase.ProcessCmdKey(msg, keyData)
+        Payees_KeyDown(Me, New KeyEventArgs(keyData))
+        Return True
+    End Function
+
     ''' <summary>
     ''' KeyPreview is set, so the form sees Delete and F4 before the grid does. The grid itself does
     ''' not allow rows to be deleted.
@@ -435,6 +446,7 @@ Public Class Payees
                                 ' first matching row is removed.
                                 Dim dr = (From n As DataRow In SerializedSettings.PayeeTable.Rows Where n.Item("NAME").Equals(CellVal) _
                                         Select n).FirstOrDefault
+                                TransparentDGV1.DataSource = Nothing
                                 SerializedSettings.PayeeTable.Rows.Remove(dr)
                                 SerializedSettings.PayeeTable.AcceptChanges()
                             Catch ex As ArgumentNullException
@@ -453,9 +465,12 @@ Public Class Payees
                     If MessageBox.Show($"This action will delete all payees and is not reversible.{vbCrLf}Do you wish to continue?", "Purging payees.",
                                         MessageBoxButtons.YesNo, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button2) =
                                         Windows.Forms.DialogResult.Yes Then
+                        TransparentDGV1.DataSource = Nothing
                         SerializedSettings.PayeeTable.Rows.Clear()
                     End If
                 End If
         End Select
+        ' Mono's grid keeps the cells of rows taken from its bound view: it is unbound before, bound again after.
+        If TransparentDGV1.DataSource Is Nothing Then Payees_Load(Me, EventArgs.Empty)
     End Sub
 End Class

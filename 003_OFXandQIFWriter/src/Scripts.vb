@@ -21,7 +21,7 @@ Public Class Scripts
         If (From tlStrip In Form1.ToolStrip2.Items.Cast(Of Object)() Where TypeOf tlStrip Is ToolStripButton AndAlso DirectCast(tlStrip, ToolStripButton).Visible Select tlStrip).ToList.Count = 0 Then
             MessageBox.Show("Install at least one script before continuing.", "Script error.", MessageBoxButtons.OK, MessageBoxIcon.Error) : Exit Sub
         End If
-        My.Settings.InstalledScripts.Clear()
+        My.Settings.InstalledScripts = New System.Collections.Specialized.StringCollection
 
         My.Settings.InstalledScripts.AddRange((From rv In DataGridView1.Rows.Cast(Of Object)() Where CStr(DirectCast(rv, DataGridViewRow).Cells.Item(3).Value) = "Hide" Select CStr(DirectCast(rv, DataGridViewRow).Cells.Item(0).Value)).ToArray)
 

@@ -13,6 +13,7 @@ Imports System.Reflection.Emit
 Partial Public Class PayPalDirect
     Inherits Form
 #Region "Private"
+    Private genericMemPayRefDict As Dictionary(Of String, String)
 
 
     Private Function GenericMemPayRef(bXML As XElement, dXML As XElement, Optional mem As Boolean = False) _
@@ -71,8 +72,8 @@ Partial Public Class PayPalDirect
                                                                           Not String.IsNullOrEmpty(w.Value)).Select(Function(w) w.Value).FirstOrDefault
                 ' Runs of whitespace in the item name are collapsed to single spaces, so the memo
                 ' reads as one line.
-                genericMemPayRefDict.Add("memo", $"{paymentPageType} ({Regex.Replace(paymentDescription, "\s+", " ").Trim})")
-                genericMemPayRefDict.Add("payee", paymentDescription.Substring(0, 22).Trim)
+                genericMemPayRefDict("memo") = $"{paymentPageType} ({Regex.Replace(paymentDescription, "\s+", " ").Trim})"
+                genericMemPayRefDict("payee") = paymentDescription.Substring(0, 22).Trim
                 Try
                     Dim countryCode As String = dXML.Descendants.Where(Function(q) q.Name.LocalName = "ReceiverInfo").Select(Function(q) q).FirstOrDefault.Descendants.Where(Function(q) q.Name.LocalName = "Receiver").Select(Function(q) q.Value).FirstOrDefault
                     ' PayerCountry is used first; the plain Country element is only the fallback
@@ -105,7 +106,8 @@ Partial Public Class PayPalDirect
                 Catch ex As Exception
 
                 Finally
-                    genericMemPayRefDict.Add("memo", String.Join(" ", (From x In itemSet Where Not IsNothing(x)).ToArray).Trim)
+                    ' Set, not added: a gross above zero has already put a memo and payee, which these replace.
+                    genericMemPayRefDict("memo") = String.Join(" ", (From x In itemSet Where Not IsNothing(x)).ToArray).Trim
                     itemSet.Clear()
                 End Try
                 Try
@@ -116,7 +118,7 @@ Partial Public Class PayPalDirect
                 Finally
                     ' Here blank strings are dropped as well as nulls, so an all-space display
                     ' name yields an empty payee.
-                    genericMemPayRefDict.Add("payee", String.Join(" ", (From x In itemSet Where Not IsNothing(x) AndAlso Not String.IsNullOrEmpty(x.Trim)).ToArray).Trim)
+                    genericMemPayRefDict("payee") = String.Join(" ", (From x In itemSet Where Not IsNothing(x) AndAlso Not String.IsNullOrEmpty(x.Trim)).ToArray).Trim
                     itemSet.Clear()
                 End Try
 

@@ -78,6 +78,12 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
         ' to 0.
         retString = Nothing : testVar = Nothing : valueVar = Nothing : othVar = Nothing : exRate = Nothing
     End Sub
+    ''' <summary>
+    ''' Shows each ISO time stamp in the text as month and day, e.g. "2024-03-01T09:15:00Z" as "Mar 01".
+    ''' </summary>
+    Private Function MonthDay(value As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(value, "\d{4}-\d{2}-\d{2}T[\d:.]+Z?", Function(m) Date.Parse(m.Value).ToString("MMM dd"))
+    End Function
     Public Function GetBalancePayload() As String
         ' Passing vbNullString for standalone leaves that attribute out of the declaration.
         Dim doc As New XDocument(New XDeclaration("1.0", "UTF-8", vbNullString))

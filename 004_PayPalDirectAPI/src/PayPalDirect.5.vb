@@ -74,8 +74,9 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
    If calEndDate.Value.ToOADate < calStartDate.Value.ToOADate OrElse calEndDate.Value.ToOADate > DateTime.Now.ToOADate Then
     ErrorProvider1.SetError(calEndDate, "End date should " & If(calEndDate.Value.ToOADate < calStartDate.Value.ToOADate, "be AFTER start date.", "NOT be in the future.")) : Exit Sub
    End If
-   ' Each Panel2 error is cleared on its own, so one failing control does not stop the rest.
-   For Each p As Control In SplitContainer1.Panel2.Controls : Try : ErrorProvider1.SetError(p, Nothing) : Catch ex As Exception : End Try : Next
+   ' Each Panel2 error is cleared on its own, so one failing control does not stop the rest. A copy
+   ' of the list is walked: on Mono each SetError adds the provider's icon control to Panel2.
+   For Each p As Control In SplitContainer1.Panel2.Controls.Cast(Of Control).ToList : Try : ErrorProvider1.SetError(p, Nothing) : Catch ex As Exception : End Try : Next
   FXTable.Rows.Clear() : accountsTable.Rows.Clear() : ErrorProvider1.SetError(Label5, Nothing) ' refresh on button click
   ' The "u" pattern gives "yyyy-MM-dd HH:mm:ssZ" text. These fields hold the values captured at
   ' the moment Connect is clicked.
@@ -83,6 +84,66 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
   ' Both buttons are disabled before the worker starts, because RunWorkerAsync throws if the
   ' worker is still busy.
   Button1.Enabled = False : Button2.Enabled = False : xwrk.RunWorkerAsync()
+ End Sub
+
+ Private Sub xwrk_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles xwrk.DoWork
+  ' Posts the three calls for the chosen account and dates; the rows are made on completion.
+  Invoke(Sub() Timer1.Start())
+  Dim creds As String() = (From x As String In My.Settings.pdsettings Where x.Split("^"c).First.Trim = accountValue Select x.Split("^"c)).FirstOrDefault
+  If creds Is Nothing OrElse creds.Length < 4 Then Throw New ApplicationException("No API credentials are saved for " & accountValue & ".")
+  Using safe As New StringSafe : UserID = safe.DecryptString(creds(1)) : UserWord = safe.DecryptString(creds(2)) : UserSig = safe.DecryptString(creds(3)) : End Using
+  ' The "u" texts become xs:dateTime, e.g. "2024-03-01 00:00:01Z" gives "2024-03-01T00:00:01Z".
+  Dim found = Post(GetPayload(startDate.Replace(" ", "T"), endDate.Replace(" ", "T"))).Descendants.Where(Function(w) w.Name.LocalName = "PaymentTransactions")
+  e.Result = Tuple.Create(found.Select(Function(b) {b, Post(GetDetailsPayload(b.Descendants.First(Function(w) w.Name.LocalName = "TransactionID").Value))}).ToList, Post(GetBalancePayload()))
+ End Sub
+
+ Private Function Post(payload As String) As XElement
+  ' The endpoint is the setting ApiUrl. An answer whose Ack is not Success stops the download with its messages.
+  Using wc As New Net.WebClient With {.Encoding = System.Text.Encoding.UTF8}
+   wc.Headers(Net.HttpRequestHeader.ContentType) = "text/xml; charset=utf-8"
+   Dim answer As XElement = XElement.Parse(wc.UploadString(My.Settings.ApiUrl, payload))
+   Dim ack As String = answer.Descendants.Where(Function(w) w.Name.LocalName = "Ack").Select(Function(w) w.Value).FirstOrDefault
+   If Not String.IsNullOrEmpty(ack) AndAlso Not ack.StartsWith("Success") Then Throw New ApplicationException(String.Join(" ", answer.Descendants.Where(Function(w) w.Name.LocalName = "LongMessage").Select(Function(w) w.Value)))
+   Return answer
+  End Using
+ End Function
+
+ Private Sub xwrk_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles xwrk.RunWorkerCompleted
+  Timer1.Stop() : ProgressBar1.Visible = False : Button1.Enabled = True : Button2.Enabled = True
+  If e.Error IsNot Nothing Then Label5.Text = e.Error.Message : ErrorProvider1.SetError(Label5, e.Error.Message) : _tickTime = 0 : Exit Sub
+  ' The ticks this download took size the progress bar of the next one.
+  My.Settings.Over100 = _tickTime : _tickTime = 0 : My.Settings.Save()
+  Dim answers As Tuple(Of List(Of XElement()), XElement) = e.Result, inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+  Dim amount As Func(Of XElement, String, Decimal) = Function(x, n) x.Descendants.Where(Function(w) w.Name.LocalName = n).Select(Function(w) Decimal.Parse(w.Value, inv)).FirstOrDefault
+  disTypes = New Concurrent.ConcurrentBag(Of String)({"authorization", "order"}) : disStats = New Concurrent.ConcurrentBag(Of String)({"Pending", "Denied", "Failed", "Canceled", "Reversed"})
+  addRowsErrors = New List(Of String)
+  For Each pair As XElement() In answers.Item1
+   Dim b As XElement = pair(0), gross As XElement = b.Descendants.First(Function(w) w.Name.LocalName = "GrossAmount")
+   Dim r As DataRow = FXTable.NewRow
+   r("Date") = Date.Parse(b.Descendants.First(Function(w) w.Name.LocalName = "Timestamp").Value) : r("FITID") = b.Descendants.First(Function(w) w.Name.LocalName = "TransactionID").Value
+   ' PPDFees: 0 fees as rows of their own beside the gross, 1 gross only, 2 net only.
+   r("Amount") = If(My.Settings.PPDFees = 2, amount(b, "NetAmount"), amount(b, "GrossAmount")) : r("Currency") = gross.Attribute("currencyID").Value
+   r("TRNTYPE") = If(CDec(r("Amount")) > 0, "CREDIT", "DEBIT")
+   GetMemo(b, pair(1), r)
+   Dim mpr As Dictionary(Of String, String) = GenericMemPayRef(b, pair(1))
+   If mpr.ContainsKey("payee") Then r("Payee") = mpr("payee")
+   If IsDBNull(r("Reference")) AndAlso mpr.ContainsKey("reference") Then r("Reference") = mpr("reference")
+   GetInvoicePayee(pair(1), b)
+   AddRow(FXTable, r)
+   If My.Settings.PPDFees = 0 AndAlso amount(b, "FeeAmount") <> 0 Then
+    Dim f As DataRow = FXTable.NewRow
+    f.ItemArray = {r("cb"), r("Date"), DBNull.Value, r("FITID") & "_fee", "PayPal fee: " & CStr(r("Memo")), "PayPal", r("Reference"), "FEE", amount(b, "FeeAmount"), r("Currency"), 1, accountValue, "N"}
+    AddRow(FXTable, f)
+   End If
+  Next
+  AddRow(FXTable, Nothing)
+  ' One account row a currency held, e.g. GBP and USD give two rows of the same account.
+  Dim bal As XElement = answers.Item2, holdings = bal.Descendants.Where(Function(w) w.Name.LocalName = "BalanceHoldings").ToList
+  For Each h As XElement In If(holdings.Count > 0, holdings, bal.Descendants.Where(Function(w) w.Name.LocalName = "Balance").ToList)
+   accountsTable.Rows.Add(accountValue, accountValue, "CR", h.Attribute("currencyID").Value, Decimal.Parse(h.Value, inv))
+  Next
+  ledgerEnd = bal.Descendants.Where(Function(w) w.Name.LocalName = "BalanceTimeStamp").Select(Function(w) Date.Parse(w.Value)).DefaultIfEmpty(calEndDate.Value).First
+  DialogResult = DialogResult.OK
  End Sub
 
  Private Sub RadioButton_CheckedChanged(sender As Object, e As EventArgs) Handles _

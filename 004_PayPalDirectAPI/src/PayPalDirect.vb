@@ -23,10 +23,12 @@ Partial Public Class PayPalDirect
     Friend WithEvents ErrorProvider1 As ErrorProvider
     Friend WithEvents InfoProvider As ErrorProvider
     Friend WithEvents Label9 As Label
-    Friend WithEvents Timer1 As Timer
+    Friend WithEvents Timer1 As System.Windows.Forms.Timer
     Friend WithEvents PictureBox1 As PictureBox
 
     Public accountValue As String
+    Public priCur As DataGridViewComboBoxCell
+    Public ledgerEnd As Date
     Private addRowsErrors As List(Of String)
 
     ''' <summary>

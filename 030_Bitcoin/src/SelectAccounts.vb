@@ -1,5 +1,5 @@
 Imports System.IO
-Imports Mivalor.BitcoinValidation
+Imports Bitcoin.ValidateBitCoinAddress
 Imports System.Net
 Imports System.ComponentModel
 Imports System.Text
@@ -120,7 +120,7 @@ Public Class SelectAccounts
             ' accurrDict stays empty. The accurrDict("BTC") lookups below then throw inside their
             ' Try blocks, so no transactions or balances are added.
             Try
-                Using theStream As StreamReader = New StreamReader(wClient.OpenRead("https://btc.blockr.io/api/v1/exchangerate/current"))
+                Using theStream As StreamReader = New StreamReader(wClient.OpenRead(My.Settings.ApiBase & "exchangerate/current"))
                     ' ReadToEnd returns a .NET string. Its UTF-16 bytes are a JSON encoding the
                     ' JSON reader detects.
                     Dim subXel As List(Of XElement) = XElement.Load(JsonReaderWriterFactory.CreateJsonReader(System.Text.Encoding.Unicode.GetBytes(theStream.ReadToEnd), New System.Xml.XmlDictionaryReaderQuotas())).Descendants.Where(Function(x) x.Parent.Name.LocalName = "rates").Select(Function(x) x).ToList
@@ -140,7 +140,7 @@ Public Class SelectAccounts
             Me.LoadLabel.Text = "Getting transaction(s) for a/c alias:" & vbNewLine & SelACSelKey
             Using wClient As WebClient = New WebClient
                 Try
-                    Using theStream As StreamReader = New StreamReader(wClient.OpenRead("https://btc.blockr.io/api/v1/address/txs/" & acts(SelACSelKey) & "?confirmations=0"))
+                    Using theStream As StreamReader = New StreamReader(wClient.OpenRead(My.Settings.ApiBase & "address/txs/" & acts(SelACSelKey) & "?confirmations=0"))
                         Dim subXel As List(Of XElement) = XElement.Load(JsonReaderWriterFactory.CreateJsonReader(System.Text.Encoding.Unicode.GetBytes(theStream.ReadToEnd), New System.Xml.XmlDictionaryReaderQuotas())).Descendants.Where(Function(x) x.Parent.Name.LocalName = "txs" AndAlso x.Name.LocalName.Equals("item")).Select(Function(x) x).ToList
                         If subXel.Count > 0 Then
                             Dim strAmount As Decimal = 0.00 : Dim SelACFitid As String = Nothing
@@ -196,7 +196,7 @@ Public Class SelectAccounts
             Me.LoadLabel.Text = "Adding account balances ..."
             Try
 
-                Using wClient As WebClient = New WebClient, theStream As System.IO.StreamReader = New StreamReader(wClient.OpenRead("https://btc.blockr.io/api/v1/address/balance/" & acts(SelACSelKey)))
+                Using wClient As WebClient = New WebClient, theStream As System.IO.StreamReader = New StreamReader(wClient.OpenRead(My.Settings.ApiBase & "address/balance/" & acts(SelACSelKey)))
                     Dim subXel As String = XElement.Load(JsonReaderWriterFactory.CreateJsonReader(System.Text.Encoding.Unicode.GetBytes(theStream.ReadToEnd), New System.Xml.XmlDictionaryReaderQuotas())).Descendants.Where(Function(x) x.Parent.Name.LocalName = "data" AndAlso x.Name.LocalName.Equals("balance")).Select(Function(x) x.Value).FirstOrDefault
                     Dim Armrow As DataRow = accountsTable.NewRow
                     ' The values are alias, alias, account type, currency, converted balance, then
@@ -249,6 +249,7 @@ Public Class SelectAccounts
         Next
         Me.DataGridView1.Columns(1).MinimumWidth = 270
         Me.DataGridView1.Columns.Add(New DataGridViewTextBoxColumn() With {.HeaderText = "Currency", .Name = "Currency"})
+        selWorker.RunWorkerAsync()
     End Sub
     ''' <summary>
     ''' Alias rejects DBNull; Address allows it.
