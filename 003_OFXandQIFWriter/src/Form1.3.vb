@@ -53,6 +53,13 @@ Partial Public Class Form1
         End Get
     End Property
 
+    ' Mono's grids take function keys for themselves before the form's KeyPreview sees them.
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If Not {Keys.F2, Keys.F4, Keys.F6, Keys.F7, Keys.F8, Keys.F9, Keys.F12}.Contains(keyData) Then Return MyBase.ProcessCmdKey(msg, keyData)
+        Form1_KeyDown(Me, New KeyEventArgs(keyData))
+        Return True
+    End Function
+
     Private Sub Form1_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         Select Case e.KeyCode
             Case Keys.F2

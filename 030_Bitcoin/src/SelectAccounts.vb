@@ -252,13 +252,14 @@ Public Class SelectAccounts
         selWorker.RunWorkerAsync()
     End Sub
     ''' <summary>
-    ''' Alias rejects DBNull; Address allows it.
+    ''' Alias rejects DBNull; Address allows it. Both default to empty: Mono's grid commits an untouched
+    ''' new row when the user enters the new row, and OK skips rows without alias or address.
     ''' </summary>
     Private Shared Function _iniAcTable() As DataTable
         Dim acTable As DataTable = New DataTable("BTCAcs")
         With acTable.Columns
-            .AddRange(New DataColumn() {New DataColumn() With {.ColumnName = "Alias", .Caption = "A/C Alias", .DataType = GetType(String), .AllowDBNull = False},
-                                        New DataColumn() With {.ColumnName = "Address", .Caption = "Bitcoin Address", .DataType = GetType(String), .AllowDBNull = True}})
+            .AddRange(New DataColumn() {New DataColumn() With {.ColumnName = "Alias", .Caption = "A/C Alias", .DataType = GetType(String), .AllowDBNull = False, .DefaultValue = String.Empty},
+                                        New DataColumn() With {.ColumnName = "Address", .Caption = "Bitcoin Address", .DataType = GetType(String), .AllowDBNull = True, .DefaultValue = String.Empty}})
         End With
         Return acTable
     End Function

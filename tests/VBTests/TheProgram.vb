@@ -20,13 +20,16 @@ Public Module TheProgram
             AddHandler answerer.Tick, AddressOf Answer
             answerer.Start()
             form.Show()
-            Pump(Function() checked)
+            ' Mono may report the check's end before its result reaches the title.
+            Pump(Function() checked AndAlso form.Text.Contains(" - "))
         End Using
         Return form
     End Function
 
     Public Function Load(form As Form1, dll As String, file As String) As ToolStripButton
         Dialogs.Clear()
+        ' As for a user, importers can be used only while the trial or licence check allows it.
+        If Not form.ToolStrip2.Enabled Then Throw New InvalidOperationException("The importer toolbar is disabled: " & form.Text)
         Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins", dll))
         Dim type As Type = AppDomain.CurrentDomain.GetAssemblies.Where(Function(a) a.FullName = CStr(button.Tag)).First.GetTypes.First(Function(t) t.IsClass AndAlso t.GetInterface("IBasicInterface") IsNot Nothing)
         Dim own As Boolean = type.GetField("ownDialog") IsNot Nothing
