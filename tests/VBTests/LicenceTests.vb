@@ -15,23 +15,6 @@ Public Class LicenceTests
         Return Path.Combine(If(Directory.Exists(dir), dir, FileIO.SpecialDirectories.AllUsersApplicationData), "msssc2.config")
     End Function
 
-    ''' <summary>
-    ''' Under Mono V5Worker's RunWorkerCompleted, where the fixture's Start stops, can come before its
-    ''' ProgressChanged, where the check's answer is shown: this pumps until the title is set, closing
-    ''' the dialogs the answer opens.
-    ''' </summary>
-    Private Shared Function Checked(form As Form1) As Form1
-        Dim until As Date = Date.Now.AddSeconds(60)
-        Using answerer As New Timer With {.Interval = 100}
-            AddHandler answerer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList.ForEach(Sub(f) f.Close())
-            answerer.Start()
-            Do While form.Text = String.Empty AndAlso Date.Now < until
-                Application.DoEvents()
-            Loop
-        End Using
-        Return form
-    End Function
-
     ''' <summary>Starts the program with the trial file written by <paramref name="writeTrial"/> (Nothing: a new machine).</summary>
     Private Shared Sub WithTrial(writeTrial As Action(Of String), check As Action(Of Form1))
         Dim real As String = TrialFile(), aside As String = TrialFile() & ".aside", otherScripts As String = Settings.OtherScripts
@@ -39,7 +22,7 @@ Public Class LicenceTests
         Try
             Settings.OtherScripts = String.Empty
             writeTrial?.Invoke(real)
-            Using form = Checked(TheProgram.Start())
+            Using form = TheProgram.Start()
                 check(form)
             End Using
         Finally
@@ -50,10 +33,7 @@ Public Class LicenceTests
         End Try
     End Sub
 
-    ' V5Worker also dates the trial from the program folder (Application.StartupPath); in the test
-    ' host that is the SDK's testhost folder, older than 31 days, so there the check rightly finds the
-    ' trial expired. Run it where the program folder is new.
-    <Fact(Skip:="The test host's program folder is older than the 31-day trial.")>
+    <Fact>
     Public Sub NewMachineGetsTrialAndEnabledImporters()
         WithTrial(Nothing, Sub(form)
                                Assert.Matches("^galriNor Basic Version 5 - Trial Key: \w{4}-\w{4}-\w{4}-\w{4}-\w{4}$", form.Text)
@@ -81,7 +61,7 @@ Public Class LicenceTests
         ' Writing the file touches the folder the trial is dated from; its date is put back.
         Dim folderTime As Date = Directory.GetLastWriteTime(Application.StartupPath)
         Dim refused As String = "galriNor Basic Version 5 - Unable to verify license to this computer."
-        Using form = Checked(TheProgram.Start())
+        Using form = TheProgram.Start()
             Dim dialog = OFX_and_QIF_Writer.My.MyProject.Forms.Licence, entered As Boolean = False, until As Date = Date.Now.AddSeconds(60)
             Try
                 ' The code is typed into the dialog F6 opens; other message boxes are closed, and the

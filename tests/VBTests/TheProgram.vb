@@ -13,6 +13,8 @@ Public Module TheProgram
     Private answerFile As String
 
     Public Function Start() As Form1
+        ' As under Application.Run, the workers report back on the window's thread.
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
         Dim form As Form1 = OFX_and_QIF_Writer.My.MyProject.Forms.Form1
         Dim checked As Boolean = False
         AddHandler form.V5Worker.RunWorkerCompleted, Sub() checked = True
