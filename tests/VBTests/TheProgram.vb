@@ -11,10 +11,12 @@ Imports System.Reflection
 Public Module TheProgram
     Public ReadOnly Dialogs As New List(Of String)
     Private answerFile As String
+    <ThreadStatic> Private windowThread As WindowsFormsSynchronizationContext
 
     Public Function Start() As Form1
         ' As under Application.Run, the workers report back on the window's thread.
-        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext)
+        If windowThread Is Nothing Then windowThread = New WindowsFormsSynchronizationContext
+        Threading.SynchronizationContext.SetSynchronizationContext(windowThread)
         Dim form As Form1 = OFX_and_QIF_Writer.My.MyProject.Forms.Form1
         Dim checked As Boolean = False
         AddHandler form.V5Worker.RunWorkerCompleted, Sub() checked = True
