@@ -121,9 +121,9 @@ Partial Public Class Form1
             CType(sender, BackgroundWorker).ReportProgress(1, ci.DateTimeFormat.GetAllDateTimePatterns("d"c))
         Next
         ' Each DLL in the plugins folder reports the button LoadPlugins makes for it (Nothing when
-        ' it holds no importer).
+        ' it holds no importer); the button is made on the window's thread, as Mono's drawing needs.
         Array.ForEach(IO.Directory.GetFiles(IO.Path.Combine(My.Application.Info.DirectoryPath, "plugins"), "*.dll"), Sub(s)
-                                                                                                                        CType(sender, BackgroundWorker).ReportProgress(3, LoadPlugins(s))
+                                                                                                                        CType(sender, BackgroundWorker).ReportProgress(3, Invoke(New Func(Of ToolStripButton)(Function() LoadPlugins(s))))
                                                                                                                     End Sub)
         ' Scripts are reported after all plugins, so the "Common CSV" Tag is already in GenScr
         ' when script buttons are made.
