@@ -12,16 +12,13 @@ namespace CSTests
     /// </summary>
     public class Importers011to014
     {
-        private static Dictionary<string, DataRow> ByFitid(Form1 form) =>
-            TheProgram.Rows(form).Rows.Cast<DataRow>().ToDictionary(r => (string)r["FITID"]);
-
         /// <summary>The header line is skipped; the type column gives the sign; the last balance is kept.</summary>
         [Fact]
         public void AibLoadsStatement()
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, "AIBIE.dll", TheProgram.Data("011/aib.csv"));
-            var rows = ByFitid(form);
+            var rows = TheProgram.ByFitid(form);
             Assert.Equal(2, rows.Count);
             var tesco = rows["FITID20230315001"];
             Assert.Equal(new DateTime(2023, 3, 15), (DateTime)tesco["Date"]);
@@ -85,7 +82,7 @@ namespace CSTests
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, "AmexDE.dll", TheProgram.Data("014/amexde.csv"));
-            var rows = ByFitid(form);
+            var rows = TheProgram.ByFitid(form);
             Assert.Equal(2, rows.Count);
             var amazon = rows["FITID20230315001"];
             Assert.Equal(new DateTime(2023, 3, 15), (DateTime)amazon["Date"]);

@@ -16,16 +16,13 @@ namespace CSTests
     /// </summary>
     public class Importers017to029
     {
-        private static Dictionary<string, DataRow> ByFitid(Form1 form) =>
-            TheProgram.Rows(form).Rows.Cast<DataRow>().ToDictionary(r => (string)r["FITID"]);
-
         /// <summary>The detailed layout: codes give the types, a line without a date (the total) is skipped.</summary>
         [Fact]
         public void AugustBankLoadsDetailedLayout()
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, "AugustBank.dll", TheProgram.Data("017/august.csv"));
-            var rows = ByFitid(form);
+            var rows = TheProgram.ByFitid(form);
             Assert.Equal(2, rows.Count);
             var bill = rows["FITID20230315001"];
             Assert.Equal(new DateTime(2023, 3, 15), (DateTime)bill["Date"]);
@@ -48,7 +45,7 @@ namespace CSTests
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, "BancoInterSA.dll", TheProgram.Data("019/inter.csv"));
-            var rows = ByFitid(form);
+            var rows = TheProgram.ByFitid(form);
             Assert.Equal(2, rows.Count);
             var pix = rows["FITID20230315001"];
             Assert.Equal(new DateTime(2023, 3, 15), (DateTime)pix["Date"]);
@@ -94,7 +91,7 @@ namespace CSTests
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, "BankOfIreland.dll", TheProgram.Data("023/boi.csv"));
-            var rows = ByFitid(form);
+            var rows = TheProgram.ByFitid(form);
             Assert.Equal(2, rows.Count);
             var card = rows["FITID20230315001"];
             Assert.Equal(new DateTime(2023, 3, 15), (DateTime)card["Date"]);
@@ -114,7 +111,7 @@ namespace CSTests
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, "BanquePostalle.dll", TheProgram.Data("024/lbp.csv"));
-            var rows = ByFitid(form);
+            var rows = TheProgram.ByFitid(form);
             Assert.Equal(2, rows.Count);
             var card = rows["FITID20230315001"];
             Assert.Equal(new DateTime(2023, 3, 15), (DateTime)card["Date"]);
@@ -177,7 +174,7 @@ namespace CSTests
             var button = (ToolStripButton)type.GetMethod("GetButton").Invoke(Activator.CreateInstance(type), new object[] { new Dictionary<string, object> { { "version", assembly.FullName } } });
             typeof(Form1).GetMethod("FinalLoad", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(form, new object[] { button, type, TheProgram.Data("029/bbt.csv") });
             Application.DoEvents();
-            var rows = ByFitid(form);
+            var rows = TheProgram.ByFitid(form);
             Assert.Equal(3, rows.Count);
             Assert.Equal(new DateTime(2023, 3, 15), (DateTime)rows["FITID20230315001"]["Date"]);
             Assert.Equal(-12.50m, (decimal)rows["FITID20230315001"]["Amount"]);

@@ -15,7 +15,7 @@ Public Class BitcoinTests
     ''' loses rows added to its bound table while it shows the new row, so drive switches that off first.
     ''' </summary>
     Private Sub Run(form As Form1, apiBase As String, drive As Action(Of Form, DataGridView))
-        Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins", "Bitcoin.dll"))
+        Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(Application.StartupPath, "plugins", "Bitcoin.dll"))
         Dim plugin As Assembly = AppDomain.CurrentDomain.GetAssemblies.First(Function(a) a.FullName = CStr(button.Tag))
         Dim settings As Object = plugin.GetType("Bitcoin.My.MySettings").GetProperty("Default").GetValue(Nothing)
         settings.GetType.GetProperty("ApiBase").SetValue(settings, apiBase)

@@ -7,10 +7,6 @@ Imports System.Reflection
 ''' </summary>
 Public Class Importers002to016
 
-    Private Shared Function ByFitid(form As Form1) As Dictionary(Of String, DataRow)
-        Return TheProgram.Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
-    End Function
-
     Private Shared Function Account(form As Form1, name As String) As DataRow
         Return TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single(Function(a) CStr(a("Name")) = name)
     End Function

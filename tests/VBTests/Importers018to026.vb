@@ -4,10 +4,6 @@
 ''' </summary>
 Public Class Importers018to026
 
-    Private Shared Function ByFitid(form As Form1) As Dictionary(Of String, DataRow)
-        Return TheProgram.Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
-    End Function
-
     ''' <summary>
     ''' The header line is skipped; a dollar item (empty R$ column) takes its amount from the US$
     ''' column and the next record ("COTACAO") as its memo, and is a DEBIT like the R$ charge.

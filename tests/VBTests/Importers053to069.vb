@@ -3,10 +3,6 @@
 ''' </summary>
 Public Class Importers053to069
 
-    Private Shared Function ByFitid(form As Form1) As Dictionary(Of String, DataRow)
-        Return TheProgram.Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
-    End Function
-
     Private Shared Function Account(form As Form1) As DataRow
         Return TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single()
     End Function

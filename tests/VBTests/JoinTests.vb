@@ -25,7 +25,7 @@ Public Class JoinTests
     Public Sub StartMakesPluginButtonAndClickLoadsChosenFile()
         Using form = TheProgram.Start()
             Dim button = form.ToolStrip2.Items.OfType(Of ToolStripButton).Single(Function(b) b.Text = "ABN Amro (NL)")
-            Assert.Equal(AssemblyName.GetAssemblyName(Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins", "ABNAmroNL.dll")).FullName, button.Tag)
+            Assert.Equal(AssemblyName.GetAssemblyName(Path.Combine(Application.StartupPath, "plugins", "ABNAmroNL.dll")).FullName, button.Tag)
             button.Visible = True
             Answering(TheProgram.Data("010/abn.tab"), AddressOf button.PerformClick)
 

@@ -10,7 +10,7 @@ Public Class LicenceTests
 
     ''' <summary>The trial file where V5Worker keeps it (the all-users data folder).</summary>
     Private Shared Function TrialFile() As String
-        Dim v = OFX_and_QIF_Writer.My.MyProject.Application.Info.Version
+        Dim v = GetType(Form1).Assembly.GetName.Version
         Dim dir As String = FileIO.SpecialDirectories.AllUsersApplicationData.Replace("\" & String.Join(Of Integer)(".", {v.Major, v.Minor, v.Build, v.MinorRevision}), String.Empty)
         Return Path.Combine(If(Directory.Exists(dir), dir, FileIO.SpecialDirectories.AllUsersApplicationData), "msssc2.config")
     End Function
@@ -55,7 +55,7 @@ Public Class LicenceTests
                   End Sub)
     End Sub
 
-    <Fact(Skip:="After the other licence tests in the same run the second check's answer does not reach the title under Mono; the refusal was seen by hand.")>
+    <Fact>
     Public Sub MadeUpCodeIsRefused()
         Dim licenceFile As String = Path.Combine(Application.StartupPath, "V5License.dat")
         ' Writing the file touches the folder the trial is dated from; its date is put back.

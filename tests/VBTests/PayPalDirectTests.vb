@@ -15,7 +15,7 @@ Public Class PayPalDirectTests
     ''' apiUrl; adds the account "Shop" with the given password, then drive fills and answers the form.
     ''' </summary>
     Private Sub Run(form As Form1, apiUrl As String, password As String, drive As Action(Of Form))
-        Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins", "PayPalDirectAPI.dll"))
+        Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(Application.StartupPath, "plugins", "PayPalDirectAPI.dll"))
         Dim plugin As Assembly = AppDomain.CurrentDomain.GetAssemblies.First(Function(a) a.FullName = CStr(button.Tag))
         Dim settings As Object = plugin.GetType("PayPalDirectAPI.My.MySettings").GetProperty("Default").GetValue(Nothing)
         settings.GetType.GetProperty("ApiUrl").SetValue(settings, apiUrl)

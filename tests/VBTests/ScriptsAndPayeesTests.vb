@@ -9,7 +9,7 @@ Imports System.Reflection
 Public Class ScriptsAndPayeesTests
 
     Private Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-    Private Shared ReadOnly Plugins As String = Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins")
+    Private Shared ReadOnly Plugins As String = Path.Combine(Application.StartupPath, "plugins")
     Private answerFile As String
 
     ''' <summary>Starts the stand-in on the given plug-in folder and points http_proxy at it; Dispose stops it.</summary>

@@ -4,10 +4,6 @@
 ''' </summary>
 Public Class StripeTests
 
-    Private Shared Function ByFitid(form As Form1) As Dictionary(Of String, DataRow)
-        Return TheProgram.Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
-    End Function
-
     <Fact>
     Public Sub CsvLoadsPayoutWithGrossAndFee()
         Using form As Form1 = TheProgram.Start()
@@ -61,7 +57,7 @@ Public Class StripeTests
     <Fact>
     Public Sub DayCheckMoreThan30DaysBackRefusesTheLoad()
         Using form As Form1 = TheProgram.Start()
-            Dim stripe = Reflection.Assembly.LoadFile(IO.Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins", "Stripe.dll"))
+            Dim stripe = Reflection.Assembly.LoadFile(IO.Path.Combine(Application.StartupPath, "plugins", "Stripe.dll"))
             Dim settings As Object = stripe.GetType("Stripe.My.MySettings").GetProperty("Default").GetValue(Nothing)
             Dim dayCheck = settings.GetType.GetProperty("DayCheck")
             Dim kept As Object = dayCheck.GetValue(settings)

@@ -6,7 +6,9 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Starts the program as My.MyApplication does and loads files through its own plug-in path;
-''' message boxes and file dialogs that appear meanwhile are answered.
+''' message boxes and file dialogs that appear meanwhile are answered. Tests leave My.Application
+''' to the program: outside its own exe, My.Application.Info is made per thread for the first
+''' assembly that asks, so a test asking first would change the name the licence is keyed by.
 ''' </summary>
 Public Module TheProgram
     Public ReadOnly Dialogs As New List(Of String)
@@ -34,7 +36,7 @@ Public Module TheProgram
         Dialogs.Clear()
         ' As for a user, importers can be used only while the trial or licence check allows it.
         If Not form.ToolStrip2.Enabled Then Throw New InvalidOperationException("The importer toolbar is disabled: " & form.Text)
-        Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(OFX_and_QIF_Writer.My.MyProject.Application.Info.DirectoryPath, "plugins", dll))
+        Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(Application.StartupPath, "plugins", dll))
         Dim type As Type = AppDomain.CurrentDomain.GetAssemblies.Where(Function(a) a.FullName = CStr(button.Tag)).First.GetTypes.First(Function(t) t.IsClass AndAlso t.GetInterface("IBasicInterface") IsNot Nothing)
         Dim own As Boolean = type.GetField("ownDialog") IsNot Nothing
         answerFile = If(own, file, Nothing)
@@ -50,6 +52,10 @@ Public Module TheProgram
 
     Public Function Rows(form As Form1) As DataTable
         Return CType(form.DataGridView1.DataSource, DataTable)
+    End Function
+
+    Public Function ByFitid(form As Form1) As Dictionary(Of String, DataRow)
+        Return Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
     End Function
 
     Public Function Accounts(form As Form1) As DataTable
