@@ -13,10 +13,8 @@ namespace CSTests
         static Dictionary<string, DataRow> Load(Form1 form, string dll, string file)
         {
             TheProgram.Load(form, dll, TheProgram.Data(file));
-            return TheProgram.Rows(form).Rows.Cast<DataRow>().ToDictionary(r => (string)r["FITID"]);
+            return TheProgram.ByFitid(form);
         }
-
-        static DataRow Account(Form1 form) => TheProgram.Accounts(form).Rows.Cast<DataRow>().Single();
 
         /// <summary>The statement period the program shows (start and end rows of its summary grid).</summary>
         static (DateTime Start, DateTime End) Period(Form1 form)
@@ -42,9 +40,9 @@ namespace CSTests
             Assert.Equal("DIRECTDEP", salary["TRNTYPE"]);
             Assert.Equal("ACME PTE LTD", salary["Payee"]);
             Assert.Equal("MAR", salary["Reference"]);
-            Assert.Equal("123-45678-9", Account(form)["Name"]);
-            Assert.Equal("SGD", Account(form)["Currency"]);
-            Assert.Equal(1000m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("123-45678-9", TheProgram.Account(form)["Name"]);
+            Assert.Equal("SGD", TheProgram.Account(form)["Currency"]);
+            Assert.Equal(1000m, (decimal)TheProgram.Account(form)["Balance"]);
             Assert.Equal((new DateTime(2024, 3, 5), new DateTime(2024, 3, 6)), Period(form));
         }
 
@@ -65,8 +63,8 @@ namespace CSTests
             Assert.Equal(new DateTime(2024, 3, 5, 14, 30, 0), (DateTime)credit["Date"]);
             Assert.Equal(100m, (decimal)credit["Amount"]);
             Assert.Equal("CREDIT", credit["TRNTYPE"]);
-            Assert.Equal("1234567890", Account(form)["Name"]);
-            Assert.Equal(55m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("1234567890", TheProgram.Account(form)["Name"]);
+            Assert.Equal(55m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>Charges are negated and named; a payment is a credit with no payee.</summary>
@@ -85,8 +83,8 @@ namespace CSTests
             Assert.Equal(100m, (decimal)payment["Amount"]);
             Assert.Equal("CREDIT", payment["TRNTYPE"]);
             Assert.Equal(DBNull.Value, payment["Payee"]);
-            Assert.Equal("Credit Card", Account(form)["AcType"]);
-            Assert.Equal(74.01m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("Credit Card", TheProgram.Account(form)["AcType"]);
+            Assert.Equal(74.01m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>The account comes from the file name; a file without a balance column starts at 0.</summary>
@@ -104,8 +102,8 @@ namespace CSTests
             Assert.Equal("DEBIT", tesco["TRNTYPE"]);
             Assert.Equal("TESCO STORES", tesco["Payee"]);
             Assert.Equal("TESCO STORES - LONDON", tesco["Memo"]);
-            Assert.Equal(account, Account(form)["Name"]);
-            Assert.Equal((decimal)balance, (decimal)Account(form)["Balance"]);
+            Assert.Equal(account, TheProgram.Account(form)["Name"]);
+            Assert.Equal((decimal)balance, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         [Fact]
@@ -122,8 +120,8 @@ namespace CSTests
             Assert.Equal("12345678", charge["Reference"]);
             Assert.Equal(100m, (decimal)rows["FITID20240307001"]["Amount"]);
             Assert.Equal("CREDIT", rows["FITID20240307001"]["TRNTYPE"]);
-            Assert.Equal("Credit Card", Account(form)["AcType"]);
-            Assert.Equal(87.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("Credit Card", TheProgram.Account(form)["AcType"]);
+            Assert.Equal(87.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>The first line names currency and account; the closing-balance footer gives the balance.</summary>
@@ -141,8 +139,8 @@ namespace CSTests
             Assert.Equal("123-456789-001", purchase["Account"]);
             Assert.Equal(20000m, (decimal)rows["FITID20240306001"]["Amount"]);
             Assert.Equal("CREDIT", rows["FITID20240306001"]["TRNTYPE"]);
-            Assert.Equal("Current / Checking", Account(form)["AcType"]);
-            Assert.Equal(29879.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("Current / Checking", TheProgram.Account(form)["AcType"]);
+            Assert.Equal(29879.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>FITIDs come from the sequence number; an expense's payee is its second detail segment.</summary>
@@ -161,8 +159,8 @@ namespace CSTests
             Assert.Equal(1500m, (decimal)income["Amount"]);
             Assert.Equal("ACME NV", income["Payee"]);
             Assert.Equal("Salaris maart", income["Memo"]);
-            Assert.Equal("EUR", Account(form)["Currency"]);
-            Assert.Equal(1487.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("EUR", TheProgram.Account(form)["Currency"]);
+            Assert.Equal(1487.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>IBAN, period and balance come from the lines above the header.</summary>
@@ -178,8 +176,8 @@ namespace CSTests
             Assert.Equal("REWE Markt", debit["Payee"]);
             Assert.Equal("XFER", rows["FITID20240306001"]["TRNTYPE"]);
             Assert.Equal(-500m, (decimal)rows["FITID20240306001"]["Amount"]);
-            Assert.Equal("1234567890", Account(form)["Name"]);
-            Assert.Equal(1234.56m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("1234567890", TheProgram.Account(form)["Name"]);
+            Assert.Equal(1234.56m, (decimal)TheProgram.Account(form)["Balance"]);
             Assert.Equal((new DateTime(2024, 3, 1), new DateTime(2024, 3, 31)), Period(form));
         }
 
@@ -195,7 +193,7 @@ namespace CSTests
             Assert.Equal(-12.5m, (decimal)charge["Amount"]);
             Assert.Equal("DEBIT", charge["TRNTYPE"]);
             Assert.Equal("AMAZON MARKETPLACE", charge["Payee"]);
-            Assert.Equal("Credit Card", Account(form)["AcType"]);
+            Assert.Equal("Credit Card", TheProgram.Account(form)["AcType"]);
         }
 
         /// <summary>The importer asks whether to flip signs; the default answer (No) keeps them.</summary>
@@ -212,8 +210,8 @@ namespace CSTests
             Assert.Equal("DEBIT", coffee["TRNTYPE"]);
             Assert.Equal("TIM HORTONS #1234", coffee["Payee"]);
             Assert.Equal(100m, (decimal)rows["FITID20240306001"]["Amount"]);
-            Assert.Equal("************1234", Account(form)["Name"]);
-            Assert.Equal(97.55m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("************1234", TheProgram.Account(form)["Name"]);
+            Assert.Equal(97.55m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>The balance is the one on the account's first line.</summary>
@@ -229,9 +227,9 @@ namespace CSTests
             Assert.Equal("CREDIT", interest["TRNTYPE"]);
             Assert.Equal("Interest", interest["Memo"]);
             Assert.Equal(5000m, (decimal)rows["FITID20240301120000001"]["Amount"]);
-            Assert.Equal("*12345678", Account(form)["Name"]);
-            Assert.Equal("Savings / Deposit", Account(form)["AcType"]);
-            Assert.Equal(5001.23m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("*12345678", TheProgram.Account(form)["Name"]);
+            Assert.Equal("Savings / Deposit", TheProgram.Account(form)["AcType"]);
+            Assert.Equal(5001.23m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>Through the importer's own file dialog; account and currency come from each line.</summary>
@@ -250,8 +248,8 @@ namespace CSTests
             Assert.Equal("MYR", transfer["Currency"]);
             Assert.Equal(3000m, (decimal)rows["FITID20240306001"]["Amount"]);
             Assert.Equal("CREDIT", rows["FITID20240306001"]["TRNTYPE"]);
-            Assert.Equal("5140123456", Account(form)["Name"]);
-            Assert.Equal(1234.56m, (decimal)Account(form)["Balance"]);
+            Assert.Equal("5140123456", TheProgram.Account(form)["Name"]);
+            Assert.Equal(1234.56m, (decimal)TheProgram.Account(form)["Balance"]);
         }
     }
 }

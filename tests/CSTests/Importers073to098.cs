@@ -9,20 +9,12 @@ namespace CSTests
     /// </summary>
     public class Importers073to098
     {
-        static List<DataRow> Load(Form1 form, string dll, string file)
-        {
-            TheProgram.Load(form, dll, TheProgram.Data(file));
-            return TheProgram.Rows(form).Rows.Cast<DataRow>().ToList();
-        }
-
-        static DataRow Account(Form1 form) => TheProgram.Accounts(form).Rows.Cast<DataRow>().Single();
-
         /// <summary>The "#" header lines give no rows; the account, currency and balance come from them; rows are dated by posting date.</summary>
         [Fact]
         public void MBankLoadsCzechStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "MBank.dll", "073/073.csv");
+            var rows = TheProgram.LoadRows(form, "MBank.dll", "073/073.csv");
             Assert.Equal(new[] { "FITID20240305001", "FITID20240306001", "FITID20240306002" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-250m, (decimal)rows[0]["Amount"]);
@@ -32,7 +24,7 @@ namespace CSTests
             Assert.Equal("123", rows[0]["Reference"]);
             Assert.Equal(15000m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("1234567890", account["Name"]);
             Assert.Equal("CZK", account["Currency"]);
             Assert.Equal(12345.67m, (decimal)account["Balance"]);
@@ -43,7 +35,7 @@ namespace CSTests
         public void MbnaLoadsCardStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "MBNACSV.dll", "074/074.csv");
+            var rows = TheProgram.LoadRows(form, "MBNACSV.dll", "074/074.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -52,7 +44,7 @@ namespace CSTests
             Assert.Equal(new DateTime(2024, 3, 6), (DateTime)rows[1]["Date"]);
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("Credit Card", account["AcType"]);
             Assert.Equal(87.5m, (decimal)account["Balance"]);
         }
@@ -62,7 +54,7 @@ namespace CSTests
         public void SelteLioLoadsTextStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "SelteLio.dll", "075/075.csv");
+            var rows = TheProgram.LoadRows(form, "SelteLio.dll", "075/075.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -71,7 +63,7 @@ namespace CSTests
             Assert.Equal("REF001", rows[0]["Reference"]);
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            Assert.Equal("Savings / Deposit", Account(form)["AcType"]);
+            Assert.Equal("Savings / Deposit", TheProgram.Account(form)["AcType"]);
         }
 
         /// <summary>New layout: Payee is the Payer/Payee Name, Memo the Payment Reference; the newest line's balance closes.</summary>
@@ -79,7 +71,7 @@ namespace CSTests
         public void MetroLoadsNewLayout()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "MetroUK.dll", "076/076b.csv");
+            var rows = TheProgram.LoadRows(form, "MetroUK.dll", "076/076b.csv");
             Assert.Equal(new[] { "TX0001", "TX0002" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-500m, (decimal)rows[0]["Amount"]);
@@ -89,7 +81,7 @@ namespace CSTests
             Assert.Equal("Faster Payment", rows[0]["Reference"]);
             Assert.Equal("TESCO", rows[1]["Payee"]);
             Assert.Equal("Groceries", rows[1]["Memo"]);
-            Assert.Equal(1222.06m, (decimal)Account(form)["Balance"]);
+            Assert.Equal(1222.06m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>Each payment gives a credit and a fee row; a payment at 13:15 loads like one at 10:15; the header gives no row.</summary>
@@ -97,7 +89,7 @@ namespace CSTests
         public void GoCardlessLoadsPaymentsAndFees()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "MWEF.dll", "077/077.csv");
+            var rows = TheProgram.LoadRows(form, "MWEF.dll", "077/077.csv");
             Assert.Equal(new[] { "PM0001", "PM0001_FEE", "PM0002", "PM0002_FEE" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5, 10, 15, 30), (DateTime)rows[0]["Date"]);
             Assert.Equal(10m, (decimal)rows[0]["Amount"]);
@@ -106,7 +98,7 @@ namespace CSTests
             Assert.Equal("FEE", rows[1]["TRNTYPE"]);
             Assert.Equal(new DateTime(2024, 3, 5, 13, 15, 30), (DateTime)rows[2]["Date"]);
             Assert.Equal(20m, (decimal)rows[2]["Amount"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("ACC1", account["Name"]);
             Assert.Equal(29.5m, (decimal)account["Balance"]);
         }
@@ -116,7 +108,7 @@ namespace CSTests
         public void N26LoadsAndSetsDates()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "N26.dll", "078/078.csv");
+            var rows = TheProgram.LoadRows(form, "N26.dll", "078/078.csv");
             Assert.Equal(3, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(new DateTime(2024, 3, 6), (DateTime)rows[0]["valueDate"]);
@@ -129,7 +121,7 @@ namespace CSTests
             Assert.Equal("FEE", rows[2]["TRNTYPE"]);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)form.DataGridView2.Rows[0].Cells[1].Value);
             Assert.Equal(new DateTime(2024, 3, 7), (DateTime)form.DataGridView2.Rows[1].Cells[1].Value);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("EUR", account["Currency"]);
             Assert.Equal(475.55m, (decimal)account["Balance"]);
         }
@@ -139,7 +131,7 @@ namespace CSTests
         public void NewcastleLoadsPaidInAndOut()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "NewcastleBS.dll", "082/082.csv");
+            var rows = TheProgram.LoadRows(form, "NewcastleBS.dll", "082/082.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -147,7 +139,7 @@ namespace CSTests
             Assert.Equal("CARD PAYMENT TESCO", rows[0]["Memo"]);
             Assert.Equal(1000m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            Assert.Equal(987.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal(987.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>The Credit Debit Indicator gives the sign; rows are dated by posting date.</summary>
@@ -155,7 +147,7 @@ namespace CSTests
         public void MinevelLoadsDebitsAndCredits()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "MINEVEL.dll", "083/083.csv");
+            var rows = TheProgram.LoadRows(form, "MINEVEL.dll", "083/083.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -163,7 +155,7 @@ namespace CSTests
             Assert.Equal("COFFEE SHOP", rows[0]["Memo"]);
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            Assert.Equal(87.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal(87.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>The first line holds account, period and balance; a repeated reference gets a suffix.</summary>
@@ -171,7 +163,7 @@ namespace CSTests
         public void PncLoadsStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "PNCBankUS.dll", "085/085.csv");
+            var rows = TheProgram.LoadRows(form, "PNCBankUS.dll", "085/085.csv");
             Assert.Equal(new[] { "REF001", "REF002", "REF001002" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -180,7 +172,7 @@ namespace CSTests
             Assert.Equal("POS PURCHASE", rows[0]["Memo"]);
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("1234567890", account["Name"]);
             Assert.Equal(1234.56m, (decimal)account["Balance"]);
         }
@@ -190,7 +182,7 @@ namespace CSTests
         public void PostFinanceLoadsStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "postfinanceCH.dll", "086/086.csv");
+            var rows = TheProgram.LoadRows(form, "postfinanceCH.dll", "086/086.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-45.2m, (decimal)rows[0]["Amount"]);
@@ -199,7 +191,7 @@ namespace CSTests
             Assert.Equal("CHF", rows[0]["Currency"]);
             Assert.Equal(5000m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("CH1234567890123456789", account["Name"]);
             Assert.Equal(1234.56m, (decimal)account["Balance"]);
         }
@@ -209,7 +201,7 @@ namespace CSTests
         public void QantasLoadsCardStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "Qantas.dll", "087/087.csv");
+            var rows = TheProgram.LoadRows(form, "Qantas.dll", "087/087.csv");
             Assert.Equal(new[] { "FITID20240305001", "FITID20240305002" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(-45.2m, (decimal)rows[0]["Amount"]);
             Assert.Equal("DEBIT", rows[0]["TRNTYPE"]);
@@ -217,7 +209,7 @@ namespace CSTests
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[1]["Date"]);
             Assert.Equal(500m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("*****1234", account["Name"]);
             Assert.Equal("Credit Card", account["AcType"]);
             Assert.Equal(454.8m, (decimal)account["Balance"]);
@@ -228,7 +220,7 @@ namespace CSTests
         public void RabobankLoadsNewLayout()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "RabobankNL.dll", "089/089.csv");
+            var rows = TheProgram.LoadRows(form, "RabobankNL.dll", "089/089.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -238,7 +230,7 @@ namespace CSTests
             Assert.Equal("REF001", rows[0]["Reference"]);
             Assert.Equal(1000m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("NL11RABO0123456789", account["Name"]);
             Assert.Equal(1987.65m, (decimal)account["Balance"]);
         }
@@ -248,7 +240,7 @@ namespace CSTests
         public void RabobankOldLayoutDebitIsNegative()
         {
             using var form = TheProgram.Start();
-            var row = Load(form, "RabobankNL.dll", "089/089old.csv").Single();
+            var row = TheProgram.LoadRows(form, "RabobankNL.dll", "089/089old.csv").Single();
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)row["Date"]);
             Assert.Equal(-12.5m, (decimal)row["Amount"]);
             Assert.Equal("DEBIT", row["TRNTYPE"]);
@@ -260,7 +252,7 @@ namespace CSTests
         public void RaboDirectLoadsOperations()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "RaboDirectie.dll", "090/090.csv");
+            var rows = TheProgram.LoadRows(form, "RaboDirectie.dll", "090/090.csv");
             Assert.Equal(new[] { "OP0001", "OP0002", "OP0003" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-25m, (decimal)rows[0]["Amount"]);
@@ -272,7 +264,7 @@ namespace CSTests
             Assert.Equal("INT", rows[1]["TRNTYPE"]);
             Assert.Equal(10m, (decimal)rows[2]["Amount"]);
             Assert.Equal("INT", rows[2]["TRNTYPE"]);
-            Assert.Equal("12345678", Account(form)["Name"]);
+            Assert.Equal("12345678", TheProgram.Account(form)["Name"]);
         }
 
         /// <summary>Dollar amounts; the row without a balance still loads; the first line's balance closes.</summary>
@@ -280,7 +272,7 @@ namespace CSTests
         public void SallieMaeLoadsSavings()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "SallieMae.dll", "093/093.csv");
+            var rows = TheProgram.LoadRows(form, "SallieMae.dll", "093/093.csv");
             Assert.Equal(3, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(12.34m, (decimal)rows[0]["Amount"]);
@@ -288,7 +280,7 @@ namespace CSTests
             Assert.Equal("Interest Payment", rows[0]["Memo"]);
             Assert.Equal("REF001", rows[0]["Reference"]);
             Assert.Equal(1000m, (decimal)rows[1]["Amount"]);
-            Assert.Equal(1234.56m, (decimal)Account(form)["Balance"]);
+            Assert.Equal(1234.56m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>The account lines give the account; the transaction type gives TRNTYPE.</summary>
@@ -296,7 +288,7 @@ namespace CSTests
         public void SantanderLoadsStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "Santander.dll", "094/094.csv");
+            var rows = TheProgram.LoadRows(form, "Santander.dll", "094/094.csv");
             Assert.Equal(3, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -307,7 +299,7 @@ namespace CSTests
             Assert.Equal(-40m, (decimal)rows[2]["Amount"]);
             Assert.Equal("DIRECTDEBIT", rows[2]["TRNTYPE"]);
             Assert.Equal("ACME ENERGY", rows[2]["Payee"]);
-            Assert.Equal("12345678", Account(form)["Name"]);
+            Assert.Equal("12345678", TheProgram.Account(form)["Name"]);
         }
 
         /// <summary>The account line gives account, currency and balance; the period line the dates.</summary>
@@ -315,7 +307,7 @@ namespace CSTests
         public void StanChartLoadsDepositsAndWithdrawals()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "StanChartSG.dll", "097/097.csv");
+            var rows = TheProgram.LoadRows(form, "StanChartSG.dll", "097/097.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-50m, (decimal)rows[0]["Amount"]);
@@ -323,7 +315,7 @@ namespace CSTests
             Assert.Equal("FAST PAYMENT TO JOHN", rows[0]["Memo"]);
             Assert.Equal(1.23m, (decimal)rows[1]["Amount"]);
             Assert.Equal("INT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("0123456789", account["Name"]);
             Assert.Equal("SGD", account["Currency"]);
             Assert.Equal(1234.56m, (decimal)account["Balance"]);
@@ -334,7 +326,7 @@ namespace CSTests
         public void StarlingLoadsStatement()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "StarlingBank.dll", "098/098.csv");
+            var rows = TheProgram.LoadRows(form, "StarlingBank.dll", "098/098.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -343,7 +335,7 @@ namespace CSTests
             Assert.Equal("TESCO STORES 1234", rows[0]["Memo"]);
             Assert.Equal(1000m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("GBP", account["Currency"]);
             Assert.Equal(1987.5m, (decimal)account["Balance"]);
         }

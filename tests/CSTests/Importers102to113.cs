@@ -9,20 +9,12 @@ namespace CSTests
     /// </summary>
     public class Importers102to113
     {
-        static List<DataRow> Load(Form1 form, string dll, string file)
-        {
-            TheProgram.Load(form, dll, TheProgram.Data(file));
-            return TheProgram.Rows(form).Rows.Cast<DataRow>().ToList();
-        }
-
-        static DataRow Account(Form1 form) => TheProgram.Accounts(form).Rows.Cast<DataRow>().Single();
-
         /// <summary>The trailing "Closing balance" line has no date and gives no row.</summary>
         [Fact]
         public void TideLoadsPaidInAndPaidOut()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "Tide.dll", "102/102.csv");
+            var rows = TheProgram.LoadRows(form, "Tide.dll", "102/102.csv");
             Assert.Equal(new[] { "TX123", "TX124" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5, 10, 15, 0), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -30,7 +22,7 @@ namespace CSTests
             Assert.Equal("TESCO", rows[0]["Payee"]);
             Assert.Equal(500m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            Assert.Equal(487.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal(487.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>A line without an ID gets one from its date.</summary>
@@ -38,14 +30,14 @@ namespace CSTests
         public void Trading212LoadsDepositAndInterest()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "Trading212CashISA.dll", "103/103.csv");
+            var rows = TheProgram.LoadRows(form, "Trading212CashISA.dll", "103/103.csv");
             Assert.Equal(new[] { "abc-123", "FITID20240306001" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5, 10, 15, 0), (DateTime)rows[0]["Date"]);
             Assert.Equal(100m, (decimal)rows[0]["Amount"]);
             Assert.Equal("CREDIT", rows[0]["TRNTYPE"]);
             Assert.Equal(0.45m, (decimal)rows[1]["Amount"]);
             Assert.Equal("Interest", rows[1]["Memo"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("Savings / Deposit", account["AcType"]);
             Assert.Equal("GBP", account["Currency"]);
             Assert.Equal(100.45m, (decimal)account["Balance"]);
@@ -56,7 +48,7 @@ namespace CSTests
         public void TransferWiseLoadsAnAccountPerCurrency()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "TransferWise.dll", "104/104.csv");
+            var rows = TheProgram.LoadRows(form, "TransferWise.dll", "104/104.csv");
             Assert.Equal(new[] { "CARD-123", "TRANSFER-124", "TRANSFER-125" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -75,7 +67,7 @@ namespace CSTests
         public void UlsterBankLoadsDebitAndCredit()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "UlsterBank.dll", "105/105.csv");
+            var rows = TheProgram.LoadRows(form, "UlsterBank.dll", "105/105.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -83,7 +75,7 @@ namespace CSTests
             Assert.Equal("TESCO STORES", rows[0]["Payee"]);
             Assert.Equal(1000m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("12345678", account["Name"]);
             Assert.Equal(987.5m, (decimal)account["Balance"]);
         }
@@ -93,7 +85,7 @@ namespace CSTests
         public void UsaaClLoadsCardLines()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "USAACL.dll", "108/108.csv");
+            var rows = TheProgram.LoadRows(form, "USAACL.dll", "108/108.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-4.5m, (decimal)rows[0]["Amount"]);
@@ -101,7 +93,7 @@ namespace CSTests
             Assert.Equal("COFFEE SHOP", rows[0]["Payee"]);
             Assert.Equal(1000m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            Assert.Equal(995.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal(995.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>Both date forms load; a debit's payee is its original description, a credit's its description.</summary>
@@ -109,7 +101,7 @@ namespace CSTests
         public void UsaaUsLoadsNamedColumns()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "USAAUS.dll", "109/109a.csv");
+            var rows = TheProgram.LoadRows(form, "USAAUS.dll", "109/109a.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-4.5m, (decimal)rows[0]["Amount"]);
@@ -119,7 +111,7 @@ namespace CSTests
             Assert.Equal(new DateTime(2024, 3, 6), (DateTime)rows[1]["Date"]);
             Assert.Equal("Paycheck", rows[1]["Payee"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
-            Assert.Equal(995.5m, (decimal)Account(form)["Balance"]);
+            Assert.Equal(995.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>The zero line is dropped; the unreadable amount is reported and dropped.</summary>
@@ -127,7 +119,7 @@ namespace CSTests
         public void UtilityWarehouseDropsZeroAndReportsBadAmount()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "UtilityWarehouse.dll", "110/110.csv");
+            var rows = TheProgram.LoadRows(form, "UtilityWarehouse.dll", "110/110.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -136,7 +128,7 @@ namespace CSTests
             Assert.Equal(5m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
             Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Errors loading file."));
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("Credit Card", account["AcType"]);
             Assert.Equal(-7.5m, (decimal)account["Balance"]);
         }
@@ -146,7 +138,7 @@ namespace CSTests
         public void YorkshireBankLoadsTypedLines()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "YorkshireBank.dll", "112/112.csv");
+            var rows = TheProgram.LoadRows(form, "YorkshireBank.dll", "112/112.csv");
             Assert.Equal(new[] { "DEBIT", "DIRECTDEBIT", "DIRECTDEP" }, rows.Select(r => (string)r["TRNTYPE"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
@@ -154,7 +146,7 @@ namespace CSTests
             Assert.Equal(-40m, (decimal)rows[1]["Amount"]);
             Assert.Equal("ACME ENERGY", rows[1]["Payee"]);
             Assert.Equal(1000m, (decimal)rows[2]["Amount"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("12345678", account["Name"]);
             Assert.Equal("Credit Card", account["AcType"]);
             Assert.Equal(987.5m, (decimal)account["Balance"]);
@@ -165,7 +157,7 @@ namespace CSTests
         public void ZellerLoadsPurchaseFeeAndRefund()
         {
             using var form = TheProgram.Start();
-            var rows = Load(form, "Zeller.dll", "113/113.csv");
+            var rows = TheProgram.LoadRows(form, "Zeller.dll", "113/113.csv");
             Assert.Equal(new[] { "CREDIT", "FEE", "DEBIT" }, rows.Select(r => (string)r["TRNTYPE"]));
             Assert.Equal(new DateTime(2024, 3, 5, 9, 7, 31), (DateTime)rows[0]["Date"]);
             Assert.Equal(12.5m, (decimal)rows[0]["Amount"]);
@@ -173,7 +165,7 @@ namespace CSTests
             Assert.Equal(-0.18m, (decimal)rows[1]["Amount"]);
             Assert.Equal(new DateTime(2024, 3, 5, 21, 7, 31), (DateTime)rows[2]["Date"]);
             Assert.Equal(-5m, (decimal)rows[2]["Amount"]);
-            var account = Account(form);
+            var account = TheProgram.Account(form);
             Assert.Equal("Current / Checking", account["AcType"]);
             Assert.Equal(7.32m, (decimal)account["Balance"]);
         }

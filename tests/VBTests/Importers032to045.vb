@@ -3,10 +3,6 @@
 ''' </summary>
 Public Class Importers032to045
 
-    Private Shared Function Account(form As Form1) As DataRow
-        Return TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single()
-    End Function
-
     ''' <summary>Bankinter reads .xls only: another file is refused by its own message; an .xls ends in the program's load-error box (no OLE DB provider here).</summary>
     <Theory>
     <InlineData("032/statement.csv", "Unsupported file extension")>

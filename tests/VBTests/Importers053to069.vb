@@ -3,10 +3,6 @@
 ''' </summary>
 Public Class Importers053to069
 
-    Private Shared Function Account(form As Form1) As DataRow
-        Return TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single()
-    End Function
-
     ''' <summary>The header line is skipped; a purchase's payee is its all-caps words; a deposit has none.</summary>
     <Fact>
     Public Sub DralavelLoadsPurchaseAndDeposit()

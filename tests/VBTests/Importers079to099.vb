@@ -4,11 +4,6 @@
 ''' </summary>
 Public Class Importers079to099
 
-    Private Shared Function LoadRows(form As Form1, dll As String, file As String) As List(Of DataRow)
-        TheProgram.Load(form, dll, TheProgram.Data(file))
-        Return TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
-    End Function
-
     ''' <summary>The account lines above the header give account and balance, not rows; "£" amounts load.</summary>
     <Fact>
     Public Sub NationwideLoadsStatement()

@@ -43,14 +43,6 @@ Public Class ScriptsAndPayeesTests
         End Sub
     End Class
 
-    Private Shared Sub Pump(done As Func(Of Boolean), Optional seconds As Integer = 60)
-        Dim until As Date = Date.Now.AddSeconds(seconds)
-        Do
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Loop Until done() OrElse Date.Now > until
-    End Sub
-
     Private Shared Function Row(grid As DataGridView, name As String) As DataGridViewRow
         Return grid.Rows.Cast(Of DataGridViewRow).FirstOrDefault(Function(r) CStr(r.Cells(0).Value) = name)
     End Function
@@ -209,13 +201,4 @@ Public Class ScriptsAndPayeesTests
             controls.OfType(Of Button).First(Function(b) {"Open", "Save"}.Contains(b.Text.Replace("&", ""))).PerformClick()
         Next
     End Sub
-
-    Private Shared Function All(parent As Control) As List(Of Control)
-        Dim found As New List(Of Control)
-        For Each child As Control In parent.Controls
-            found.Add(child)
-            found.AddRange(All(child))
-        Next
-        Return found
-    End Function
 End Class

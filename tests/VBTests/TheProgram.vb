@@ -58,8 +58,19 @@ Public Module TheProgram
         Return Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
     End Function
 
+    ''' <summary>Loads the file from tests/data and gives its rows in the table's order.</summary>
+    Public Function LoadRows(form As Form1, dll As String, relativePath As String) As List(Of DataRow)
+        Load(form, dll, Data(relativePath))
+        Return Rows(form).Rows.Cast(Of DataRow).ToList
+    End Function
+
     Public Function Accounts(form As Form1) As DataTable
         Return CType(form.DataGridView3.DataSource, DataTable)
+    End Function
+
+    ''' <summary>The only account row.</summary>
+    Public Function Account(form As Form1) As DataRow
+        Return Accounts(form).Rows.Cast(Of DataRow).Single()
     End Function
 
     Public Function Status(form As Form1) As String
@@ -70,8 +81,8 @@ Public Module TheProgram
         Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "data", relativePath))
     End Function
 
-    Private Sub Pump(done As Func(Of Boolean))
-        Dim until As Date = Date.Now.AddSeconds(60)
+    Public Sub Pump(done As Func(Of Boolean), Optional seconds As Integer = 60)
+        Dim until As Date = Date.Now.AddSeconds(seconds)
         Do
             Application.DoEvents()
             Threading.Thread.Sleep(20)
@@ -98,7 +109,7 @@ Public Module TheProgram
         Next
     End Sub
 
-    Private Function All(parent As Control) As List(Of Control)
+    Public Function All(parent As Control) As List(Of Control)
         Dim found As New List(Of Control)
         For Each child As Control In parent.Controls
             found.Add(child)

@@ -44,15 +44,6 @@ Public Class WriterTests
         Return file
     End Function
 
-    Private Shared Function All(parent As Control) As List(Of Control)
-        Dim found As New List(Of Control)
-        For Each child As Control In parent.Controls
-            found.Add(child)
-            found.AddRange(All(child))
-        Next
-        Return found
-    End Function
-
     <Fact>
     Public Sub Ofx202HoldsIncludedRowsAndLedgerBalance()
         Using form As Form1 = LoadAbn()
