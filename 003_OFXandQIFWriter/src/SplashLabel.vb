@@ -13,9 +13,7 @@ Public Class SplashLabel
         End Get
         Set(value As String)
             Text = value
-            If Not IsNothing(Parent) Then
-                Location = New Point(CInt((Parent.ClientSize.Width - Width) / 2), CInt((Parent.ClientSize.Height - Height) / 3))
-            End If
+            Centre()
             Refresh()
         End Set
     End Property
@@ -31,6 +29,11 @@ Public Class SplashLabel
 
     Protected Overrides Sub OnParentChanged(ByVal e As System.EventArgs)
         MyBase.OnParentChanged(e)
+        Centre()
+    End Sub
+
+    ''' <summary>Places the label in the middle of its parent, a third of the way down.</summary>
+    Private Sub Centre()
         If Not IsNothing(Parent) Then Location = New Point(CInt((Parent.ClientSize.Width - Width) / 2), CInt((Parent.ClientSize.Height - Height) / 3))
     End Sub
 

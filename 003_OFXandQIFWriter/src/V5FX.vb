@@ -22,7 +22,8 @@ Namespace V5FX
             Catch ex As Exception
             End Try
             Try
-                If File.Exists("/etc/machine-id") AndAlso File.ReadAllText("/etc/machine-id").Trim.Length > 0 Then Return File.ReadAllText("/etc/machine-id").Trim
+                Dim machineId As String = File.ReadAllText("/etc/machine-id").Trim
+                If machineId.Length > 0 Then Return machineId
             Catch ex As Exception
             End Try
             Return Environment.MachineName
