@@ -253,9 +253,9 @@ Partial Public Class Form1
                                      Where CStr(DirectCast(RList, DataRow)(1)) = currentAccount
                                      Select DirectCast(RList, DataRow)).FirstOrDefault
 
-                ' Only "Current / Checking" and "Savings / Deposit" map to Bank; any other type
-                ' maps to CCard. An account missing from the grid is treated as Bank.
-                currentAccountType = If({"Current / Checking", "Savings / Deposit"}.Contains(If(IsNothing(currentAccountRow),
+                ' Only "Current / Checking", "Current Account" and "Savings / Deposit" map to Bank;
+                ' any other type maps to CCard. An account missing from the grid is treated as Bank.
+                currentAccountType = If({"Current / Checking", "Current Account", "Savings / Deposit"}.Contains(If(IsNothing(currentAccountRow),
                                   "Current / Checking", CStr(currentAccountRow(2)))), "Bank", "CCard") ' Query the account type settings data row
 
                 Dim Transdate As String = Nothing

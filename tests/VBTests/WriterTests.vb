@@ -84,7 +84,7 @@ Public Class WriterTests
         End Using
     End Sub
 
-    ''' <summary>With no date style stored the QIF settings dialog is asked first; OK keeps its values.</summary>
+    ''' <summary>With no date style stored the QIF settings dialog is asked first; OK keeps its values. A "Current Account" is written as a bank account.</summary>
     <Fact>
     Public Sub QifAsksDateStyleAndWritesRecords()
         OFX_and_QIF_Writer.My.MySettings.Default.QIFDate = ""
@@ -99,6 +99,9 @@ Public Class WriterTests
             Assert.DoesNotContain("D3/16/2023", qif)
             Assert.Equal("8", OFX_and_QIF_Writer.My.MySettings.Default.QIFDate)
             Assert.True(form.ToolStripButton1.Visible)
+            ' USAA CL's account is a "Current Account", a bank account as in the OFX writer.
+            TheProgram.Load(form, "USAACL.dll", TheProgram.Data("108/108.csv"))
+            Assert.Contains("!Type:Bank" & vbCrLf, IO.File.ReadAllText(Save(form.QifButton, ".qif")))
         End Using
     End Sub
 
