@@ -29,6 +29,7 @@ Public Class Barclays
         ' Cleared first so rows from an earlier load are not mixed in or counted in the account
         ' totals built below.
         dtOFX.Rows.Clear()
+        dtAccounts.Rows.Clear()
 
         ' Decoded as code page 1252, and quoted fields may contain commas.
         Using parser As TextFieldParser = New TextFieldParser(sfd, System.Text.Encoding.GetEncoding(1252))

@@ -45,10 +45,11 @@ Public Class Importers018to026
         End Using
     End Sub
 
-    ''' <summary>The GnuCash layout: PAYMENT passes through, the payee is the text before "REF ".</summary>
+    ''' <summary>The GnuCash layout: PAYMENT passes through, the payee is the text before "REF ". Loaded after another bank, only its own account is left.</summary>
     <Fact>
     Public Sub BarclaysLoadsGnuCashLayout()
         Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "CyvaZa.dll", TheProgram.Data("018/bb.csv"))
             TheProgram.Load(form, "Barclays.dll", TheProgram.Data("026/barclays.csv"))
             Dim rows = ByFitid(form)
             Assert.Equal(2, rows.Count)
