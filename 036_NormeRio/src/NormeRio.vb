@@ -92,6 +92,7 @@ Public Class NormeRio
                         row = table.NewRow()
 
                         row("Currency") = currency
+                        row("Account") = accountNumber
 
                         row("Date") = line(0)
                         row("FITID") = line(1)
@@ -222,6 +223,7 @@ Public Class NormeRio
                         row = table.NewRow()
 
                         row("Currency") = currency
+                        row("Account") = accountNumber
 
                         row("Date") = rowDate
                         row("FITID") = RowsParts(1).Trim
