@@ -167,7 +167,7 @@ Public Class Chase
                         row("Account") = defAccount
                         row("FITID") = "FITID" & Format(parsedDate, "yyyyMMdd") & fitids(parsedDate).ToString("D3")
                         row("Memo") = line(2).Trim
-                        row("Payee") = line(0).Trim
+                        row("Payee") = line(2).Trim
                         row("Amount") = Decimal.Parse(line(3).Trim, CultureInfo.GetCultureInfo("en-US"))
                         ' CHECK in the first column overrides the sign-based type.
                         row("TRNTYPE") = If(line(0).Trim.Equals("CHECK"), "CHECK", If(CDec(row("Amount")) > 0, "CREDIT", "DEBIT"))

@@ -530,7 +530,7 @@ Public Class CommonCSV
                         ' Additional memo columns are appended with a space, and runs of
                         ' whitespace collapse to one space.
                         drow("Memo") = Regex.Replace(If(IsDBNull(drow("Memo")), curFieldArray(idx), String.Join(" ", {drow("Memo"), curFieldArray(idx)})), "\s+", " ")
-                      Case "FITID", "Currency", "Account", "Reference", "Payee", "Memo", "Details", "TRNTYPE"
+                      Case "FITID", "Currency", "Account", "Reference", "Payee", "Memo", "Details", "TRNTYPE", "Description"
                         ' When a line has more fields than highestHeader + 1, TRNTYPE, Currency
                         ' and Account are read one column to the right. For example, with
                         ' highestHeader 5 and a 7-field line, a Currency mapped to 4 is read from
@@ -538,7 +538,7 @@ Public Class CommonCSV
                         If {"TRNTYPE", "Amount", "Currency", "Account"}.Contains(key) AndAlso (curFieldArray.Count - 1) > highestHeader Then idx += 1
 
                         If String.IsNullOrEmpty(curFieldArray(idx)) OrElse idx >= curFieldArray.Count Then Exit Select
-                        drow(If(key.Equals("Details"), "Payee", key)) = Regex.Replace(curFieldArray(idx).Trim, "\s+", " ")
+                        drow(If(key.Equals("Details"), "Payee", If(key.Equals("Description"), If(headerMap.ContainsKey("Payee"), "Memo", "Payee"), key))) = Regex.Replace(curFieldArray(idx).Trim, "\s+", " ")
                       Case "CheckNo"
                         If String.IsNullOrEmpty(curFieldArray(idx).Trim) OrElse Not IsNumeric(curFieldArray(idx).Trim) Then Exit Select
                         ' Overwrites any Memo and TRNTYPE set so far. An amount key processed

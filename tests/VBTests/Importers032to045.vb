@@ -29,6 +29,7 @@ Public Class Importers032to045
             Assert.Equal(type, CStr(rows(0)("TRNTYPE")))
             Assert.Equal("EUR", CStr(rows(0)("Currency")))
             Assert.Equal("12345678901", CStr(Account(form)("Name")))
+            Assert.Equal("12345678901", CStr(rows(0)("Account")))
             Assert.Equal(CDec(balance), CDec(Account(form)("Balance")))
             Assert.Equal(New Date(2024, 3, 1), CDate(form.DataGridView2(1, 0).Value))
             Assert.Equal(New Date(2024, 3, 31), CDate(form.DataGridView2(1, 1).Value))
@@ -69,11 +70,11 @@ Public Class Importers032to045
         End Using
     End Sub
 
-    ''' <summary>The activity layout (dated by Post Date) takes its card number from the file name; the checking layout keeps the balance of its latest date.</summary>
+    ''' <summary>The activity layout (dated by Post Date) takes its card number from the file name; the checking layout keeps the balance of its latest date; both take the payee from Description.</summary>
     <Theory>
-    <InlineData("040/Chase1234_Activity.CSV", "FEE", -39.0, "******1234", -43.5)>
-    <InlineData("040/040c.csv", "CHECK", -50.0, "1234567890", 1000.0)>
-    Public Sub ChaseLoadsActivityAndChecking(file As String, lastType As String, lastAmount As Double, acct As String, balance As Double)
+    <InlineData("040/Chase1234_Activity.CSV", "STARBUCKS STORE 123", "FEE", -39.0, "******1234", -43.5)>
+    <InlineData("040/040c.csv", "STARBUCKS 123", "CHECK", -50.0, "1234567890", 1000.0)>
+    Public Sub ChaseLoadsActivityAndChecking(file As String, payee As String, lastType As String, lastAmount As Double, acct As String, balance As Double)
         Using form As Form1 = TheProgram.Start()
             TheProgram.Load(form, "Chase.dll", TheProgram.Data(file))
             Dim rows = TheProgram.Rows(form).Rows
@@ -81,6 +82,7 @@ Public Class Importers032to045
             Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
             Assert.Equal(-4.5D, CDec(rows(0)("Amount")))
             Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal(payee, CStr(rows(0)("Payee")))
             Assert.Equal(CDec(lastAmount), CDec(rows(1)("Amount")))
             Assert.Equal(lastType, CStr(rows(1)("TRNTYPE")))
             Assert.Equal(acct, CStr(Account(form)("Name")))
@@ -128,6 +130,18 @@ Public Class Importers032to045
             Assert.Equal("CREDIT", CStr(rows(1)("TRNTYPE")))
             Assert.Equal("0123456789", CStr(Account(form)("Name")))
             Assert.Equal(1487.5D, CDec(Account(form)("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>A header of supported names replaces the map; with no Payee column, Description is the payee.</summary>
+    <Fact>
+    Public Sub CommonCsvTakesDescriptionAsPayee()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "CommonCSV.dll", TheProgram.Data("045/045b.csv"))
+            Dim rows = TheProgram.Rows(form).Rows
+            Assert.Equal(1, rows.Count)
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("TESCO STORES", CStr(rows(0)("Payee")))
         End Using
     End Sub
 
