@@ -59,7 +59,7 @@ Public Class SumUp
                                 If Date.TryParseExact(currentRow(1).Trim, If(dateFormat <> "Default", dateFormat, New String() {"yyyy-M-d H:mm:ss", "yyyy-M-dd H:mm:ss"}), Nothing, DateTimeStyles.None, curDate) Then
                                     Dim importRow As DataRow = table.NewRow
                                     importRow.Item("Date") = curDate
-                                    importRow.Item("Memo") = currentRow(1).Trim
+                                    importRow.Item("Memo") = currentRow(3).Trim
                                     ' Parsed with en-US currency rules, so "1,234.50" becomes
                                     ' 1234.5.
                                     importRow.Item("Amount") = Double.Parse(currentRow(12).Trim, NumberStyles.Currency, info)

@@ -43,7 +43,7 @@ Public Class USAA
             MyReader.HasFieldsEnclosedInQuotes = True
 
             MyReader.Delimiters = New String() {","}
-            ' The first record is always the header and is never stored as a transaction.
+            ' The first record picks the layout. A header is never stored as a transaction.
             line = MyReader.ReadFields()
 
             ' Intersect is case-sensitive and ignores duplicates, so every listed column name must
@@ -189,13 +189,14 @@ on_error:
                     Return Nothing
                 End If
             Else
-                ' Any other header selects a fixed-position layout. This header is not checked.
+                ' Any other first record selects a fixed-position layout and is read as a row,
+                ' since such files may have no header.
                 Dim memo As String
                 'Loop through all fields in the file. 
                 'If any lines are corrupt, report an error and continue parsing. 
-                Do While Not MyReader.EndOfData
+                Do While line IsNot Nothing OrElse Not MyReader.EndOfData
                     Try
-                        line = MyReader.ReadFields()
+                        If line Is Nothing Then line = MyReader.ReadFields()
                         If Date.TryParseExact(line(2).Trim(), If(dateFormat = "Default", "M/d/yyyy", dateFormat), Nothing, DateTimeStyles.None, dtDate) Then
                             key = dtDate.ToString("yyyyMMdd").Trim()
                             row = dt.NewRow()
@@ -223,6 +224,7 @@ on_error:
                             dicErrors.Add(ex.Message, 1)
                         End If
                     End Try
+                    line = Nothing
                 Loop
                 If dt.Rows.Count > 0 Then
                     Dim newRow As DataRow = Nothing

@@ -75,7 +75,8 @@ public class USAAUS : IBasicInterface
                 parser.Delimiters = new string[1] { "," };
                 fields = parser.ReadFields();
                 // The first layout is chosen only when all six header names are present, in any
-                // order. Any other header falls through to the positional layout.
+                // order. Any other first record falls through to the positional layout and is read
+                // as a row, since such files may have no header.
                 if (Enumerable.Intersect((IEnumerable<string>)fields, (IEnumerable<string>)new string[6] { "Date", "Description", "Original Description", "Category", "Amount", "Status" }).Count() == 6)
                 {
                     while (!parser.EndOfData)
@@ -167,11 +168,11 @@ public class USAAUS : IBasicInterface
                 }
                 else
                 {
-                    while (!parser.EndOfData)
+                    while (fields != null || !parser.EndOfData)
                     {
                         try
                         {
-                            fields = parser.ReadFields();
+                            fields = fields ?? parser.ReadFields();
                             // Date is column 2 here. "Default" means only M/d/yyyy, unlike the
                             // four formats of the first layout.
                             if (DateTime.TryParseExact(fields[2].Trim(), (Operators.CompareString(dateFormat, "Default", TextCompare: false) == 0) ? "M/d/yyyy" : dateFormat, null, DateTimeStyles.None, out dateTime))
@@ -270,6 +271,7 @@ public class USAAUS : IBasicInterface
 
                             ProjectData.ClearProjectError();
                         }
+                        fields = null;
                     }
                 }
             }

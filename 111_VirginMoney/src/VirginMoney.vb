@@ -145,7 +145,7 @@ Public Class VirginMoney
                             row.Item("Account") = parsedFields(13).Trim.PadLeft(9, "*"c)
                             row.Item("Currency") = parsedFields(11).Trim
                             row.Item("Payee") = parsedFields(3).Trim
-                            row.Item("Memo") = $"{parsedFields(3).Trim} {parsedFields(7).Trim})"
+                            row.Item("Memo") = $"{parsedFields(3).Trim} ({parsedFields(7).Trim})"
                             row.Item("Reference") = parsedFields(7).Trim
                             ' A debit/credit flag starting with "D" makes the amount negative.
                             row.Item("Amount") = Decimal.Parse(parsedFields(2).Trim, Globalization.CultureInfo.GetCultureInfo("en-GB")) * If(parsedFields(8).Trim.ToUpper.StartsWith("D"), -1, 1)

@@ -53,8 +53,9 @@ namespace YorkshireBank
             string[] items = null;
             DateTime d = default;
 
-            // Clear table
+            // Clear tables
             df.Rows.Clear();
+            conAccounts.Rows.Clear();
 
             // Open CSV File
             using (var tp = new TextFieldParser(filePath) { HasFieldsEnclosedInQuotes = true, Delimiters = new[] { "," } })

@@ -114,6 +114,19 @@ namespace CSTests
             Assert.Equal(995.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
+        /// <summary>A file without a header is read by position from its first line; "--" marks money in.</summary>
+        [Fact]
+        public void UsaaUsLoadsHeaderlessFileFromItsFirstLine()
+        {
+            using var form = TheProgram.Start();
+            var rows = TheProgram.LoadRows(form, "USAAUS.dll", "109/109b.csv");
+            Assert.Equal(new[] { "FITID20240305001", "FITID20240306001", "FITID20240307001" }, rows.Select(r => (string)r["FITID"]));
+            Assert.Equal(-4.5m, (decimal)rows[0]["Amount"]);
+            Assert.Equal("ACME STORE", rows[1]["Payee"]);
+            Assert.Equal(100m, (decimal)rows[2]["Amount"]);
+            Assert.Equal(75.5m, (decimal)TheProgram.Account(form)["Balance"]);
+        }
+
         /// <summary>The zero line is dropped; the unreadable amount is reported and dropped.</summary>
         [Fact]
         public void UtilityWarehouseDropsZeroAndReportsBadAmount()
@@ -133,11 +146,12 @@ namespace CSTests
             Assert.Equal(-7.5m, (decimal)account["Balance"]);
         }
 
-        /// <summary>The Account ID line names the account; DR lines are negative; the program builds the account from the first line's balance.</summary>
+        /// <summary>The Account ID line names the account; DR lines are negative; the program builds the account from the first line's balance, also after another bank.</summary>
         [Fact]
         public void YorkshireBankLoadsTypedLines()
         {
             using var form = TheProgram.Start();
+            TheProgram.Load(form, "USAAUS.dll", TheProgram.Data("109/109a.csv"));
             var rows = TheProgram.LoadRows(form, "YorkshireBank.dll", "112/112.csv");
             Assert.Equal(new[] { "DEBIT", "DIRECTDEBIT", "DIRECTDEP" }, rows.Select(r => (string)r["TRNTYPE"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);

@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class Importers101to111
 
-    ''' <summary>The failed sale TX002 and the "Card:" line give no rows; the sale's fee is a row of its own.</summary>
+    ''' <summary>The failed sale TX002 and the "Card:" line give no rows; the sale's fee is a row of its own; the sale's memo is its payment type.</summary>
     <Fact>
     Public Sub SumUpLoadsSuccessfulSaleAndItsFee()
         Using form As Form1 = TheProgram.Start()
@@ -14,6 +14,7 @@ Public Class Importers101to111
             Assert.Equal(New Date(2024, 3, 5, 14, 30, 0), CDate(rows(0)("Date")))
             Assert.Equal(12.5D, CDec(rows(0)("Amount")))
             Assert.Equal("CREDIT", CStr(rows(0)("TRNTYPE")))
+            Assert.Equal("POS", CStr(rows(0)("Memo")))
             Assert.Equal(-0.24D, CDec(rows(1)("Amount")))
             Assert.Equal("FEE", CStr(rows(1)("TRNTYPE")))
             Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
@@ -64,7 +65,21 @@ Public Class Importers101to111
         End Using
     End Sub
 
-    ''' <summary>Only the "Pending" row is excluded; "Posted" and "Authorised" rows stay in.</summary>
+    ''' <summary>A file without a header is read by position from its first line; "--" marks money in.</summary>
+    <Fact>
+    Public Sub UsaaLoadsHeaderlessFileFromItsFirstLine()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "USAA.dll", TheProgram.Data("107/107c.csv"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Assert.Equal({"FITID20240305001", "FITID20240306001"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
+            Assert.Equal(-4.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("COFFEE SHOP", CStr(rows(0)("Payee")))
+            Assert.Equal(1000D, CDec(rows(1)("Amount")))
+            Assert.Equal(995.5D, CDec(TheProgram.Account(form)("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>Only the "Pending" row is excluded; "Posted" and "Authorised" rows stay in; the memo ends with the bracketed reference.</summary>
     <Fact>
     Public Sub VirginMoneyExcludesOnlyPendingRows()
         Using form As Form1 = TheProgram.Start()
@@ -76,6 +91,7 @@ Public Class Importers101to111
             Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
             Assert.Equal("DEBIT", CStr(rows(0)("TRNTYPE")))
             Assert.Equal("TESCO STORES", CStr(rows(0)("Payee")))
+            Assert.Equal("TESCO STORES (REF123)", CStr(rows(0)("Memo")))
             Assert.Equal(100D, CDec(rows(1)("Amount")))
             Assert.Equal("CREDIT", CStr(rows(1)("TRNTYPE")))
             Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
