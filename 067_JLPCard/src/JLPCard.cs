@@ -214,7 +214,7 @@ namespace JLPCard
                                 // customer.
                                 if (Enumerable.Count(columns) == 3 && Conversions.ToDecimal(newRow["Amount"]) > 0)
                                 {
-                                    if (!(columns[1].ToLower().Contains("payment") && columns[2].ToLower().Contains("thank you")))
+                                    if (!(columns[1].ToLower().Contains("payment") && columns[1].ToLower().Contains("thank you")))
                                     {
                                         newRow["Amount"] = Conversions.ToDecimal(newRow["Amount"]) * decimal.MinusOne;
                                     }

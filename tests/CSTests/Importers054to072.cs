@@ -181,7 +181,7 @@ namespace CSTests
             Assert.Equal((new DateTime(2024, 3, 1), new DateTime(2024, 3, 31)), Period(form));
         }
 
-        /// <summary>A three-column charge with a pound sign is negated.</summary>
+        /// <summary>A three-column charge with a pound sign is negated; a payment thanking the customer is not.</summary>
         [Fact]
         public void JohnLewisLoadsCharge()
         {
@@ -193,6 +193,9 @@ namespace CSTests
             Assert.Equal(-12.5m, (decimal)charge["Amount"]);
             Assert.Equal("DEBIT", charge["TRNTYPE"]);
             Assert.Equal("AMAZON MARKETPLACE", charge["Payee"]);
+            var payment = rows["FITID20240306001"];
+            Assert.Equal(100m, (decimal)payment["Amount"]);
+            Assert.Equal("CREDIT", payment["TRNTYPE"]);
             Assert.Equal("Credit Card", TheProgram.Account(form)["AcType"]);
         }
 
