@@ -80,6 +80,7 @@ namespace MBNA_CSV
             string acType = "Credit Card";
             // Any existing accounts are removed, because this loader supplies exactly one account.
             accounts.Rows.Clear();
+            data.Rows.Clear();
             // The file is read as Windows-1252 text with quoted, comma-separated fields.
             using (TextFieldParser parser = new TextFieldParser(filePath, System.Text.Encoding.GetEncoding(1252)))
             {

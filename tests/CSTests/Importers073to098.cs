@@ -30,11 +30,12 @@ namespace CSTests
             Assert.Equal(12345.67m, (decimal)account["Balance"]);
         }
 
-        /// <summary>US dates; the "not-a-date" line gives no row; the balance is the sum of the card's rows.</summary>
+        /// <summary>US dates; the "not-a-date" line gives no row; the balance is the sum of the card's rows; loaded after another bank, only its own rows show.</summary>
         [Fact]
         public void MbnaLoadsCardStatement()
         {
             using var form = TheProgram.Start();
+            TheProgram.Load(form, "MBank.dll", TheProgram.Data("073/073.csv"));
             var rows = TheProgram.LoadRows(form, "MBNACSV.dll", "074/074.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
