@@ -341,9 +341,9 @@ namespace SelteLio
                 return result;
             }
 
-            // The opening balance is always 0. Add throws if the caller's dictionary already holds
-            // this currency.
-            balances.Add(currency, 0.0);
+            // The balance is the latest running balance parsed, 0 when there is none. Add throws if
+            // the caller's dictionary already holds this currency.
+            balances.Add(currency, (double)list.OrderBy(x => x.tDate).Select(x => x.tBal).DefaultIfEmpty(0m).Last());
             // Column 1 is assumed to be Date. Sorting gives the earliest and latest dates for the
             // result.
             var transactionDates = table.AsEnumerable().Select(x => Conversions.ToDate(x[1])).OrderBy(q => q).ToList();
@@ -370,7 +370,6 @@ namespace SelteLio
                 eString.Length = 0;
             }
 
-            // Parsed running balances are collected in list, but they never reach the result.
             var result1 = new Dictionary<string, object>
             {
                 {

@@ -50,7 +50,7 @@ namespace CSTests
             Assert.Equal(87.5m, (decimal)account["Balance"]);
         }
 
-        /// <summary>The text path: the empty ",,,,," line gives no row.</summary>
+        /// <summary>The text path: the empty ",,,,," line gives no row; the last running balance closes.</summary>
         [Fact]
         public void SelteLioLoadsTextStatement()
         {
@@ -65,6 +65,7 @@ namespace CSTests
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
             Assert.Equal("Savings / Deposit", TheProgram.Account(form)["AcType"]);
+            Assert.Equal(1334.56m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>New layout: Payee is the Payer/Payee Name, Memo the Payment Reference; the newest line's balance closes.</summary>
