@@ -100,19 +100,19 @@ namespace MINEVEL
                             // Unknown indicators are recorded as CREDIT, matching the unchanged
                             // sign above.
                             row["TRNTYPE"] = new[] { "DEBIT", "CREDIT" }.Contains(fields[3].Trim().ToUpper()) ? fields[3].Trim().ToUpper() : "CREDIT";
-                            // Index 11 is read with no length check, so a short row throws here
+                            // Index 10 is read with no length check, so a short row throws here
                             // and stops the whole load.
-                            row["Payee"] = fields[11].Trim();
+                            row["Payee"] = fields[10].Trim();
 
                             if (fields.Length > 10 && !string.IsNullOrEmpty(fields[10].Trim()))
                             {
                                 row["Memo"] = fields[10].Trim();
                             }
-                            // Both branches copy field 11; field 13 only decides which branch
-                            // runs.
+                            // The card ending (field 13) is the reference; without one, field 11
+                            // is.
                             if (fields.Length > 13 && !string.IsNullOrEmpty(fields[13].Trim()))
                             {
-                                row["Reference"] = fields[11].Trim();
+                                row["Reference"] = fields[13].Trim();
                             } 
                             else if (fields.Length > 11 && !string.IsNullOrEmpty(fields[11].Trim()))
                             {

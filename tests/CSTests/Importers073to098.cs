@@ -144,7 +144,7 @@ namespace CSTests
             Assert.Equal(987.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
-        /// <summary>The Credit Debit Indicator gives the sign; rows are dated by posting date.</summary>
+        /// <summary>The Credit Debit Indicator gives the sign; rows are dated by posting date; the Description names the payee, the card ending is the reference.</summary>
         [Fact]
         public void MinevelLoadsDebitsAndCredits()
         {
@@ -155,6 +155,8 @@ namespace CSTests
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
             Assert.Equal("DEBIT", rows[0]["TRNTYPE"]);
             Assert.Equal("COFFEE SHOP", rows[0]["Memo"]);
+            Assert.Equal("COFFEE SHOP", rows[0]["Payee"]);
+            Assert.Equal("1234", rows[0]["Reference"]);
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
             Assert.Equal(87.5m, (decimal)TheProgram.Account(form)["Balance"]);
