@@ -30,11 +30,12 @@ namespace CSTests
             Assert.Equal(12345.67m, (decimal)account["Balance"]);
         }
 
-        /// <summary>US dates; the "not-a-date" line gives no row; the balance is the sum of the card's rows.</summary>
+        /// <summary>US dates; the "not-a-date" line gives no row; the balance is the sum of the card's rows; loaded after another bank, only its own rows show.</summary>
         [Fact]
         public void MbnaLoadsCardStatement()
         {
             using var form = TheProgram.Start();
+            TheProgram.Load(form, "MBank.dll", TheProgram.Data("073/073.csv"));
             var rows = TheProgram.LoadRows(form, "MBNACSV.dll", "074/074.csv");
             Assert.Equal(2, rows.Count);
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
@@ -49,7 +50,7 @@ namespace CSTests
             Assert.Equal(87.5m, (decimal)account["Balance"]);
         }
 
-        /// <summary>The text path: the empty ",,,,," line gives no row.</summary>
+        /// <summary>The text path: the empty ",,,,," line gives no row; the last running balance closes.</summary>
         [Fact]
         public void SelteLioLoadsTextStatement()
         {
@@ -64,6 +65,7 @@ namespace CSTests
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
             Assert.Equal("Savings / Deposit", TheProgram.Account(form)["AcType"]);
+            Assert.Equal(1334.56m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
         /// <summary>New layout: Payee is the Payer/Payee Name, Memo the Payment Reference; the newest line's balance closes.</summary>
@@ -142,7 +144,7 @@ namespace CSTests
             Assert.Equal(987.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
-        /// <summary>The Credit Debit Indicator gives the sign; rows are dated by posting date.</summary>
+        /// <summary>The Credit Debit Indicator gives the sign; rows are dated by posting date; the Description names the payee, the card ending is the reference.</summary>
         [Fact]
         public void MinevelLoadsDebitsAndCredits()
         {
@@ -153,6 +155,8 @@ namespace CSTests
             Assert.Equal(-12.5m, (decimal)rows[0]["Amount"]);
             Assert.Equal("DEBIT", rows[0]["TRNTYPE"]);
             Assert.Equal("COFFEE SHOP", rows[0]["Memo"]);
+            Assert.Equal("COFFEE SHOP", rows[0]["Payee"]);
+            Assert.Equal("1234", rows[0]["Reference"]);
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
             Assert.Equal(87.5m, (decimal)TheProgram.Account(form)["Balance"]);
