@@ -35,9 +35,6 @@ namespace PNCBankUS
 			// appending to them.
 			T.Rows.Clear();
 			accounts.Rows.Clear();
-			// The incoming default account is discarded; the account comes only from the first row
-			// whose first field is not a date.
-			defAc = string.Empty;
 
 			// Read Transactions
 			string[] Record;
@@ -74,15 +71,15 @@ namespace PNCBankUS
 
 							T.Rows.Add(row);
 						}
-						else if (string.IsNullOrEmpty(defAc))
+						else if (dates.Count == 0)
 						{
-							// Only the first summary row is used, since later ones fail the empty
-							// check; it sets the account, the period and the balance.
-							defAc = Record[0].Trim();
-							T.Columns["Account"].DefaultValue = defAc;
+							// Only the first summary row is used, since later ones find the period read. It
+							// sets the period and balance before the account, so a header keeps the default one.
 							dates.Add(DateTime.ParseExact(Record[1].Trim(), new string[] { "M/d/yyyy", "M/dd/yyyy" }, culture, DateTimeStyles.None));
 							dates.Add(DateTime.ParseExact(Record[2].Trim(), new string[] { "M/d/yyyy", "M/dd/yyyy" }, culture, DateTimeStyles.None));
 							balance = double.Parse(Record[4].Trim(), culture);
+							defAc = Record[0].Trim();
+							T.Columns["Account"].DefaultValue = defAc;
 						}
 					}
 					catch (Exception ex)
@@ -121,8 +118,8 @@ namespace PNCBankUS
 								GC.WaitForPendingFinalizers();
 								GC.Collect();
 								var ret1 = new Dictionary<String, Object>();
-								ret1.Add("startDate", dates.First());
-								ret1.Add("endDate", dates.Last());
+								ret1.Add("startDate", dates.DefaultIfEmpty(T.Rows.Cast<DataRow>().Min(x => (DateTime)x["Date"])).First());
+								ret1.Add("endDate", dates.DefaultIfEmpty(T.Rows.Cast<DataRow>().Max(x => (DateTime)x["Date"])).Last());
 								ret1.Add("rates", null);
 								ret1.Add("acType", "CR");
 								ret1.Add("priCur", cur);

@@ -174,8 +174,6 @@ namespace postfinanceCH
                 errBuild.Length = 0;
             }
 
-            // A single row object is reused for every account.
-            row = tblAccounts.NewRow();
             var accounts = tbl.Rows.Cast<object>().Select(x => (DataRow)x).Where(x => !Information.IsDBNull(x[("Account")])).Select(x => Conversions.ToString(x[("Account")])).ToList().Distinct();
             foreach (var acct in accounts)
             {
@@ -184,6 +182,7 @@ namespace postfinanceCH
                 decimal bank = bals.ContainsKey(acct) ? bals[acct] : Conversions.ToDecimal(tbl.Rows.Cast<object>().Select(x => (DataRow)x).Where(x => x[("Account")].Equals(acct)).Select(x => Conversions.ToDecimal(x[("Amount")])).Sum().ToString("N2"));
                 // Column order must match the accounts table: two account fields, type, currency,
                 // balance, then 1.
+                row = tblAccounts.NewRow();
                 row.ItemArray = new object[] { acct, acct, "Current / Checking", Currency, bank, (int)1 };
                 tblAccounts.Rows.Add(row);
             }

@@ -208,14 +208,15 @@ namespace RabobankNL
                                     }
 
                                     // The last line read for an account wins, so its balance is
-                                    // treated as the closing balance.
+                                    // treated as the closing balance. The old layout has no
+                                    // balance column (column 7 is the booking date), so it gives 0.
                                     if (balances.ContainsKey(Conversions.ToString(row["Account"])))
                                     {
-                                        balances[Conversions.ToString(row["Account"])] = Double.Parse(fields[7].Trim(), new CultureInfo(newFormat ? "de-DE" : "en-US"));
+                                        balances[Conversions.ToString(row["Account"])] = newFormat ? Double.Parse(fields[7].Trim(), new CultureInfo("de-DE")) : 0;
                                     }
                                     else
                                     {
-                                        balances.Add(Conversions.ToString(row["Account"]), Double.Parse(fields[7].Trim(), new CultureInfo(newFormat ? "de-DE" : "en-US")));
+                                        balances.Add(Conversions.ToString(row["Account"]), newFormat ? Double.Parse(fields[7].Trim(), new CultureInfo("de-DE")) : 0);
                                     }
                                     // Example: the third transaction on 2020-01-05 gets FITID
                                     // "FITID20200105003".

@@ -46,6 +46,8 @@ namespace RaboDirectie
 
             var groups = ((DataTable)args["payeeTable"]).Rows.Cast<DataRow>().Select(x => Conversions.ToString(x["NAME"]));
 
+            table.Rows.Clear();
+            accounts.Rows.Clear();
             var row = null as DataRow;
             var dateTime = DateTime.MinValue;
             string[] fieldData = null;
@@ -165,9 +167,7 @@ namespace RaboDirectie
                                 row["FITID"] = fieldData[10].Trim();
                                 row["Amount"] = decimal.Parse(fieldData[3].Trim(), NumberStyles.Any, new CultureInfo("en-US"));
                                 row["Currency"] = fieldData[4].Trim();
-                                row[""] = fieldData[2].Trim();
-                                row[""] = fieldData[2].Trim();
-                                row[""] = fieldData[2].Trim();
+                                row["TRNTYPE"] = tt.ContainsKey(fieldData[2].Trim().ToLower()) ? tt[fieldData[2].Trim().ToLower()] : "DEBIT";
                                 try
                                 {
                                     table.Rows.Add(row);
@@ -203,6 +203,7 @@ namespace RaboDirectie
                                             .Select(x => Conversions.ToString(x["Currency"]))
                                             .ToList()
                                             .Distinct();
+                accounts.Rows.Add(new object[] { table.Columns["Account"].DefaultValue, table.Columns["Account"].DefaultValue, "Credit Card", distinctCurrs.First(), 0, 1 });
                 // This reads the column at index 1, so it relies on the table's second column
                 // holding the dates.
                 var dateRange = table.Rows.Cast<object>().Select(x => Conversions.ToDate(((DataRow)x)[1])).OrderBy(q => q).ToList();

@@ -105,6 +105,7 @@ namespace StanChartSG
                             // as a withdrawal.
                             row["Amount"] = string.IsNullOrEmpty(fields[3].Trim()) ? Conversions.ToDouble(fields[4]) * -1 : Conversions.ToDouble(fields[3]) * 1;
                             row["Currency"] = fields[2].Trim();
+                            row["Account"] = defAccount;
                             row["TRNTYPE"] = (Conversions.ToDouble(row["Amount"]) > 0) ? "CREDIT" : "DEBIT";
 
                             if (dividList.ContainsKey(tNumber))

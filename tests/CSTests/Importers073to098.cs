@@ -235,7 +235,7 @@ namespace CSTests
             Assert.Equal(1987.65m, (decimal)account["Balance"]);
         }
 
-        /// <summary>Old layout: a "D" row is money out.</summary>
+        /// <summary>Old layout: a "D" row is money out; it has no balance column, so the balance is 0.</summary>
         [Fact]
         public void RabobankOldLayoutDebitIsNegative()
         {
@@ -245,13 +245,15 @@ namespace CSTests
             Assert.Equal(-12.5m, (decimal)row["Amount"]);
             Assert.Equal("DEBIT", row["TRNTYPE"]);
             Assert.Equal("JAN JANSEN", row["Payee"]);
+            Assert.Equal(0m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
-        /// <summary>The account line gives the account; both date forms load; DIRT is tax paid out.</summary>
+        /// <summary>Loaded after another bank: the account line gives the account and its row; both date forms load; DIRT is tax paid out.</summary>
         [Fact]
         public void RaboDirectLoadsOperations()
         {
             using var form = TheProgram.Start();
+            TheProgram.Load(form, "StarlingBank.dll", TheProgram.Data("098/098.csv"));
             var rows = TheProgram.LoadRows(form, "RaboDirectie.dll", "090/090.csv");
             Assert.Equal(new[] { "OP0001", "OP0002", "OP0003" }, rows.Select(r => (string)r["FITID"]));
             Assert.Equal(new DateTime(2024, 3, 5), (DateTime)rows[0]["Date"]);
@@ -264,7 +266,9 @@ namespace CSTests
             Assert.Equal("INT", rows[1]["TRNTYPE"]);
             Assert.Equal(10m, (decimal)rows[2]["Amount"]);
             Assert.Equal("INT", rows[2]["TRNTYPE"]);
-            Assert.Equal("12345678", TheProgram.Account(form)["Name"]);
+            var account = TheProgram.Account(form);
+            Assert.Equal("12345678", account["Name"]);
+            Assert.Equal("EUR", account["Currency"]);
         }
 
         /// <summary>Dollar amounts; the row without a balance still loads; the first line's balance closes.</summary>
@@ -313,6 +317,7 @@ namespace CSTests
             Assert.Equal(-50m, (decimal)rows[0]["Amount"]);
             Assert.Equal("DEBIT", rows[0]["TRNTYPE"]);
             Assert.Equal("FAST PAYMENT TO JOHN", rows[0]["Memo"]);
+            Assert.Equal("0123456789", rows[0]["Account"]);
             Assert.Equal(1.23m, (decimal)rows[1]["Amount"]);
             Assert.Equal("INT", rows[1]["TRNTYPE"]);
             var account = TheProgram.Account(form);
@@ -338,6 +343,43 @@ namespace CSTests
             var account = TheProgram.Account(form);
             Assert.Equal("GBP", account["Currency"]);
             Assert.Equal(1987.5m, (decimal)account["Balance"]);
+        }
+
+        /// <summary>A header line instead of the account line: rows and account keep the program's account; the rows give the period.</summary>
+        [Fact]
+        public void PncLoadsLayoutWithHeader()
+        {
+            using var form = TheProgram.Start();
+            var row = TheProgram.LoadRows(form, "PNCBankUS.dll", "085/085b.csv").Single();
+            Assert.Empty(TheProgram.Dialogs);
+            Assert.Equal(-12.5m, (decimal)row["Amount"]);
+            Assert.Equal("1234567890", row["Account"]);
+            Assert.Equal("1234567890", TheProgram.Account(form)["Name"]);
+            Assert.Equal(new DateTime(2024, 3, 5), (DateTime)form.DataGridView2.Rows[0].Cells[1].Value);
+        }
+
+        /// <summary>Each "Konto:" line starts an account of its own, with its own row and balance.</summary>
+        [Fact]
+        public void PostFinanceLoadsTwoAccounts()
+        {
+            using var form = TheProgram.Start();
+            var rows = TheProgram.LoadRows(form, "postfinanceCH.dll", "086/086b.csv");
+            Assert.Equal(new[] { "CH11", "CH22" }, rows.Select(r => (string)r["Account"]));
+            var accounts = TheProgram.Accounts(form).Rows.Cast<DataRow>().ToList();
+            Assert.Equal(new[] { "CH11", "CH22" }, accounts.Select(a => (string)a["Name"]));
+            Assert.Equal(new[] { 1234.56m, 99m }, accounts.Select(a => (decimal)a["Balance"]));
+        }
+
+        /// <summary>Without the account line: the type column gives TRNTYPE.</summary>
+        [Fact]
+        public void RaboDirectLoadsLayoutWithoutAccountLine()
+        {
+            using var form = TheProgram.Start();
+            var row = TheProgram.LoadRows(form, "RaboDirectie.dll", "090/090b.csv").Single();
+            Assert.Equal("OP0001", row["FITID"]);
+            Assert.Equal(-25m, (decimal)row["Amount"]);
+            Assert.Equal("DEBIT", row["TRNTYPE"]);
+            Assert.Equal("EUR", TheProgram.Account(form)["Currency"]);
         }
     }
 }
