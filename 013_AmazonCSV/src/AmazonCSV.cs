@@ -66,6 +66,7 @@ namespace AmazonCSV
                     Dictionary<string, double> sRow;
                     sRow = new Dictionary<string, double>();
                     string postedDate = null;
+                    string[] groupRow = null;
                     string havingCurrency = null;
                     bool acSet = default;
                     bool principal = default;
@@ -194,6 +195,8 @@ namespace AmazonCSV
                                                     // Starts a group unless columns 9 and 10 are both
                                                     // empty.
                                                     sRow.Add(Conversions.ToString(data[6]) + " " + Conversions.ToString(data[7]), string.IsNullOrEmpty(Conversions.ToString(data[24])) ? 0.0 : Conversions.ToDouble(Conversions.ToString(data[24])));
+                                                    groupRow = data;
+                                                    principal = Operators.CompareString((string)data[23], "Principal", false) == 0;
                                                 }
                                             }
                                         }
@@ -238,7 +241,7 @@ namespace AmazonCSV
                                                     // Uses the last space-separated word of the key,
                                                     // which is column 7 unless that column contains
                                                     // spaces.
-                                                    newRow["Memo"] = ((!string.IsNullOrEmpty(data[6])) ? data[6].Trim() + " " : null) + "CHQ " + sRow.Keys.ElementAtOrDefault(0).ToString().Split(' ').Last();
+                                                    newRow["Memo"] = ((!string.IsNullOrEmpty(groupRow[6])) ? groupRow[6].Trim() + " " : null) + "CHQ " + sRow.Keys.ElementAtOrDefault(0).ToString().Split(' ').Last();
                                                     newRow["Payee"] = sRow.Keys.ElementAtOrDefault(0).ToString().Split(' ').Last();
                                                     // The date and sequence format is the same as the
                                                     // order-history branch, so the keyCount numbering is
@@ -250,16 +253,15 @@ namespace AmazonCSV
                                                     // Appends column 16, when it is present, to the
                                                     // account so that sub-accounts are summed
                                                     // separately.
-                                                    newRow["Account"] = defAccount + (string.IsNullOrEmpty(data[16]) ? null : data[16].Trim());
+                                                    newRow["Account"] = defAccount + (string.IsNullOrEmpty(groupRow[16]) ? null : groupRow[16].Trim());
                                                     co.Rows.Add(newRow);
-                                                    principal = false;
+                                                    principal = Operators.CompareString((string)data[23], "Principal", false) == 0;
                                                     // The row that triggered the close starts the next
-                                                    // group with its own key and amount. postedDate is
-                                                    // cleared, and it is set again from this row or a
-                                                    // later one in the same group.
-                                                    postedDate = string.Empty;
+                                                    // group with its own key, amount and posted date.
+                                                    postedDate = Conversions.ToString(data[17]);
                                                     sRow.Clear();
                                                     sRow.Add(Conversions.ToString(data[6]) + " " + Conversions.ToString(data[7]), Versioned.IsNumeric((object)data[24]) ? Conversions.ToDouble(Conversions.ToString(data[24])) : 0.0);
+                                                    groupRow = data;
                                                 }
                                             }
                                             else

@@ -56,24 +56,33 @@ namespace CSTests
             Assert.Equal(75m, (decimal)account["Balance"]);
         }
 
-        /// <summary>Settlement lines are summed per transaction type and order; the last group is written too.</summary>
+        /// <summary>
+        /// Settlement lines are summed per transaction type and order; a one-row group between others
+        /// and the last group are written too, each with its own memo and account, and a group
+        /// opened by a "Principal" line is not excluded.
+        /// </summary>
         [Fact]
         public void AmazonSettlementWritesEveryGroup()
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, "AmazonCSV.dll", TheProgram.Data("013/settlement.txt"));
             var rows = TheProgram.Rows(form).Rows.Cast<DataRow>().ToDictionary(r => (string)r["Payee"]);
-            Assert.Equal(2, rows.Count);
+            Assert.Equal(3, rows.Count);
             var order = rows["111-AAA"];
             Assert.Equal(new DateTime(2023, 3, 5), ((DateTime)order["Date"]).Date);
             Assert.Equal(21.99m, (decimal)order["Amount"]);
             Assert.Equal("CREDIT", order["TRNTYPE"]);
+            Assert.Equal("Order CHQ 111-AAA", order["Memo"]);
+            Assert.Equal("1234567AFN", order["Account"]);
+            Assert.False((bool)order["cb"]);
             var refund = rows["222-BBB"];
             Assert.Equal(new DateTime(2023, 3, 6), ((DateTime)refund["Date"]).Date);
             Assert.Equal(-5m, (decimal)refund["Amount"]);
             Assert.Equal("DEBIT", refund["TRNTYPE"]);
             Assert.Equal("Refund CHQ 222-BBB", refund["Memo"]);
             Assert.Equal("1234567MFN", refund["Account"]);
+            Assert.False((bool)refund["cb"]);
+            Assert.Equal(new DateTime(2023, 3, 7), ((DateTime)rows["333-CCC"]["Date"]).Date);
         }
 
         /// <summary>The header layout: de-DE amounts, charges negated, the payee is the text before '*'.</summary>
