@@ -89,7 +89,7 @@ public class BanquePostalle : IBasicInterface
                         "\t"
                     } : new string[1] { ";" };
                     string[] str8 = (string[]) null;
-                    TextFieldParser textFieldParser = new TextFieldParser(str1, Encoding.Default)
+                    TextFieldParser textFieldParser = new TextFieldParser(str1, Encoding.GetEncoding(1252))
                     {
                         HasFieldsEnclosedInQuotes = true,
                         Delimiters = strArray1

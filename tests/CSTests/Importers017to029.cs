@@ -124,7 +124,9 @@ namespace CSTests
             Assert.Equal("VIREMENT DE ACME", transfer["Memo"]);
             Assert.Equal("REF123", transfer["Reference"]);
             Assert.Equal("SALAIRE", transfer["Payee"]);
+            Assert.Equal("0123456A012", transfer["Account"]);
             var account = TheProgram.Accounts(form).Rows.Cast<DataRow>().Single();
+            Assert.Equal("0123456A012", account["Name"]);
             Assert.Equal("EUR", account["Currency"]);
             Assert.Equal("Current / Checking", account["AcType"]);
             Assert.Equal(1234.56m, (decimal)account["Balance"]);
