@@ -173,15 +173,13 @@ namespace ComDirect
                                     }
                                     else if (narr.Contains("Auftraggeber") && narr.Contains("Buchungstext"))
                                     {
-                                        // Keeps the text from "Auftraggeber" up to the first
-                                        // capital 'B' after it, which is meant to be the following
-                                        // "Buchungstext" label. Any name text from the first 'B'
-                                        // onward is dropped.
-                                        iRow["Payee"] = narr.Substring(narr.IndexOf("Auftraggeber")).Split('B').First().Replace("Auftraggeber:", string.Empty).Trim();
+                                        // Keeps the text from "Auftraggeber" up to the following
+                                        // "Buchungstext" label.
+                                        iRow["Payee"] = narr.Substring(narr.IndexOf("Auftraggeber")).Split(new[] { "Buchungstext" }, StringSplitOptions.None).First().Replace("Auftraggeber:", string.Empty).Trim();
                                     }
                                     else if (narr.Contains("Empfänger") && narr.Contains("Buchungstext"))
                                     {
-                                        iRow["Payee"] = narr.Substring(narr.IndexOf("Empfänger")).Split('B').First().Replace("Empfänger:", string.Empty).Trim();
+                                        iRow["Payee"] = narr.Substring(narr.IndexOf("Empfänger")).Split(new[] { "Buchungstext" }, StringSplitOptions.None).First().Replace("Empfänger:", string.Empty).Trim();
                                     }
                                 }
 

@@ -66,7 +66,7 @@ namespace Cooperative
                             // Consumes the first physical line, which holds the account number
                             // rather than transactions, so ReadFields below starts at the second
                             // line.
-                            csvFields = new[] { csv.ReadLine() }; //first line in file holds the account number
+                            acNo = csv.ReadLine().Split(':').Last().Trim(); //first line in file holds the account number
                         }
                         csvFields = csv.ReadFields();
                         // Rows whose first field is not a date (headers, footers, blank lines) are
@@ -90,6 +90,7 @@ namespace Cooperative
                             }
                             csvNewRow = table.NewRow();
                             csvNewRow["Date"] = d;
+                            csvNewRow["Account"] = acNo;
                             csvNewRow["Memo"] = Regex.Replace(csvFields[1].Trim(), @"\s+", " "); // remove duplicate spaces
                             // Id is the date plus a three-digit per-day counter, e.g. the second
                             // row on 5/3/2024 gives FITID20240305002. Ids depend on file order,

@@ -146,7 +146,7 @@ namespace CoopUK
 											dataRow["TRNTYPE"] = ((!(num2 > 0m)) ? "DEBIT" : "CREDIT");
 											dataRow["Amount"] = num2;
 											dataRow["Currency"] = "GBP";
-											dataRow["Account"] = ((!string.IsNullOrEmpty(cells[HeaderPositions["Account Number"]].Trim())) ? cells[HeaderPositions["Account Number"]].Trim() : text);
+											dataRow["Account"] = (text = ((!string.IsNullOrEmpty(cells[HeaderPositions["Account Number"]].Trim())) ? cells[HeaderPositions["Account Number"]].Trim() : text));
 											dataTable.Rows.Add(dataRow);
 										}
 									}

@@ -12,7 +12,7 @@ namespace CSTests
     {
         /// <summary>
         /// Header (and title or trailer) lines are skipped; the first and last rows, the one account
-        /// and its closing balance are as the file gives them.
+        /// (the rows' own) and its closing balance are as the file gives them.
         /// </summary>
         [Theory]
         [InlineData("BrimFinancial.dll", "033/033.csv", 2, "2024-03-05", -4.50, "DEBIT", "Memo", "COFFEE SHOP #123  - JANE DOE", 100.00, "CREDIT", "1234567890", 95.50)]
@@ -22,16 +22,17 @@ namespace CSTests
         [InlineData("CapitalOnTap.dll", "039/039.csv", 2, "2024-03-06", -12.99, "DEBIT", "Payee", "Amazon", 500.00, "CREDIT", "1234567890", 487.01)]
         [InlineData("CitiCostco.dll", "041/041.csv", 3, "2024-03-05", -54.21, "DEBIT", "Payee", "COSTCO WHSE", 200.00, "CREDIT", "1234567890", 141.29)]
         [InlineData("Clydesdale.dll", "042/042.csv", 3, "2024-03-05", -12.50, "DEBIT", "Payee", "TESCO STORES", 100.00, "CREDIT", "1234567890", 1067.50)]
-        [InlineData("ComDirect.dll", "043/043.csv", 2, "2024-03-05", -45.00, "DEBIT", "Payee", "Stadtwerke", -500.00, "DEBIT", "1234567890EUR", 1234.56)]
+        [InlineData("ComDirect.dll", "043/043.csv", 2, "2024-03-05", -45.00, "DEBIT", "Payee", "Stadtwerke", -500.00, "DEBIT", "1234567890EUR", 1234.56, "Bauer GmbH")]
         [InlineData("CommonWealthBankAU.dll", "046/046.csv", 2, "2024-03-05", -89.00, "DIRECTDEBIT", "Reference", "123456", -100.00, "XFER", "1234567890", 1234.56)]
         [InlineData("CommunityFinancial.dll", "047/047.csv", 2, "2024-03-05", -45.67, "DEBIT", "Memo", "POS PURCHASE WALMART", -100.00, "DEBIT", "0001234567", 1954.33)]
-        [InlineData("Cooperative.dll", "048/048.csv", 2, "2024-03-05", -12.50, "DEBIT", "Memo", "TESCO STORES 1234", 1500.00, "CREDIT", "1234567890", 987.50)]
+        [InlineData("Cooperative.dll", "048/048.csv", 2, "2024-03-05", -12.50, "DEBIT", "Memo", "TESCO STORES 1234", 1500.00, "CREDIT", "12345678", 987.50)]
+        [InlineData("CoopUK.dll", "049/049a.csv", 1, "2024-03-05", -12.50, "DEBIT", "Payee", "SHOP LTD", -12.50, "DEBIT", "12345678", -12.50)]
         [InlineData("CoopUK.dll", "049/049b.csv", 2, "2024-03-05", -45.00, "DIRECTDEBIT", "Payee", "BRITISH GAS", 500.00, "DIRECTDEP", "089300 12345678", 1455.00)]
         [InlineData("CoventryBS.dll", "050/050.csv", 2, "2024-03-05", 1.23, "CREDIT", "Memo", "Interest", -100.00, "DEBIT", "*****12345678", 901.23)]
         [InlineData("CSOB.dll", "051/051.csv", 1, "2024-03-05", -1250.50, "DEBIT", "Payee", "ALBERT CR", -1250.50, "DEBIT", "123456789", 10500.00)]
         [InlineData("DanskDK.dll", "052/052.csv", 1, "2024-03-05", -123.45, "DEBIT", "Memo", "Netto Kobenhavn", -123.45, "DEBIT", "1234567890", 10234.55)]
         public void LoadsStatement(string dll, string file, int count, string date, double amount, string type, string column, string text,
-                                   double lastAmount, string lastType, string account, double balance)
+                                   double lastAmount, string lastType, string account, double balance, string lastText = null)
         {
             using var form = TheProgram.Start();
             TheProgram.Load(form, dll, TheProgram.Data(file));
@@ -43,6 +44,8 @@ namespace CSTests
             Assert.Equal(text, rows[0][column]);
             Assert.Equal((decimal)lastAmount, (decimal)rows[count - 1]["Amount"]);
             Assert.Equal(lastType, rows[count - 1]["TRNTYPE"]);
+            if (lastText != null) Assert.Equal(lastText, rows[count - 1][column]);
+            Assert.Equal(account, rows[0]["Account"]);
             var acct = TheProgram.Accounts(form).Rows.Cast<DataRow>().Single();
             Assert.Equal(account, acct["Name"]);
             Assert.Equal((decimal)balance, (decimal)acct["Balance"]);
