@@ -56,7 +56,7 @@ Public Class Quicken
                 Using parser As New FileIO.TextFieldParser(filePath, System.Text.Encoding.GetEncoding(1252)) With {.HasFieldsEnclosedInQuotes = True, .Delimiters = {vbTab}}
                     ' "Default" means only the d/M/yyyy format is tried.
                     Dim dateFormat As String = If(CStr(args("dateFormat")).Equals("Default"), Nothing, CStr(args("dateFormat")))
-                    While Not parser.EndOfData
+                    While Not parser.EndOfData OrElse splits AndAlso currentLine IsNot Nothing
                         ' After a split group, the split loop has already read the next dated
                         ' line, so that line is reused here instead of being skipped.
                         currentLine = If(splits, currentLine, parser.ReadFields)
@@ -156,6 +156,7 @@ Public Class Quicken
                                                 ' Child rows continue the parent's per-day counter,
                                                 ' so their FITIDs follow the parent's.
                                                 fitidCounter(CDate(originaltrans(1))) += 1
+                                                If Not repeat Then newRows.Add(newRow)
                                                 ' Text after the first space of column 2 becomes a
                                                 ' bracketed category. Text with no space is kept
                                                 ' whole.
@@ -163,7 +164,7 @@ Public Class Quicken
                                                 If(currentLine(2).Contains(" "), "[" & currentLine(2).Substring(currentLine(2).IndexOf(" ")).Trim & "]", currentLine(2).Trim))
                                                 newRow = transTable.NewRow
                                                 newRow.Item("FITID") = "FITID" & Format(CDate(originaltrans(1)), "yyyyMMdd") & fitidCounter(CDate(originaltrans(1))).ToString("D3")
-                                                newRow.Item("Amount") = Decimal.Parse(currentLine(If(String.IsNullOrEmpty(currentLine(5).Trim), 3, 5)), Globalization.NumberStyles.Any, Globalization.CultureInfo.GetCultureInfo("en-GB"))
+                                                newRow.Item("Amount") = Decimal.Parse(currentLine(If(String.IsNullOrEmpty(currentLine(5).Trim), 3, 5)), Globalization.NumberStyles.Any, Globalization.CultureInfo.GetCultureInfo("en-GB")) * If(String.IsNullOrEmpty(currentLine(5).Trim), -1, 1)
                                                 newRow.Item("Memo") = String.Join(" ", originaltrans(4), newMemo)
                                                 newRow.Item("TRNTYPE") = originaltrans(7)
                                                 newRow.Item("Currency") = currencyAbbr

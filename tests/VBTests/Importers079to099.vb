@@ -65,7 +65,8 @@ Public Class Importers079to099
         End Using
     End Sub
 
-    ''' <summary>The test answers "Yes" to the split question: split rows keep the parent's payee, memo, type and reference.</summary>
+    ''' <summary>The test answers "Yes" to the split question: split rows keep the parent's payee, memo, type and reference;
+    ''' debit splits are negative; a split after a split is kept; the line after a split group at the end loads.</summary>
     <Fact>
     Public Sub QuickenLoadsSplitTransactions()
         Using form As Form1 = TheProgram.Start(), yes As New Timer With {.Interval = 1}
@@ -81,6 +82,7 @@ Public Class Importers079to099
             Assert.Equal(-5D, CDec(gas("Amount")))
             Assert.Equal("PAYMENT", CStr(gas("TRNTYPE")))
             Dim food As DataRow = rows.Single(Function(r) CStr(r("FITID")) = "FITID20240307002")
+            Assert.Equal(-20D, CDec(food("Amount")))
             Assert.Equal(New Date(2024, 3, 7), CDate(food("Date")))
             Assert.Equal("SHOP", CStr(food("Payee")))
             Assert.Equal("DIRECTDEBIT", CStr(food("TRNTYPE")))
@@ -92,6 +94,13 @@ Public Class Importers079to099
             Assert.Equal("CHECK", CStr(misc("TRNTYPE")))
             Assert.Equal("102", CStr(misc("Reference")))
             Assert.DoesNotContain(rows, Function(r) CStr(r("FITID")) = "FITID20240307001")
+            Assert.Equal(1000D, CDec(rows.Single(Function(r) CStr(r("FITID")) = "FITID20240310001")("Amount")))
+
+            yes.Start()
+            rows = LoadRows(form, "Quicken.dll", "088/088.txt")
+            yes.Stop()
+            Assert.Equal({"FITID20240305001", "FITID20240306001", "FITID20240307002", "FITID20240307003", "FITID20240308001"}, rows.Select(Function(r) CStr(r("FITID"))).OrderBy(Function(f) f).ToArray)
+            Assert.Equal({-12.5D, 1000D, -20D, -10D, -5D}, rows.OrderBy(Function(r) CStr(r("FITID"))).Select(Function(r) CDec(r("Amount"))).ToArray)
         End Using
     End Sub
 
