@@ -183,7 +183,7 @@ Public Class Revolt
                                         nr("Date") = Date.ParseExact($"{parse(3).Trim()}", "yyyy-M-d HH:mm:ss", Nothing, DateTimeStyles.None)
                                         nr("valueDate") = parsedDate
                                         nr("Currency") = parse(7).Trim
-                                        nr("Amount") = ParseAmount(parse(6).Trim)
+                                        nr("Amount") = ParseAmount(parse(6).Trim) * -1
                                         nr("Memo") = $"{parse(4).Trim()} - FEE"
                                         nr("TRNTYPE") = "FEE"
                                         ' Fee rows draw from the same per-day counter as
@@ -256,8 +256,8 @@ Public Class Revolt
                                 nr("Account") = parse(19).Trim.PadLeft(9, "*")
                                 nr("Currency") = parse(15).Trim
                                 nr("Memo") = parse(8).Trim
-                                nr("Payee") = parse(9).Trim
-                                nr("Reference") = parse(10).Trim
+                                nr("Payee") = parse(10).Trim
+                                nr("Reference") = parse(9).Trim
 
                                 Select Case parse(7).Trim()
                                     Case "ATM", "FEE"
@@ -417,7 +417,8 @@ Public Class Revolt
                                     nr("FITID") = "FITID" & Format(parsedDate, "yyyyMMdd") & seq(parsedDate).ToString("D3")
                                     nr("TRNTYPE") = If(String.IsNullOrEmpty(parse(2).Trim), "CREDIT", "DEBIT")
                                     nr("Amount") = ParseAmount(parse(If(dataColumn, 3, 2))) * If(dataColumn, 1, -1)
-                                    nr("Memo") = $"{parse(1).Trim()} - {parse(If(Not String.IsNullOrEmpty(parse(4).Trim), 4, If(Not String.IsNullOrEmpty(parse(5).Trim), 5, Nothing)))}".Trim(" "c)
+                                    nr("Currency") = currency
+                                    nr("Memo") = $"{parse(1).Trim()} - {If(Not String.IsNullOrEmpty(parse(4).Trim), parse(4), If(Not String.IsNullOrEmpty(parse(5).Trim), parse(5), Nothing))}".Trim(" "c, "-"c)
                                     If Not dataColumn Then nr("Payee") = parse(1).Trim()
                                     If parse.Count() = 8 AndAlso Not String.IsNullOrEmpty(parse(7).Trim) Then
                                         nr("Reference") = parse(7).Trim

@@ -104,7 +104,8 @@ Public Class Importers079to099
         End Using
     End Sub
 
-    ''' <summary>Layout A: an ATM row is typed ATM and its fee is a row of its own; layout B: the account is the Account column.</summary>
+    ''' <summary>Layout A: an ATM row is typed ATM and its fee is a row of its own, money out; layout B: the account is the
+    ''' Account column, Payee the Payer; layout D: the Memo is the description, the rows in the header's currency.</summary>
     <Fact>
     Public Sub RevolutLoadsBothLayouts()
         Using form As Form1 = TheProgram.Start()
@@ -114,15 +115,23 @@ Public Class Importers079to099
             Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
             Assert.Equal(-50D, CDec(rows(1)("Amount")))
             Assert.Equal("Cash at ATM", CStr(rows(1)("Memo")))
+            Assert.Equal(-1D, CDec(rows(2)("Amount")))
             Assert.True(CBool(rows(3)("cb")))
 
             Dim row As DataRow = LoadRows(form, "Revolt.dll", "091/091b.csv").Single
             Assert.Equal(New Date(2024, 3, 5, 10, 16, 0), CDate(row("Date")))
             Assert.Equal(-12.5D, CDec(row("Amount")))
             Assert.Equal("GB00REVO12345678", CStr(row("Account")))
+            Assert.Equal("John Smith", CStr(row("Payee")))
+            Assert.Equal("REF1", CStr(row("Reference")))
             Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
             Assert.Equal("GB00REVO12345678", CStr(account("Name")))
             Assert.Equal(987.5D, CDec(account("Balance")))
+
+            rows = LoadRows(form, "Revolt.dll", "091/091d.csv")
+            Assert.Equal({"To John", "Salary"}, rows.Select(Function(r) CStr(r("Memo"))).ToArray)
+            Assert.Equal({"EUR", "EUR"}, rows.Select(Function(r) CStr(r("Currency"))).ToArray)
+            Assert.Equal("EUR", CStr(TheProgram.Account(form)("Currency")))
         End Using
     End Sub
 
