@@ -148,7 +148,7 @@ Public Class StarMoney
                             ' A cell already typed as a number is converted directly.
                             ' Otherwise the text is parsed as German, so "1.234,56" becomes
                             ' 1234.56, and NumberStyles.Any allows a sign or currency symbol.
-                            amount = If(IsNumeric(dr1(3)), CType(dr1(3), Decimal), Decimal.Parse(CStr(dr1(3)), NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE")))
+                            amount = If(TypeOf dr1(3) IsNot String, CType(dr1(3), Decimal), Decimal.Parse(CStr(dr1(3)), NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE")))
                             If dupCode.ContainsKey(dt) Then
                                 dupCode(dt) += 1
                             Else
@@ -178,7 +178,7 @@ Public Class StarMoney
                         dt = CType(dr1(0), DateTime)
                     End If
                     Try
-                        amount = If(IsNumeric(dr1(9)), CType(dr1(9), Decimal), Decimal.Parse(CStr(dr1(9)), NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE")))
+                        amount = If(TypeOf dr1(9) IsNot String, CType(dr1(9), Decimal), Decimal.Parse(CStr(dr1(9)), NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE")))
                         Dim tr As DataRow = tbl.NewRow
                         If dupCode.ContainsKey(dt) Then
                             dupCode(dt) += 1
@@ -237,7 +237,7 @@ Public Class StarMoney
                             End If
                             Try
                                 Dim tr As DataRow = tbl.NewRow
-                                amount = If(IsNumeric(str(3).Trim), CType(str(3).Trim, Decimal), Decimal.Parse(str(3).Trim, NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE")))
+                                amount = Decimal.Parse(str(3).Trim, NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE"))
                                 If dupCode.ContainsKey(dt) Then
                                     dupCode(dt) += 1
                                 Else
@@ -261,7 +261,7 @@ Public Class StarMoney
                         End If
                     ElseIf DateTime.TryParseExact(str(5).Trim, "d.M.yyyy", Nothing, DateTimeStyles.AssumeLocal, dt) Then
                         Try
-                            amount = If(IsNumeric(str(9).Trim), CType(str(9).Trim, Decimal), Decimal.Parse(str(9).Trim, NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE")))
+                            amount = Decimal.Parse(str(9).Trim, NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE"))
                             Dim tr As DataRow = tbl.NewRow
                             If dupCode.ContainsKey(dt) Then
                                 dupCode(dt) += 1

@@ -152,12 +152,14 @@ Public Class Importers079to099
         End Using
     End Sub
 
-    ''' <summary>German amounts, as StarMoney writes them for a German user; both line forms load.</summary>
-    <Fact>
-    Public Sub StarMoneyLoadsBothLineForms()
+    ''' <summary>German amounts, as StarMoney writes them, whatever the user's culture; both line forms load.</summary>
+    <Theory>
+    <InlineData("de-DE")>
+    <InlineData("en-GB")>
+    Public Sub StarMoneyLoadsBothLineForms(name As String)
         Dim culture = Threading.Thread.CurrentThread.CurrentCulture
         Using form As Form1 = TheProgram.Start()
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name)
             Try
                 Dim rows = LoadRows(form, "StarMoney.dll", "099/099.csv")
                 Assert.Equal(3, rows.Count)
