@@ -65,7 +65,8 @@ Public Class Importers079to099
         End Using
     End Sub
 
-    ''' <summary>The test answers "Yes" to the split question: split rows keep the parent's payee, memo, type and reference.</summary>
+    ''' <summary>The test answers "Yes" to the split question: split rows keep the parent's payee, memo, type and reference;
+    ''' debit splits are negative; a split after a split is kept; the line after a split group at the end loads.</summary>
     <Fact>
     Public Sub QuickenLoadsSplitTransactions()
         Using form As Form1 = TheProgram.Start(), yes As New Timer With {.Interval = 1}
@@ -81,6 +82,7 @@ Public Class Importers079to099
             Assert.Equal(-5D, CDec(gas("Amount")))
             Assert.Equal("PAYMENT", CStr(gas("TRNTYPE")))
             Dim food As DataRow = rows.Single(Function(r) CStr(r("FITID")) = "FITID20240307002")
+            Assert.Equal(-20D, CDec(food("Amount")))
             Assert.Equal(New Date(2024, 3, 7), CDate(food("Date")))
             Assert.Equal("SHOP", CStr(food("Payee")))
             Assert.Equal("DIRECTDEBIT", CStr(food("TRNTYPE")))
@@ -92,10 +94,18 @@ Public Class Importers079to099
             Assert.Equal("CHECK", CStr(misc("TRNTYPE")))
             Assert.Equal("102", CStr(misc("Reference")))
             Assert.DoesNotContain(rows, Function(r) CStr(r("FITID")) = "FITID20240307001")
+            Assert.Equal(1000D, CDec(rows.Single(Function(r) CStr(r("FITID")) = "FITID20240310001")("Amount")))
+
+            yes.Start()
+            rows = LoadRows(form, "Quicken.dll", "088/088.txt")
+            yes.Stop()
+            Assert.Equal({"FITID20240305001", "FITID20240306001", "FITID20240307002", "FITID20240307003", "FITID20240308001"}, rows.Select(Function(r) CStr(r("FITID"))).OrderBy(Function(f) f).ToArray)
+            Assert.Equal({-12.5D, 1000D, -20D, -10D, -5D}, rows.OrderBy(Function(r) CStr(r("FITID"))).Select(Function(r) CDec(r("Amount"))).ToArray)
         End Using
     End Sub
 
-    ''' <summary>Layout A: an ATM row is typed ATM and its fee is a row of its own; layout B: the account is the Account column.</summary>
+    ''' <summary>Layout A: an ATM row is typed ATM and its fee is a row of its own, money out; layout B: the account is the
+    ''' Account column, Payee the Payer; layout D: the Memo is the description, the rows in the header's currency.</summary>
     <Fact>
     Public Sub RevolutLoadsBothLayouts()
         Using form As Form1 = TheProgram.Start()
@@ -105,15 +115,23 @@ Public Class Importers079to099
             Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
             Assert.Equal(-50D, CDec(rows(1)("Amount")))
             Assert.Equal("Cash at ATM", CStr(rows(1)("Memo")))
+            Assert.Equal(-1D, CDec(rows(2)("Amount")))
             Assert.True(CBool(rows(3)("cb")))
 
             Dim row As DataRow = LoadRows(form, "Revolt.dll", "091/091b.csv").Single
             Assert.Equal(New Date(2024, 3, 5, 10, 16, 0), CDate(row("Date")))
             Assert.Equal(-12.5D, CDec(row("Amount")))
             Assert.Equal("GB00REVO12345678", CStr(row("Account")))
+            Assert.Equal("John Smith", CStr(row("Payee")))
+            Assert.Equal("REF1", CStr(row("Reference")))
             Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
             Assert.Equal("GB00REVO12345678", CStr(account("Name")))
             Assert.Equal(987.5D, CDec(account("Balance")))
+
+            rows = LoadRows(form, "Revolt.dll", "091/091d.csv")
+            Assert.Equal({"To John", "Salary"}, rows.Select(Function(r) CStr(r("Memo"))).ToArray)
+            Assert.Equal({"EUR", "EUR"}, rows.Select(Function(r) CStr(r("Currency"))).ToArray)
+            Assert.Equal("EUR", CStr(TheProgram.Account(form)("Currency")))
         End Using
     End Sub
 
@@ -134,12 +152,14 @@ Public Class Importers079to099
         End Using
     End Sub
 
-    ''' <summary>German amounts, as StarMoney writes them for a German user; both line forms load.</summary>
-    <Fact>
-    Public Sub StarMoneyLoadsBothLineForms()
+    ''' <summary>German amounts, as StarMoney writes them, whatever the user's culture; both line forms load.</summary>
+    <Theory>
+    <InlineData("de-DE")>
+    <InlineData("en-GB")>
+    Public Sub StarMoneyLoadsBothLineForms(name As String)
         Dim culture = Threading.Thread.CurrentThread.CurrentCulture
         Using form As Form1 = TheProgram.Start()
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(name)
             Try
                 Dim rows = LoadRows(form, "StarMoney.dll", "099/099.csv")
                 Assert.Equal(3, rows.Count)
