@@ -108,15 +108,15 @@ namespace MINEVEL
                             {
                                 row["Memo"] = fields[10].Trim();
                             }
-                            // The card ending (field 13) is the reference; without one, field 11
-                            // is.
+                            // The card ending (field 13) is the reference; without one, the check
+                            // serial number (field 12) is.
                             if (fields.Length > 13 && !string.IsNullOrEmpty(fields[13].Trim()))
                             {
                                 row["Reference"] = fields[13].Trim();
                             } 
-                            else if (fields.Length > 11 && !string.IsNullOrEmpty(fields[11].Trim()))
+                            else if (fields.Length > 12 && !string.IsNullOrEmpty(fields[12].Trim()))
                             {
-                                row["Reference"] = fields[11].Trim();
+                                row["Reference"] = fields[12].Trim();
                             }
 
                             table.Rows.Add(row);

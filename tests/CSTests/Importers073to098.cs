@@ -159,6 +159,7 @@ namespace CSTests
             Assert.Equal("1234", rows[0]["Reference"]);
             Assert.Equal(100m, (decimal)rows[1]["Amount"]);
             Assert.Equal("CREDIT", rows[1]["TRNTYPE"]);
+            Assert.Equal(DBNull.Value, rows[1]["Reference"]);
             Assert.Equal(87.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
