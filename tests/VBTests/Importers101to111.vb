@@ -69,8 +69,7 @@ Public Class Importers101to111
     <Fact>
     Public Sub UsaaLoadsHeaderlessFileFromItsFirstLine()
         Using form As Form1 = TheProgram.Start()
-            TheProgram.Load(form, "USAA.dll", TheProgram.Data("107/107c.csv"))
-            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Dim rows = TheProgram.LoadRows(form, "USAA.dll", "107/107c.csv")
             Assert.Equal({"FITID20240305001", "FITID20240306001"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
             Assert.Equal(-4.5D, CDec(rows(0)("Amount")))
             Assert.Equal("COFFEE SHOP", CStr(rows(0)("Payee")))
