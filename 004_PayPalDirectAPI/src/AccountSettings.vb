@@ -44,8 +44,6 @@ Public Class AccountSettings
         Using safe As New StringSafe
             My.Settings.pdsettings.Add(String.Join("^", name, safe.EncryptString(TextBox1.Text.Trim), safe.EncryptString(TextBox2.Text.Trim), safe.EncryptString(TextBox3.Text.Trim)))
         End Using
-        ' Set again, because Mono saves a collection changed in place only when it is set.
-        My.Settings.pdsettings = My.Settings.pdsettings
         My.Settings.Save()
         DialogResult = DialogResult.OK
     End Sub

@@ -11,15 +11,15 @@ Public Class PayPalDirectTests
     Private ReadOnly Messages As New List(Of String)
 
     ''' <summary>
-    ''' Loads through FinalLoad as the PayPal Direct button does, with the plug-in's ApiUrl set to
-    ''' apiUrl; adds the account "Shop" with the given password, then drive fills and answers the form.
+    ''' Loads through FinalLoad as the PayPal Direct button does, on a first run: user.config holds none
+    ''' of the plug-in's settings, so ApiUrl is its default, the stand-in's address. Adds the account
+    ''' "Shop" with the given password, then drive fills and answers the form. Gives the plug-in's settings.
     ''' </summary>
-    Private Sub Run(form As Form1, apiUrl As String, password As String, drive As Action(Of Form))
+    Private Function Run(form As Form1, password As String, drive As Action(Of Form)) As Configuration.ApplicationSettingsBase
         Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(Application.StartupPath, "plugins", "PayPalDirectAPI.dll"))
         Dim plugin As Assembly = AppDomain.CurrentDomain.GetAssemblies.First(Function(a) a.FullName = CStr(button.Tag))
-        Dim settings As Object = plugin.GetType("PayPalDirectAPI.My.MySettings").GetProperty("Default").GetValue(Nothing)
-        settings.GetType.GetProperty("ApiUrl").SetValue(settings, apiUrl)
-        settings.GetType.GetMethod("Save").Invoke(settings, Nothing)
+        Dim settings = CType(plugin.GetType("PayPalDirectAPI.My.MySettings").GetProperty("Default").GetValue(Nothing), Configuration.ApplicationSettingsBase)
+        TheProgram.FirstRun(settings)
         Dim stepDone As Integer = 0, until As Date = Date.Now.AddSeconds(90)
         Using answerer As New Timer With {.Interval = 100}
             AddHandler answerer.Tick,
@@ -48,7 +48,8 @@ Public Class PayPalDirectTests
             answerer.Start()
             GetType(Form1).GetMethod("FinalLoad", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {button, plugin.GetType("PayPalDirectAPI.PayPalDirectAPI"), Nothing})
         End Using
-    End Sub
+        Return settings
+    End Function
 
     ''' <summary>Sets the dates and the "Fee" choice and presses Connect.</summary>
     Private Shared Sub Connect(dialog As Form, first As Date, last As Date)
@@ -58,15 +59,11 @@ Public Class PayPalDirectTests
         CType(dialog.Controls.Find("Button1", True)(0), Button).PerformClick()
     End Sub
 
-    Private Function StartStandIn(ByRef url As String) As Process
-        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-        listener.Stop()
+    ''' <summary>Starts the stand-in on the port of ApiUrl's default.</summary>
+    Private Function StartStandIn() As Process
         Dim standIn As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "PayPalApi", "bin", "Debug", "PayPalApi.exe"))
-        Dim api As Process = Process.Start(New ProcessStartInfo("mono", """" & standIn & """ " & port) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim api As Process = Process.Start(New ProcessStartInfo("mono", """" & standIn & """ 18443") With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Assert.True(api.StandardOutput.ReadLineAsync().Wait(20000), "stand-in did not start")
-        url = "http://127.0.0.1:" & port & "/2.0/"
         Return api
     End Function
 
@@ -77,11 +74,10 @@ Public Class PayPalDirectTests
     ''' </summary>
     <Fact>
     Public Sub ConnectLoadsTheChosenDatesWithPayeesFeesAndBalance()
-        Dim url As String = Nothing
-        Dim api As Process = StartStandIn(url)
+        Dim api As Process = StartStandIn()
         Try
             Using form As Form1 = TheProgram.Start()
-                Run(form, url, "QW7ZK2PL9XBN4DR5", Sub(dialog) Connect(dialog, New Date(2024, 3, 1), New Date(2024, 3, 31, 23, 59, 59)))
+                Dim settings = Run(form, "QW7ZK2PL9XBN4DR5", Sub(dialog) Connect(dialog, New Date(2024, 3, 1), New Date(2024, 3, 31, 23, 59, 59)))
                 Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
                 Assert.Equal({"2JX90417VE3386912", "6MB77311PZ0415286", "6MB77311PZ0415286_fee", "8KD24511BX6617400", "8KD24511BX6617400_fee"}, rows.Keys.OrderBy(Function(k) k).ToArray)
                 Dim ann As DataRow = rows("8KD24511BX6617400")
@@ -104,6 +100,10 @@ Public Class PayPalDirectTests
                 Assert.Equal("GBP", CStr(account("Currency")))
                 Assert.Equal(222.01D, CDec(account("Balance")))
                 Assert.Empty(Messages)
+                ' Started again, the program reads the same address and account from user.config.
+                settings.Reload()
+                Assert.Equal("http://127.0.0.1:18443/2.0/", CStr(settings("ApiUrl")))
+                Assert.Contains(CType(settings("pdsettings"), Specialized.StringCollection).Cast(Of String), Function(a) a.StartsWith("Shop^"))
             End Using
         Finally
             api.Kill()
@@ -113,11 +113,11 @@ Public Class PayPalDirectTests
     ''' <summary>The stand-in refuses a wrong API password; the form shows its message and nothing loads.</summary>
     <Fact>
     Public Sub WrongCredentialsShowTheApiError()
-        Dim url As String = Nothing, shown As String = Nothing
-        Dim api As Process = StartStandIn(url)
+        Dim shown As String = Nothing
+        Dim api As Process = StartStandIn()
         Try
             Using form As Form1 = TheProgram.Start()
-                Run(form, url, "WRONG",
+                Run(form, "WRONG",
                     Sub(dialog)
                         Connect(dialog, New Date(2024, 3, 1), New Date(2024, 3, 31))
                         Dim label As Control = dialog.Controls.Find("Label5", True)(0), until As Date = Date.Now.AddSeconds(30)
@@ -139,7 +139,7 @@ Public Class PayPalDirectTests
     Public Sub EndDateBeforeStartDateIsRefused()
         Dim refusal As String = Nothing
         Using form As Form1 = TheProgram.Start()
-            Run(form, "http://127.0.0.1:9/2.0/", "QW7ZK2PL9XBN4DR5",
+            Run(form, "QW7ZK2PL9XBN4DR5",
                 Sub(dialog)
                     Connect(dialog, New Date(2024, 3, 31), New Date(2024, 3, 1))
                     Dim errors As ErrorProvider = CType(dialog.GetType.GetField("_ErrorProvider1", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog), ErrorProvider)

@@ -115,13 +115,17 @@ Public Class ScriptsAndPayeesTests
         Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "scripthost-empty")).FullName
         Dim settings = OFX_and_QIF_Writer.My.MySettingsProperty.Settings
         Using host As New Host(folder), form = TheProgram.Start()
+            TheProgram.FirstRun(settings, "CommonScripts")
             Try
                 Using s = ListScripts(form, "Amount First CSV")
                     ClickAction(s.DataGridView1, Row(s.DataGridView1, "Amount First CSV"))
                     Assert.Equal("Hide", CStr(Row(s.DataGridView1, "Amount First CSV").Cells(3).Value))
+                    s.Button1.PerformClick()
                 End Using
                 Dim script = Button(form, "Amount First CSV")
                 Assert.StartsWith("CommonCSV,", CStr(script.Tag))
+                ' OK saved the settings: started again, the program finds the script in user.config.
+                settings.Reload()
                 Assert.Contains("Amount First CSV|Date;1,MEMO;3,Details;2,Transaction ID;4,Amount (Single);0^CT,5,X", settings.CommonScripts.Cast(Of String))
                 ' The button's click: FinalLoad with the Common CSV class, as DynamicButton finds it from the Tag.
                 Dim type = AppDomain.CurrentDomain.GetAssemblies.First(Function(a) a.FullName = CStr(script.Tag)).GetTypes.First(Function(t) t.IsClass AndAlso t.GetInterface("IBasicInterface") IsNot Nothing)

@@ -81,6 +81,23 @@ Public Module TheProgram
         Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "data", relativePath))
     End Function
 
+    ''' <summary>
+    ''' As on a first run, user.config holds none of the named settings (none of the class's, when no
+    ''' name is given): they are taken out of the file its settings provider uses (known once a value
+    ''' has been read), and it is reloaded.
+    ''' </summary>
+    Public Sub FirstRun(settings As Configuration.ApplicationSettingsBase, ParamArray names As String())
+        Dim provider As Object = settings.Providers.Cast(Of Object).Single, read As Object = settings(settings.Properties.Cast(Of Configuration.SettingsProperty).First.Name)
+        Dim impl As Object = provider.GetType.GetField("impl", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(provider)
+        Dim file As String = CType(impl.GetType.GetField("exeMapCurrent", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(impl), Configuration.ExeConfigurationFileMap).LocalUserConfigFilename
+        If IO.File.Exists(file) Then
+            Dim config As XDocument = XDocument.Load(file)
+            config.Descendants(settings.GetType.FullName).Elements.Where(Function(s) names.Length = 0 OrElse names.Contains(s.@name)).Remove()
+            config.Save(file)
+        End If
+        settings.Reload()
+    End Sub
+
     Public Sub Pump(done As Func(Of Boolean), Optional seconds As Integer = 60)
         Dim until As Date = Date.Now.AddSeconds(seconds)
         Do
