@@ -137,11 +137,9 @@ Public Class Importers032to045
     <Fact>
     Public Sub CommonCsvTakesDescriptionAsPayee()
         Using form As Form1 = TheProgram.Start()
-            TheProgram.Load(form, "CommonCSV.dll", TheProgram.Data("045/045b.csv"))
-            Dim rows = TheProgram.Rows(form).Rows
-            Assert.Equal(1, rows.Count)
-            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
-            Assert.Equal("TESCO STORES", CStr(rows(0)("Payee")))
+            Dim row As DataRow = LoadRows(form, "CommonCSV.dll", "045/045b.csv").Single
+            Assert.Equal(-12.5D, CDec(row("Amount")))
+            Assert.Equal("TESCO STORES", CStr(row("Payee")))
         End Using
     End Sub
 
