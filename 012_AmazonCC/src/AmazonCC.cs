@@ -94,7 +94,7 @@ namespace AmazonCC
                             // Only lines whose first field parses as day/month/year are turned
                             // into transactions. Other lines after the header are skipped without
                             // being reported.
-                            if (DateTime.TryParseExact(fields[0].Trim(), "dd/M/yyyy", CultureInfo.CurrentUICulture, DateTimeStyles.None, out date))
+                            if (DateTime.TryParseExact(fields[0].Trim(), "dd/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out date))
                             {
                                 try
                                 {
