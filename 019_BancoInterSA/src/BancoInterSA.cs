@@ -83,7 +83,7 @@ namespace BancoInterSA
                                     // Only rows whose first field parses as d/M/yyyy are
                                     // transactions; any other row is checked for the "Conta"
                                     // account label.
-                                    if (DateTime.TryParseExact(fileData[0].Trim(), "d/M/yyyy", null, System.Globalization.DateTimeStyles.None, out tempDate))
+                                    if (DateTime.TryParseExact(fileData[0].Trim(), "d/M/yyyy", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out tempDate))
                                     {
                                         // Counts rows per date so each gets a per-day sequence
                                         // number for its FITID.
