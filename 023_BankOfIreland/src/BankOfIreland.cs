@@ -62,7 +62,7 @@ namespace BankOfIreland {
 
                     // Header, blank and other non-date rows are skipped silently; only rows with a
                     // valid day/month/year date reach the error count.
-                    if (!string.IsNullOrEmpty(rowContents[0].Trim()) && (!rowContents[0].Trim().Equals("Date")) && (DateTime.TryParseExact(rowContents[0].Trim(), new string[] {"dd/MM/yyyy", "d/M/yyyy"}, null, DateTimeStyles.None, out rowDate))) {
+                    if (!string.IsNullOrEmpty(rowContents[0].Trim()) && (!rowContents[0].Trim().Equals("Date")) && (DateTime.TryParseExact(rowContents[0].Trim(), new string[] {"dd/MM/yyyy", "d/M/yyyy"}, CultureInfo.InvariantCulture, DateTimeStyles.None, out rowDate))) {
                         try {
                             dRow = transTable.NewRow();
                             dRow["Date"] = rowDate;
