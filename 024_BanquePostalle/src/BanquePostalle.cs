@@ -221,6 +221,10 @@ public class BanquePostalle : IBasicInterface
                                         {
                                             ProjectData.SetProjectError(ex);
                                             Exception exception = ex;
+                                            if (errors.ContainsKey(exception.Message))
+                                                errors[exception.Message] = checked (errors[exception.Message] + 1);
+                                            else
+                                                errors.Add(exception.Message, 1);
                                             ProjectData.ClearProjectError();
                                         }
                                     }
@@ -357,7 +361,7 @@ public class BanquePostalle : IBasicInterface
                             },
                             {
                                 "FRFEUR",
-                                Conversions.ToDouble(str5)
+                                1.0 / Conversions.ToDouble(str5)
                             }
                         }
                     },
