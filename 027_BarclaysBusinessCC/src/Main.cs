@@ -126,6 +126,7 @@ namespace BarclaysBusinessCC
                 else
                 {
                     progress.Text = "ERROR: File does not contain the expected columns.";
+                    return null;
                 }
             }
             // Returning null tells the host nothing was loaded.
@@ -166,12 +167,12 @@ namespace BarclaysBusinessCC
                     msg.Length = 0;
                 }
 
-                // The dates list keeps first-seen order, so these are the first and last distinct
-                // dates as they appear in the file. The list is not sorted. It can't be empty
+                // The dates list keeps first-seen order, so the earliest and latest dates are
+                // taken from it. The list is not sorted. It can't be empty
                 // here, because every added row added its date.
                 var results = new Dictionary<string, object>() {
-                    { "startDate", dates.First() },
-                    { "endDate", dates.Last() },
+                    { "startDate", dates.Min() },
+                    { "endDate", dates.Max() },
                     { "acType", "CC" },
                     { "multiCurrency", false }
                 };
