@@ -212,9 +212,9 @@ namespace BarclaysNet
                     progress.Text = "Ready ... ";
                     table.DefaultView.Sort = "Date, FITID ASC";
                     rows = accounts.NewRow();
-                    // Reading balances[currency] here needs at least one row with a balance, or a
-                    // balance the caller passed in for this currency.
-                    rows.ItemArray = new object[] { defAccount, defAccount, "Current / Checking", currency, balances[currency] };
+                    // The balance comes from a row with a balance, or from a balance the caller
+                    // passed in for this currency; with neither it is zero.
+                    rows.ItemArray = new object[] { defAccount, defAccount, "Current / Checking", currency, balances.ContainsKey(currency) ? balances[currency] : 0 };
                     accounts.Rows.Add(rows);
                     // Rows whose FITID contains "Closing" are left out of the reported date range.
                     // The first and last of the sorted dates become the range.
