@@ -84,7 +84,9 @@ public class BBandT
                 DataRow1["Date"] = (object) result1;
                 DataRow1["FITID"] = (object) ("FITID" + Strings.Format((object) result1, "yyyyMMdd") + dictionary[result1].ToString("D3"));
                 // Parentheses mark a negative amount, so "(12.50)" becomes -12.5; an amount that
-                // fails to parse becomes -1.
+                // holds no digits is reported as an error for the row.
+                if (!source1[4].Any(char.IsDigit))
+                  throw new FormatException("Amount is not a valid number.");
                 DataRow1["Amount"] = (object) (CurrencyToDouble(Strings.Trim(source1[4]), specificCulture) * (source1[4].Contains("(") ? -1.0 : 1.0));
                 // Only CREDIT, DEBIT and CHECK are kept from column 1; any other type is derived
                 // from the amount's sign, with zero counting as DEBIT.
