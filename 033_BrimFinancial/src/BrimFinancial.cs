@@ -76,13 +76,15 @@ namespace BrimFinancial
                             // changes the IDs already given to later rows.
                             row["FITID"] = string.Format("FITID{0}{1:D3}", Strings.Format(dtTran, "yyyyMMdd"), (object)seqDates[dtTran]);
                             row["Date"] = dtTran;
+                            row["Account"] = defAccount;
+                            row["Currency"] = currency;
                             // The posted date falls back to the transaction date when the third
                             // column is empty or unparsable.
                             row["valueDate"] = DateTime.TryParseExact(cols[2].Trim(), dateFormats, null, DateTimeStyles.None, out dtPosted) ? dtPosted : dtTran;
                             // The file's sign is flipped, so a positive charge in the file becomes
-                            // a negative (DEBIT) amount here. Parsing uses the current UI culture,
-                            // so the decimal separator follows the user's settings.
-                            row["Amount"] = decimal.Multiply(decimal.Parse(cols[5].Trim(), (IFormatProvider)CultureInfo.CurrentUICulture), decimal.MinusOne);
+                            // a negative (DEBIT) amount here. Parsing uses the invariant culture,
+                            // so the decimal separator is always a dot.
+                            row["Amount"] = decimal.Multiply(decimal.Parse(cols[5].Trim(), (IFormatProvider)CultureInfo.InvariantCulture), decimal.MinusOne);
                             // Zero amounts are classed as DEBIT.
                             row["TRNTYPE"] = Conversions.ToDecimal(row["Amount"]) > 0M ? "CREDIT" : "DEBIT";
                             // When a cardmember is present the memo reads "Description  -
