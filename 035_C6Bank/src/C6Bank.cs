@@ -70,7 +70,7 @@ namespace C6Bank
 								fields = parser.ReadFields();
 								// Lines whose first field is not a date (blank or trailer lines)
 								// are skipped silently, not counted as errors.
-								if (DateTime.TryParseExact(fields[0].Trim(), new string[] { "d/M/yyyy", "dd/M/yyyy" }, null, DateTimeStyles.None, out d))
+								if (DateTime.TryParseExact(fields[0].Trim(), new string[] { "d/M/yyyy", "dd/M/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out d))
 								{
 									if (dictFitId.ContainsKey(d))
 									{
