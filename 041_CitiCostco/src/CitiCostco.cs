@@ -68,9 +68,9 @@ namespace CitiCostco
                         if (fields.Count() >= 6)
                         {
                             // Rows whose second field is not a date in either pattern, such as
-                            // blank or summary lines, are skipped without counting as errors. With
-                            // a null provider the current culture supplies the date separator.
-                            if (DateTime.TryParseExact(fields[1].Trim(), new[] { "M/dd/yyyy", "M/d/yyyy" }, null, DateTimeStyles.None, out DateTime transDate)) //Date is valid
+                            // blank or summary lines, are skipped without counting as errors. The
+                            // invariant culture keeps the slash as the date separator.
+                            if (DateTime.TryParseExact(fields[1].Trim(), new[] { "M/dd/yyyy", "M/d/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out DateTime transDate)) //Date is valid
                             {
                                 // The counter runs per date in file order, so the third row on a
                                 // day ends in "003". Reordering the file changes the ids.
