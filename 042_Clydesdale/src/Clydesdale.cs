@@ -38,9 +38,9 @@ namespace Clydesdale
                 while (!parser.EndOfData)
                 {
                     thisLine = parser.ReadFields();
-                    // Rows whose first field is not a d-MMM-yy date in the current UI culture,
+                    // Rows whose first field is not a d-MMM-yy date with English month names,
                     // such as headers, are skipped silently.
-                    if (DateTime.TryParseExact(thisLine[0].Trim(), "d-MMM-yy", CultureInfo.CurrentUICulture, DateTimeStyles.None, out dateParsed))
+                    if (DateTime.TryParseExact(thisLine[0].Trim(), "d-MMM-yy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateParsed))
                     {
                         try
                         {
