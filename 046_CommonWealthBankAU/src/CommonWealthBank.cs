@@ -90,7 +90,7 @@ namespace CommonWealthBankAU
                             }
 
                             // amount
-                            row["Amount"] = (string.IsNullOrEmpty(fields[fieldsDict["Amount Debit"]]) ? 1 : -1) * Convert.ToDouble(fields[fieldsDict[string.IsNullOrEmpty(fields[fieldsDict["Amount Debit"]]) ? "Amount Credit" : "Amount Debit"]]);
+                            row["Amount"] = (string.IsNullOrEmpty(fields[fieldsDict["Amount Debit"]]) ? 1 : -1) * Convert.ToDouble(fields[fieldsDict[string.IsNullOrEmpty(fields[fieldsDict["Amount Debit"]]) ? "Amount Credit" : "Amount Debit"]], cInfo);
                             row["Currency"] = fields[2];
                             row["TRNTYPE"] = (Convert.ToDouble(row["Amount"]) > 0 ? "CREDIT" : "DEBIT");
                             row["Memo"] = fields[fieldsDict["Description"]].Trim();
@@ -133,7 +133,7 @@ namespace CommonWealthBankAU
                             // Read balances
                             if (!string.IsNullOrEmpty(fields[2].Trim()) && !balances.ContainsKey(fields[2].Trim()))
                             {
-                                balances.Add(fields[2].Trim(), double.Parse(fields[fieldsDict["Balance"]]));
+                                balances.Add(fields[2].Trim(), double.Parse(fields[fieldsDict["Balance"]], cInfo));
                             }
 
                             // Zero-amount rows are parsed but never added.
