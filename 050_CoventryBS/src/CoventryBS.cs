@@ -87,9 +87,9 @@ namespace CoventryBS
                         ProjectData.ClearProjectError();
                     }
                     // The header scan stops at the "Date" column row or at end of file. If
-                    // ReadFields threw on the first line, values is still null and this line
-                    // throws outside the inner catch.
-                    int num3 = (values[0].Trim().Equals("Date") || parser.EndOfData) ? 1 : 0;
+                    // ReadFields threw on the first line, values is still null and is not taken
+                    // as the header row.
+                    int num3 = (parser.EndOfData || (values != null && values[0].Trim().Equals("Date"))) ? 1 : 0;
                     bool flag = num3 != 0;
                     if (flag)
                     {

@@ -65,7 +65,7 @@ namespace CSTests
         /// <summary>A bad amount, an empty file and a file without transactions load nothing and are reported.</summary>
         [Theory]
         [InlineData("CitiCostco.dll", "041/041bad.csv", "Citi Costco Script Error")]
-        [InlineData("CoventryBS.dll", "050/050empty.csv", "Coventry BS (UK) Script Error")]
+        [InlineData("CoventryBS.dll", "050/050empty.csv", "Error parsing file.")]
         [InlineData("CoventryBS.dll", "050/050nohdr.csv", "No transactions found.")]
         public void BadFileIsReported(string dll, string file, string report)
         {
