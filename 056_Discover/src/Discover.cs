@@ -59,7 +59,7 @@ namespace Discover
                         if (dateFormat != "Default")
                             dateParsed = DateTime.TryParseExact(currentRow[0].Trim(), dateFormat, null, DateTimeStyles.None, out parsedDate);
                         else
-                            dateParsed = DateTime.TryParseExact(currentRow[0].Trim(), new string[] { "M/d/yyyy", "M/dd/yyyy" }, null, DateTimeStyles.None, out parsedDate);
+                            dateParsed = DateTime.TryParseExact(currentRow[0].Trim(), new string[] { "M/d/yyyy", "M/dd/yyyy" }, ciINV, DateTimeStyles.None, out parsedDate);
 
                         // Rows whose first field is not a date, such as the header, are skipped
                         // without being counted as errors.
@@ -72,7 +72,7 @@ namespace Discover
                             if (dateFormat != "Default")
                                 valDateParsed = DateTime.TryParseExact(currentRow[1].Trim(), dateFormat, null, DateTimeStyles.None, out parsedValDate);
                             else
-                                valDateParsed = DateTime.TryParseExact(currentRow[1].Trim(), new string[] { "M/d/yyyy", "M/dd/yyyy" }, null, DateTimeStyles.None, out parsedValDate);
+                                valDateParsed = DateTime.TryParseExact(currentRow[1].Trim(), new string[] { "M/d/yyyy", "M/dd/yyyy" }, ciINV, DateTimeStyles.None, out parsedValDate);
 
                             // A blank or unparseable value date leaves valueDate unset while the
                             // row is still kept.
