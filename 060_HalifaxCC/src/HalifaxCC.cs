@@ -56,7 +56,7 @@ namespace HalifaxCC
           strArray = textFieldParser.ReadFields();
           // Lines whose first field is not a d/M/yyyy date are skipped without being reported,
           // which is how header and blank lines drop out.
-          if (DateTime.TryParseExact(strArray[0].Trim(), "d/M/yyyy", (IFormatProvider) null, DateTimeStyles.AssumeLocal, out result1))
+          if (DateTime.TryParseExact(strArray[0].Trim(), "d/M/yyyy", (IFormatProvider) CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result1))
           {
             // The counter advances before the amount is parsed, so a row that fails later still
             // uses up its sequence number.
