@@ -160,7 +160,12 @@ namespace ING_DE
 
             if (errors.Count > 0) ReportErrors();
 
-            // dtRange is empty when no period line was read, and Last()/First() then throw.
+            // When no period line was read, the range falls back to the transaction dates.
+            if (dtRange.Count == 0)
+            {
+                List<DateTime> txDates = tblDataGridMain.Rows.Cast<DataRow>().Select(r => (DateTime)r["Date"]).ToList();
+                dtRange.AddRange(new DateTime[] { txDates.Max(), txDates.Min() });
+            }
             return new Dictionary<string, object>()
             {
                 { "startDate", dtRange.Last() },
