@@ -161,6 +161,18 @@ namespace Marcus
                 }
             }
 
+            // Rows that failed are reported, whether or not others loaded
+            if (Errors.Count > 0)
+            {
+                // Dump errors
+                var ErrMsg = new StringBuilder();
+                // One line per distinct message with its count, e.g. "Input string was not in
+                // a correct format. (3)".
+                Array.ForEach(Errors.Keys.ToArray(), (string x) => ErrMsg.Append((x + " (" + Conversions.ToString(Errors[x]) + ")\r\n")));
+                // [not safe for localization]
+                MessageBox.Show(ErrMsg.ToString(), "Errors loading Marcus: file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+            }
+
             // Good data processed?
             if (table.Rows.Count > 0)
             {
@@ -202,18 +214,6 @@ namespace Marcus
             {
                 // Null tells the caller nothing was loaded, whether or not errors were reported.
                 LoadFileRet = null;
-
-                // No good records, but do we have an error?
-                if (Errors.Count > 0)
-                {
-                    // Dump errors
-                    var ErrMsg = new StringBuilder();
-                    // One line per distinct message with its count, e.g. "Input string was not in
-                    // a correct format. (3)".
-                    Array.ForEach(Errors.Keys.ToArray(), (string x) => ErrMsg.Append((x + " (" + Conversions.ToString(Errors[x]) + ")\r\n")));
-                    // [not safe for localization]
-                    MessageBox.Show(ErrMsg.ToString(), "Errors loading Marcus: file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
-                }
             }
 
             return LoadFileRet;
