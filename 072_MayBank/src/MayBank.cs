@@ -230,6 +230,10 @@ namespace MayBank
                         }
                     }
                 }
+                else
+                {
+                    return null;
+                }
             }
             if (dataTable.Rows.Count == 0)
             {
@@ -338,7 +342,7 @@ namespace MayBank
             {
                 ' '
             });
-            // A null provider uses the current culture for month names, so "MMM" matching depends
+            // The invariant culture supplies the month names, so "MMM" matching does not depend
             // on the machine's locale.
             if (array.Length == 3 && DateTime.TryParseExact(array[0].Trim(), new string[]
             {
@@ -346,7 +350,7 @@ namespace MayBank
                 "dd/MMM/yyyy",
                 "d-MMM-yyyy",
                 "dd-MMM-yyyy"
-            }, null, DateTimeStyles.None, out result))
+            }, CultureInfo.InvariantCulture, DateTimeStyles.None, out result))
             {
                 result2 = true;
             }
