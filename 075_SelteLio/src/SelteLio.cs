@@ -38,11 +38,11 @@ namespace SelteLio
                     return new OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + filePath + ";Extended Properties=\"Excel 12.0;HDR=NO;\"");
                 }
 
-                // Any other ACE version is accepted as a fallback. This string uses HDR=YES, so
-                // the first sheet row becomes column names and is never read as a transaction.
+                // Any other ACE version is accepted as a fallback. This string also uses HDR=NO,
+                // so the first sheet row is kept as data and columns are read by position.
                 if (!Information.IsNothing(list.Where(x => x.StartsWith("Microsoft.ACE.OLEDB")).Select(x => x).FirstOrDefault()))
                 {
-                    return new OleDbConnection("Provider=" + list.Where(x => x.StartsWith("Microsoft.ACE.OLEDB")).Select(x => x).FirstOrDefault().Trim() + ";Data Source=" + filePath + ";Extended Properties=\"Excel 12.0;HDR=YES;\"");
+                    return new OleDbConnection("Provider=" + list.Where(x => x.StartsWith("Microsoft.ACE.OLEDB")).Select(x => x).FirstOrDefault().Trim() + ";Data Source=" + filePath + ";Extended Properties=\"Excel 12.0;HDR=NO;\"");
                 }
 
                 // Jet is tried only for .xls files, because it cannot open the newer .xlsx format.
@@ -248,13 +248,13 @@ namespace SelteLio
                         if (string.IsNullOrEmpty(array[0]))
                             continue;
 
-                        // A culture-aware parse is tried first. The exact formats are tried only
-                        // if that fails, so an ambiguous day/month value follows the current
-                        // culture.
-                        if (!DateTime.TryParse(array[0].Trim(), out DateTime result4) && !DateTime.TryParseExact(array[0].Trim(), (dateFormat == "Default") ? allDateFormats.ToArray() : new string[1]
+                        // The exact formats are tried first. A culture-aware parse is tried only
+                        // if they fail, so an ambiguous day/month value follows the chosen
+                        // format.
+                        if (!DateTime.TryParseExact(array[0].Trim(), (dateFormat == "Default") ? allDateFormats.ToArray() : new string[1]
                                                                                                                                                                                   {
                                                                                                                                                                                       dateFormat
-                                                                                                                                                                                  }, null, DateTimeStyles.None, out result4))
+                                                                                                                                                                                  }, null, DateTimeStyles.None, out DateTime result4) && !DateTime.TryParse(array[0].Trim(), out result4))
                             continue;
 
                         try
