@@ -61,9 +61,10 @@ namespace N26
                     using (Microsoft.VisualBasic.FileIO.TextFieldParser parser = new Microsoft.VisualBasic.FileIO.TextFieldParser(filePath, System.Text.Encoding.UTF8))
                     {
                         parser.HasFieldsEnclosedInQuotes = true;
-                        // Both comma and semicolon separate fields, so files exported with either
-                        // delimiter read the same.
-                        parser.Delimiters = new string[] { ",", ";" };
+                        // The delimiter is taken from the first line, so files exported with either
+                        // comma or semicolon read the same.
+                        string firstLine = System.IO.File.ReadLines(filePath, System.Text.Encoding.UTF8).FirstOrDefault() ?? string.Empty;
+                        parser.Delimiters = firstLine.Contains(";") ? new string[] { ";" } : new string[] { "," };
 
                         while (!parser.EndOfData)
                         {
