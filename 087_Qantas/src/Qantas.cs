@@ -82,7 +82,7 @@ namespace Qantas
 
                     // Accepts ISO dates such as 2024-3-05 or day-first dates such as 5/3/2024. Any
                     // other first field skips the row silently.
-                    if (DateTime.TryParseExact(Row[0].Trim(), "yyyy-M-dd", CultureInfo.CurrentUICulture, DateTimeStyles.None, out dt) || DateTime.TryParseExact(Row[0].Trim(), "d/M/yyyy", CultureInfo.CurrentUICulture, DateTimeStyles.None, out dt))
+                    if (DateTime.TryParseExact(Row[0].Trim(), "yyyy-M-dd", CultureInfo.InvariantCulture, DateTimeStyles.None, out dt) || DateTime.TryParseExact(Row[0].Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out dt))
                     {
                         try
                         {
