@@ -62,7 +62,7 @@ namespace SallieMae
                         currentRow = parser.ReadFields();
                         // Rows whose first field is not a date in the expected format, such as
                         // headers, are skipped silently rather than counted as errors.
-                        if (DateTime.TryParseExact(currentRow[0].Trim(), dateFormat == "Default" ? new[] { "M/dd/yyyy", "M/d/yyyy" } : new[] { dateFormat }, null, DateTimeStyles.None, out postingDate))
+                        if (DateTime.TryParseExact(currentRow[0].Trim(), dateFormat == "Default" ? new[] { "M/dd/yyyy", "M/d/yyyy" } : new[] { dateFormat }, CultureInfo.InvariantCulture, DateTimeStyles.None, out postingDate))
                         {
                             if (transNumbering.ContainsKey(postingDate)) transNumbering[postingDate] += 1; else transNumbering.Add(postingDate, 1);
                             nR = cTable.NewRow();
