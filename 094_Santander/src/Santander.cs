@@ -247,6 +247,14 @@ namespace Santander
                         catch (Exception ex3)
                         {
                             ProjectData.SetProjectError(ex3);
+                            if (dictionary3.ContainsKey(ex3.Message))
+                            {
+                                dictionary3[ex3.Message] = checked(dictionary3[ex3.Message] + 1);
+                            }
+                            else
+                            {
+                                dictionary3.Add(ex3.Message, 1);
+                            }
                             ProjectData.ClearProjectError();
                         }
                     }
