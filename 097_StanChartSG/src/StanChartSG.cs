@@ -96,7 +96,7 @@ namespace StanChartSG
                             currency = fields[2].Trim();
                         }
                         // Look for a date in column: Date
-                        else if (DateTime.TryParseExact(fields[0].Trim(), "dd/M/yyyy", null, DateTimeStyles.None, out tNumber))
+                        else if (DateTime.TryParseExact(fields[0].Trim(), "dd/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out tNumber))
                         {
                             row = table.NewRow();
                             row["Date"] = tNumber;
