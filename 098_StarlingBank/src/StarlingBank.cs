@@ -67,13 +67,13 @@ namespace StarlingBank
                         DateTime parsedDate;
                         // "Default" means day/month/year with single-digit day and month allowed,
                         // such as "5/3/2024".
-                        if (DateTime.TryParseExact(fieldsRead[0].Trim(), (dateFormat == "Default") ? "d/M/yyyy" : dateFormat, null, System.Globalization.DateTimeStyles.None, out parsedDate))
+                        if (DateTime.TryParseExact(fieldsRead[0].Trim(), (dateFormat == "Default") ? "d/M/yyyy" : dateFormat, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out parsedDate))
                         {
                             previousId = parsedDate.ToString("yyyyMMdd").Trim();
 
                             newRow = tranTable.NewRow();
                             newRow["Date"] = parsedDate;
-                            newRow["Amount"] = decimal.Parse(fieldsRead[4].Trim());
+                            newRow["Amount"] = decimal.Parse(fieldsRead[4].Trim(), System.Globalization.CultureInfo.InvariantCulture);
                             // Zero amounts are typed as DEBIT.
                             newRow["TRNTYPE"] = (Conversions.ToDecimal(newRow["Amount"]) > 0m) ? "CREDIT" : "DEBIT";
 
@@ -97,7 +97,7 @@ namespace StarlingBank
                             newRow["Payee"] = fieldsRead[1].Trim();
                             // Overwritten on every parsed row, so the account balance is the one
                             // on the last dated row in file order, not the latest date.
-                            endingBalance = decimal.Parse(fieldsRead[5].Trim());
+                            endingBalance = decimal.Parse(fieldsRead[5].Trim(), System.Globalization.CultureInfo.InvariantCulture);
 
                             // The reference column is optional; rows with six fields leave it
                             // unset.
@@ -106,7 +106,7 @@ namespace StarlingBank
 
                             tranTable.Rows.Add(newRow);
                         }
-                        else if (fieldsRead.Intersect(new string[] { "Date", "Counter Party", "Reference", "Type", "Amount (GBP)", "Balance (GBP)", "Spending Category" }).Count() == 7)
+                        else if (fieldsRead.Intersect(new string[] { "Date", "Counter Party", "Reference", "Type", "Spending Category" }).Count() == 5 && fieldsRead.Any(f => f.StartsWith("Amount (")) && fieldsRead.Any(f => f.StartsWith("Balance (")))
                         {
                             // A repeated header row inside the file switches the currency for the
                             // rows after it, taking the text between the first pair of
