@@ -64,7 +64,22 @@ namespace Tide
                         table.Rows.Clear();
                         while (!parser.EndOfData)
                         {
-                            values = parser.ReadFields();
+                            try
+                            {
+                                values = parser.ReadFields();
+                            }
+                            catch (MalformedLineException ex3)
+                            {
+                                if (errorDict.ContainsKey(ex3.Message))
+                                {
+                                    errorDict[ex3.Message] += 1;
+                                }
+                                else
+                                {
+                                    errorDict.Add(ex3.Message, 1);
+                                }
+                                continue;
+                            }
                             // Lines whose first field is not an exact timestamp in this format are
                             // skipped silently and are not counted as errors.
                             if (DateTime.TryParseExact(values[0], "yyyy-MM-dd HH:mm:ss", null, System.Globalization.DateTimeStyles.None, out tempDate))
