@@ -54,7 +54,7 @@ namespace Trading212CashISA
                     fields = tfp.ReadFields();
                     // Only lines whose second field parses as a date become transactions. Header,
                     // blank and summary lines are skipped silently and are not counted as errors.
-                    if (DateTime.TryParse(fields[1], out cDate))
+                    if (fields.Length > 1 && DateTime.TryParse(fields[1], out cDate))
                     {
                         dr = dTable.NewRow();
                         try
