@@ -126,20 +126,21 @@ namespace TransferWise
                     }
                 }
             }
+            // The row that stopped the import is reported, whether or not earlier rows loaded.
+            if (errorTypes.Count > 0)
+            {
+                var sbErrors = new StringBuilder();
+                Array.ForEach(errorTypes.Keys.ToArray(), delegate(string x)
+                                {
+                                    sbErrors.Append(x + " (" + Conversions.ToString(errorTypes[x]) + ")\r\n");
+                                });
+                MessageBox.Show(sbErrors.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information);
+                sbErrors.Length = 0;
+            }
             // A file with only unparsable rows ends here and returns null.
             if (argdataTable.Rows.Count == 0)
             {
                 argprogressLbl.Text = "ERROR: File does not contain any transactions.";
-                if (errorTypes.Count > 0)
-                {
-                    var sbErrors = new StringBuilder();
-                    Array.ForEach(errorTypes.Keys.ToArray(), delegate(string x)
-                                    {
-                                        sbErrors.Append(x + " (" + Conversions.ToString(errorTypes[x]) + ")\r\n");
-                                    });
-                    MessageBox.Show(sbErrors.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information);
-                    sbErrors.Length = 0;
-                }
             }
             else
             {
