@@ -137,8 +137,8 @@ namespace UlsterBank
                                         // NumberStyles.Any with en-GB accepts a currency symbol,
                                         // thousands separators and parentheses, e.g. "-1,234.50"
                                         // parses as -1234.50. A value that fails to parse throws
-                                        // and is swallowed by the per-line catch below, so that
-                                        // line is dropped.
+                                        // and is caught by the per-line catch below, so that
+                                        // line is dropped and reported.
                                         row["Amount"] = decimal.Parse(amtField, NumberStyles.Any, (IFormatProvider)new CultureInfo("en-GB"));
                                         row["TRNTYPE"] = Conversions.ToDecimal(row["Amount"]).CompareTo(0m) < 0 ? "DEBIT" : "CREDIT";
                                         row["Memo"] = RowSections[10].Trim().ToString();
@@ -157,6 +157,7 @@ namespace UlsterBank
                                 }
                                 catch (Exception nothing)
                                 {
+                                    errors.Add(RowSections != null ? string.Join(",", RowSections) : nothing.Message);
                                 }
                                 ;
                             }
