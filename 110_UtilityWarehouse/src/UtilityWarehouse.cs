@@ -75,7 +75,7 @@ namespace UtilityWarehouse
                         // or lacks three fields throws into the outer catch and is skipped
                         // silently.
                         array = textFieldParser.ReadFields();
-                        if (!DateTime.TryParse(array[0].Trim(), out dt))
+                        if (!DateTime.TryParse(array[0].Trim(), System.Globalization.CultureInfo.GetCultureInfo("en-GB"), DateTimeStyles.None, out dt))
                         {
                             continue;
                         }
