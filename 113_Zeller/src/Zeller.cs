@@ -88,7 +88,7 @@ namespace Zeller
                                     // and are not counted as errors. With the "Default" setting,
                                     // day and month may have one or two digits, e.g. "5/3/2024
                                     // 9:07:31".
-                                    if (DateTime.TryParseExact(string.Format("{0} {1}", currentRow[1].Trim(), currentRow[2].Trim()), dateFormat != "Default" ? new[] { dateFormat } : new[] { "d/M/yyyy H:mm:ss", "dd/M/yyyy H:mm:ss" }, null, DateTimeStyles.None, out curDate))
+                                    if (DateTime.TryParseExact(string.Format("{0} {1}", currentRow[1].Trim(), currentRow[2].Trim()), dateFormat != "Default" ? new[] { dateFormat } : new[] { "d/M/yyyy H:mm:ss", "dd/M/yyyy H:mm:ss" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out curDate))
                                     {
                                         if (IDs.ContainsKey(curDate))
                                         {
@@ -160,7 +160,7 @@ namespace Zeller
 
                                     // In the settlement layout the date and time sit in the third
                                     // and fourth columns.
-                                    if (DateTime.TryParseExact(string.Format("{0} {1}", currentRow[2].Trim(), currentRow[3].Trim()), dateFormat != "Default" ? new[] { dateFormat } : new[] { "d/M/yyyy H:mm:ss", "dd/M/yyyy H:mm:ss" }, null, DateTimeStyles.None, out curDate))
+                                    if (DateTime.TryParseExact(string.Format("{0} {1}", currentRow[2].Trim(), currentRow[3].Trim()), dateFormat != "Default" ? new[] { dateFormat } : new[] { "d/M/yyyy H:mm:ss", "dd/M/yyyy H:mm:ss" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out curDate))
                                     {
                                         if (IDs.ContainsKey(curDate))
                                         {
