@@ -252,7 +252,7 @@ Public Class Stripe
                 ' Rows whose date fails every format are skipped without an error entry.
                 If DateTime.TryParseExact(spls(Array.IndexOf(hdrs, "DATE")).Trim,
                                           {"M/dd/yyyy", "M/d/yyyy"}.Union(dateFormat).ToArray,
-                                          Nothing, DateTimeStyles.None, ddt) Then
+                                          Globalization.CultureInfo.InvariantCulture, DateTimeStyles.None, ddt) Then
 
                     ' Counts transactions per day, numbering generated FITIDs within that day.
                     If validDates.ContainsKey(ddt) Then
@@ -603,7 +603,7 @@ Public Class Stripe
 
                             If DateTime.TryParseExact(textLine(0),
                                           {"M/dd/yyyy h:mm", "M/d/yyyy h:mm"}.Union(dateFormat).ToArray,
-                                          Nothing, DateTimeStyles.None, ddt) Then
+                                          Globalization.CultureInfo.InvariantCulture, DateTimeStyles.None, ddt) Then
 
                                 FXRow = FXTable.NewRow
                                 FXRow("Date") = ddt
@@ -701,7 +701,7 @@ Public Class Stripe
                                 ' formats are tried after these.
                                 If DateTime.TryParseExact(textLine(csvHdr("Date")).Trim,
                                             {"yyyy-M-d H:mm", "yyyy-M-dd H:mm"}.Union(dateFormat).ToArray,
-                                            Nothing, DateTimeStyles.None, ddt) Then
+                                            Globalization.CultureInfo.InvariantCulture, DateTimeStyles.None, ddt) Then
 
                                     FXRow = FXTable.NewRow
                                     FXRow("Date") = ddt

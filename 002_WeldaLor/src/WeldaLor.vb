@@ -1129,10 +1129,10 @@ Public Class WeldaLor
 
                             ' Header, title and blank rows drop out here because their first
                             ' cell is not a date, and none of them is counted. IsDate uses the
-                            ' current culture. The exact "d/M/yyyy" fallback with a null
-                            ' provider also takes its "/" separator from the current culture.
+                            ' current culture. The exact "d/M/yyyy" fallback always takes "/" as
+                            ' the separator.
                             If IsDate(wRow(0)) OrElse
-                                Date.TryParseExact(CStr(wRow(0)), "d/M/yyyy", Nothing, DateTimeStyles.AssumeLocal, tDate) Then
+                                Date.TryParseExact(CStr(wRow(0)), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, tDate) Then
                                 ' When IsDate succeeds, OrElse skips TryParseExact, so tDate
                                 ' still holds the previous row's date. This assignment is what
                                 ' gives the current row its own date. Without it, each such
@@ -1277,14 +1277,13 @@ Public Class WeldaLor
 
                                         ElseIf DateTime.TryParseExact(csvData(0).Trim(),
                                                                                          New String() {"d/M/yyyy", "dd/M/yyyy", "yyyy-M-d", "yyyy-M-dd"},
-                                                                                         Nothing,
+                                                                                         CultureInfo.InvariantCulture,
                                                                                          DateTimeStyles.AssumeLocal,
                                                                                          tDate) Then
 
                                             ' Dates are accepted day-first with slashes or
-                                            ' year-first with dashes. Because the provider is
-                                            ' null, "/" stands for the current culture's date
-                                            ' separator.
+                                            ' year-first with dashes, whatever the current
+                                            ' culture's date separator.
                                             row = dt.NewRow()
                                             ' The first character of the trimmed amount is
                                             ' dropped unread, or the first two when it starts
@@ -1322,7 +1321,7 @@ Public Class WeldaLor
                                             If dt.Columns.Contains("valueDate") AndAlso DateTime.TryParseExact(
                                                                                 csvData(1).Trim(),
                                                                                 New String() {"d/M/yyyy", "dd/M/yyyy", "yyyy-M-d", "yyyy-M-dd"},
-                                                                                Nothing,
+                                                                                CultureInfo.InvariantCulture,
                                                                                 DateTimeStyles.AssumeLocal,
                                                                                 tDate) Then
                                                 row("valueDate") = tDate

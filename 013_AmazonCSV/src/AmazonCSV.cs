@@ -157,8 +157,8 @@ namespace AmazonCSV
                                 {
                                     if (string.IsNullOrEmpty(data[6]))
                                     {
-                                        startDate1 = DateTime.ParseExact(data[1], "yyyy-M-dTHH:mm:sszzz", null);
-                                        endDate1 = DateTime.ParseExact(data[2], "yyyy-M-dTHH:mm:sszzz", null);
+                                        startDate1 = DateTime.ParseExact(data[1], "yyyy-M-dTHH:mm:sszzz", CultureInfo.InvariantCulture);
+                                        endDate1 = DateTime.ParseExact(data[2], "yyyy-M-dTHH:mm:sszzz", CultureInfo.InvariantCulture);
                                         co.Columns["Currency"].DefaultValue = data[5].Trim();
                                     }
                                 }
@@ -219,7 +219,7 @@ namespace AmazonCSV
                                             // the group's first row. If that date does not parse,
                                             // the raw string is counted as an error, and the group
                                             // stays open and keeps collecting.
-                                            if (DateTime.TryParseExact(postedDate, "yyyy-M-dTHH:mm:sszzz", CultureInfo.CurrentCulture, DateTimeStyles.None, out dateVal))
+                                            if (DateTime.TryParseExact(postedDate, "yyyy-M-dTHH:mm:sszzz", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateVal))
                                             {
                                                 // Groups that sum to exactly 0.0 are never written
                                                 // out and are never cleared, so later rows with a

@@ -71,7 +71,7 @@ namespace AmexDE
                                 continue;
                             // Rows whose first field is not a date in either day/month/year form
                             // are skipped silently, without being counted as errors.
-                            if (DateTime.TryParseExact(data[0].Trim(), new string[] { "dd/MM/yyyy", "d/M/yyyy" }, null, DateTimeStyles.None, out date))
+                            if (DateTime.TryParseExact(data[0].Trim(), new string[] { "dd/MM/yyyy", "d/M/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out date))
                             {
                                 row = table.NewRow();
                                 row["Date"] = date;
@@ -132,7 +132,7 @@ namespace AmexDE
                             if (data.Length <= 1)
                                 continue;
 
-                            if (DateTime.TryParseExact(data[0].Trim(), new string[] { "dd/MM/yyyy", "d/M/yyyy" }, null, DateTimeStyles.None, out date))
+                            if (DateTime.TryParseExact(data[0].Trim(), new string[] { "dd/MM/yyyy", "d/M/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out date))
                             {
                                 row = table.NewRow();
                                 row["Date"] = date;

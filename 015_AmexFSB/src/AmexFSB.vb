@@ -101,7 +101,7 @@ Public Class AmexFSB
                     Else
                         amexRow = dataRow
                     End If
-                    If IsDate(amexRow(0)) OrElse Date.TryParseExact(CStr(amexRow(0)), "M/d/yyyy", Nothing, DateTimeStyles.AssumeLocal, amexDate) Then
+                    If IsDate(amexRow(0)) OrElse Date.TryParseExact(CStr(amexRow(0)), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, amexDate) Then
                         If IsDate(amexRow(0)) Then
                             amexDate = CDate(amexRow(0))
                         End If
@@ -159,9 +159,9 @@ Public Class AmexFSB
                 While Not csvPath.EndOfData
                     fields = csvPath.ReadFields()
                     tsProgress.Text = "Loading Amex FSB file .... line: " & csvPath.LineNumber
-                    If Date.TryParseExact(fields(0).Trim(), "M/d/yyyy", Nothing, DateTimeStyles.AssumeLocal, amexDate) _
+                    If Date.TryParseExact(fields(0).Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, amexDate) _
                         OrElse
-                        Date.TryParseExact(fields(0).Split(" "c).First().Trim(), "M/d/yyyy", Nothing,
+                        Date.TryParseExact(fields(0).Split(" "c).First().Trim(), "M/d/yyyy", CultureInfo.InvariantCulture,
                                            DateTimeStyles.AssumeLocal, amexDate) Then
                         If fields.Count() > 15 AndAlso IsNumeric(fields(7).Trim()) Then
                             isCreditCard = True

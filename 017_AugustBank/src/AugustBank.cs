@@ -78,7 +78,7 @@ namespace AugustBank
 
                             // Rows whose date field does not match the chosen formats are skipped
                             // silently and are not counted as bad records.
-                            if (fields.Length > 3 && DateTime.TryParseExact(fields[3].Trim(), fmt, null, System.Globalization.DateTimeStyles.None, out dat))
+                            if (fields.Length > 3 && DateTime.TryParseExact(fields[3].Trim(), fmt, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dat))
                             {
                                 try
                                 {
@@ -157,7 +157,7 @@ namespace AugustBank
                         while (!parser.EndOfData)
                         {
                             fields = parser.ReadFields();
-                            if (DateTime.TryParseExact(fields[0].Trim(), fmt, null, System.Globalization.DateTimeStyles.None, out dat))
+                            if (DateTime.TryParseExact(fields[0].Trim(), fmt, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dat))
                             {
                                 try
                                 {

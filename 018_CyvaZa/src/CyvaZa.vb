@@ -71,7 +71,7 @@ Public Class CyvaZa
                             currentLine = parser.ReadFields()
                             ' Only records starting with a d/M/yyyy date are transactions, so
                             ' headers and totals are skipped.
-                            If Date.TryParseExact(currentLine(0).Trim(), "d/M/yyyy", Nothing, DateTimeStyles.None, billingDate) Then
+                            If Date.TryParseExact(currentLine(0).Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, billingDate) Then
                                 Try
                                     row = table.NewRow()
 
@@ -172,10 +172,10 @@ Public Class CyvaZa
                             ' precedence. The due date is used only while no stamp has been seen.
                             ' Either date may use slashes or dots.
                             If line.Contains("Auto-Atendimento") Then
-                                Date.TryParseExact(line.Split(" ")(0).Trim, If(line.Split(" ")(0).Contains("/"), "d/M/yyyy", "d.M.yyyy"), Nothing, DateTimeStyles.None, billingEnd)
+                                Date.TryParseExact(line.Split(" ")(0).Trim, If(line.Split(" ")(0).Contains("/"), "d/M/yyyy", "d.M.yyyy"), CultureInfo.InvariantCulture, DateTimeStyles.None, billingEnd)
                                 isStamp = True
                             ElseIf Not isStamp AndAlso line.Contains("Vencimento") Then
-                                Date.TryParseExact(line.Split(":").Last.Trim, If(line.Split(":").Last.Contains("/"), "d/M/yyyy", "d.M.yyyy"), Nothing, DateTimeStyles.None, billingEnd)
+                                Date.TryParseExact(line.Split(":").Last.Trim, If(line.Split(":").Last.Contains("/"), "d/M/yyyy", "d.M.yyyy"), CultureInfo.InvariantCulture, DateTimeStyles.None, billingEnd)
                             End If
 
                             If line.StartsWith("Nr.Cartão") Then cardNumber = line.Split(":").Last.Trim
@@ -204,7 +204,7 @@ Public Class CyvaZa
 
                                     ' Lines shorter than the date column, or not starting with a
                                     ' d/M date, are skipped.
-                                    If line.Length > amountIndex AndAlso Date.TryParseExact(line.Substring(0, amountIndex).Trim(), "d/M", Nothing, DateTimeStyles.None, billingDate) Then
+                                    If line.Length > amountIndex AndAlso Date.TryParseExact(line.Substring(0, amountIndex).Trim(), "d/M", CultureInfo.InvariantCulture, DateTimeStyles.None, billingDate) Then
 
                                         Try
 

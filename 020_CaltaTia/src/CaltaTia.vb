@@ -203,8 +203,8 @@ exitThis:
                                 If dParts.Count >= 2 Then
                                     ' The first and last tokens after "Extrato de" are the period
                                     ' start and end, in d/M/yyyy.
-                                    rDates.Add(Date.ParseExact(dParts.First, "d/M/yyyy", Nothing))
-                                    rDates.Add(Date.ParseExact(dParts.Last, "d/M/yyyy", Nothing))
+                                    rDates.Add(Date.ParseExact(dParts.First, "d/M/yyyy", CultureInfo.InvariantCulture))
+                                    rDates.Add(Date.ParseExact(dParts.Last, "d/M/yyyy", CultureInfo.InvariantCulture))
                                 End If
                             End If
                         End If

@@ -123,7 +123,7 @@ public class BanquePostalle : IBasicInterface
                                         if (((IEnumerable<string>) strArray).Count<string>() > 3)
                                             dictionary2.Add("FRF", double.Parse(strArray[3], (IFormatProvider) fr));
                                     }
-                                    else if (DateTime.TryParseExact(strArray[0].Trim(), new string[4]{ "d/M/yyyy", "dd/MM/yyyy", "dd/M/yyyy", "d/MM/yyyy" }, (IFormatProvider) null, DateTimeStyles.None, out dateTime1))
+                                    else if (DateTime.TryParseExact(strArray[0].Trim(), new string[4]{ "d/M/yyyy", "dd/MM/yyyy", "dd/M/yyyy", "d/MM/yyyy" }, (IFormatProvider) CultureInfo.InvariantCulture, DateTimeStyles.None, out dateTime1))
                                     {
                                         try
                                         {
@@ -249,7 +249,7 @@ public class BanquePostalle : IBasicInterface
                                 // This header date is always replaced later by the latest
                                 // transaction date.
                                 if (strArray[0].StartsWith("Date"))
-                                    DateTime.TryParseExact(strArray[1].Trim(), new string[3]{ "d/M/yyyy", "dd/MM/yyyy", "dd/M/yyyy" }, (IFormatProvider) null, DateTimeStyles.None, out dateTime2);
+                                    DateTime.TryParseExact(strArray[1].Trim(), new string[3]{ "d/M/yyyy", "dd/MM/yyyy", "dd/M/yyyy" }, (IFormatProvider) CultureInfo.InvariantCulture, DateTimeStyles.None, out dateTime2);
                                 if (strArray[0].StartsWith("prélevé au"))
                                 {
                                     if (((IEnumerable<string>) strArray).Count<string>() > 2)

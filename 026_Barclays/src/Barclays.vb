@@ -50,9 +50,9 @@ Public Class Barclays
                     While Not parser.EndOfData
                         '	This is the normal type of import file which is basically an OFX file in CSV format.
                         parts = parser.ReadFields()
-                        ' Dates are parsed with the current culture, and rows whose entry date
+                        ' Dates are parsed with the invariant culture, and rows whose entry date
                         ' matches neither format are skipped without being listed as errors.
-                        If Date.TryParseExact(parts(Array.IndexOf(headings, "ENTRY DATE")).Trim(), {"d/M/yyyy", "dd/MM/yyyy"}, Nothing, Globalization.DateTimeStyles.None, txnDate) Then
+                        If Date.TryParseExact(parts(Array.IndexOf(headings, "ENTRY DATE")).Trim(), {"d/M/yyyy", "dd/MM/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, txnDate) Then
                             Try
                                 ' The counter advances before the row is built, so a row that then
                                 ' throws leaves a gap in that day's numbers.
@@ -151,7 +151,7 @@ Public Class Barclays
                         ' Fixed positions 0 to 5 are assumed whatever the header order, and
                         ' nothing here is caught, so a bad amount or a short row stops the whole
                         ' load.
-                        If Date.TryParseExact(parts(1), {"d/M/yyyy", "dd/MM/yyyy"}, Nothing, Globalization.DateTimeStyles.None, txnDate) Then
+                        If Date.TryParseExact(parts(1), {"d/M/yyyy", "dd/MM/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, txnDate) Then
                             dr = dtOFX.NewRow()
                             dr("Date") = txnDate
                             dr("Amount") = FormatNumber(Decimal.Parse(parts(3).Trim()), 2)
@@ -184,7 +184,7 @@ Public Class Barclays
                     ' rest of the file uses the same fixed positions.
                     While Not parser.EndOfData
                         parts = parser.ReadFields()
-                        If Date.TryParseExact(parts(1), {"d/M/yyyy", "dd/MM/yyyy"}, Nothing, Globalization.DateTimeStyles.None, txnDate) Then
+                        If Date.TryParseExact(parts(1), {"d/M/yyyy", "dd/MM/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, txnDate) Then
                             dr = dtOFX.NewRow()
                             dr("Date") = txnDate
                             dr("Amount") = FormatNumber(Decimal.Parse(parts(3).Trim()), 2)

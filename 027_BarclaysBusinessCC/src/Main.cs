@@ -75,16 +75,16 @@ namespace BarclaysBusinessCC
                         {
                             fields = parser.ReadFields();
                             // A row whose third field doesn't parse as a day/month/year date is
-                            // skipped without being counted as an error. A null provider means the
-                            // current culture is used.
-                            if (DateTime.TryParseExact(fields[2].ToString(), new string[] { "d/M/yyyy", "dd/M/yyyy", "dd/MM/yyyy", "d/MM/yyyy" }, null, DateTimeStyles.None, out transactionDate))
+                            // skipped without being counted as an error. The invariant culture keeps
+                            // "/" as the separator.
+                            if (DateTime.TryParseExact(fields[2].ToString(), new string[] { "d/M/yyyy", "dd/M/yyyy", "dd/MM/yyyy", "d/MM/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out transactionDate))
                             {
                                 if (!dates.Contains(transactionDate))
                                     dates.Add(transactionDate);
                                 row = t.NewRow();
                                 row["Account"] = fields[1].Trim();
                                 row["Date"] = transactionDate;
-                                if (DateTime.TryParseExact(fields[2].ToString(), new string[] { "d/M/yyyy", "dd/M/yyyy", "dd/MM/yyyy", "d/MM/yyyy" }, null, DateTimeStyles.None, out transactionValueDate))
+                                if (DateTime.TryParseExact(fields[2].ToString(), new string[] { "d/M/yyyy", "dd/M/yyyy", "dd/MM/yyyy", "d/MM/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out transactionValueDate))
                                 {
                                     row["valueDate"] = transactionValueDate;
                                 }

@@ -154,12 +154,12 @@ Public Class SelectAccounts
                                 ' The ID is "FITID" plus the UTC time to the second, in 14 digits.
                                 ' fitDict counts how many transactions share each second, across
                                 ' all addresses.
-                                SelACFitid = "FITID" & DateTime.ParseExact(item...<time_utc>.Value, "yyyy-MM-ddTHH:mm:ssZ", Nothing).ToString("yyyyMMddHHmmss")
+                                SelACFitid = "FITID" & DateTime.ParseExact(item...<time_utc>.Value, "yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture).ToString("yyyyMMddHHmmss")
                                 If fitDict.ContainsKey(SelACFitid) Then fitDict(SelACFitid) += 1 Else fitDict.Add(SelACFitid, 1)
                                 ' The amount is rounded to two decimals through "N2". btcConf is
                                 ' True only when confirmations is 0.
                                 tranList.Add(New BtcTran With
-                                             {.btcDate = DateTime.ParseExact(item...<time_utc>.Value, "yyyy-MM-ddTHH:mm:ssZ", Nothing),
+                                             {.btcDate = DateTime.ParseExact(item...<time_utc>.Value, "yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture),
                                              .btcAmount = (strAmount.ToString("N2")),
                                               .btcMemo = item...<tx>.Value,
                                               .btcTrn = If(strAmount > 0, "CREDIT", "DEBIT"),
@@ -372,7 +372,7 @@ Public Class SelectAccounts
                     Dim itemNode As XElement = xel.Descendants.Where(Function(x) x.Name.LocalName = item AndAlso x.Parent.Name.LocalName = "root").Select(Function(x) x).FirstOrDefault
 
                     fTrRow = FXTable.NewRow
-                    fTrRow("Date") = DateTime.ParseExact(xel.Descendants().Where(Function(x) x.Name.LocalName = "time" AndAlso x.Parent.Name.LocalName = item).Select(Function(x) x.Value).FirstOrDefault, "yyyy-MM-dd HH:mm:ss", Nothing)
+                    fTrRow("Date") = DateTime.ParseExact(xel.Descendants().Where(Function(x) x.Name.LocalName = "time" AndAlso x.Parent.Name.LocalName = item).Select(Function(x) x.Value).FirstOrDefault, "yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                     fTrRow("Account") = SelACSelKey
                     fTrRow("FITID") = xel.Descendants.Where(Function(x) x.Name.LocalName = "blocknumber" AndAlso x.Parent.Name.LocalName = item).Select(Function(x) x.Value).FirstOrDefault
                     ' Matches the grid by alias (column 0), unlike OK, which matches by address.
@@ -385,7 +385,7 @@ Public Class SelectAccounts
                 Dim amtData = (From mtd In xel.Descendants Where mtd.Parent.Name.LocalName = "root" AndAlso mtd.Name.LocalName.Equals("item") Select mtd).ToList
                 For Each item As XElement In amtData
                     fTrRow = FXTable.NewRow
-                    fTrRow("Date") = DateTime.ParseExact((From t In item.Descendants Where t.Name.LocalName = "time" Select t.Value).FirstOrDefault, "yyyy-MM-dd HH:mm:ss", Nothing)
+                    fTrRow("Date") = DateTime.ParseExact((From t In item.Descendants Where t.Name.LocalName = "time" Select t.Value).FirstOrDefault, "yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                     fTrRow("Account") = SelACSelKey
                     fTrRow("FITID") = (From t In item.Descendants Where t.Name.LocalName = "blocknumber" Select t.Value).FirstOrDefault
                     fTrRow("Currency") = (From x In DataGridView1.Rows.Cast(Of Object)() Where CStr(CType(x, DataGridViewRow).Cells(0).Value) = SelACSelKey Select CStr(CType(x, DataGridViewRow).Cells(2).Value)).FirstOrDefault

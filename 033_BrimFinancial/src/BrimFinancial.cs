@@ -61,7 +61,7 @@ namespace BrimFinancial
                     try {
                         cols = fs.ReadFields();
                         // Skip transactions for pending transactions
-                        if (DateTime.TryParseExact(cols[1].Trim(), dateFormats, null, DateTimeStyles.None, out dtTran)){
+                        if (DateTime.TryParseExact(cols[1].Trim(), dateFormats, CultureInfo.InvariantCulture, DateTimeStyles.None, out dtTran)){
                              if (seqDates.ContainsKey(dtTran)) { 
                                           seqDates[dtTran] = 
                                             checked(seqDates[dtTran] + 1);
@@ -80,7 +80,7 @@ namespace BrimFinancial
                             row["Currency"] = currency;
                             // The posted date falls back to the transaction date when the third
                             // column is empty or unparsable.
-                            row["valueDate"] = DateTime.TryParseExact(cols[2].Trim(), dateFormats, null, DateTimeStyles.None, out dtPosted) ? dtPosted : dtTran;
+                            row["valueDate"] = DateTime.TryParseExact(cols[2].Trim(), dateFormats, CultureInfo.InvariantCulture, DateTimeStyles.None, out dtPosted) ? dtPosted : dtTran;
                             // The file's sign is flipped, so a positive charge in the file becomes
                             // a negative (DEBIT) amount here. Parsing uses the invariant culture,
                             // so the decimal separator is always a dot.

@@ -144,11 +144,11 @@ Public Class NormeRio
                             ' added in that order so First and Last at the return give start and
                             ' end.
                             transactionYears.Add(DateTime.ParseExact(line(2).ToString.Split(":").Last.Trim, "d/M/yyyy",
-                                Nothing,
+                                CultureInfo.InvariantCulture,
                                 System.Globalization.DateTimeStyles.AssumeLocal))
 
                             transactionYears.Add(DateTime.ParseExact(line(3).ToString.Split(":").Last.Trim, "d/M/yyyy",
-                                Nothing,
+                                CultureInfo.InvariantCulture,
                                 System.Globalization.DateTimeStyles.AssumeLocal))
 
                         End If
@@ -184,11 +184,11 @@ Public Class NormeRio
 
                         If RowsParts(0).Contains("Code de la banque") Then
                             transactionYears.Add(DateTime.ParseExact(RowsParts(2).Split(":").Last.Trim, "d/M/yyyy",
-                                Nothing,
+                                CultureInfo.InvariantCulture,
                                 System.Globalization.DateTimeStyles.AssumeLocal))
 
                             transactionYears.Add(DateTime.ParseExact(RowsParts(3).Split(":").Last.Trim, "d/M/yyyy",
-                                Nothing,
+                                CultureInfo.InvariantCulture,
                                 System.Globalization.DateTimeStyles.AssumeLocal))
                         End If
 
@@ -214,10 +214,10 @@ Public Class NormeRio
                     ' Rows whose first field is not a date with a two-digit year are skipped. This
                     ' includes any trailing summary lines.
                     If DateTime.TryParseExact(RowsParts(0).Trim, "d/M/yy",
-                        Nothing,
+                        CultureInfo.InvariantCulture,
                         System.Globalization.DateTimeStyles.AssumeLocal, rowDate) OrElse
                     DateTime.TryParseExact(RowsParts(0).Trim, "dd/M/yy",
-                        Nothing,
+                        CultureInfo.InvariantCulture,
                         System.Globalization.DateTimeStyles.AssumeLocal, rowDate) Then
 
                         row = table.NewRow()

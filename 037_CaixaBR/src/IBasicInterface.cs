@@ -66,7 +66,7 @@ namespace CaixaBR
 																																													                        // reach the error list. The formats accept day and
 																																													                        // month with or without a leading zero, and with or
 																																													                        // without slashes.
-																																													                        if (DateTime.TryParseExact(fields[0].Trim(), new string[] { "d/M/yyyy", "dd/M/yyyy", "dMyyyy", "ddMyyyy" }, null, DateTimeStyles.None, out rDate))
+																																													                        if (DateTime.TryParseExact(fields[0].Trim(), new string[] { "d/M/yyyy", "dd/M/yyyy", "dMyyyy", "ddMyyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out rDate))
 																																																	                        {
 																																																					                            try
 																																																							                            {

@@ -44,9 +44,8 @@ Public Class Chase
                 While Not reader.EndOfData
                     line = reader.ReadFields
                     ' Rows whose date cell does not parse, such as blank or trailer lines, are
-                    ' skipped. The "/" in the format stands for the current UI culture's date
-                    ' separator.
-                    If Date.TryParseExact(line(2).Trim, "M/d/yyyy", CultureInfo.CurrentUICulture, DateTimeStyles.None, parsedDate) Then
+                    ' skipped. The "/" in the format is a slash whatever the current culture.
+                    If Date.TryParseExact(line(2).Trim, "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                         ' A row that throws is dropped. Its date counter has already been bumped,
                         ' so the FITID sequence for that day skips a number.
                         Try
@@ -89,7 +88,7 @@ Public Class Chase
                 hasHeader = True
                 While Not reader.EndOfData
                     line = reader.ReadFields
-                    If Date.TryParseExact(line(1).Trim, "M/d/yyyy", CultureInfo.CurrentUICulture, DateTimeStyles.None, parsedDate) Then
+                    If Date.TryParseExact(line(1).Trim, "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                         Try
                             If fitids.ContainsKey(parsedDate) Then
                                 fitids(parsedDate) += 1
@@ -117,7 +116,7 @@ Public Class Chase
                 hasHeader = True
                 While Not reader.EndOfData
                     line = reader.ReadFields
-                    If Date.TryParseExact(line(1).Trim, "M/d/yyyy", CultureInfo.CurrentUICulture, DateTimeStyles.None, parsedDate) Then
+                    If Date.TryParseExact(line(1).Trim, "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                         Try
                             If fitids.ContainsKey(parsedDate) Then
                                 fitids(parsedDate) += 1
@@ -155,7 +154,7 @@ Public Class Chase
             ' with a running balance in column 5.
             While Not reader.EndOfData
                 line = reader.ReadFields
-                If Date.TryParseExact(line(1).Trim, "M/d/yyyy", CultureInfo.CurrentUICulture, DateTimeStyles.None, parsedDate) Then
+                If Date.TryParseExact(line(1).Trim, "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                     Try
                         If fitids.ContainsKey(parsedDate) Then
                             fitids(parsedDate) += 1

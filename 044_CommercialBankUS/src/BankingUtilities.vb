@@ -111,7 +111,7 @@ Public Class CommercialBankUS
                 ' neither, such as headers and blanks, are skipped without being counted as
                 ' errors.
                 If IsDate(x(1)) OrElse _
-                        DateTime.TryParseExact(CStr(x(1)), "M/d/yyyy", Nothing, DateTimeStyles.AssumeLocal, transDate) Then
+                        DateTime.TryParseExact(CStr(x(1)), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transDate) Then
                     If IsDate(x(1)) Then
                         transDate = CDate(x(1))
                     End If
@@ -183,7 +183,7 @@ Public Class CommercialBankUS
                 While Not MyReader.EndOfData
                     lineFields = MyReader.ReadFields()
                     progress.Text = "Loading Commercial Bank file .... line: " & MyReader.LineNumber
-                    If DateTime.TryParseExact(lineFields(1).Trim(), "M/d/yyyy", Nothing, DateTimeStyles.AssumeLocal, transDate) Then
+                    If DateTime.TryParseExact(lineFields(1).Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transDate) Then
                         Try
                             If FITIDList.ContainsKey(transDate) Then
                                 FITIDList(transDate) += 1

@@ -65,7 +65,7 @@ namespace CommunityFinancial
                         // counted. This lets header and footer lines pass through. "Default"
                         // accepts both "3/05/2024" and "3/5/2024".
                         if (DateTime.TryParseExact(fields[1].Trim(), (dateFormat == "Default") ? new string[] { "M/dd/yyyy", "M/d/yyyy" }
-                            : new string[] { dateFormat }, null, DateTimeStyles.None, out dtPosted))
+                            : new string[] { dateFormat }, CultureInfo.InvariantCulture, DateTimeStyles.None, out dtPosted))
                         {
                             // Because multiple transactions could occur on the same day, try 
                             // to build an FITID string that could be used to handle several

@@ -71,7 +71,7 @@ namespace Cooperative
                         csvFields = csv.ReadFields();
                         // Rows whose first field is not a date (headers, footers, blank lines) are
                         // skipped; en-GB parsing is tried first, then the exact d/M/yyyy pattern.
-                        if (!(DateTime.TryParse(csvFields[0].Trim(), culture, DateTimeStyles.None, out d) || DateTime.TryParseExact(csvFields[0].Trim(), dateFormats, null, DateTimeStyles.None, out d))) continue;
+                        if (!(DateTime.TryParse(csvFields[0].Trim(), culture, DateTimeStyles.None, out d) || DateTime.TryParseExact(csvFields[0].Trim(), dateFormats, CultureInfo.InvariantCulture, DateTimeStyles.None, out d))) continue;
                         decimal amt=default;
                         try
                         {

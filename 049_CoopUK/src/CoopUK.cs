@@ -110,7 +110,7 @@ namespace CoopUK
 										// A row whose first cell is not a d/M/yyyy date is skipped
 										// without being counted as an error, so trailer and blank
 										// lines pass through.
-										if (DateTime.TryParseExact(cells[HeaderPositions["Transaction date"]].Trim(), "d/M/yyyy", null, DateTimeStyles.AssumeLocal, out result2) || DateTime.TryParseExact(cells[HeaderPositions["Transaction date"]].Trim(), "dd/M/yyyy", null, DateTimeStyles.AssumeLocal, out result2))
+										if (DateTime.TryParseExact(cells[HeaderPositions["Transaction date"]].Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result2) || DateTime.TryParseExact(cells[HeaderPositions["Transaction date"]].Trim(), "dd/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result2))
 										{
 											if (dictionary.ContainsKey(result2))
 											{
@@ -193,7 +193,7 @@ namespace CoopUK
 									try
 									{
 										cells = textFieldParser.ReadFields();
-										if (DateTime.TryParseExact(cells[0].Trim(), "d/M/yyyy", null, DateTimeStyles.AssumeLocal, out result2) || DateTime.TryParseExact(cells[0].Trim(), "dd/M/yyyy", null, DateTimeStyles.AssumeLocal, out result2))
+										if (DateTime.TryParseExact(cells[0].Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result2) || DateTime.TryParseExact(cells[0].Trim(), "dd/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result2))
 										{
 											if (dictionary.ContainsKey(result2))
 											{

@@ -107,7 +107,7 @@ namespace CoventryBS
                         bool flag;
                         // "Default" maps to "dd/M/yyyy". Rows whose first field is not a date in
                         // that format are skipped silently, not counted as errors.
-                        bool flag2 = DateTime.TryParseExact(values[0].Trim(), (Operators.CompareString(dateFormat, "Default", false) == 0) ? "dd/M/yyyy" : dateFormat, null, DateTimeStyles.None, out tradeDate);
+                        bool flag2 = DateTime.TryParseExact(values[0].Trim(), (Operators.CompareString(dateFormat, "Default", false) == 0) ? "dd/M/yyyy" : dateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, out tradeDate);
                         if (flag2)
                         {
                             dataRow = table.NewRow();

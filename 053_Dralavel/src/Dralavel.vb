@@ -138,7 +138,7 @@ Public Class Dralavel
                 ' Headers, blanks and totals fail both date tests and are skipped without being
                 ' counted as errors. IsDate uses the current culture, while the fallback accepts
                 ' only M/d/yyyy.
-                If IsDate(row(0)) OrElse Date.TryParseExact(CStr(row(0)), "M/d/yyyy", Nothing, DateTimeStyles.AssumeLocal, transactionDate) Then
+                If IsDate(row(0)) OrElse Date.TryParseExact(CStr(row(0)), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transactionDate) Then
                     If IsDate(row(0)) Then transactionDate = CDate(row(0))
                     Try
                         If trnList.ContainsKey(transactionDate) Then
@@ -249,7 +249,7 @@ Public Class Dralavel
 
                     ' A row with fewer than eight fields throws when column 7 is read, and the
                     ' error is counted under its message.
-                    If Date.TryParseExact(line(0).Trim, "M/d/yyyy", Nothing, DateTimeStyles.AssumeLocal, transactionDate) Then
+                    If Date.TryParseExact(line(0).Trim, "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transactionDate) Then
                         Try
                             If trnList.ContainsKey(transactionDate) Then
                                 trnList(transactionDate) += 1

@@ -93,7 +93,7 @@ namespace DBS_SG
                                 currentRow = txtReader.ReadFields();
                                 // Both short and long date forms are accepted. Any row that is not
                                 // a date, such as a footer, is ignored.
-                                if (DateTime.TryParseExact(currentRow[0].Trim(), new string[] { "d-MMM-yy", "d MMM yyyy" }, null, DateTimeStyles.None, out transactionDate))
+                                if (DateTime.TryParseExact(currentRow[0].Trim(), new string[] { "d-MMM-yy", "d MMM yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out transactionDate))
                                 {
                                     newRow = transactionList.NewRow();
                                     newRow["Date"] = transactionDate.Date;
@@ -176,7 +176,7 @@ namespace DBS_SG
 
                             }
 
-                            if (DateTime.TryParseExact(currentRow[0].Trim(), "d-MMM-yy", null, DateTimeStyles.None, out transactionDate))
+                            if (DateTime.TryParseExact(currentRow[0].Trim(), "d-MMM-yy", CultureInfo.InvariantCulture, DateTimeStyles.None, out transactionDate))
                             {
                                 newRow = transactionList.NewRow();
                                 newRow["Date"] = transactionDate.Date;

@@ -72,7 +72,7 @@ namespace HalifaxCC
               row = table.NewRow();
               row["Date"] = (object) result1;
               if (table.Columns.Contains("valueDate"))
-                row["valueDate"] = DateTime.TryParseExact(strArray[1].Trim(), "d/M/yyyy", (IFormatProvider) null, DateTimeStyles.AssumeLocal, out result2) ? (object) result2 : (object) DateTime.MinValue;
+                row["valueDate"] = DateTime.TryParseExact(strArray[1].Trim(), "d/M/yyyy", (IFormatProvider) CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result2) ? (object) result2 : (object) DateTime.MinValue;
               // The date plus a three-digit daily counter form the ID. The seventh row on a date
               // ends in "007". A date with more than 999 rows gives a longer suffix.
               row["FITID"] = (object) string.Format("FITID{0:yyyyMMdd}{1:D3}", (object) result1, (object) dictionary3[result1]);

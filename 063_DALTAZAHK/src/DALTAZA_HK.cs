@@ -108,7 +108,7 @@ namespace DALTAZA_HK
 
                                     accounts.Rows.Add(transactions);
                                 }
-                                else if (DateTime.TryParseExact(fields[0].Trim(), new[] { "d/M/yyyy", "dd/MM/yyyy" }, default(IFormatProvider), DateTimeStyles.None, out d))
+                                else if (DateTime.TryParseExact(fields[0].Trim(), new[] { "d/M/yyyy", "dd/MM/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out d))
                                 {
                                     try
                                     {

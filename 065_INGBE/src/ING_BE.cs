@@ -96,7 +96,7 @@ namespace ING_BE
                         // Rows need at least ten fields because indexes up to 9 are read; header
                         // and summary lines fail the date parse and are skipped without error.
                         if (parts.Count() > 9 && DateTime.TryParseExact(parts[4].Trim(), new[] { "dd/MM/yyyy", "d/MM/yyyy" }, 
-                             null, DateTimeStyles.None, out transactionDate) == true)
+                             CultureInfo.InvariantCulture, DateTimeStyles.None, out transactionDate) == true)
                         {
                             // Create a new row
                             tranRow = ofxTable.NewRow();

@@ -168,7 +168,7 @@ namespace JLPCard
 
                         // Test if first column is dated, which means this is a transaction line.
                         if (DateTime.TryParse(columns[0].Trim(), out tranDate)
-                            || DateTime.TryParseExact(columns[0].Trim(), new[] { "dd-MMM-yyyy", "dd MMM yyyy" }, null, DateTimeStyles.None, out tranDate)
+                            || DateTime.TryParseExact(columns[0].Trim(), new[] { "dd-MMM-yyyy", "dd MMM yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out tranDate)
                             || columns[0].Trim().Equals("Pending"))
                         {
                             // Any failure on this line skips only this transaction; the loop

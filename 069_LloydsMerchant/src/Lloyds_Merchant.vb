@@ -104,7 +104,7 @@ Public Class Lloyds_Merchant
                                     currentRow = csv_file.ReadFields
                                     ' Rows whose first field is not a date in d_formats are
                                     ' skipped without being counted as errors.
-                                    If Date.TryParseExact(currentRow(0).Trim(), d_formats, Nothing,
+                                    If Date.TryParseExact(currentRow(0).Trim(), d_formats, Globalization.CultureInfo.InvariantCulture,
                                                           Globalization.DateTimeStyles.None, transactionDate) Then
                                         Try
 
@@ -264,7 +264,7 @@ Public Class Lloyds_Merchant
                                 ' Closing-balance rows with a date in column 1 become end-of-day
                                 ' balance rows. Failures here are not added to errDict.
                                 Try
-                                    If Date.TryParseExact(currentRow(1).Trim(), d_formats, Nothing,
+                                    If Date.TryParseExact(currentRow(1).Trim(), d_formats, Globalization.CultureInfo.InvariantCulture,
                                                           Globalization.DateTimeStyles.None, transactionDate) Then
                                         ' start of creating end of statement file 
                                         Dim currencyResult As String = Regex.Match(currentRow(0).Trim, "(?<=\().*?(?=\))").Groups(0).Value
@@ -285,7 +285,7 @@ Public Class Lloyds_Merchant
                                 End Try
 
                                 ' Transaction statements section
-                            ElseIf Date.TryParseExact(currentRow(1).Trim(), d_formats, Nothing,
+                            ElseIf Date.TryParseExact(currentRow(1).Trim(), d_formats, Globalization.CultureInfo.InvariantCulture,
                                                           Globalization.DateTimeStyles.None, transactionDate) Then
                                 ' start of existing statement structure 
                                 Try

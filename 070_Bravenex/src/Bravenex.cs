@@ -75,7 +75,7 @@ namespace Bravenex
                         // The exact "MM/dd/yyyy hh:mm tt" format is tried first; any other text
                         // falls back to a culture-dependent TryParse. Rows whose date fails both
                         // are skipped silently and not counted as errors.
-                        if (DateTime.TryParseExact(dateString, new string[] { "MM/dd/yyyy hh:mm tt" }, null, DateTimeStyles.None, out txDt) || DateTime.TryParse(dateString, out txDt))
+                        if (DateTime.TryParseExact(dateString, new string[] { "MM/dd/yyyy hh:mm tt" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out txDt) || DateTime.TryParse(dateString, out txDt))
                         {
                             try
                             {

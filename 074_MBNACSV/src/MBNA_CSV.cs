@@ -91,7 +91,7 @@ namespace MBNA_CSV
                     sourceValues = parser.ReadFields();
                     // Only lines whose first field parses as a month/day/year date are used.
                     // Headers, blank lines and other rows are skipped silently.
-                    if ((DateTime.TryParseExact(sourceValues[0], new string[] { "M/d/yyyy", "M/dd/yyyy", "MM/dd/yyyy", "MM/d/yyyy" }, null, DateTimeStyles.None, out dtDate)))
+                    if ((DateTime.TryParseExact(sourceValues[0], new string[] { "M/d/yyyy", "M/dd/yyyy", "MM/dd/yyyy", "MM/d/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out dtDate)))
                     {
                         if (!datesList.Contains(dtDate))
                             datesList.Add(dtDate);

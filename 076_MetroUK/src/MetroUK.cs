@@ -100,7 +100,7 @@ namespace MetroUK
 
                                 // Rows whose date does not parse are skipped silently and are not
                                 // counted in errorLines.
-                                if (DateTime.TryParseExact(currentRow[0].Trim(), myDateFormat, null, System.Globalization.DateTimeStyles.None, out dateValue))
+                                if (DateTime.TryParseExact(currentRow[0].Trim(), myDateFormat, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dateValue))
                                 {
                                     if (FITID.ContainsKey(dateValue))
                                         FITID[dateValue]++;
@@ -155,7 +155,7 @@ namespace MetroUK
 
                                 // modern new import file type
 
-                                if (DateTime.TryParseExact(currentRow[1].Trim(), myDateFormat, null, System.Globalization.DateTimeStyles.None, out dateValue))
+                                if (DateTime.TryParseExact(currentRow[1].Trim(), myDateFormat, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out dateValue))
                                 {
                                     DataRow row = table.NewRow();
                                     row["Date"] = dateValue;

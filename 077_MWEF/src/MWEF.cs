@@ -83,7 +83,7 @@ namespace MWEF
                                 // Rows whose date in column 3 does not parse are skipped silently,
                                 // which also drops a header row without counting an error.
                                 bool parsed = dFormat == "Default"
-                                    ? DateTime.TryParseExact(csvRow[3].Trim(), new[] { "yyyy-M-dd HH:mm:s" }, null, DateTimeStyles.None, out dt)
+                                    ? DateTime.TryParseExact(csvRow[3].Trim(), new[] { "yyyy-M-dd HH:mm:s" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out dt)
                                     : DateTime.TryParseExact(csvRow[3].Trim(), dFormat, null, DateTimeStyles.None, out dt);
 
                                 if (parsed)

@@ -75,7 +75,7 @@ namespace MINEVEL
                         // trailers, are skipped silently.
                         if (DateTime.TryParseExact(fields[0].Trim(),
                                                    Operators.CompareString(dateFormat, "Default", false) == 0 ? new string[] { "M/d/yyyy", "M/dd/yyyy" } : new string[] { dateFormat },
-                                                    null,
+                                                    CultureInfo.InvariantCulture,
                                                     DateTimeStyles.None,
                                                     out postedDate))
                         {
@@ -130,7 +130,7 @@ namespace MINEVEL
                         fields = parser.ReadFields();
                         if (DateTime.TryParseExact(fields[0].Trim(),
                                                    Operators.CompareString(dateFormat, "Default", false) == 0 ? new string[] { "M/d/yyyy", "M/dd/yyyy" } : new string[] { dateFormat },
-                                                    null,
+                                                    CultureInfo.InvariantCulture,
                                                     DateTimeStyles.None,
                                                     out postedDate))
                         {

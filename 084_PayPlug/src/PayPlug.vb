@@ -298,10 +298,10 @@ Public Class PayPlug
                                 ' "14-30-00" is read as "14:30:00".
                                 If dateFormat.Equals("Default") Then timeStr = timeStr.Replace("-", ":")
                                 If Array.IndexOf(header, "Date") <> -1 Then
-                                    ' With a Nothing provider, parsing uses the current culture.
+                                    ' Parsing uses the invariant culture.
                                     ' prevDate receives the parsed value, and the row is dropped
                                     ' if parsing fails.
-                                    If Date.TryParseExact($"{splated(Array.IndexOf(header, "Date")).Trim} {timeStr}".Trim, dateMasks, Nothing, Globalization.DateTimeStyles.None, prevDate) Then
+                                    If Date.TryParseExact($"{splated(Array.IndexOf(header, "Date")).Trim} {timeStr}".Trim, dateMasks, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, prevDate) Then
                                         Try
                                             dr = dt.NewRow
                                             dr("Date") = prevDate

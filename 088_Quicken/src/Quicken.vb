@@ -65,7 +65,7 @@ Public Class Quicken
                         progress.Invalidate()
                         ' AndAlso binds tighter than OrElse, so a failed custom format falls back
                         ' to d/M/yyyy. Lines without a leading date are ignored.
-                        If Not IsNothing(dateFormat) AndAlso Date.TryParseExact(currentLine(0).Trim, dateFormat, Nothing, Globalization.DateTimeStyles.AssumeLocal, newDate) OrElse Date.TryParseExact(currentLine(0).Trim, "d/M/yyyy", Nothing, Globalization.DateTimeStyles.AssumeLocal, newDate) Then
+                        If Not IsNothing(dateFormat) AndAlso Date.TryParseExact(currentLine(0).Trim, dateFormat, CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, newDate) OrElse Date.TryParseExact(currentLine(0).Trim, "d/M/yyyy", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, newDate) Then
                             If currentLine(2).Contains("Opening Balance") Then
                             Else
                                 ' Column 6 is a running balance. The last numeric value read
@@ -150,7 +150,7 @@ Public Class Quicken
                                             ' When repeat is False, the previous pass has already
                                             ' read the line to examine.
                                             If repeat Then currentLine = parser.ReadFields
-                                            If Date.TryParseExact(currentLine(0).Trim, "d/M/yyyy", Nothing, Globalization.DateTimeStyles.AssumeLocal, newDate) Then
+                                            If Date.TryParseExact(currentLine(0).Trim, "d/M/yyyy", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, newDate) Then
                                                 Exit While
                                             ElseIf Not (String.IsNullOrEmpty(currentLine(5).Trim) AndAlso String.IsNullOrEmpty(currentLine(3).Trim)) Then
                                                 ' Child rows continue the parent's per-day counter,

@@ -92,7 +92,7 @@ namespace RaboDirectie
                             // Dates are day-first, with either '-' or '/' separators. Lines that
                             // fail this parse, such as headers or blank lines, are skipped without
                             // an error.
-                            if (DateTime.TryParseExact(fieldData[1].Trim(), new[] { "d-M-yyyy", "d/M/yyyy" }, null, DateTimeStyles.None, out dateTime))
+                            if (DateTime.TryParseExact(fieldData[1].Trim(), new[] { "d-M-yyyy", "d/M/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out dateTime))
                             {
                                 row = table.NewRow();
                                 row["Date"] = dateTime;
@@ -160,7 +160,7 @@ namespace RaboDirectie
                         while (!reader.EndOfData)
                         {
                             fieldData = reader.ReadFields();
-                            if (DateTime.TryParseExact(fieldData[1].Trim(), new[] { "d-M-yyyy", "d/M/yyyy" }, null, DateTimeStyles.None, out dateTime))
+                            if (DateTime.TryParseExact(fieldData[1].Trim(), new[] { "d-M-yyyy", "d/M/yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out dateTime))
                             {
                                 row = table.NewRow();
                                 row["Date"] = dateTime;

@@ -120,7 +120,7 @@ Public Class Revolt
                         parse = tp.ReadFields
                         ' Rows whose started date does not parse are skipped and are not counted
                         ' as errors.
-                        If Date.TryParseExact($"{parse(2).Trim()}", "yyyy-M-d HH:mm:ss", Nothing, DateTimeStyles.None, parsedDate) Then
+                        If Date.TryParseExact($"{parse(2).Trim()}", "yyyy-M-d HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                             Try
                                 nr = dt.NewRow
                                 ' Passing ToShortDateString through CDate drops the time, so all
@@ -139,7 +139,7 @@ Public Class Revolt
                                 ' parses. Otherwise it still holds the started time. The balance
                                 ' check and the fee row's valueDate below both read this
                                 ' overwritten value.
-                                If Date.TryParseExact($"{parse(3).Trim()}", "yyyy-M-d HH:mm:ss", Nothing, DateTimeStyles.None, parsedDate) Then
+                                If Date.TryParseExact($"{parse(3).Trim()}", "yyyy-M-d HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, parsedDate) Then
                                     nr("valueDate") = parsedDate
                                 End If
                                 nr("Currency") = parse(7).Trim
@@ -180,7 +180,7 @@ Public Class Revolt
                                         ' ParseExact throws when the completed date is blank. The
                                         ' inner Try counts that error, and the main row already
                                         ' added is kept.
-                                        nr("Date") = Date.ParseExact($"{parse(3).Trim()}", "yyyy-M-d HH:mm:ss", Nothing, DateTimeStyles.None)
+                                        nr("Date") = Date.ParseExact($"{parse(3).Trim()}", "yyyy-M-d HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None)
                                         nr("valueDate") = parsedDate
                                         nr("Currency") = parse(7).Trim
                                         nr("Amount") = ParseAmount(parse(6).Trim) * -1
@@ -231,7 +231,7 @@ Public Class Revolt
                         ' Rows are dated by completion. A row with a blank Date completed or Time
                         ' completed is skipped without an error.
                         If Date.TryParseExact($"{parse(3).Trim()} {parse(4).Trim()}",
-                                    "dd/MM/yyyy HH:mm:ss", Nothing, DateTimeStyles.None,
+                                    "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None,
                                     parsedDate) Then
 
                             Try

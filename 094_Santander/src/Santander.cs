@@ -75,7 +75,7 @@ namespace Santander
                 while (!textFieldParser2.EndOfData)
                 {
                     array = textFieldParser2.ReadFields();
-                    if (DateTime.TryParseExact(array[0].Trim(), "d/M/yyyy", null, DateTimeStyles.AssumeLocal, out minValue) || DateTime.TryParseExact(array[0].Trim(), "dd/M/yyyy", null, DateTimeStyles.AssumeLocal, out minValue))
+                    if (DateTime.TryParseExact(array[0].Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out minValue) || DateTime.TryParseExact(array[0].Trim(), "dd/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out minValue))
                     {
                         try
                         {

@@ -73,10 +73,9 @@ Public Class FENSANOR
           Do Until MyReader.EndOfData
             colValues = MyReader.ReadFields()
 
-            ' Rows whose first field is not a date, such as footer lines, are skipped. Passing
-            ' Nothing uses the current culture, so month abbreviations like "Mar" must match
-            ' that culture.
-            If DateTime.TryParseExact(colValues(0).Trim, "d-MMM-yy", Nothing, Globalization.DateTimeStyles.AssumeLocal, ipDate) = True OrElse DateTime.TryParseExact(colValues(0).Trim, "dd-MMM-yy", Nothing, Globalization.DateTimeStyles.AssumeLocal, ipDate) = True Then
+            ' Rows whose first field is not a date, such as footer lines, are skipped. The
+            ' invariant culture gives the English month abbreviations, like "Mar".
+            If DateTime.TryParseExact(colValues(0).Trim, "d-MMM-yy", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, ipDate) = True OrElse DateTime.TryParseExact(colValues(0).Trim, "dd-MMM-yy", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, ipDate) = True Then
               ' Any exception drops the whole row, because the row is only added at the end. The
               ' message is counted for the summary.
               Try

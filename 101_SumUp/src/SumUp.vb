@@ -56,7 +56,7 @@ Public Class SumUp
                             ' "yyyy-M-dd H:mm:ss".
                             If currentRow(4).Trim.Equals("Successful") Then
                                 'Check if parsing works
-                                If Date.TryParseExact(currentRow(1).Trim, If(dateFormat <> "Default", dateFormat, New String() {"yyyy-M-d H:mm:ss", "yyyy-M-dd H:mm:ss"}), Nothing, DateTimeStyles.None, curDate) Then
+                                If Date.TryParseExact(currentRow(1).Trim, If(dateFormat <> "Default", dateFormat, New String() {"yyyy-M-d H:mm:ss", "yyyy-M-dd H:mm:ss"}), CultureInfo.InvariantCulture, DateTimeStyles.None, curDate) Then
                                     Dim importRow As DataRow = table.NewRow
                                     importRow.Item("Date") = curDate
                                     importRow.Item("Memo") = currentRow(3).Trim

@@ -82,7 +82,7 @@ namespace Tide
                             }
                             // Lines whose first field is not an exact timestamp in this format are
                             // skipped silently and are not counted as errors.
-                            if (DateTime.TryParseExact(values[0], "yyyy-MM-dd HH:mm:ss", null, System.Globalization.DateTimeStyles.None, out tempDate))
+                            if (DateTime.TryParseExact(values[0], "yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, out tempDate))
                             {
                                 // Dates are kept in file order, so the start and end dates
                                 // returned later are the first and last dated lines, not the

@@ -77,7 +77,7 @@ namespace TransferWise
                         // Rows whose second field is not a date, such as the header line, are
                         // skipped silently; the exact day-first formats are tried before the
                         // culture-dependent fallback.
-                        if (DateTime.TryParseExact(readLine[1].Trim(),new[] { "dd/MM/yyyy", "d/M/yyyy", "dd-MM-yyyy", "d-M-yyyy" }, null, DateTimeStyles.None, out tradeDate) || DateTime.TryParse(readLine[1].Trim(), out tradeDate))
+                        if (DateTime.TryParseExact(readLine[1].Trim(),new[] { "dd/MM/yyyy", "d/M/yyyy", "dd-MM-yyyy", "d-M-yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out tradeDate) || DateTime.TryParse(readLine[1].Trim(), out tradeDate))
                         {
                             currentCsvRow = argdataTable.NewRow();
                             currentCsvRow["Date"] = tradeDate;

@@ -101,7 +101,7 @@ namespace UlsterBank
                                     // Column 9 is Date. Lines whose date matches none of the four
                                     // day-first formats are skipped without any report; this also
                                     // drops trailing or summary lines.
-                                    if (DateTime.TryParseExact(RowSections[9].Trim(), new[] { "dd/MM/yyyy", "d/M/yyyy", "dd-MM-yyyy", "d-M-yyyy" }, null, DateTimeStyles.None, out transDate))
+                                    if (DateTime.TryParseExact(RowSections[9].Trim(), new[] { "dd/MM/yyyy", "d/M/yyyy", "dd-MM-yyyy", "d-M-yyyy" }, CultureInfo.InvariantCulture, DateTimeStyles.None, out transDate))
                                     {
                                         // Record each distinct transaction type.
                                         var narr5 = RowSections[15].Trim();

@@ -222,15 +222,15 @@ Public Class UOB_SG
                                 ' Only a type containing "savings" changes the account type. Any
                                 ' other value keeps the current one.
                                 accountType = If(line(1).ToLower.Contains("savings"), "Savings / Deposit", accountType)
-                                If Date.TryParseExact(line(4).Trim, {"d MMM yyyy", "dd MMM yyyy"}, Nothing, Globalization.DateTimeStyles.None, dt_) Then
+                                If Date.TryParseExact(line(4).Trim, {"d MMM yyyy", "dd MMM yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt_) Then
                                     dates.Add(dt_)
                                 End If
-                                If Date.TryParseExact(line(5).Trim, {"d MMM yyyy", "dd MMM yyyy"}, Nothing, Globalization.DateTimeStyles.None, dt_) Then
+                                If Date.TryParseExact(line(5).Trim, {"d MMM yyyy", "dd MMM yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt_) Then
                                     dates.Add(dt_)
                                 End If
                             End If
                             If Date.TryParseExact(line(0).Trim, {"d MMM yyyy", "dd MMM yyyy", "d-MMM-yy", "dd-MMM-yy"},
-                                                  Nothing, Globalization.DateTimeStyles.None, dt_) Then
+                                                  Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt_) Then
                                 row = table.NewRow
                                 row("Date") = dt_
                                 If dateCounter.ContainsKey(dt_) Then

@@ -115,7 +115,7 @@ Public Class USAA
                     Try
                         line = MyReader.ReadFields()
 
-                        If Date.TryParseExact(line(0).Trim(), If(dateFormat = "Default", {"M/d/yyyy", "M/dd/yyyy"}, dateFormat), Nothing, DateTimeStyles.None, dtDate) Then
+                        If Date.TryParseExact(line(0).Trim(), If(dateFormat = "Default", {"M/d/yyyy", "M/dd/yyyy"}, dateFormat), CultureInfo.InvariantCulture, DateTimeStyles.None, dtDate) Then
 
                             If total = -9999 Then
                                 ' The balance comes from the first dated row only.
@@ -197,7 +197,7 @@ on_error:
                 Do While line IsNot Nothing OrElse Not MyReader.EndOfData
                     Try
                         If line Is Nothing Then line = MyReader.ReadFields()
-                        If Date.TryParseExact(line(2).Trim(), If(dateFormat = "Default", "M/d/yyyy", dateFormat), Nothing, DateTimeStyles.None, dtDate) Then
+                        If Date.TryParseExact(line(2).Trim(), If(dateFormat = "Default", "M/d/yyyy", dateFormat), CultureInfo.InvariantCulture, DateTimeStyles.None, dtDate) Then
                             key = dtDate.ToString("yyyyMMdd").Trim()
                             row = dt.NewRow()
                             row("Date") = dtDate

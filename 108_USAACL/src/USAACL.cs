@@ -62,7 +62,7 @@ namespace USAACL
 						// Field 2 holds the date; "Default" selects M/d/yyyy. Rows whose date
 						// fails to parse, such as a header line, are skipped without being counted
 						// as errors.
-						if (DateTime.TryParseExact(csvRow[2].Trim(), ((string.Compare(dateFormat, "Default") != 0) ? dateFormat : "M/d/yyyy"), null, DateTimeStyles.None, out rowDate))
+						if (DateTime.TryParseExact(csvRow[2].Trim(), ((string.Compare(dateFormat, "Default") != 0) ? dateFormat : "M/d/yyyy"), CultureInfo.InvariantCulture, DateTimeStyles.None, out rowDate))
 						{
 							key = rowDate.ToString("yyyyMMdd").Trim();
 							row = table.NewRow();

@@ -175,7 +175,7 @@ public class USAAUS : IBasicInterface
                             fields = fields ?? parser.ReadFields();
                             // Date is column 2 here. "Default" means only M/d/yyyy, unlike the
                             // four formats of the first layout.
-                            if (DateTime.TryParseExact(fields[2].Trim(), (Operators.CompareString(dateFormat, "Default", TextCompare: false) == 0) ? "M/d/yyyy" : dateFormat, null, DateTimeStyles.None, out dateTime))
+                            if (DateTime.TryParseExact(fields[2].Trim(), (Operators.CompareString(dateFormat, "Default", TextCompare: false) == 0) ? "M/d/yyyy" : dateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, out dateTime))
                             {
                                 dateKey = dateTime.ToString("yyyyMMdd").Trim();
                                 row = table.NewRow();

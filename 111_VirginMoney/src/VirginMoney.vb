@@ -123,9 +123,9 @@ Public Class VirginMoney
             Else
                 Do Until reader.EndOfData
                     parsedFields = reader.ReadFields
-                    ' Dates in this layout follow the current UI culture, but amounts are always
-                    ' parsed as en-GB.
-                    If Date.TryParseExact(parsedFields(0).Trim, {"d/M/yyyy", "dd/M/yyyy"}, Globalization.CultureInfo.CurrentUICulture, Globalization.DateTimeStyles.None, rdate) Then
+                    ' Dates in this layout are parsed with the invariant culture, and amounts are
+                    ' always parsed as en-GB.
+                    If Date.TryParseExact(parsedFields(0).Trim, {"d/M/yyyy", "dd/M/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, rdate) Then
                         Try
                             If fitid1.ContainsKey(rdate) Then
                                 fitid1.Item(rdate) += 1
@@ -137,7 +137,7 @@ Public Class VirginMoney
                             ' Value date is only set when the table has that column and the field
                             ' is not blank.
                             If therows.Columns.Contains("valueDate") AndAlso Not String.IsNullOrEmpty(parsedFields(1).Trim) Then
-                                row.Item("valueDate") = Date.ParseExact(parsedFields(1).Trim, {"d/M/yyyy", "dd/M/yyyy"}, Globalization.CultureInfo.CurrentUICulture, Globalization.DateTimeStyles.None)
+                                row.Item("valueDate") = Date.ParseExact(parsedFields(1).Trim, {"d/M/yyyy", "dd/M/yyyy"}, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None)
                             End If
                             row.Item("FITID") = String.Format("FITID{0}{1:D3}", Format$(rdate, "yyyyMMdd"), fitid1.Item(rdate))
                             ' Account numbers are left-padded with '*' to nine characters, e.g.

@@ -87,7 +87,7 @@ namespace YorkshireBank
                             df.Columns["Currency"].DefaultValue = currency;
                             continue;
                         }
-                        else if (DateTime.TryParseExact(items[0].Trim(), "d/M/yyyy", null, DateTimeStyles.None, out d))
+                        else if (DateTime.TryParseExact(items[0].Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.None, out d))
                         {
                             r = df.NewRow();
                             r["Date"] = d;
