@@ -151,6 +151,18 @@ namespace CSTests
             Assert.Equal(-12.50m, (decimal)account["Balance"]);
         }
 
+        /// <summary>A statement listed newest first still gives the period from its earliest to its latest date.</summary>
+        [Fact]
+        public void BarclaysBusinessCCNewestFirstGivesEarliestToLatestPeriod()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "BarclaysBusinessCC.dll", TheProgram.Data("027/bbccnewest.csv"));
+            Assert.Equal(2, TheProgram.Rows(form).Rows.Count);
+            var grid = (DataGridView)form.Controls.Find("DataGridView2", true).Single();
+            Assert.Equal(new DateTime(2023, 3, 15), (DateTime)grid.Rows[0].Cells[1].Value);
+            Assert.Equal(new DateTime(2023, 3, 16), (DateTime)grid.Rows[1].Cells[1].Value);
+        }
+
         /// <summary>Without the ACE/Jet OLE DB provider the Excel-only importer reports its driver message and loads nothing.</summary>
         [Fact]
         public void BarclaysNetReportsTheMissingExcelDriver()

@@ -181,6 +181,15 @@ namespace CSTests
             Assert.Equal((new DateTime(2024, 3, 1), new DateTime(2024, 3, 31)), Period(form));
         }
 
+        /// <summary>Without the period line the statement still loads, and its rows give the period.</summary>
+        [Fact]
+        public void INGDEWithoutPeriodLineTakesPeriodFromRows()
+        {
+            using var form = TheProgram.Start();
+            Assert.Equal(2, Load(form, "INGDE.dll", "066/066noperiod.csv").Count);
+            Assert.Equal((new DateTime(2024, 3, 5), new DateTime(2024, 3, 6)), Period(form));
+        }
+
         /// <summary>A three-column charge with a pound sign is negated; a payment thanking the customer is not.</summary>
         [Fact]
         public void JohnLewisLoadsCharge()

@@ -350,6 +350,15 @@ namespace CSTests
             Assert.Equal(1987.5m, (decimal)account["Balance"]);
         }
 
+        /// <summary>A header repeated for a euro space switches the currency of the rows after it.</summary>
+        [Fact]
+        public void StarlingRepeatedHeaderSwitchesCurrency()
+        {
+            using var form = TheProgram.Start();
+            var rows = TheProgram.LoadRows(form, "StarlingBank.dll", "098/098eur.csv");
+            Assert.Equal(new[] { "GBP", "EUR" }, rows.Select(r => (string)r["Currency"]));
+        }
+
         /// <summary>A header line instead of the account line: rows and account keep the program's account; the rows give the period.</summary>
         [Fact]
         public void PncLoadsLayoutWithHeader()

@@ -43,6 +43,15 @@ namespace CSTests
             Assert.Equal(100.45m, (decimal)account["Balance"]);
         }
 
+        /// <summary>A one-field footer line is skipped and the transactions above it load.</summary>
+        [Fact]
+        public void Trading212SkipsOneFieldFooter()
+        {
+            using var form = TheProgram.Start();
+            Assert.Equal(2, TheProgram.LoadRows(form, "Trading212CashISA.dll", "103/103footer.csv").Count);
+            Assert.Empty(TheProgram.Dialogs);
+        }
+
         /// <summary>One account per currency; its balance is the running balance of its newest line.</summary>
         [Fact]
         public void TransferWiseLoadsAnAccountPerCurrency()
