@@ -40,11 +40,11 @@ namespace CoventryBS
             ToolStripStatusLabel progress = (ToolStripStatusLabel)args["progress"];
             Dictionary<string, double> balances = (Dictionary<string, double>)args["balances"];
             Dictionary<DateTime, int> statementFitIdTable = new Dictionary<DateTime, int>();
-            DataRow dataRow = null;
+            DataRow transactionRow = null;
             string[] values = null;
             Dictionary<string, int> errors = new Dictionary<string, int>();
             DateTime tradeDate = DateTime.MinValue;
-            decimal num = default(decimal);
+            decimal closingBalance = default(decimal);
             string acType = "Current / Checking";
             table.Rows.Clear();
             accounts.Rows.Clear();
@@ -71,27 +71,20 @@ namespace CoventryBS
                     catch (Exception ex)
                     {
                         ProjectData.SetProjectError(ex);
-                        Exception ex2 = ex;
-                        if (errors.ContainsKey(ex2.Message))
+                        if (errors.ContainsKey(ex.Message))
                         {
-                            Dictionary<string, int> dictionary2 = errors;
-                            string message;
-                            string text = message = ex2.Message;
-                            int num2 = dictionary2[text];
-                            dictionary2[message] = checked(num2 + 1);
+                            errors[ex.Message] = checked(errors[ex.Message] + 1);
                         }
                         else
                         {
-                            errors.Add(ex2.Message, 1);
+                            errors.Add(ex.Message, 1);
                         }
                         ProjectData.ClearProjectError();
                     }
                     // The header scan stops at the "Date" column row or at end of file. If
                     // ReadFields threw on the first line, values is still null and is not taken
                     // as the header row.
-                    int num3 = (parser.EndOfData || (values != null && values[0].Trim().Equals("Date"))) ? 1 : 0;
-                    bool flag = num3 != 0;
-                    if (flag)
+                    if (parser.EndOfData || (values != null && values[0].Trim().Equals("Date")))
                     {
                         break;
                     }
@@ -104,24 +97,17 @@ namespace CoventryBS
                     try
                     {
                         values = parser.ReadFields();
-                        bool flag;
                         // "Default" maps to "dd/M/yyyy". Rows whose first field is not a date in
                         // that format are skipped silently, not counted as errors.
-                        bool flag2 = DateTime.TryParseExact(values[0].Trim(), (Operators.CompareString(dateFormat, "Default", false) == 0) ? "dd/M/yyyy" : dateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, out tradeDate);
-                        if (flag2)
+                        if (DateTime.TryParseExact(values[0].Trim(), (Operators.CompareString(dateFormat, "Default", false) == 0) ? "dd/M/yyyy" : dateFormat, CultureInfo.InvariantCulture, DateTimeStyles.None, out tradeDate))
                         {
-                            dataRow = table.NewRow();
-                            dataRow.BeginEdit();
+                            transactionRow = table.NewRow();
+                            transactionRow.BeginEdit();
                             // Counts rows per date so each row on the same date gets its own FITID
                             // sequence number.
-                            bool flag3 = statementFitIdTable.ContainsKey(tradeDate);
-                            if (flag3)
+                            if (statementFitIdTable.ContainsKey(tradeDate))
                             {
-                                Dictionary<DateTime, int> dictionary3 = statementFitIdTable;
-                                DateTime key;
-                                DateTime text2 = key = tradeDate;
-                                int num4 = dictionary3[key];
-                                dictionary3[key] = checked(num4 + 1);
+                                statementFitIdTable[tradeDate] = checked(statementFitIdTable[tradeDate] + 1);
                             }
                             else
                             {
@@ -130,50 +116,43 @@ namespace CoventryBS
                             // Column 4 is parsed on every dated row and the last value is kept as
                             // the account's closing balance. It must parse as a decimal or the row
                             // is recorded as an error.
-                            num = decimal.Parse(values[4].Trim());
-                            dataRow["Date"] = tradeDate;
+                            closingBalance = decimal.Parse(values[4].Trim());
+                            transactionRow["Date"] = tradeDate;
                             // Example: the third row dated 5 March 2024 gets "FITID20240305003".
                             // The counter is incremented before the zero-amount check, so skipped
                             // rows still consume a number.
-                            dataRow["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", tradeDate, statementFitIdTable[tradeDate]);
+                            transactionRow["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", tradeDate, statementFitIdTable[tradeDate]);
                             // A non-blank, non-zero column 2 is used as a positive amount.
                             // Otherwise column 3 is used and negated, so 12.50 in column 3 becomes
                             // -12.50.
-                            dataRow["Amount"] = decimal.Multiply(decimal.Parse(values[(string.IsNullOrEmpty(values[2].Trim()) || decimal.Compare(Conversions.ToDecimal(values[2]), 0m) == 0) ? 3 : 2]), (!string.IsNullOrEmpty(values[2].Trim()) && decimal.Compare(Conversions.ToDecimal(values[2]), 0m) != 0) ? 1 : (-1));
+                            transactionRow["Amount"] = decimal.Multiply(decimal.Parse(values[(string.IsNullOrEmpty(values[2].Trim()) || decimal.Compare(Conversions.ToDecimal(values[2]), 0m) == 0) ? 3 : 2]), (!string.IsNullOrEmpty(values[2].Trim()) && decimal.Compare(Conversions.ToDecimal(values[2]), 0m) != 0) ? 1 : (-1));
                             // Zero is never reached here as a kept row, so only positive amounts
                             // are CREDIT.
-                            dataRow["TRNTYPE"] = ((decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) > 0) ? "CREDIT" : "DEBIT");
-                            dataRow["Memo"] = values[1].Trim();
-                            dataRow["Payee"] = values[1].Trim();
-                            dataRow["Account"] = defAccount;
-                            dataRow["Currency"] = currency;
-                            dataRow.EndEdit();
+                            transactionRow["TRNTYPE"] = ((decimal.Compare(Conversions.ToDecimal(transactionRow["Amount"]), 0m) > 0) ? "CREDIT" : "DEBIT");
+                            transactionRow["Memo"] = values[1].Trim();
+                            transactionRow["Payee"] = values[1].Trim();
+                            transactionRow["Account"] = defAccount;
+                            transactionRow["Currency"] = currency;
+                            transactionRow.EndEdit();
                             // Rows with a zero amount are dropped.
-                            flag = (decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) != 0);
-                            bool flag4 = flag;
-                            if (flag4)
+                            if (decimal.Compare(Conversions.ToDecimal(transactionRow["Amount"]), 0m) != 0)
                             {
-                                table.Rows.Add(dataRow);
+                                table.Rows.Add(transactionRow);
                             }
                         }
                     }
-                    catch (Exception ex3)
+                    catch (Exception ex)
                     {
-                        ProjectData.SetProjectError(ex3);
-                        Exception ex4 = ex3;
+                        ProjectData.SetProjectError(ex);
                         // Identical exception messages are merged and counted, so the error
                         // summary lists distinct messages.
-                        if (errors.ContainsKey(ex4.Message))
+                        if (errors.ContainsKey(ex.Message))
                         {
-                            Dictionary<string, int> dictionary4 = errors;
-                            string message;
-                            string text3 = message = ex4.Message;
-                            int num5 = dictionary4[text3];
-                            dictionary4[message] = checked(num5 + 1);
+                            errors[ex.Message] = checked(errors[ex.Message] + 1);
                         }
                         else
                         {
-                            errors.Add(ex4.Message, 1);
+                            errors.Add(ex.Message, 1);
                         }
                         ProjectData.ClearProjectError();
                     }
@@ -181,47 +160,40 @@ namespace CoventryBS
             }
             finally
             {
-                bool flag5 = parser != null;
-                bool flag6 = flag5;
-                if (flag6)
+                if (parser != null)
                 {
                     ((IDisposable)parser).Dispose();
                 }
             }
-            bool flag7 = table.Rows.Count > 0;
-            bool flag8 = flag7;
-            if (flag8)
+            if (table.Rows.Count > 0)
             {
-                DataRow dataRow2 = null;
                 progress.Text = "Ready ... ";
                 // Sorting by Date then FITID keeps same-day rows in file order, because FITID
                 // sequence numbers are zero-padded to three digits.
                 table.DefaultView.Sort = "Date, FITID ASC";
-                dataRow2 = accounts.NewRow();
+                DataRow accountRow = accounts.NewRow();
                 // Column order must match the accounts table: number, name, type, currency,
                 // balance.
-                dataRow2.ItemArray = new object[]
+                accountRow.ItemArray = new object[]
                 {
                     defAccount,
                     defAccount,
                     acType,
                     currency,
-                    num
+                    closingBalance
                 };
-                accounts.Rows.Add(dataRow2);
+                accounts.Rows.Add(accountRow);
                 // The list is non-empty here because at least one row was added, so First and Last
                 // below cannot throw.
-                List<DateTime> second = table.Rows.Cast<object>().Where((object x) => !Information.IsDBNull(((DataRow)x)["Date"])).Select((object x) => Conversions.ToDate(((DataRow)x)["Date"])).OrderBy((DateTime q) => q).ToList<DateTime>();
-                List<string> list = (from x in table.Rows.Cast<object>().Where((object x) => !Information.IsDBNull(((DataRow)x)["Currency"])).Select((object x) => Conversions.ToString(((DataRow)x)["Currency"])).ToArray<string>()
-                             select x).Distinct<string>().ToList<string>();
+                List<DateTime> dates = table.Rows.Cast<object>().Where((object x) => !Information.IsDBNull(((DataRow)x)["Date"])).Select((object x) => Conversions.ToDate(((DataRow)x)["Date"])).OrderBy((DateTime q) => q).ToList();
+                List<string> currencies = (from x in table.Rows.Cast<object>().Where((object x) => !Information.IsDBNull(((DataRow)x)["Currency"])).Select((object x) => Conversions.ToString(((DataRow)x)["Currency"])).ToArray()
+                             select x).Distinct().ToList();
                 // If every row carries one currency that differs from the requested one, that
                 // currency is reported as primary. Every row is written with the requested
                 // currency, so this branch only matters if the table changes values.
-                bool flag9 = list.Count == 1 && !list.First<string>().Equals(currency);
-                bool flag10 = flag9;
-                if (flag10)
+                if (currencies.Count == 1 && !currencies.First().Equals(currency))
                 {
-                    currency = list.First<string>();
+                    currency = currencies.First();
                 }
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
@@ -229,11 +201,11 @@ namespace CoventryBS
                 {
                     {
                         "startDate",
-                        second.First<DateTime>()
+                        dates.First()
                     },
                     {
                         "endDate",
-                        second.Last<DateTime>()
+                        dates.Last()
                     },
                     {
                         "rates",
@@ -249,7 +221,7 @@ namespace CoventryBS
                     },
                     {
                         "multiCurrency",
-                        list.Union(new[] { currency }).Distinct<string>().Count<string>() > 1
+                        currencies.Union(new[] { currency }).Distinct().Count() > 1
                     },
                     {
                         "accountNumber",
@@ -261,30 +233,22 @@ namespace CoventryBS
             {
                 try
                 {
-                    bool flag11 = errors.Keys.Count > 0;
-                    bool flag12 = flag11;
-                    if (flag12)
+                    if (errors.Keys.Count > 0)
                     {
-                        string text4 = "The following errors occured:{0}{1}{2}{3}";
-                        string text5 = "\r\n";
-                        string text6 = "\r\n";
                         // Shows at most five distinct messages. Their counts are not shown.
-                        IEnumerable<string> value = errors.Keys.ToArray<string>().Take(5);
-                        string value2 = string.Join("\r\n", value);
-                        string arg = "\r\n";
-                        MessageBox.Show(string.Format(text4, new object[]
+                        string errorList = string.Join("\r\n", errors.Keys.ToArray().Take(5));
+                        MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", new object[]
                         {
-                            text5,
-                            text6,
-                            value2,
-                            arg
+                            "\r\n",
+                            "\r\n",
+                            errorList,
+                            "\r\n"
                         }), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                     }
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex5);
-                    Exception ex6 = ex5;
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
                 result = null;
