@@ -35,20 +35,20 @@ public class BBandT
       string path = Conversions.ToString(args["filePath"]);
       string currency = Conversions.ToString(args["currency"]);
       DataTable accounts = (DataTable) args["accounts"];
-      string str1 = Conversions.ToString(args["defAccount"]);
+      string defAccount = Conversions.ToString(args["defAccount"]);
       ToolStripStatusLabel progress = (ToolStripStatusLabel) args["progress"];
-      Dictionary<DateTime, int> dictionary = new Dictionary<DateTime, int>();
+      Dictionary<DateTime, int> rowsPerDate = new Dictionary<DateTime, int>();
       DataTable cachePayeeTable = (DataTable) args["payeeTable"];
       Dictionary<string, double> accountBalances = (Dictionary<string, double>) args["balances"];
       dataTable.Rows.Clear();
       accounts.Rows.Clear();
-      string[] source1 = (string[]) null;
-      DataRow DataRow1 = null;
-      DateTime result1 = DateTime.MinValue;
+      string[] fields = null;
+      DataRow transactionRow = null;
+      DateTime transactionDate = DateTime.MinValue;
       Dictionary<string, int> errors = new Dictionary<string, int>();
-      DateTime dateTime = DateTime.MinValue;
+      DateTime latestDate = DateTime.MinValue;
       CultureInfo specificCulture = CultureInfo.CreateSpecificCulture("en-US");
-      decimal num = 0.0M;
+      decimal closingBalance = 0.0M;
       // The delimiter is chosen by a separate full pass over the file before parsing starts, so
       // the file is read twice.
       using (TextFieldParser textFieldParser = new TextFieldParser(path, Encoding.Default)
@@ -64,52 +64,52 @@ public class BBandT
         {
           try
           {
-            source1 = textFieldParser.ReadFields();
+            fields = textFieldParser.ReadFields();
             // Rows whose first field is not a date in en-US or the current culture are skipped
             // silently, which drops header and summary lines.
-            if (DateTime.TryParse(Strings.Trim(source1[0]), (IFormatProvider) specificCulture, DateTimeStyles.None, out result1) || DateTime.TryParse(Strings.Trim(source1[0]), (IFormatProvider) CultureInfo.CurrentCulture, DateTimeStyles.None, out result1))
+            if (DateTime.TryParse(Strings.Trim(fields[0]), specificCulture, DateTimeStyles.None, out transactionDate) || DateTime.TryParse(Strings.Trim(fields[0]), CultureInfo.CurrentCulture, DateTimeStyles.None, out transactionDate))
             {
               try
               {
-                Strings.Trim(Strings.Trim(source1[4])).Trim('(').Trim(')');
+                Strings.Trim(Strings.Trim(fields[4])).Trim('(').Trim(')');
                 // Counts rows per date so each FITID is unique within a day, e.g. the third row on
                 // 2 March 2023 gets FITID20230302003.
-                if (dictionary.ContainsKey(result1))
+                if (rowsPerDate.ContainsKey(transactionDate))
                 {
-                  checked { dictionary[result1] = dictionary[result1] + 1; }
+                  checked { rowsPerDate[transactionDate] = rowsPerDate[transactionDate] + 1; }
                 }
                 else
-                  dictionary.Add(result1, 1);
-                DataRow1 = dataTable.NewRow();
-                DataRow1["Date"] = (object) result1;
-                DataRow1["FITID"] = (object) ("FITID" + Strings.Format((object) result1, "yyyyMMdd") + dictionary[result1].ToString("D3"));
+                  rowsPerDate.Add(transactionDate, 1);
+                transactionRow = dataTable.NewRow();
+                transactionRow["Date"] = transactionDate;
+                transactionRow["FITID"] = "FITID" + Strings.Format(transactionDate, "yyyyMMdd") + rowsPerDate[transactionDate].ToString("D3");
                 // Parentheses mark a negative amount, so "(12.50)" becomes -12.5; an amount that
                 // holds no digits is reported as an error for the row.
-                if (!source1[4].Any(char.IsDigit))
+                if (!fields[4].Any(char.IsDigit))
                   throw new FormatException("Amount is not a valid number.");
-                DataRow1["Amount"] = (object) (CurrencyToDouble(Strings.Trim(source1[4]), specificCulture) * (source1[4].Contains("(") ? -1.0 : 1.0));
+                transactionRow["Amount"] = CurrencyToDouble(Strings.Trim(fields[4]), specificCulture) * (fields[4].Contains("(") ? -1.0 : 1.0);
                 // Only CREDIT, DEBIT and CHECK are kept from column 1; any other type is derived
                 // from the amount's sign, with zero counting as DEBIT.
-                DataRow1["TRNTYPE"] = (object) (!((IEnumerable<string>) new string[3]
+                transactionRow["TRNTYPE"] = !new string[3]
                 {
                   "CREDIT",
                   "DEBIT",
                   "CHECK"
-                }).Contains<string>(Strings.Trim(Strings.UCase(source1[1]))) ? (Conversions.ToDecimal(DataRow1["Amount"]) > 0M ? "CREDIT" : "DEBIT") : Strings.Trim(Strings.UCase(source1[1])));
+                }.Contains(Strings.Trim(Strings.UCase(fields[1]))) ? (Conversions.ToDecimal(transactionRow["Amount"]) > 0M ? "CREDIT" : "DEBIT") : Strings.Trim(Strings.UCase(fields[1]));
                 // Column 2 is stored as the reference only for cheque rows.
-                if (Conversions.ToString(DataRow1["TRNTYPE"]).Equals("CHECK") && !string.IsNullOrEmpty(Strings.Trim(source1[2])))
-                  DataRow1["Reference"] = (object) Strings.Trim(source1[2]);
-                DataRow1["Currency"] = (object) currency;
-                DataRow1["Account"] = (object) str1;
-                DataRow1["Memo"] = (object) Strings.Trim(source1[3]);
+                if (Conversions.ToString(transactionRow["TRNTYPE"]).Equals("CHECK") && !string.IsNullOrEmpty(Strings.Trim(fields[2])))
+                  transactionRow["Reference"] = Strings.Trim(fields[2]);
+                transactionRow["Currency"] = currency;
+                transactionRow["Account"] = defAccount;
+                transactionRow["Memo"] = Strings.Trim(fields[3]);
                 // The balance in column 5 is taken from the row with the strictly latest date;
                 // with several rows on that date the first one read wins.
-                if (result1.ToOADate() > dateTime.ToOADate())
+                if (transactionDate.ToOADate() > latestDate.ToOADate())
                 {
-                  dateTime = result1;
-                  num = new Decimal(CurrencyToDouble(Strings.Trim(source1[5]), specificCulture) * (source1[5].Contains("(") ? -1.0 : 1.0));
+                  latestDate = transactionDate;
+                  closingBalance = new Decimal(CurrencyToDouble(Strings.Trim(fields[5]), specificCulture) * (fields[5].Contains("(") ? -1.0 : 1.0));
                 }
-                dataTable.Rows.Add(DataRow1);
+                dataTable.Rows.Add(transactionRow);
               }
               catch (Exception ex)
               {
@@ -138,19 +138,19 @@ public class BBandT
         progress.Text = "ERROR: File does not contain any transactions.";
         return null;
       }
-      DataRow dataRow = accounts.NewRow();
+      DataRow accountRow = accounts.NewRow();
       // Account row order is number, name, type, currency, latest balance, and a trailing flag of
       // 1.
-      dataRow.ItemArray = new object[6]
+      accountRow.ItemArray = new object[6]
       {
-        (object) str1,
-        (object) str1,
-        (object) "Current / Checking",
-        (object) currency,
-        (object) num,
-        (object) 1
+        defAccount,
+        defAccount,
+        "Current / Checking",
+        currency,
+        closingBalance,
+        1
       };
-      accounts.Rows.Add(dataRow);
+      accounts.Rows.Add(accountRow);
       // Sorting by Date then FITID keeps same-day rows in file order, since the per-day counter
       // rises with each row.
       dataTable.DefaultView.Sort = "Date, FITID ASC";
@@ -158,37 +158,37 @@ public class BBandT
       if (errors.Count > 0)
       {
         StringBuilder messageText = new StringBuilder();
-        Array.ForEach<string>(errors.Keys.ToArray<string>(), (Action<string>) (x => messageText.Append(x + " (" + Conversions.ToString(errors[x]) + ")\r\n")));
+        Array.ForEach(errors.Keys.ToArray(), x => messageText.Append(x + " (" + Conversions.ToString(errors[x]) + ")\r\n"));
         MessageBox.Show(messageText.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
         messageText.Length = 0;
       }
       // Column index 1 is read as the date here, so the table schema must keep Date second.
-      List<DateTime> list2 = dataTable.Rows.Cast<object>().Select<object, DateTime>((Func<object, DateTime>) (x => Conversions.ToDate(((DataRow) x)[1]))).OrderBy<DateTime, DateTime>((Func<DateTime, DateTime>) (q => q)).ToList<DateTime>();
+      List<DateTime> dates = dataTable.Rows.Cast<object>().Select(x => Conversions.ToDate(((DataRow) x)[1])).OrderBy(q => q).ToList();
       // Every row gets the same currency, so multiCurrency is false unless rows already carried a
       // different value.
-      string[] source2 = dataTable.Rows.Cast<object>().Where<object>((Func<object, bool>) (x => !Information.IsDBNull(RuntimeHelpers.GetObjectValue(((DataRow) x)["Currency"])))).Select<object, string>((Func<object, string>) (x => Conversions.ToString(((DataRow) x)["Currency"]))).ToList<string>().Distinct<string>().ToArray<string>();
-      Dictionary<string, object> dictionary3 = new Dictionary<string, object>();
-      dictionary3.Add("startDate", (object) list2.First<DateTime>());
-      dictionary3.Add("endDate", (object) list2.Last<DateTime>());
-      dictionary3.Add("acType", (object) "CR");
-      dictionary3.Add("multiCurrency", (object) (source2.Count<string>() > 1));
-      dictionary3.Add("priCur", (object) currency);
-      dictionary3.Add("accountNumber", (object) null);
-      return dictionary3;
+      string[] currencies = dataTable.Rows.Cast<object>().Where(x => !Information.IsDBNull(RuntimeHelpers.GetObjectValue(((DataRow) x)["Currency"]))).Select(x => Conversions.ToString(((DataRow) x)["Currency"])).ToList().Distinct().ToArray();
+      Dictionary<string, object> result = new Dictionary<string, object>();
+      result.Add("startDate", dates.First());
+      result.Add("endDate", dates.Last());
+      result.Add("acType", "CR");
+      result.Add("multiCurrency", currencies.Count() > 1);
+      result.Add("priCur", currency);
+      result.Add("accountNumber", null);
+      return result;
     }
 
     public ToolStripButton GetButton(Dictionary<string, object> args)
     {
-      ToolStripButton local = new ToolStripButton();
-      local.Text = "BB and T (US)";
-      local.DisplayStyle = ToolStripItemDisplayStyle.Text;
-      local.Tag = (object) Conversions.ToString(args["version"]);
+      ToolStripButton button = new ToolStripButton();
+      button.Text = "BB and T (US)";
+      button.DisplayStyle = ToolStripItemDisplayStyle.Text;
+      button.Tag = Conversions.ToString(args["version"]);
       // AutoSize is turned off so the fixed 140 by 35 size holds.
-      local.Size = new Size(140, 35);
-      local.AutoSize = false;
-      local.ForeColor = Color.Transparent;
-      local.AutoToolTip = false;
-      return local;
+      button.Size = new Size(140, 35);
+      button.AutoSize = false;
+      button.ForeColor = Color.Transparent;
+      button.AutoToolTip = false;
+      return button;
     }
 
     /// <summary>
@@ -200,45 +200,45 @@ public class BBandT
       StringBuilder stringBuilder = new StringBuilder();
       checked
       {
-        int num = CurrencyString.Length - 1;
-        for (int index = 0; index <= num; ++index)
+        int lastIndex = CurrencyString.Length - 1;
+        for (int index = 0; index <= lastIndex; ++index)
         {
           if (Operators.CompareString(Conversions.ToString(CurrencyString[index]), ",", false) == 0 | Operators.CompareString(Conversions.ToString(CurrencyString[index]), ".", false) == 0 | CurrencyString[index] == '-' | Operators.CompareString(Conversions.ToString(CurrencyString[index]), "0", false) >= 0 & Operators.CompareString(Conversions.ToString(CurrencyString[index]), "9", false) <= 0)
             stringBuilder.Append(CurrencyString[index]);
         }
       }
       double result;
-      if (!double.TryParse(stringBuilder.ToString(), NumberStyles.Any, (IFormatProvider) cult, out result))
+      if (!double.TryParse(stringBuilder.ToString(), NumberStyles.Any, cult, out result))
         result = -1.0;
       return result;
     }
 
     private static string DetectDelimiter(string filepath)
     {
-      Dictionary<string, int> dictionary1 = new Dictionary<string, int>();
-      dictionary1.Add("cm", 0);
-      dictionary1.Add("tb", 0);
-      dictionary1.Add("sc", 0);
-      string str = null;
+      Dictionary<string, int> separatorCounts = new Dictionary<string, int>();
+      separatorCounts.Add("cm", 0);
+      separatorCounts.Add("tb", 0);
+      separatorCounts.Add("sc", 0);
+      string line = null;
       using (StreamReader streamReader = new StreamReader(filepath))
       {
         while (!streamReader.EndOfStream)
         {
           try
           {
-            str = streamReader.ReadLine();
-            dictionary1["cm"] = checked(dictionary1["cm"] + str.Split(new char[1]
+            line = streamReader.ReadLine();
+            separatorCounts["cm"] = checked(separatorCounts["cm"] + line.Split(new char[1]
             {
               ','
-            }).Count<string>());
-            dictionary1["tb"] = checked(dictionary1["tb"] + str.Split(new char[1]
+            }).Count());
+            separatorCounts["tb"] = checked(separatorCounts["tb"] + line.Split(new char[1]
             {
               '\t'
-            }).Count<string>());
-            dictionary1["sc"] = checked(dictionary1["sc"] + str.Split(new char[1]
+            }).Count());
+            separatorCounts["sc"] = checked(separatorCounts["sc"] + line.Split(new char[1]
             {
               ';'
-            }).Count<string>());
+            }).Count());
           }
           catch (Exception ex)
           {
@@ -249,8 +249,7 @@ public class BBandT
       }
       // On a tie the later entry wins, so the order is comma, then tab, then semicolon; a file
       // with no separators at all resolves to semicolon.
-      KeyValuePair<string, int> keyValuePair = dictionary1.Aggregate<KeyValuePair<string, int>>((l, r) => l.Value <= r.Value ? r : l);
-      string key = keyValuePair.Key;
+      string key = separatorCounts.Aggregate((l, r) => l.Value <= r.Value ? r : l).Key;
       if (key.Equals("sc"))
         return ";";
       return key.Equals("tb") ? "\t" : ",";
