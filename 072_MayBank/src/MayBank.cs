@@ -34,22 +34,22 @@ namespace MayBank
         public Dictionary<string, object> LoadFile(Dictionary<string, object> args)
         {
             Dictionary<string, object> result;
-            DataTable dataTable = (DataTable)args["table"];
+            DataTable transactionTable = (DataTable)args["table"];
             Conversions.ToString(args["filePath"]);
-            string text = Conversions.ToString(args["currency"]);
-            DataTable dataTable2 = (DataTable)args["accounts"];
+            string currency = Conversions.ToString(args["currency"]);
+            DataTable accountTable = (DataTable)args["accounts"];
             Conversions.ToString(args["dateFormat"]);
-            string text2 = Conversions.ToString(args["defAccount"]);
+            string defAccount = Conversions.ToString(args["defAccount"]);
             ToolStripStatusLabel toolStripStatusLabel = (ToolStripStatusLabel)args["progress"];
-            Dictionary<string, double> dictionary = (Dictionary<string, double>)args["balances"];
+            Dictionary<string, double> balances = (Dictionary<string, double>)args["balances"];
             // Counts rows per date so that each row gets a sequence number within its day.
-            Dictionary<DateTime, int> dictionary2 = new Dictionary<DateTime, int>();
-            DateTime minValue = DateTime.MinValue;
+            Dictionary<DateTime, int> fitidCounts = new Dictionary<DateTime, int>();
+            DateTime date = DateTime.MinValue;
             CultureInfo cultureInfo = CultureInfo.GetCultureInfo("en-US");
             // Maps each distinct exception message to how many rows failed with it.
-            Dictionary<string, int> dictionary3 = new Dictionary<string, int>();
-            List<DateTime> list = new List<DateTime>();
-            string[] array = Array.Empty<string>();
+            Dictionary<string, int> errors = new Dictionary<string, int>();
+            List<DateTime> dates = new List<DateTime>();
+            string[] fields = Array.Empty<string>();
             toolStripStatusLabel.Text = "Loading MayBank CSV file...";
             OpenFileDialog fd = new OpenFileDialog();
             fd.Title = "Select MayBank CSV file";
@@ -61,8 +61,8 @@ namespace MayBank
                     // Both tables are cleared only after a file is chosen, so cancelling keeps the
                     // previous load. The balances dictionary is not cleared, so balances from an
                     // earlier load stay in it.
-                    dataTable.Rows.Clear();
-                    dataTable2.Rows.Clear();
+                    transactionTable.Rows.Clear();
+                    accountTable.Rows.Clear();
                     // Reads the file as Windows-1252 text. Quoted fields may contain commas.
                     TextFieldParser textFieldParser = new TextFieldParser(fd.FileName, Encoding.GetEncoding(1252));
                     
@@ -75,61 +75,57 @@ namespace MayBank
                     {
                         // The header row picks the layout. An empty file makes ReadFields return
                         // null, and indexing it throws outside any handler.
-                        array = textFieldParser.ReadFields();
+                        fields = textFieldParser.ReadFields();
                         
                         // First layout: the account and currency come from each row, and the date,
                         // memo, reference and amounts sit at fixed columns 12 to 17.
-                        if (array[0].Trim().ToLower().Equals("account number"))
+                        if (fields[0].Trim().ToLower().Equals("account number"))
                         {
                             while (!textFieldParser.EndOfData)
                             {
                                 try
                                 {
-                                    array = textFieldParser.ReadFields();
+                                    fields = textFieldParser.ReadFields();
                                     
                                     // Rows whose date fails ParseDate are skipped silently and are
                                     // not counted as errors.
-                                    if (ParseDate(array[12].Trim(), ref minValue))
+                                    if (ParseDate(fields[12].Trim(), ref date))
                                     {
-                                        if (dictionary2.ContainsKey(minValue))
+                                        if (fitidCounts.ContainsKey(date))
                                         {
-                                            Dictionary<DateTime, int> dictionary4 = dictionary2;
-                                            Dictionary<DateTime, int> dictionary5 = dictionary4;
-                                            DateTime dateTime = minValue;
-                                            DateTime key = dateTime;
-                                            dictionary4[dateTime] = checked(dictionary5[key] + 1);
+                                            fitidCounts[date] = checked(fitidCounts[date] + 1);
                                         }
                                         else
                                         {
-                                            dictionary2.Add(minValue, 1);
+                                            fitidCounts.Add(date, 1);
                                         }
-                                        DataRow dataRow = dataTable.NewRow();
-                                        dataRow["Date"] = minValue;
-                                        dataRow["Memo"] = array[14].Trim();
+                                        DataRow transactionRow = transactionTable.NewRow();
+                                        transactionRow["Date"] = date;
+                                        transactionRow["Memo"] = fields[14].Trim();
                                         // Column 16 is read when it is numeric, otherwise column
                                         // 17. The value keeps the sign written in the file.
-                                        dataRow["Amount"] = double.Parse(array[((!Versioned.IsNumeric(array[16].Trim())) ? 17 : 16)], NumberStyles.Currency, cultureInfo);
+                                        transactionRow["Amount"] = double.Parse(fields[((!Versioned.IsNumeric(fields[16].Trim())) ? 17 : 16)], NumberStyles.Currency, cultureInfo);
                                         // Type depends only on whether column 17 holds a number,
                                         // not on the sign of the amount.
-                                        dataRow["TRNTYPE"] = ((!Versioned.IsNumeric(array[17].Trim())) ? "DEBIT" : "CREDIT");
-                                        dataRow["Reference"] = array[15].Trim();
+                                        transactionRow["TRNTYPE"] = ((!Versioned.IsNumeric(fields[17].Trim())) ? "DEBIT" : "CREDIT");
+                                        transactionRow["Reference"] = fields[15].Trim();
                                         // FITID is the date plus a 3-digit count within that day.
                                         // For example, the second row on 5 Mar 2024 gives
                                         // FITID20240305002. It is unique only for 999 rows or
                                         // fewer per date, and only within a single file.
-                                        dataRow["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", Conversions.ToDate(dataRow["Date"]), dictionary2[minValue]);
-                                        dataRow["Account"] = array[0].Trim();
-                                        dataRow["Currency"] = array[3].Trim();
-                                        dataTable.Rows.Add(dataRow);
+                                        transactionRow["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", Conversions.ToDate(transactionRow["Date"]), fitidCounts[date]);
+                                        transactionRow["Account"] = fields[0].Trim();
+                                        transactionRow["Currency"] = fields[3].Trim();
+                                        transactionTable.Rows.Add(transactionRow);
                                         // Only the first row seen for an account sets its balance,
                                         // taken from column 9.
-                                        if (!dictionary.ContainsKey(array[0].Trim()))
+                                        if (!balances.ContainsKey(fields[0].Trim()))
                                         {
-                                            dictionary.Add(array[0].Trim(), double.Parse(array[9].Trim(), NumberStyles.Currency, cultureInfo));
+                                            balances.Add(fields[0].Trim(), double.Parse(fields[9].Trim(), NumberStyles.Currency, cultureInfo));
                                         }
-                                        if (!list.Contains(minValue))
+                                        if (!dates.Contains(date))
                                         {
-                                            list.Add(minValue);
+                                            dates.Add(date);
                                         }
                                     }
                                 }
@@ -139,18 +135,13 @@ namespace MayBank
                                     // is tallied by message and the loop moves on. The date
                                     // counter may already have been incremented by then.
                                     ProjectData.SetProjectError(ex);
-                                    Exception ex2 = ex;
-                                    if (dictionary3.ContainsKey(ex2.Message))
+                                    if (errors.ContainsKey(ex.Message))
                                     {
-                                        Dictionary<string, int> dictionary4 = dictionary3;
-                                        Dictionary<string, int> dictionary5 = dictionary4;
-                                        string message;
-                                        string key2 = message = ex2.Message;
-                                        dictionary4[message] = checked(dictionary5[key2] + 1);
+                                        errors[ex.Message] = checked(errors[ex.Message] + 1);
                                     }
                                     else
                                     {
-                                        dictionary3.Add(ex2.Message, 1);
+                                        errors.Add(ex.Message, 1);
                                     }
                                     ProjectData.ClearProjectError();
                                 }
@@ -164,65 +155,56 @@ namespace MayBank
                             {
                                 try
                                 {
-                                    array = textFieldParser.ReadFields();
+                                    fields = textFieldParser.ReadFields();
 
-                                    if (ParseDate(array[2].Trim(), ref minValue))
+                                    if (ParseDate(fields[2].Trim(), ref date))
                                     {
-                                        if (dictionary2.ContainsKey(minValue))
+                                        if (fitidCounts.ContainsKey(date))
                                         {
-                                            Dictionary<DateTime, int> dictionary4 = dictionary2;
-                                            Dictionary<DateTime, int> dictionary5 = dictionary4;
-                                            DateTime dateTime = minValue;
-                                            DateTime key3 = dateTime;
-                                            dictionary4[dateTime] = checked(dictionary5[key3] + 1);
+                                            fitidCounts[date] = checked(fitidCounts[date] + 1);
                                         }
                                         else
                                         {
-                                            dictionary2.Add(minValue, 1);
+                                            fitidCounts.Add(date, 1);
                                         }
-                                        DataRow dataRow2 = dataTable.NewRow();
-                                        dataRow2["Date"] = minValue;
-                                        dataRow2["Memo"] = string.Format("{0} {1}", array[4].Trim(), array[10].Trim()).Trim();
+                                        DataRow transactionRow = transactionTable.NewRow();
+                                        transactionRow["Date"] = date;
+                                        transactionRow["Memo"] = string.Format("{0} {1}", fields[4].Trim(), fields[10].Trim()).Trim();
                                         // A positive number in column 6 is read and made negative
                                         // as a debit. Otherwise column 7 is read and kept as it
                                         // is. For example, 6 = "50.00" gives -50, while 6 empty
                                         // and 7 = "20" gives 20.
-                                        dataRow2["Amount"] = double.Parse(array[(Versioned.IsNumeric(array[6].Trim()) && Conversions.ToDouble(array[6].Trim()) > 0.0) ? 6 : 7], NumberStyles.Currency, cultureInfo);
-                                        dataRow2["Amount"] = Operators.MultiplyObject(dataRow2["Amount"], (Versioned.IsNumeric(array[6].Trim()) && Conversions.ToDouble(array[6].Trim()) > 0.0) ? -1 : 1);
+                                        transactionRow["Amount"] = double.Parse(fields[(Versioned.IsNumeric(fields[6].Trim()) && Conversions.ToDouble(fields[6].Trim()) > 0.0) ? 6 : 7], NumberStyles.Currency, cultureInfo);
+                                        transactionRow["Amount"] = Operators.MultiplyObject(transactionRow["Amount"], (Versioned.IsNumeric(fields[6].Trim()) && Conversions.ToDouble(fields[6].Trim()) > 0.0) ? -1 : 1);
                                         // Here the type follows the sign. Zero counts as CREDIT.
-                                        dataRow2["TRNTYPE"] = ((!Operators.ConditionalCompareObjectLess(dataRow2["Amount"], 0, false)) ? "CREDIT" : "DEBIT");
-                                        dataRow2["Reference"] = array[5].Trim();
-                                        dataRow2["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", Conversions.ToDate(dataRow2["Date"]), dictionary2[minValue]);
-                                        dataRow2["Account"] = text2;
-                                        dataRow2["Currency"] = array[17].Trim();
-                                        dataTable.Rows.Add(dataRow2);
-                                        if (!dictionary.ContainsKey(text2))
+                                        transactionRow["TRNTYPE"] = ((!Operators.ConditionalCompareObjectLess(transactionRow["Amount"], 0, false)) ? "CREDIT" : "DEBIT");
+                                        transactionRow["Reference"] = fields[5].Trim();
+                                        transactionRow["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", Conversions.ToDate(transactionRow["Date"]), fitidCounts[date]);
+                                        transactionRow["Account"] = defAccount;
+                                        transactionRow["Currency"] = fields[17].Trim();
+                                        transactionTable.Rows.Add(transactionRow);
+                                        if (!balances.ContainsKey(defAccount))
                                         {
                                             // Opening balance comes from column 11 of the first
                                             // dated row.
-                                            dictionary.Add(text2, double.Parse(array[11].Trim(), NumberStyles.Currency, cultureInfo));
+                                            balances.Add(defAccount, double.Parse(fields[11].Trim(), NumberStyles.Currency, cultureInfo));
                                         }
-                                        if (!list.Contains(minValue))
+                                        if (!dates.Contains(date))
                                         {
-                                            list.Add(minValue);
+                                            dates.Add(date);
                                         }
                                     }
                                 }
-                                catch (Exception ex3)
+                                catch (Exception ex)
                                 {
-                                    ProjectData.SetProjectError(ex3);
-                                    Exception ex4 = ex3;
-                                    if (dictionary3.ContainsKey(ex4.Message))
+                                    ProjectData.SetProjectError(ex);
+                                    if (errors.ContainsKey(ex.Message))
                                     {
-                                        Dictionary<string, int> dictionary4 = dictionary3;
-                                        Dictionary<string, int> dictionary5 = dictionary4;
-                                        string message2;
-                                        string key4 = message2 = ex4.Message;
-                                        dictionary4[message2] = checked(dictionary5[key4] + 1);
+                                        errors[ex.Message] = checked(errors[ex.Message] + 1);
                                     }
                                     else
                                     {
-                                        dictionary3.Add(ex4.Message, 1);
+                                        errors.Add(ex.Message, 1);
                                     }
                                     ProjectData.ClearProjectError();
                                 }
@@ -235,7 +217,7 @@ namespace MayBank
                     return null;
                 }
             }
-            if (dataTable.Rows.Count == 0)
+            if (transactionTable.Rows.Count == 0)
             {
                 toolStripStatusLabel.Text = "ERROR: File does not contain any transactions.";
             }
@@ -244,63 +226,61 @@ namespace MayBank
                 try
                 {
                     // Sorting only affects DefaultView. The row order in Rows stays as read.
-                    dataTable.DefaultView.Sort = "Date, FITID ASC";
+                    transactionTable.DefaultView.Sort = "Date, FITID ASC";
                     // One account row is made per distinct account found in the transactions.
-                    foreach (object item in dataTable.Rows.Cast<object>().Select((object w) => (DataRow)w).Select((DataRow w) => w["Account"]).Distinct().ToList())
+                    foreach (object account in transactionTable.Rows.Cast<object>().Select((object w) => (DataRow)w).Select((DataRow w) => w["Account"]).Distinct().ToList())
                     {
-                        string text3 = Conversions.ToString(item);
-                        DataRow dataRow3 = dataTable2.NewRow();
-                        DataRow dataRow4 = dataRow3;
-                        object[] array2 = new object[]
+                        string accountNumber = Conversions.ToString(account);
+                        DataRow accountRow = accountTable.NewRow();
+                        object[] accountFields = new object[]
                         {
-                            text3,
-                            text3,
+                            accountNumber,
+                            accountNumber,
                             "Current / Checking",
-                            text,
+                            currency,
                             null
                         };
-                        int num = 4;
-                        double num5;
+                        double balance;
                         // With no stored balance, the fallback is the sum of every row in the
                         // table, not just this account's rows.
-                        if (!dictionary.ContainsKey(text3))
+                        if (!balances.ContainsKey(accountNumber))
                         {
-                            IEnumerable<DataRow> source = dataTable.Rows.Cast<object>().Select((object w) => (DataRow)w);
-                            num5 = source.Sum((DataRow w) => Conversions.ToDouble(w["Amount"]));
+                            IEnumerable<DataRow> allRows = transactionTable.Rows.Cast<object>().Select((object w) => (DataRow)w);
+                            balance = allRows.Sum((DataRow w) => Conversions.ToDouble(w["Amount"]));
                         }
                         else
                         {
-                            num5 = (dictionary[text3]);
+                            balance = balances[accountNumber];
                         }
-                        array2[num] = num5;
+                        accountFields[4] = balance;
                         // Array order must match the column order of the accounts table.
-                        dataRow4.ItemArray = array2;
-                        dataTable2.Rows.Add(dataRow3);
+                        accountRow.ItemArray = accountFields;
+                        accountTable.Rows.Add(accountRow);
                     }
                     toolStripStatusLabel.Text = "Ready ...";
-                    if (dictionary3.Count > 0)
+                    if (errors.Count > 0)
                     {
                         StringBuilder errorText = new StringBuilder();
                         // Shows each error message with its count, one per line, once all rows are
                         // read.
-                        Array.ForEach<string>(dictionary3.Keys.ToArray<string>(), delegate (string x)
+                        Array.ForEach(errors.Keys.ToArray(), delegate (string x)
                         {
-                            errorText.Append(x + " (" + Conversions.ToString(dictionary3[x]) + ")\r\n");
+                            errorText.Append(x + " (" + Conversions.ToString(errors[x]) + ")\r\n");
                         });
                         MessageBox.Show(errorText.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                         errorText.Length = 0;
                     }
                     // The list has at least one date here, because every added row also added its
                     // date, so Min and Max do not throw.
-                    Dictionary<string, object> dictionary6 = new Dictionary<string, object>
+                    Dictionary<string, object> details = new Dictionary<string, object>
                     {
                         {
                             "startDate",
-                            list.Min()
+                            dates.Min()
                         },
                         {
                             "endDate",
-                            list.Max()
+                            dates.Max()
                         },
                         {
                             "acType",
@@ -311,20 +291,17 @@ namespace MayBank
                             false
                         }
                     };
-                    Dictionary<string, object> dictionary7 = dictionary6;
-                    string key5 = "accountNumber";
                     // Reports the account of the first row as the statement's account, even when
                     // several accounts were loaded.
-                    dictionary7.Add(key5, dataTable.Rows.Cast<object>().Select((object x) => (DataRow)x).Select((DataRow x) => x["Account"]).FirstOrDefault<object>());
+                    details.Add("accountNumber", transactionTable.Rows.Cast<object>().Select((object x) => (DataRow)x).Select((DataRow x) => x["Account"]).FirstOrDefault());
                     // Returns the same balances dictionary the caller passed in, now with the new
                     // entries.
-                    dictionary6.Add("balances", dictionary);
-                    result = dictionary6;
+                    details.Add("balances", balances);
+                    result = details;
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex5);
-                    Exception ex6 = ex5;
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                     result = null;
                 }
@@ -335,16 +312,16 @@ namespace MayBank
 
         private bool ParseDate(string value, ref DateTime result)
         {
-            bool result2;
+            bool parsed;
             // Only the first space-separated token is parsed, and the value must have exactly
             // three tokens, for example a date followed by a time and AM/PM.
-            string[] array = value.Split(new char[]
+            string[] tokens = value.Split(new char[]
             {
                 ' '
             });
             // The invariant culture supplies the month names, so "MMM" matching does not depend
             // on the machine's locale.
-            if (array.Length == 3 && DateTime.TryParseExact(array[0].Trim(), new string[]
+            if (tokens.Length == 3 && DateTime.TryParseExact(tokens[0].Trim(), new string[]
             {
                 "d/MMM/yyyy",
                 "dd/MMM/yyyy",
@@ -352,13 +329,13 @@ namespace MayBank
                 "dd-MMM-yyyy"
             }, CultureInfo.InvariantCulture, DateTimeStyles.None, out result))
             {
-                result2 = true;
+                parsed = true;
             }
             else
             {
-                result2 = false;
+                parsed = false;
             }
-            return result2;
+            return parsed;
         }
 
         public ToolStripButton GetButton(Dictionary<string, object> args)
