@@ -1,4 +1,4 @@
-' Stand-in for the Bitcoin address API (btc.blockr.io/api/v1) that 030_Bitcoin's SelectAccounts
+' Stand-in for the Bitcoin address API (btc.blockr.io/api/v1) that Bitcoin's SelectAccounts
 ' calls: exchangerate/current, address/txs/<address> and address/balance/<address>, answered as
 ' JSON over plain http on 127.0.0.1 from the data file BitcoinApi.txt beside this program.
 ' Start: mono BitcoinApi.exe [port, default 18332] [data file]; point the Bitcoin plug-in's

@@ -1,5 +1,5 @@
 // Stand-in for the outside Combinatorics library (Combinatorics.dll, namespace Combinatorics.Collections),
-// which no registry here serves. Only what 001_Stripe calls: Combinations<T>(items, k, GenerateOption.WithoutRepetition)
+// which no registry here serves. Only what Stripe calls: Combinations<T>(items, k, GenerateOption.WithoutRepetition)
 // enumerates every k-sized combination of the items, in order, without repetition, each as a List<T>.
 using System.Collections;
 using System.Collections.Generic;

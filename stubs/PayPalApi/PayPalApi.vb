@@ -1,4 +1,4 @@
-' Stand-in for the PayPal classic SOAP API (API signature credentials) that 004_PayPalDirectAPI posts to:
+' Stand-in for the PayPal classic SOAP API (API signature credentials) that PayPalDirectAPI posts to:
 ' TransactionSearch, GetTransactionDetails and GetBalance, answered over plain http on 127.0.0.1 from
 ' the data file PayPalApi.txt beside this program. The credentials in each request's header must
 ' match an "account" line; the search returns that account's transactions between StartDate and

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Reflection
 
 ''' <summary>
-''' 030_Bitcoin through the program's FinalLoad: the plug-in opens its own SelectAccounts dialog,
+''' Bitcoin through the program's FinalLoad: the plug-in opens its own SelectAccounts dialog,
 ''' which the test fills and answers; the address API is the stand-in in stubs/BitcoinApi.
 ''' </summary>
 Public Class BitcoinTests

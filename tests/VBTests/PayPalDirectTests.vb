@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Reflection
 
 ''' <summary>
-''' 004_PayPalDirectAPI through the program's FinalLoad: the plug-in opens its PayPalDirect form,
+''' PayPalDirectAPI through the program's FinalLoad: the plug-in opens its PayPalDirect form,
 ''' which the test drives (an account added through AccountSettings, dates, Connect); the SOAP API
 ''' is the stand-in in stubs/PayPalApi, whose data file PayPalApi.txt gives the expected values.
 ''' </summary>
