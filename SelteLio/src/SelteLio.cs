@@ -30,8 +30,8 @@ namespace SelteLio
                 OleDbEnumerator enumerator = new OleDbEnumerator();
                 // Each row of the enumerator table holds a provider name in column 0, for example
                 // "Microsoft.ACE.OLEDB.12.0".
-                List<string> list = (from x in enumerator.GetElements().Rows.Cast<object>() select Conversions.ToString(((DataRow)x)[0])).ToList();
-                if (list.Contains("Microsoft.ACE.OLEDB.12.0"))
+                List<string> providerNames = (from x in enumerator.GetElements().Rows.Cast<object>() select Conversions.ToString(((DataRow)x)[0])).ToList();
+                if (providerNames.Contains("Microsoft.ACE.OLEDB.12.0"))
                 {
                     // The exact ACE 12.0 provider is preferred. HDR=NO keeps the first sheet row
                     // as data, so columns are read by position rather than by header name.
@@ -40,15 +40,15 @@ namespace SelteLio
 
                 // Any other ACE version is accepted as a fallback. This string also uses HDR=NO,
                 // so the first sheet row is kept as data and columns are read by position.
-                if (!Information.IsNothing(list.Where(x => x.StartsWith("Microsoft.ACE.OLEDB")).Select(x => x).FirstOrDefault()))
+                if (!Information.IsNothing(providerNames.Where(x => x.StartsWith("Microsoft.ACE.OLEDB")).Select(x => x).FirstOrDefault()))
                 {
-                    return new OleDbConnection("Provider=" + list.Where(x => x.StartsWith("Microsoft.ACE.OLEDB")).Select(x => x).FirstOrDefault().Trim() + ";Data Source=" + filePath + ";Extended Properties=\"Excel 12.0;HDR=NO;\"");
+                    return new OleDbConnection("Provider=" + providerNames.Where(x => x.StartsWith("Microsoft.ACE.OLEDB")).Select(x => x).FirstOrDefault().Trim() + ";Data Source=" + filePath + ";Extended Properties=\"Excel 12.0;HDR=NO;\"");
                 }
 
                 // Jet is tried only for .xls files, because it cannot open the newer .xlsx format.
                 if (fi.Extension.Equals(".xls", StringComparison.OrdinalIgnoreCase))
                 {
-                    if (list.Contains("Microsoft.Jet.OLEDB.4.0"))
+                    if (providerNames.Contains("Microsoft.Jet.OLEDB.4.0"))
                     {
                         // IMEX=1 reads mixed-type columns as text, so a date or amount column that
                         // holds some text cells still loads.
@@ -76,15 +76,15 @@ namespace SelteLio
         public Dictionary<string, object> LoadFile(Dictionary<string, object> args)
         {
             DataTable table = (DataTable)args["table"];
-            string text = Conversions.ToString(args["filePath"]);
+            string filePath = Conversions.ToString(args["filePath"]);
             string currency = Conversions.ToString(args["currency"]);
             string dateFormat = Conversions.ToString(args["dateFormat"]);
             DataTable accounts = (DataTable)args["accounts"];
             string defAccount = Conversions.ToString(args["defAccount"]);
             ToolStripStatusLabel toolStripStatusLabel = (ToolStripStatusLabel)args["progress"];
             Dictionary<string, double> balances = (Dictionary<string, double>)args["balances"];
-            object arg = from x in ((DataTable)args["payeeTable"]).Rows.Cast<object>() select Conversions.ToString(((DataRow)x)["NAME"]);
-            List<dBalance> list = new List<dBalance>();
+            object payeeNames = from x in ((DataTable)args["payeeTable"]).Rows.Cast<object>() select Conversions.ToString(((DataRow)x)["NAME"]);
+            List<dBalance> runningBalances = new List<dBalance>();
             var exceptions = new Dictionary<string, int>();
             var allDateFormats = new List<string>();
             // Collects the current culture's general, long and short date patterns. The CSV path
@@ -93,22 +93,21 @@ namespace SelteLio
             {
                 allDateFormats.AddRange(CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns(w).ToList());
             });
-            DataRow dataRow = null;
-            DataRow dataRow2 = null;
-            Dictionary<DateTime, int> dictionary = new Dictionary<DateTime, int>();
+            DataRow transactionRow = null;
+            DataRow accountRow = null;
+            Dictionary<DateTime, int> rowsPerDate = new Dictionary<DateTime, int>();
             table.Rows.Clear();
             accounts.Rows.Clear();
             // The extension check is case-sensitive, so "FILE.XLSX" is parsed as CSV. The "xls"
             // test also matches names ending in "xlsx".
-            if (text.EndsWith("xlsx") | text.EndsWith("xls"))
+            if (filePath.EndsWith("xlsx") | filePath.EndsWith("xls"))
             {
-                OleDbConnection oleDbConnection = getConnection(text);
-                DataTable dataTable = new DataTable();
+                OleDbConnection oleDbConnection = getConnection(filePath);
+                DataTable sheetTable = new DataTable();
                 if (oleDbConnection is null)
                 {
                     MessageBox.Show("Cannot load Excel file without either:\r\n1. Excel being installed.\r\nOR:\r\n2. Access DB Engine driver installed.\r\n\r\nClick on the help button below to download and install the Microsoft Access Database Engine Redistributable.", "Excel Error", MessageBoxButtons.OK, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1, (MessageBoxOptions)0, "https://www.microsoft.com/en-gb/download/details.aspx?id=13255", "Access DB Engine Redistributables");
-                    Dictionary<string, object> result = null;
-                    return result;
+                    return null;
                 }
 
                 try
@@ -127,97 +126,89 @@ namespace SelteLio
                     // valid.
                     using (OleDbDataAdapter oleDbDataAdapter = new OleDbDataAdapter("SELECT * FROM [" + Conversions.ToString(oleDbSchemaTable.Rows[0]["TABLE_NAME"]).Replace("]", "]]") + "]", oleDbConnection))
                     {
-                        oleDbDataAdapter.Fill(dataTable);
+                        oleDbDataAdapter.Fill(sheetTable);
                     }
                     oleDbConnection.Close();
                 }
-                catch (Exception objectValue)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(objectValue);
-                    Exception ex = objectValue;
+                    ProjectData.SetProjectError(ex);
                     MessageBox.Show("Error connecting to Excel file.\r\n" + ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-                    Dictionary<string, object> result2 = null;
                     ProjectData.ClearProjectError();
-                    return result2;
+                    return null;
                 }
 
-                foreach (DataRow item in dataTable.Rows)
+                foreach (DataRow sheetRow in sheetTable.Rows)
                 {
-                    DataRow dataRow3 = item;
                     // Header, title and summary rows are skipped because their first cell is not a
                     // date.
-                    if (!Information.IsDate(RuntimeHelpers.GetObjectValue(dataRow3[0])))
+                    if (!Information.IsDate(RuntimeHelpers.GetObjectValue(sheetRow[0])))
                         continue;
 
                     try
                     {
-                        dataRow = table.NewRow();
-                        dataRow["Date"] = RuntimeHelpers.GetObjectValue(dataRow3[0]);
+                        transactionRow = table.NewRow();
+                        transactionRow["Date"] = RuntimeHelpers.GetObjectValue(sheetRow[0]);
                         // Non-numeric cells are parsed with en-US rules, where "," is a thousands
                         // separator. A failed parse lands in the per-row catch, and only that row
                         // is dropped.
-                        dataRow["Amount"] = RuntimeHelpers.GetObjectValue(Information.IsNumeric(RuntimeHelpers.GetObjectValue(dataRow3[2])) ? dataRow3[2] : double.Parse(Conversions.ToString(RuntimeHelpers.GetObjectValue(dataRow3[2])), NumberStyles.Any, new CultureInfo("en-US")));
+                        transactionRow["Amount"] = RuntimeHelpers.GetObjectValue(Information.IsNumeric(RuntimeHelpers.GetObjectValue(sheetRow[2])) ? sheetRow[2] : double.Parse(Conversions.ToString(RuntimeHelpers.GetObjectValue(sheetRow[2])), NumberStyles.Any, new CultureInfo("en-US")));
                         // A zero amount is typed DEBIT, because only values greater than 0 count
                         // as CREDIT.
-                        dataRow["TRNTYPE"] = Operators.ConditionalCompareObjectGreater(dataRow["Amount"], 0, TextCompare: false) ? "CREDIT" : "DEBIT";
-                        dataRow["Memo"] = RuntimeHelpers.GetObjectValue(Information.IsDBNull(RuntimeHelpers.GetObjectValue(dataRow3[3])) ? string.Empty : dataRow3[3]);
-                        if (!Information.IsDBNull(RuntimeHelpers.GetObjectValue(dataRow3[4])))
+                        transactionRow["TRNTYPE"] = Operators.ConditionalCompareObjectGreater(transactionRow["Amount"], 0, TextCompare: false) ? "CREDIT" : "DEBIT";
+                        transactionRow["Memo"] = RuntimeHelpers.GetObjectValue(Information.IsDBNull(RuntimeHelpers.GetObjectValue(sheetRow[3])) ? string.Empty : sheetRow[3]);
+                        if (!Information.IsDBNull(RuntimeHelpers.GetObjectValue(sheetRow[4])))
                         {
-                            dataRow["Reference"] = RuntimeHelpers.GetObjectValue(dataRow3[4]);
+                            transactionRow["Reference"] = RuntimeHelpers.GetObjectValue(sheetRow[4]);
                         }
 
                         // Counts the rows seen for each date so that every FITID on the same day
                         // is distinct.
-                        if (dictionary.ContainsKey(Conversions.ToDate(dataRow3[0])))
+                        if (rowsPerDate.ContainsKey(Conversions.ToDate(sheetRow[0])))
                         {
-                            IDictionary<DateTime, int> transactionCounter = dictionary;
-                            DateTime date = Conversions.ToDate(dataRow3[0]);
-                            transactionCounter[date]++;
+                            rowsPerDate[Conversions.ToDate(sheetRow[0])]++;
                         }
                         else
                         {
-                            dictionary.Add(Conversions.ToDate(dataRow3[0]), 1);
+                            rowsPerDate.Add(Conversions.ToDate(sheetRow[0]), 1);
                         }
 
                         // Example: the third row on 5 March 2024 gets "FITID20240305003". D3 pads
                         // to three digits, and a 1000th row on the same day would give four
                         // digits.
-                        dataRow["FITID"] = "FITID" + Strings.Format(RuntimeHelpers.GetObjectValue(dataRow3[0]), "yyyyMMdd") + dictionary[Conversions.ToDate(dataRow3[0])].ToString("D3");
-                        dataRow["Account"] = defAccount;
-                        dataRow["Currency"] = currency;
-                        table.Rows.Add(dataRow);
+                        transactionRow["FITID"] = "FITID" + Strings.Format(RuntimeHelpers.GetObjectValue(sheetRow[0]), "yyyyMMdd") + rowsPerDate[Conversions.ToDate(sheetRow[0])].ToString("D3");
+                        transactionRow["Account"] = defAccount;
+                        transactionRow["Currency"] = currency;
+                        table.Rows.Add(transactionRow);
                         // The counter is bumped before table.Rows.Add. A row that fails after this
                         // point still uses up a sequence number, so the IDs can skip.
-                        if (!Information.IsDBNull(RuntimeHelpers.GetObjectValue(dataRow3[5])))
+                        if (!Information.IsDBNull(RuntimeHelpers.GetObjectValue(sheetRow[5])))
                         {
-                            decimal result3 = 0m;
-                            if (decimal.TryParse(Conversions.ToString(dataRow3[5]), NumberStyles.Any, null, out result3))
+                            decimal runningBalance = 0m;
+                            if (decimal.TryParse(Conversions.ToString(sheetRow[5]), NumberStyles.Any, null, out runningBalance))
                             {
-                                list.Add(new dBalance
+                                runningBalances.Add(new dBalance
                                 {
-                                    tDate = Conversions.ToDate(dataRow["Date"]),
-                                    bCur = Conversions.ToString(dataRow["Currency"]),
-                                    act = Conversions.ToString(dataRow["Account"]),
-                                    tBal = result3
+                                    tDate = Conversions.ToDate(transactionRow["Date"]),
+                                    bCur = Conversions.ToString(transactionRow["Currency"]),
+                                    act = Conversions.ToString(transactionRow["Account"]),
+                                    tBal = runningBalance
                                 });
                             }
                         }
                     }
-                    catch (Exception ex2)
+                    catch (Exception ex)
                     {
-                        ProjectData.SetProjectError(ex2);
-                        Exception ex3 = ex2;
+                        ProjectData.SetProjectError(ex);
                         // Errors are grouped by message with a count, so a repeated failure is
                         // reported once after loading finishes.
-                        if (exceptions.ContainsKey(ex3.Message))
+                        if (exceptions.ContainsKey(ex.Message))
                         {
-                            IDictionary<string, int> exceptions1 = exceptions;
-                            string message = ex3.Message;
-                            exceptions1[message]++;
+                            exceptions[ex.Message]++;
                         }
                         else
                         {
-                            exceptions.Add(ex3.Message, 1);
+                            exceptions.Add(ex.Message, 1);
                         }
 
                         ProjectData.ClearProjectError();
@@ -228,7 +219,7 @@ namespace SelteLio
             {
                 // The CSV is read as Windows-1252 text, with quoted fields allowed to contain
                 // commas.
-                TextFieldParser textFieldParser = new TextFieldParser(text, Encoding.GetEncoding(1252))
+                TextFieldParser textFieldParser = new TextFieldParser(filePath, Encoding.GetEncoding(1252))
                 {
                     HasFieldsEnclosedInQuotes = true,
                     Delimiters = new string[1]
@@ -238,86 +229,79 @@ namespace SelteLio
                 };
                 try
                 {
-                    string[] array = null;
+                    string[] fields = null;
                     while (!textFieldParser.EndOfData)
                     {
-                        array = textFieldParser.ReadFields();
+                        fields = textFieldParser.ReadFields();
                         // Rows with an empty first field, such as blanks or trailers, are skipped.
                         // A row that is shorter than six fields throws at the indexing below and
                         // is counted as an error.
-                        if (string.IsNullOrEmpty(array[0]))
+                        if (string.IsNullOrEmpty(fields[0]))
                             continue;
 
                         // The exact formats are tried first. A culture-aware parse is tried only
                         // if they fail, so an ambiguous day/month value follows the chosen
                         // format.
-                        if (!DateTime.TryParseExact(array[0].Trim(), (dateFormat == "Default") ? allDateFormats.ToArray() : new string[1]
+                        if (!DateTime.TryParseExact(fields[0].Trim(), (dateFormat == "Default") ? allDateFormats.ToArray() : new string[1]
                                                                                                                                                                                   {
                                                                                                                                                                                       dateFormat
-                                                                                                                                                                                  }, null, DateTimeStyles.None, out DateTime result4) && !DateTime.TryParse(array[0].Trim(), out result4))
+                                                                                                                                                                                  }, null, DateTimeStyles.None, out DateTime date) && !DateTime.TryParse(fields[0].Trim(), out date))
                             continue;
 
                         try
                         {
-                            dataRow = table.NewRow();
-                            dataRow["Date"] = result4;
+                            transactionRow = table.NewRow();
+                            transactionRow["Date"] = date;
                             // The amount is parsed with the current culture, which differs from
                             // the en-US parsing used on the Excel path.
-                            dataRow["Amount"] = double.Parse(array[2].Trim());
-                            dataRow["TRNTYPE"] = Operators.ConditionalCompareObjectGreater(dataRow["Amount"], 0, TextCompare: false) ? "CREDIT" : "DEBIT";
-                            dataRow["Memo"] = string.IsNullOrEmpty(array[3]) ? string.Empty : array[3].Trim();
-                            if (!string.IsNullOrEmpty(array[4].Trim()))
+                            transactionRow["Amount"] = double.Parse(fields[2].Trim());
+                            transactionRow["TRNTYPE"] = Operators.ConditionalCompareObjectGreater(transactionRow["Amount"], 0, TextCompare: false) ? "CREDIT" : "DEBIT";
+                            transactionRow["Memo"] = string.IsNullOrEmpty(fields[3]) ? string.Empty : fields[3].Trim();
+                            if (!string.IsNullOrEmpty(fields[4].Trim()))
                             {
-                                dataRow["Reference"] = array[4].Trim();
+                                transactionRow["Reference"] = fields[4].Trim();
                             }
 
-                            if (dictionary.ContainsKey(result4))
+                            if (rowsPerDate.ContainsKey(date))
                             {
-                                IDictionary<DateTime, int> dictionary2 = dictionary;
-                                IDictionary<DateTime, int> dictionary3 = dictionary;
-                                DateTime key = result4;
-                                int num3 = dictionary3[key];
-                                dictionary2[key] = num3 + 1;
+                                rowsPerDate[date] = rowsPerDate[date] + 1;
                             }
                             else
                             {
-                                dictionary.Add(result4, 1);
+                                rowsPerDate.Add(date, 1);
                             }
 
-                            dataRow["FITID"] = "FITID" + Strings.Format(result4, "yyyyMMdd") + dictionary[result4].ToString("D3");
-                            dataRow["Account"] = defAccount;
-                            dataRow["Currency"] = currency;
-                            table.Rows.Add(dataRow);
+                            transactionRow["FITID"] = "FITID" + Strings.Format(date, "yyyyMMdd") + rowsPerDate[date].ToString("D3");
+                            transactionRow["Account"] = defAccount;
+                            transactionRow["Currency"] = currency;
+                            table.Rows.Add(transactionRow);
                             // An empty balance field ends processing for this row, but the
                             // transaction itself has already been added.
-                            if (string.IsNullOrEmpty(array[5]))
+                            if (string.IsNullOrEmpty(fields[5]))
                                 continue;
 
-                            decimal result5 = 0m;
-                            if (decimal.TryParse(array[5].Trim(), NumberStyles.Any, null, out result5))
+                            decimal runningBalance = 0m;
+                            if (decimal.TryParse(fields[5].Trim(), NumberStyles.Any, null, out runningBalance))
                             {
-                                list.Add(new dBalance
+                                runningBalances.Add(new dBalance
                                 {
-                                    tDate = Conversions.ToDate(dataRow["Date"]),
-                                    bCur = Conversions.ToString(dataRow["Currency"]),
-                                    act = Conversions.ToString(dataRow["Account"]),
-                                    tBal = result5
+                                    tDate = Conversions.ToDate(transactionRow["Date"]),
+                                    bCur = Conversions.ToString(transactionRow["Currency"]),
+                                    act = Conversions.ToString(transactionRow["Account"]),
+                                    tBal = runningBalance
                                 });
                             }
                         }
-                        catch (Exception ex4)
+                        catch (Exception ex)
                         {
-                            ProjectData.SetProjectError(ex4);
-                            Exception ex5 = ex4;
-                            if (exceptions.ContainsKey(ex5.Message))
+                            ProjectData.SetProjectError(ex);
+                            if (exceptions.ContainsKey(ex.Message))
                             {
-                                IDictionary<string, int> dictionary5 = exceptions;
-                                string message = ex5.Message;
-                                dictionary5[message]++;
+                                exceptions[ex.Message]++;
                             }
                             else
                             {
-                                exceptions.Add(ex5.Message, 1);
+                                exceptions.Add(ex.Message, 1);
                             }
 
                             ProjectData.ClearProjectError();
@@ -337,20 +321,19 @@ namespace SelteLio
             if (table.Rows.Count == 0)
             {
                 toolStripStatusLabel.Text = "ERROR: File does not contain any transactions.";
-                Dictionary<string, object> result = null;
-                return result;
+                return null;
             }
 
             // The balance is the latest running balance parsed, 0 when there is none. Add throws if
             // the caller's dictionary already holds this currency.
-            balances.Add(currency, (double)list.OrderBy(x => x.tDate).Select(x => x.tBal).DefaultIfEmpty(0m).Last());
+            balances.Add(currency, (double)runningBalances.OrderBy(x => x.tDate).Select(x => x.tBal).DefaultIfEmpty(0m).Last());
             // Column 1 is assumed to be Date. Sorting gives the earliest and latest dates for the
             // result.
             var transactionDates = table.AsEnumerable().Select(x => Conversions.ToDate(x[1])).OrderBy(q => q).ToList();
             table.DefaultView.Sort = "Date, FITID ASC";
-            dataRow2 = accounts.NewRow();
+            accountRow = accounts.NewRow();
             // Column order must match the accounts table: id, name, type, currency, balance.
-            dataRow2.ItemArray = new object[5]
+            accountRow.ItemArray = new object[5]
             {
                 defAccount,
                 defAccount,
@@ -358,7 +341,7 @@ namespace SelteLio
                 currency,
                 balances[currency]
             };
-            accounts.Rows.Add(dataRow2);
+            accounts.Rows.Add(accountRow);
             toolStripStatusLabel.Text = "Ready ...";
             if (exceptions.Count > 0)
             {
@@ -370,7 +353,7 @@ namespace SelteLio
                 eString.Length = 0;
             }
 
-            var result1 = new Dictionary<string, object>
+            var result = new Dictionary<string, object>
             {
                 {
                     "startDate",
@@ -397,7 +380,7 @@ namespace SelteLio
                     balances
                 }
             };
-            return result1;
+            return result;
         }
 
         public ToolStripButton GetButton(Dictionary<string, object> args)
