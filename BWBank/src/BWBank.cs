@@ -20,27 +20,27 @@ namespace BWBank
 
         public Dictionary<string, object> LoadFile(Dictionary<string, object> args)
         {
-            DataTable source = (DataTable)args["table"];
+            DataTable transactionTable = (DataTable)args["table"];
             string filePath = Conversions.ToString(args["filePath"]);
-            string text = Conversions.ToString(args["currency"]);
-            DataTable table = (DataTable)args["accounts"];
+            string currency = Conversions.ToString(args["currency"]);
+            DataTable accountTable = (DataTable)args["accounts"];
             Conversions.ToString(args["defAccount"]);
-            ToolStripStatusLabel toolStripStatusLabel = (ToolStripStatusLabel)args["progress"];
-            Dictionary<DateTime, int> dictionary = new Dictionary<DateTime, int>();
-            DataTable dataTable = (DataTable)args["payeeTable"];
+            ToolStripStatusLabel progress = (ToolStripStatusLabel)args["progress"];
+            Dictionary<DateTime, int> fitidCounters = new Dictionary<DateTime, int>();
+            DataTable payeeTable = (DataTable)args["payeeTable"];
             _ = (Dictionary<string, double>)args["balances"];
-            source.Rows.Clear();
-            table.Rows.Clear();
-            string[] array = null;
-            DataRow dataRow = null;
-            DateTime dateTime = DateTime.MinValue;
+            transactionTable.Rows.Clear();
+            accountTable.Rows.Clear();
+            string[] fields = null;
+            DataRow transactionRow = null;
+            DateTime date = DateTime.MinValue;
             Dictionary<string, int> failedRows = new Dictionary<string, int>();
             decimal accountBalance = -9999999999m;
-            List<string> list = new List<string>();
-            CultureInfo cultureInfo = CultureInfo.CreateSpecificCulture("de-DE");
-            string[] array2 = null;
-            Regex memoShortener = new Regex(".{0,32}");
-            Regex regex = new Regex(".{0,255}");
+            List<string> payees = new List<string>();
+            CultureInfo germanCulture = CultureInfo.CreateSpecificCulture("de-DE");
+            string[] payeeParts = null;
+            Regex payeeShortener = new Regex(".{0,32}");
+            Regex memoShortener = new Regex(".{0,255}");
             var textFieldParser = new TextFieldParser(filePath, System.Text.Encoding.Default)
             {
                 HasFieldsEnclosedInQuotes = true,
@@ -52,84 +52,82 @@ namespace BWBank
                 {
                     try
                     {
-                        array = textFieldParser.ReadFields();
+                        fields = textFieldParser.ReadFields();
                         // Column 2 is tried as dd.MM.yy first, then German culture, then the
                         // machine culture. Rows where none parse are skipped silently and are not
                         // counted as failures.
-                        if (DateTime.TryParseExact(array[2].Trim(), "dd.MM.yy", null, DateTimeStyles.None, out dateTime) || DateTime.TryParse(array[2].Trim(), cultureInfo, DateTimeStyles.None, out dateTime) || DateTime.TryParse(array[2].Trim(), CultureInfo.CurrentCulture, DateTimeStyles.None, out dateTime))
+                        if (DateTime.TryParseExact(fields[2].Trim(), "dd.MM.yy", null, DateTimeStyles.None, out date) || DateTime.TryParse(fields[2].Trim(), germanCulture, DateTimeStyles.None, out date) || DateTime.TryParse(fields[2].Trim(), CultureInfo.CurrentCulture, DateTimeStyles.None, out date))
                         {
                             try
                             {
                                 // The per-day counter is bumped before the row is built, so a row
                                 // that later fails still uses up a number and leaves a gap in that
                                 // day's ids.
-                                if (dictionary.ContainsKey(dateTime))
-                                    dictionary[dateTime]++;
+                                if (fitidCounters.ContainsKey(date))
+                                    fitidCounters[date]++;
                                 else
-                                    dictionary.Add(dateTime, 1);
-                                dataRow = source.NewRow();
-                                dataRow["Date"] = dateTime;
+                                    fitidCounters.Add(date, 1);
+                                transactionRow = transactionTable.NewRow();
+                                transactionRow["Date"] = date;
                                 // FITID is "FITID" + yyyyMMdd + a three-digit per-day counter,
                                 // e.g. the second row on 5 March 2024 gives FITID20240305002. Ids
                                 // depend on file order, so reordering rows changes them.
-                                dataRow["FITID"] = "FITID" + Strings.Format(dateTime, "yyyyMMdd") + dictionary[dateTime].ToString("D3");
+                                transactionRow["FITID"] = "FITID" + Strings.Format(date, "yyyyMMdd") + fitidCounters[date].ToString("D3");
                                 // Amounts use the German format, so "1.234,56" parses as 1234.56.
                                 // A parse failure lands in failedRows under its exception message.
-                                dataRow["Amount"] = decimal.Parse(array[14].Trim(), cultureInfo);
+                                transactionRow["Amount"] = decimal.Parse(fields[14].Trim(), germanCulture);
                                 // Zero counts as DEBIT. Later checks can still override this with
                                 // XFER or REPEATPMT.
-                                dataRow["TRNTYPE"] = decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) > 0 ? "CREDIT" : "DEBIT";
-                                dataRow["Currency"] = array[15].Trim();
-                                dataRow["Account"] = array[0].Trim();
+                                transactionRow["TRNTYPE"] = decimal.Compare(Conversions.ToDecimal(transactionRow["Amount"]), 0m) > 0 ? "CREDIT" : "DEBIT";
+                                transactionRow["Currency"] = fields[15].Trim();
+                                transactionRow["Account"] = fields[0].Trim();
                                 // Prefers column 8, falls back to column 7, and stores null when
                                 // both are blank.
-                                dataRow["Reference"] = !string.IsNullOrEmpty(array[8].Trim()) ? array[8].Trim() : (!string.IsNullOrEmpty(array[7].Trim()) ? array[7].Trim() : (object)null);
+                                transactionRow["Reference"] = !string.IsNullOrEmpty(fields[8].Trim()) ? fields[8].Trim() : (!string.IsNullOrEmpty(fields[7].Trim()) ? fields[7].Trim() : null);
                                 // Whitespace runs collapse to single spaces, then the memo is cut
                                 // to at most 255 characters.
-                                dataRow["Memo"] = regex.Match(Regex.Replace(array[4].Trim(), "\\s+", " ")).Value.Trim();
+                                transactionRow["Memo"] = memoShortener.Match(Regex.Replace(fields[4].Trim(), "\\s+", " ")).Value.Trim();
                                 // Only outgoing rows with a counterparty get a shortened payee
                                 // that is collected for the payee table. Incoming rows keep column
                                 // 11 in full, or column 3 when it is blank.
-                                if (decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) < 0 && !string.IsNullOrEmpty(array[11].Trim()))
+                                if (decimal.Compare(Conversions.ToDecimal(transactionRow["Amount"]), 0m) < 0 && !string.IsNullOrEmpty(fields[11].Trim()))
                                 {
                                     // A double space separates the counterparty name from trailing
                                     // detail, so only the part before the first "  " is kept.
-                                    array2 = array[11].Trim().Contains("  ") ? array[11].Trim().Split(new[] { "  " }, StringSplitOptions.None) : new[] { array[11].Trim() };
+                                    payeeParts = fields[11].Trim().Contains("  ") ? fields[11].Trim().Split(new[] { "  " }, StringSplitOptions.None) : new[] { fields[11].Trim() };
                                     // Payee is capped at 32 characters after whitespace is
                                     // collapsed.
-                                    dataRow["Payee"] = memoShortener.Match(Regex.Replace(array2.First().Trim(), "\\s+", " ")).Value.Trim();
-                                    list.Add(Conversions.ToString(dataRow["Payee"]));
+                                    transactionRow["Payee"] = payeeShortener.Match(Regex.Replace(payeeParts.First().Trim(), "\\s+", " ")).Value.Trim();
+                                    payees.Add(Conversions.ToString(transactionRow["Payee"]));
                                 }
                                 else
-                                    dataRow["Payee"] = !string.IsNullOrEmpty(array[11].Trim()) ? array[11].Trim() : array[3].Trim();
+                                    transactionRow["Payee"] = !string.IsNullOrEmpty(fields[11].Trim()) ? fields[11].Trim() : fields[3].Trim();
                                 // Transaction-type checks on column 3 run after the sign-based
                                 // type and take precedence over it.
-                                if (new[] { "ONLINE-UEBERWEISUNG", "UEBERTRAG" }.Contains(array[3].Trim()))
-                                    dataRow["TRNTYPE"] = "XFER";
-                                if (array[3].Trim().Equals("DAUERAUFTRAG"))
-                                    dataRow["TRNTYPE"] = "REPEATPMT";
-                                source.Rows.Add(dataRow);
+                                if (new[] { "ONLINE-UEBERWEISUNG", "UEBERTRAG" }.Contains(fields[3].Trim()))
+                                    transactionRow["TRNTYPE"] = "XFER";
+                                if (fields[3].Trim().Equals("DAUERAUFTRAG"))
+                                    transactionRow["TRNTYPE"] = "REPEATPMT";
+                                transactionTable.Rows.Add(transactionRow);
                             }
                             catch (Exception ex)
                             {
                                 ProjectData.SetProjectError(ex);
-                                Exception ex2 = ex;
-                                if (failedRows.ContainsKey(ex2.Message))
-                                    failedRows[ex2.Message]++;
+                                if (failedRows.ContainsKey(ex.Message))
+                                    failedRows[ex.Message]++;
                                 else
-                                    failedRows.Add(ex2.Message, 1);
+                                    failedRows.Add(ex.Message, 1);
                                 ProjectData.ClearProjectError();
                             }
                         }
                     }
-                    catch (Exception ex3)
+                    catch (Exception ex)
                     {
-                        ProjectData.SetProjectError(ex3);
-                        Exception ex4 = ex3;
-                        if (failedRows.ContainsKey(ex4.Message))
-                            failedRows[ex4.Message]++;
+                        ProjectData.SetProjectError(ex);
+                        if (failedRows.ContainsKey(ex.Message))
+                            failedRows[ex.Message]++;
                         else
-                            failedRows.Add(ex4.Message, 1);
+                            failedRows.Add(ex.Message, 1);
                         ProjectData.ClearProjectError();
                     }
                 }
@@ -141,83 +139,80 @@ namespace BWBank
             }
             Dictionary<string, object> result;
             // An empty result returns null, so callers must handle null as well as the dictionary.
-            if (source.Rows.Count == 0)
+            if (transactionTable.Rows.Count == 0)
             {
-                toolStripStatusLabel.Text = "ERROR: File does not contain any transactions.";
+                progress.Text = "ERROR: File does not contain any transactions.";
                 result = null;
             }
             else
             {
-                string[] array3 = source.Rows.Cast<object>().Select(x => Conversions.ToString(((DataRow)x)["Currency"])).Distinct().ToArray();
+                string[] currencies = transactionTable.Rows.Cast<object>().Select(x => Conversions.ToString(((DataRow)x)["Currency"])).Distinct().ToArray();
                 // The file's currency replaces the passed-in currency only when every row shares
                 // one currency.
-                if (array3.Count() == 1)
-                    text = array3.First();
-                string[] array4 = source.Rows.Cast<object>().Select(x => Conversions.ToString(((DataRow)x)["Account"])).Distinct().ToArray();
+                if (currencies.Count() == 1)
+                    currency = currencies.First();
+                string[] accounts = transactionTable.Rows.Cast<object>().Select(x => Conversions.ToString(((DataRow)x)["Account"])).Distinct().ToArray();
                 try
                 {
-                    string[] array5 = array4;
-                    for (int i = 0; i < array5.Length; i++)
+                    for (int i = 0; i < accounts.Length; i++)
                     {
-                        string account = array5[i];
-                        string[] array6 = source.Rows.Cast<object>().Where(x => ((DataRow)x)["Account"].Equals(account)).Select(x => Conversions.ToString(((DataRow)x)["Currency"])).Distinct().ToArray();
-                        for (int j = 0; j < array6.Length; j++)
+                        string account = accounts[i];
+                        string[] accountCurrencies = transactionTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Account"].Equals(account)).Select(x => Conversions.ToString(((DataRow)x)["Currency"])).Distinct().ToArray();
+                        for (int j = 0; j < accountCurrencies.Length; j++)
                         {
-                            var cur = array6[j];
+                            var cur = accountCurrencies[j];
                             // Balance is the sum of all amounts in the file for this account and
                             // currency, not a running bank balance.
-                            accountBalance = source.Rows.Cast<object>().Where(x => ((DataRow)x)["Account"].Equals(account) && ((DataRow)x)["Currency"].Equals(cur)).Select(x => Conversions.ToDecimal(((DataRow)x)["Amount"])).Sum();
-                            DataRow dataRow2 = table.NewRow();
+                            accountBalance = transactionTable.Rows.Cast<object>().Where(x => ((DataRow)x)["Account"].Equals(account) && ((DataRow)x)["Currency"].Equals(cur)).Select(x => Conversions.ToDecimal(((DataRow)x)["Amount"])).Sum();
+                            DataRow accountRow = accountTable.NewRow();
                             // Account number fills both the id and name columns. The balance is
                             // stored as a string, and the target table must have exactly six
                             // columns.
-                            dataRow2.ItemArray = new object[6] { account, account, "Current / Checking", cur, Conversions.ToString(accountBalance), 1 };
-                            table.Rows.Add(dataRow2);
+                            accountRow.ItemArray = new object[6] { account, account, "Current / Checking", cur, Conversions.ToString(accountBalance), 1 };
+                            accountTable.Rows.Add(accountRow);
                         }
                     }
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex5);
-                    Exception ex6 = ex5;
-                    if (failedRows.ContainsKey(ex6.Message))
-                        failedRows[ex6.Message]++;
+                    ProjectData.SetProjectError(ex);
+                    if (failedRows.ContainsKey(ex.Message))
+                        failedRows[ex.Message]++;
                     else
-                        failedRows.Add(ex6.Message, 1);
+                        failedRows.Add(ex.Message, 1);
                     ProjectData.ClearProjectError();
                 }
-                if (list.Count > 0)
+                if (payees.Count > 0)
                 {
-                    foreach (string payee in list)
+                    foreach (string payee in payees)
                     {
                         try
                         {
                             // Rebuilds the list of existing names on every payee, which costs
                             // payees × table rows. Empty names and names already present are
                             // skipped, including repeats within this file once they are added.
-                            if (!string.IsNullOrEmpty(payee) && !dataTable.Rows.Cast<object>().Select(x => Conversions.ToString(((DataRow)x)["NAME"])).ToList().Contains(payee))
+                            if (!string.IsNullOrEmpty(payee) && !payeeTable.Rows.Cast<object>().Select(x => Conversions.ToString(((DataRow)x)["NAME"])).ToList().Contains(payee))
                             {
-                                DataRow dataRow3 = dataTable.NewRow();
-                                dataRow3["NAME"] = payee;
-                                dataTable.Rows.Add(dataRow3);
+                                DataRow payeeRow = payeeTable.NewRow();
+                                payeeRow["NAME"] = payee;
+                                payeeTable.Rows.Add(payeeRow);
                             }
                         }
-                        catch (Exception ex7)
+                        catch (Exception ex)
                         {
-                            ProjectData.SetProjectError(ex7);
-                            Exception ex8 = ex7;
-                            if (failedRows.ContainsKey(ex8.Message))
-                                failedRows[ex8.Message]++;
+                            ProjectData.SetProjectError(ex);
+                            if (failedRows.ContainsKey(ex.Message))
+                                failedRows[ex.Message]++;
                             else
-                                failedRows.Add(ex8.Message, 1);
+                                failedRows.Add(ex.Message, 1);
                             ProjectData.ClearProjectError();
                         }
                     }
                 }
                 // Sorting by FITID within a date keeps file order because of the zero-padded
                 // counter.
-                source.DefaultView.Sort = "Date, FITID ASC";
-                toolStripStatusLabel.Text = "Ready ...";
+                transactionTable.DefaultView.Sort = "Date, FITID ASC";
+                progress.Text = "Ready ...";
                 if (failedRows.Count > 0)
                 {
                     var sb = new System.Text.StringBuilder();
@@ -230,17 +225,17 @@ namespace BWBank
                 }
                 // Column index 1 must be Date in the target table's schema. The table is non-empty
                 // here, so First and Last are safe.
-                List<DateTime> list2 = source.Rows.Cast<object>().Select(x => Conversions.ToDate(((DataRow)x)[1])).OrderBy((DateTime q) => q).ToList();
-                string[] source2 = source.Rows.Cast<object>().Where(x => !Information.IsDBNull(((DataRow)x)["Currency"])).Select(x => Conversions.ToString(((DataRow)x)["Currency"])).ToList().Distinct().ToArray();
+                List<DateTime> dates = transactionTable.Rows.Cast<object>().Select(x => Conversions.ToDate(((DataRow)x)[1])).OrderBy((DateTime q) => q).ToList();
+                string[] definedCurrencies = transactionTable.Rows.Cast<object>().Where(x => !Information.IsDBNull(((DataRow)x)["Currency"])).Select(x => Conversions.ToString(((DataRow)x)["Currency"])).ToList().Distinct().ToArray();
                 result = new Dictionary<string, object>
             {
                 {
                     "startDate",
-                    list2.First()
+                    dates.First()
                 },
                 {
                     "endDate",
-                    list2.Last()
+                    dates.Last()
                 },
                 {
                     "acType",
@@ -248,11 +243,11 @@ namespace BWBank
                 },
                 {
                     "multiCurrency",
-                    source2.Count() > 1
+                    definedCurrencies.Count() > 1
                 },
                 {
                     "priCur",
-                    text
+                    currency
                 },
                 {
                     "accountNumber",
@@ -283,25 +278,25 @@ namespace BWBank
         /// </summary>
         private static string DetectDelimiter(string filepath)
         {
-            Dictionary<string, int> dictionary = new Dictionary<string, int>
+            Dictionary<string, int> fieldCounts = new Dictionary<string, int>
             {
                 {  "cm",  0},
                 {  "tb",  0},
                 {  "sc",  0}
             };
-            string text = null;
+            string line = null;
             using (var streamReader = new StreamReader(filepath))
             {
                 while (!streamReader.EndOfStream)
                 {
                     try
                     {
-                        text = streamReader.ReadLine();
+                        line = streamReader.ReadLine();
                         // A line with no delimiter still splits into one piece, so every candidate
                         // gets at least 1 per line.
-                        dictionary["cm"] += text.Split(',').Count();
-                        dictionary["tb"] += text.Split(Conversions.ToCharArrayRankOne("\t")).Count();
-                        dictionary["sc"] += text.Split(';').Count();
+                        fieldCounts["cm"] += line.Split(',').Count();
+                        fieldCounts["tb"] += line.Split(Conversions.ToCharArrayRankOne("\t")).Count();
+                        fieldCounts["sc"] += line.Split(';').Count();
                     }
                     catch (Exception ex)
                     {
@@ -313,7 +308,7 @@ namespace BWBank
 
             // On a tie the earlier entry wins, in the order cm, tb, sc, so comma beats the others
             // when counts are equal.
-            string key = dictionary.Aggregate((KeyValuePair<string, int> l, KeyValuePair<string, int> r) => l.Value > r.Value ? l : r).Key;
+            string key = fieldCounts.Aggregate((KeyValuePair<string, int> l, KeyValuePair<string, int> r) => l.Value > r.Value ? l : r).Key;
             if (key.Equals("sc"))
                 return ";";
 
