@@ -23,16 +23,15 @@ namespace UtilityWarehouse
 
         public ToolStripButton GetButton(Dictionary<string, object> args)
         {
-            ToolStripButton toolStripButton = new ToolStripButton();
-            ToolStripButton item = toolStripButton;
-            item.Text = "Utility Warehouse (UK)";
-            item.DisplayStyle = ToolStripItemDisplayStyle.Text;
-            item.Tag = Conversions.ToString(args["version"]);
-            item.Size = new System.Drawing.Size(140, 35);
-            item.AutoSize = false;
-            item.ForeColor = System.Drawing.Color.Transparent;
-            item.AutoToolTip = false;
-            return item;
+            ToolStripButton button = new ToolStripButton();
+            button.Text = "Utility Warehouse (UK)";
+            button.DisplayStyle = ToolStripItemDisplayStyle.Text;
+            button.Tag = Conversions.ToString(args["version"]);
+            button.Size = new System.Drawing.Size(140, 35);
+            button.AutoSize = false;
+            button.ForeColor = System.Drawing.Color.Transparent;
+            button.AutoToolTip = false;
+            return button;
         }
 
         public Dictionary<string, object> LoadFile(Dictionary<string, object> args)
@@ -49,9 +48,9 @@ namespace UtilityWarehouse
             DataTable payeeTable = (DataTable)args["payeeTable"];
             table.Rows.Clear();
             accounts.Rows.Clear();
-            string[] array = null;
-            DataRow dataRow = null;
-            DateTime dt = DateTime.MinValue;
+            string[] fields = null;
+            DataRow transactionRow = null;
+            DateTime date = DateTime.MinValue;
             Dictionary<string, int> ErrList = new Dictionary<string, int>();
 
             string acctNr = "1234567890";
@@ -67,15 +66,15 @@ namespace UtilityWarehouse
                     {
                         if (textFieldParser.LineNumber == 1L)
                         {
-                            array = new string[1] { textFieldParser.ReadLine() };
+                            fields = new string[1] { textFieldParser.ReadLine() };
                         }
 
                         // The first line is read raw on the first pass and then ReadFields moves
                         // on, so the header never reaches the parser; a line that fails to split
                         // or lacks three fields throws into the outer catch and is skipped
                         // silently.
-                        array = textFieldParser.ReadFields();
-                        if (!DateTime.TryParse(array[0].Trim(), System.Globalization.CultureInfo.GetCultureInfo("en-GB"), DateTimeStyles.None, out dt))
+                        fields = textFieldParser.ReadFields();
+                        if (!DateTime.TryParse(fields[0].Trim(), System.Globalization.CultureInfo.GetCultureInfo("en-GB"), DateTimeStyles.None, out date))
                         {
                             continue;
                         }
@@ -85,53 +84,52 @@ namespace UtilityWarehouse
                             // Column 2 is used unless it is blank, then column 3; a bad number
                             // throws here before the counter or row exists, so no FITID number is
                             // used and the message is counted in ErrList.
-                            decimal.Parse(array[string.IsNullOrEmpty(array[2].Trim()) ? 3 : 2].Trim(), NumberStyles.Any, System.Globalization.CultureInfo.GetCultureInfo("en-GB").NumberFormat);
+                            decimal.Parse(fields[string.IsNullOrEmpty(fields[2].Trim()) ? 3 : 2].Trim(), NumberStyles.Any, System.Globalization.CultureInfo.GetCultureInfo("en-GB").NumberFormat);
                             // If the FITID dictionary already contains the date, add 1 to the value, otherwise insert the date with a value of 1
-                            if (FITID.ContainsKey(dt))
+                            if (FITID.ContainsKey(date))
                             {
                                 // The counter advances before the zero-amount check, so zero rows
                                 // still consume a sequence number and the FITIDs of kept rows on
                                 // that date can have gaps.
-                                FITID[dt] = checked(FITID[dt] + 1);
+                                FITID[date] = checked(FITID[date] + 1);
                             }
                             else
                             {
-                                FITID.Add(dt, 1);
+                                FITID.Add(date, 1);
                             }
 
-                            dataRow = table.NewRow();
-                            dataRow["Date"] = dt;
-                            dataRow["Memo"] = Regex.Replace(array[1].Trim(), @"\s+", " ");
+                            transactionRow = table.NewRow();
+                            transactionRow["Date"] = date;
+                            transactionRow["Memo"] = Regex.Replace(fields[1].Trim(), @"\s+", " ");
                             // Example: the third row dated 5 March 2024 gets "FITID20240305003";
                             // the D3 format keeps a fixed width only up to 999 rows per date.
-                            dataRow["FITID"] = "FITID" + Strings.Format(dt, "yyyyMMdd") + FITID[dt].ToString("D3");
-                            dataRow["Amount"] = decimal.Parse(array[string.IsNullOrEmpty(array[2].Trim()) ? 3 : 2].Trim(), NumberStyles.Any, System.Globalization.CultureInfo.GetCultureInfo("en-GB").NumberFormat);
+                            transactionRow["FITID"] = "FITID" + Strings.Format(date, "yyyyMMdd") + FITID[date].ToString("D3");
+                            transactionRow["Amount"] = decimal.Parse(fields[string.IsNullOrEmpty(fields[2].Trim()) ? 3 : 2].Trim(), NumberStyles.Any, System.Globalization.CultureInfo.GetCultureInfo("en-GB").NumberFormat);
                             // Zero counts as DEBIT here, but such rows are dropped below.
-                            dataRow["TRNTYPE"] = decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) > 0 ? "CREDIT" : "DEBIT";
-                            if (array[1].Contains("-"))
+                            transactionRow["TRNTYPE"] = decimal.Compare(Conversions.ToDecimal(transactionRow["Amount"]), 0m) > 0 ? "CREDIT" : "DEBIT";
+                            if (fields[1].Contains("-"))
                             {
                                 try
                                 {
                                     // The payee is the text before the first hyphen, cut to what
                                     // follows the last asterisk if one is present; the text after
                                     // the last hyphen is kept as the place.
-                                    string text = array[1].Split('-').First().Trim();
-                                    if (text.Contains("*"))
-                                        text = text.Split('*').Last().Trim();
-                                    dataRow["Payee"] = text;
+                                    string payee = fields[1].Split('-').First().Trim();
+                                    if (payee.Contains("*"))
+                                        payee = payee.Split('*').Last().Trim();
+                                    transactionRow["Payee"] = payee;
                                     // The check compares the bare name with entries stored as
                                     // "name|place", so it never matches and the same payee can be
                                     // listed many times; the later lookup against payeeTable
                                     // removes repeats.
-                                    if (!payeeList.Contains(text))
+                                    if (!payeeList.Contains(payee))
                                     {
-                                        payeeList.Add(text + "|" + array[1].Split('-').Last());
+                                        payeeList.Add(payee + "|" + fields[1].Split('-').Last());
                                     }
                                 }
-                                catch (Exception ex10)
+                                catch (Exception ex)
                                 {
-                                    ProjectData.SetProjectError(ex10);
-                                    Exception ex = ex10;
+                                    ProjectData.SetProjectError(ex);
 
 
                                     // Check if message already saves, if so add 1, if not insert at 1
@@ -148,19 +146,18 @@ namespace UtilityWarehouse
                                 }
                             }
                         }
-                        catch (Exception ex14)
+                        catch (Exception ex)
                         {
-                            ProjectData.SetProjectError(ex14);
-                            Exception ex2 = ex14;
+                            ProjectData.SetProjectError(ex);
 
                             // Check if message already saves, if so add 1, if not insert at 1
-                            if (ErrList.ContainsKey(ex2.Message))
+                            if (ErrList.ContainsKey(ex.Message))
                             {
-                                ErrList[ex2.Message] = checked(ErrList[ex2.Message] + 1);
+                                ErrList[ex.Message] = checked(ErrList[ex.Message] + 1);
                             }
                             else
                             {
-                                ErrList.Add(ex2.Message, 1);
+                                ErrList.Add(ex.Message, 1);
                             }
 
                             ProjectData.ClearProjectError();
@@ -169,35 +166,33 @@ namespace UtilityWarehouse
                         try
                         {
                             // Only add rows with a value
-                            if (decimal.Compare(Conversions.ToDecimal(dataRow["Amount"]), 0m) != 0)
+                            if (decimal.Compare(Conversions.ToDecimal(transactionRow["Amount"]), 0m) != 0)
                             {
-                                table.Rows.Add(dataRow);
+                                table.Rows.Add(transactionRow);
                             }
                         }
-                        catch (Exception ex15)
+                        catch (Exception ex)
                         {
-                            ProjectData.SetProjectError(ex15);
-                            Exception ex3 = ex15;
+                            ProjectData.SetProjectError(ex);
 
 
                             // Check if message already saves, if so add 1, if not insert at 1
-                            if (ErrList.ContainsKey(ex3.Message))
+                            if (ErrList.ContainsKey(ex.Message))
                             {
-                                ErrList[ex3.Message] = checked(ErrList[ex3.Message] + 1);
+                                ErrList[ex.Message] = checked(ErrList[ex.Message] + 1);
                             }
                             else
                             {
-                                ErrList.Add(ex3.Message, 1);
+                                ErrList.Add(ex.Message, 1);
                             }
 
                             ProjectData.ClearProjectError();
                         }
                     }
-                    catch (Exception ex16)
+                    catch (Exception ex)
                     {
-                        ProjectData.SetProjectError(ex16);
-                        Exception ex4 = ex16;
-                        Debug.WriteLine(ex4.Message);
+                        ProjectData.SetProjectError(ex);
+                        Debug.WriteLine(ex.Message);
                         ProjectData.ClearProjectError();
                     }
                 }
@@ -222,11 +217,10 @@ namespace UtilityWarehouse
                         MessageBox.Show("The following flags on transactions are not known.\r\nPlease send file sample to: support@galrinor.com" + "\r\n" + string.Join("\r\n", flags.Distinct().ToArray()), "Unknown transaction flags", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                     }
                 }
-                catch (Exception ex42)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex42);
-                    Exception ex5 = ex42;
-                    Debug.WriteLine(ex5.Message);
+                    ProjectData.SetProjectError(ex);
+                    Debug.WriteLine(ex.Message);
                     ProjectData.ClearProjectError();
                 }
 
@@ -235,25 +229,24 @@ namespace UtilityWarehouse
                 {
                     // The account total is the sum of all kept amounts, so credits offset debits;
                     // it is stored as a string in the current culture.
-                    decimal num2 = table.Rows.Cast<object>().Select((object x) => Conversions.ToDecimal(((DataRow)x)["Amount"])).Sum();
-                    DataRow dataRow2 = accounts.NewRow();
+                    decimal balance = table.Rows.Cast<object>().Select((object x) => Conversions.ToDecimal(((DataRow)x)["Amount"])).Sum();
+                    DataRow accountRow = accounts.NewRow();
                     // The six values must match the column order of the host's accounts table.
-                    dataRow2.ItemArray = new object[6] { acctNr, acctNr, "Credit Card", currency, Conversions.ToString(num2), 1 };
-                    accounts.Rows.Add(dataRow2);
+                    accountRow.ItemArray = new object[6] { acctNr, acctNr, "Credit Card", currency, Conversions.ToString(balance), 1 };
+                    accounts.Rows.Add(accountRow);
                 }
-                catch (Exception ex43)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex43);
-                    Exception ex6 = ex43;
+                    ProjectData.SetProjectError(ex);
 
                     // Check if message already saves, if so add 1, if not insert at 1
-                    if (ErrList.ContainsKey(ex6.Message))
+                    if (ErrList.ContainsKey(ex.Message))
                     {
-                        ErrList[ex6.Message] = checked(ErrList[ex6.Message] + 1);
+                        ErrList[ex.Message] = checked(ErrList[ex.Message] + 1);
                     }
                     else
                     {
-                        ErrList.Add(ex6.Message, 1);
+                        ErrList.Add(ex.Message, 1);
                     }
 
                     ProjectData.ClearProjectError();
@@ -262,7 +255,7 @@ namespace UtilityWarehouse
                 if (payeeList.Count > 0)
                 {
                     // Matches the first 0 to 32 characters, which cuts long names to at most 32.
-                    Regex regex1 = new Regex(@".{0,32}");
+                    Regex payeeShortener = new Regex(@".{0,32}");
                     foreach (string item in payeeList)
                     {
                         try
@@ -276,31 +269,30 @@ namespace UtilityWarehouse
                             if (!payeeTable.Rows.Cast<object>().Select((object x) => Conversions.ToString(((DataRow)x)["NAME"])).ToList()
                                 .Contains(item.Split('|').First()))
                             {
-                                DataRow dataRow3 = payeeTable.NewRow();
-                                dataRow3["NAME"] = regex1.Match(Regex.Replace(item.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();
+                                DataRow payeeRow = payeeTable.NewRow();
+                                payeeRow["NAME"] = payeeShortener.Match(Regex.Replace(item.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();
                                 // CITY is the last space-separated word of the place text.
-                                dataRow3["CITY"] = item.Split('|').Last().Trim().Split(' ').Last().Trim();
+                                payeeRow["CITY"] = item.Split('|').Last().Trim().Split(' ').Last().Trim();
                                 // ADDR1 is the place with every occurrence of the city word
                                 // removed, not only the last one.
-                                dataRow3["ADDR1"] = item.Split('|').Last().Replace(Information.IsDBNull(RuntimeHelpers.GetObjectValue(dataRow3["CITY"])) ? string.Empty : Conversions.ToString(dataRow3["CITY"]), string.Empty).Trim();
-                                payeeTable.Rows.Add(dataRow3);
+                                payeeRow["ADDR1"] = item.Split('|').Last().Replace(Information.IsDBNull(RuntimeHelpers.GetObjectValue(payeeRow["CITY"])) ? string.Empty : Conversions.ToString(payeeRow["CITY"]), string.Empty).Trim();
+                                payeeTable.Rows.Add(payeeRow);
                             }
                         }
-                        catch (Exception ex44)
+                        catch (Exception ex)
                         {
-                            ProjectData.SetProjectError(ex44);
-                            Exception ex7 = ex44;
+                            ProjectData.SetProjectError(ex);
 
 
 
                             // Check if message already saves, if so add 1, if not insert at 1
-                            if (ErrList.ContainsKey(ex7.Message))
+                            if (ErrList.ContainsKey(ex.Message))
                             {
-                                ErrList[ex7.Message] = checked(ErrList[ex7.Message] + 1);
+                                ErrList[ex.Message] = checked(ErrList[ex.Message] + 1);
                             }
                             else
                             {
-                                ErrList.Add(ex7.Message, 1);
+                                ErrList.Add(ex.Message, 1);
                             }
 
                             ProjectData.ClearProjectError();
@@ -318,23 +310,23 @@ namespace UtilityWarehouse
                     // show message box listing each error, with count next to error message
                     StringBuilder replacementSb = new StringBuilder();
                     // Each distinct message is shown once with how many times it occurred.
-                    Array.ForEach<string>(ErrList.Keys.ToArray<string>(), delegate (string x) { replacementSb.Append(x + " (" + Conversions.ToString(ErrList[x]) + ")\r\n"); });
+                    Array.ForEach<string>(ErrList.Keys.ToArray(), delegate (string x) { replacementSb.Append(x + " (" + Conversions.ToString(ErrList[x]) + ")\r\n"); });
                     MessageBox.Show(replacementSb.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                     replacementSb.Length = 0;
                 }
                 // Column 1 is expected to be Date in the host's table layout; the list is not
                 // empty because a table without rows has already returned.
-                List<DateTime> list = table.Rows.Cast<object>().Select((object x) => Conversions.ToDate(((DataRow)x)[1])).OrderBy((DateTime q) => q).ToList();
+                List<DateTime> dates = table.Rows.Cast<object>().Select((object x) => Conversions.ToDate(((DataRow)x)[1])).OrderBy((DateTime q) => q).ToList();
                 result = new Dictionary<string, object>
                 {
                     {
                         "startDate",
-                        list.First()
+                        dates.First()
                     },
 
                     {
                         "endDate",
-                        list.Last()
+                        dates.Last()
                     },
 
                     {
