@@ -23,10 +23,10 @@ namespace CapitalOnTap
 		public ToolStripButton GetButton(Dictionary<string, object> args)
 		{
 			ToolStripButton toolStripButton = new ToolStripButton();
-			string text = Conversions.ToString(args["version"]);
+			string version = Conversions.ToString(args["version"]);
 			toolStripButton.Text = "Capital On Tap (UK)";
 			toolStripButton.DisplayStyle = ToolStripItemDisplayStyle.Text;
-			toolStripButton.Tag = text;
+			toolStripButton.Tag = version;
 			toolStripButton.Size = new Size(140, 35);
 			toolStripButton.AutoSize = false;
 			toolStripButton.ForeColor = Color.Transparent;
@@ -40,30 +40,28 @@ namespace CapitalOnTap
 		/// </summary>
 		public Dictionary<string, object> LoadFile(Dictionary<string, object> args)
 		{
-			DataTable dataTable = (DataTable)args["table"];
-			string text = Conversions.ToString(args["filePath"]);
+			DataTable transactionTable = (DataTable)args["table"];
+			string filePath = Conversions.ToString(args["filePath"]);
 			string currency = Conversions.ToString(args["currency"]);
-			DataTable dataTable2 = (DataTable)args["accounts"];
-			string text2 = Conversions.ToString(args["dateFormat"]);
-			string text3 = Conversions.ToString(args["defAccount"]);
+			DataTable accountTable = (DataTable)args["accounts"];
+			string dateFormat = Conversions.ToString(args["dateFormat"]);
+			string defAccount = Conversions.ToString(args["defAccount"]);
 			ToolStripStatusLabel toolStripStatusLabel = (ToolStripStatusLabel)args["progress"];
-			Dictionary<string, double> dictionary = (Dictionary<string, double>)args["balances"];
+			Dictionary<string, double> balances = (Dictionary<string, double>)args["balances"];
 			Dictionary<DateTime, int> counter = new Dictionary<DateTime, int>();
-			DataRow dataRow = null;
-			string[] array = null;
+			DataRow transactionRow = null;
+			string[] fields = null;
 			Dictionary<string, int> ErrorList = new Dictionary<string, int>();
-			List<DateTime> list = new List<DateTime>();
-			string text4 = "Current / Checking";
-			Dictionary<DateTime, int> dictionary3;
-			DateTime key;
-			using (TextFieldParser textFieldParser = new TextFieldParser(text, Encoding.GetEncoding(1252)) { HasFieldsEnclosedInQuotes = true, Delimiters = new string[] { "," } })
+			List<DateTime> dates = new List<DateTime>();
+			string accountType = "Current / Checking";
+			using (TextFieldParser textFieldParser = new TextFieldParser(filePath, Encoding.GetEncoding(1252)) { HasFieldsEnclosedInQuotes = true, Delimiters = new string[] { "," } })
 			{
 				try
 				{
-					array = textFieldParser.ReadFields();
+					fields = textFieldParser.ReadFields();
 					// All 14 header names must be present; extra or reordered columns still pass,
 					// but fields are read by fixed position below.
-					if (array.Intersect(new string[]
+					if (fields.Intersect(new string[]
 					{
 						"Clearance Date",
 						"Authorisation Date",
@@ -79,83 +77,78 @@ namespace CapitalOnTap
 						"Category",
 						"Has Receipts",
 						"Note"
-					}).Count<string>() == 14)
+					}).Count() == 14)
 					{
 						// Both tables are cleared only once the header matches, so a wrong file
 						// leaves earlier data in place.
-						dataTable2.Rows.Clear();
-						dataTable.Rows.Clear();
-						string[] array2 = CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns('d');
+						accountTable.Rows.Clear();
+						transactionTable.Rows.Clear();
+						string[] datePatterns = CultureInfo.CurrentCulture.DateTimeFormat.GetAllDateTimePatterns('d');
 						// A format of four characters or fewer, or "Default", is ignored and the
 						// culture's short date patterns are kept.
-						if (text2.Length > 4 && Operators.CompareString(text2, "Default", false) != 0)
+						if (dateFormat.Length > 4 && Operators.CompareString(dateFormat, "Default", false) != 0)
 						{
-							MySettings.Default.dateFormat = text2;
+							MySettings.Default.dateFormat = dateFormat;
 							MySettings.Default.Save();
-							array2 = new string[] { text2 };
+							datePatterns = new string[] { dateFormat };
 						}
 						if (!string.IsNullOrEmpty(MySettings.Default.dateFormat))
 						{
 							// The saved format is tried first; Union drops it from the culture
 							// list if it is already there.
-							array2 = new string[] { MySettings.Default.dateFormat }.Union(array2).ToArray();
+							datePatterns = new string[] { MySettings.Default.dateFormat }.Union(datePatterns).ToArray();
 						}
 						while (!textFieldParser.EndOfData)
 						{
-							array = textFieldParser.ReadFields();
-							DateTime dateTime;
+							fields = textFieldParser.ReadFields();
+							DateTime date;
 							// Rows whose first field fails every pattern are skipped without being
 							// counted as errors.
-							if (DateTime.TryParseExact(array[0], array2, null, DateTimeStyles.None, out dateTime))
+							if (DateTime.TryParseExact(fields[0], datePatterns, null, DateTimeStyles.None, out date))
 							{
-								if (!list.Contains(dateTime))
+								if (!dates.Contains(date))
 								{
-									list.Add(dateTime);
+									dates.Add(date);
 								}
 								try
 								{
-									dataRow = dataTable.NewRow();
-									dataRow["Date"] = dateTime;
-									DateTime dateTime2;
-									dataRow["valueDate"] = DateTime.TryParseExact(array[1], array2, null, DateTimeStyles.None, out dateTime2) ? dateTime2 : dateTime;
-									dataRow["Memo"] = array[2].Trim();
-									dataRow["Payee"] = array[6].Trim();
+									transactionRow = transactionTable.NewRow();
+									transactionRow["Date"] = date;
+									DateTime valueDate;
+									transactionRow["valueDate"] = DateTime.TryParseExact(fields[1], datePatterns, null, DateTimeStyles.None, out valueDate) ? valueDate : date;
+									transactionRow["Memo"] = fields[2].Trim();
+									transactionRow["Payee"] = fields[6].Trim();
 									// The sign is flipped, so a positive export amount becomes a
 									// debit.
-									dataRow["Amount"] = decimal.Multiply(decimal.Parse(array[4].Trim(), NumberStyles.Any, CultureInfo.CurrentUICulture), decimal.MinusOne);
+									transactionRow["Amount"] = decimal.Multiply(decimal.Parse(fields[4].Trim(), NumberStyles.Any, CultureInfo.CurrentUICulture), decimal.MinusOne);
 									// Currency is set only for a three-character code; otherwise
 									// the column keeps its default.
-									if (!string.IsNullOrEmpty(array[5].Trim()) && array[5].Trim().Length == 3)
+									if (!string.IsNullOrEmpty(fields[5].Trim()) && fields[5].Trim().Length == 3)
 									{
-										dataRow["Currency"] = array[5].Trim();
+										transactionRow["Currency"] = fields[5].Trim();
 									}
-									dataRow["TRNTYPE"] = (Operators.ConditionalCompareObjectLess(dataRow["Amount"], 0, false) ? "DEBIT" : "CREDIT");
-									if (counter.ContainsKey(dateTime))
+									transactionRow["TRNTYPE"] = (Operators.ConditionalCompareObjectLess(transactionRow["Amount"], 0, false) ? "DEBIT" : "CREDIT");
+									if (counter.ContainsKey(date))
 									{
-										dictionary3 = counter;
-										key = dateTime;
-										dictionary3[key] = checked(dictionary3[key] + 1);
+										counter[date] = checked(counter[date] + 1);
 									}
 									else
 									{
-										counter.Add(dateTime, 1);
+										counter.Add(date, 1);
 									}
 									// The per-date counter keeps ids unique within a date: the
 									// third row dated 5 Mar 2024 gets "FITID20240305120000003"
 									// ("hh" gives 12 for midnight). More than 999 rows on one date
 									// widens the suffix.
-									dataRow["FITID"] = "FITID" + Strings.Format(dateTime, "yyyyMMddhhmmss") + counter[dateTime].ToString("D3");
-									dataTable.Rows.Add(dataRow);
+									transactionRow["FITID"] = "FITID" + Strings.Format(date, "yyyyMMddhhmmss") + counter[date].ToString("D3");
+									transactionTable.Rows.Add(transactionRow);
 								}
-								catch (Exception ex2)
+								catch (Exception ex)
 								{
-									ProjectData.SetProjectError(ex2);
-									Exception ex = ex2;
+									ProjectData.SetProjectError(ex);
 									if (ErrorList.ContainsKey(ex.Message))
 									{
-										Dictionary<string, int> dictionary4 = ErrorList;
-										string message = ex.Message;
-										dictionary4[message] = checked(dictionary4[message] + 1);
+										ErrorList[ex.Message] = checked(ErrorList[ex.Message] + 1);
 									}
 									else
 									{
@@ -171,44 +164,41 @@ namespace CapitalOnTap
 						toolStripStatusLabel.Text = "ERROR: File does not contain the expected columns.";
 					}
 				}
-				catch (Exception ex4)
+				catch (Exception ex)
 				{
-					ProjectData.SetProjectError(ex4);
-					Exception ex3 = ex4;
-					if (ErrorList.ContainsKey(ex3.Message))
+					ProjectData.SetProjectError(ex);
+					if (ErrorList.ContainsKey(ex.Message))
 					{
-						Dictionary<string, int> dictionary4 = ErrorList;
-						string message = ex3.Message;
-						dictionary4[message] = checked(dictionary4[message] + 1);
+						ErrorList[ex.Message] = checked(ErrorList[ex.Message] + 1);
 					}
 					else
 					{
-						ErrorList.Add(ex3.Message, 1);
+						ErrorList.Add(ex.Message, 1);
 					}
 					ProjectData.ClearProjectError();
 				}
 			}
 			Dictionary<string, object> result;
-			if (dataTable.Rows.Count == 0)
+			if (transactionTable.Rows.Count == 0)
 			{
 				toolStripStatusLabel.Text = "ERROR: File does not contain any transactions.";
 				result = null;
 			}
 			else
 			{
-				dataTable.DefaultView.Sort = "Date, FITID ASC";
-				DataRow dataRow2 = dataTable2.NewRow();
+				transactionTable.DefaultView.Sort = "Date, FITID ASC";
+				DataRow accountRow = accountTable.NewRow();
 				// Add throws if the passed balances already hold this currency.
-				dictionary.Add(currency, dataTable.Rows.Cast<DataRow>().Select(x => x).Sum(x => Conversions.ToDouble(x["Amount"])));
-				dataRow2.ItemArray = new object[]
+				balances.Add(currency, transactionTable.Rows.Cast<DataRow>().Select(x => x).Sum(x => Conversions.ToDouble(x["Amount"])));
+				accountRow.ItemArray = new object[]
 				{
-					text3,
-					text3,
-					text4,
+					defAccount,
+					defAccount,
+					accountType,
 					currency,
-					dictionary[currency]
+					balances[currency]
 				};
-				dataTable2.Rows.Add(dataRow2);
+				accountTable.Rows.Add(accountRow);
 				toolStripStatusLabel.Text = "Ready ...";
 				if (ErrorList.Count > 0)
 				{
@@ -221,11 +211,11 @@ namespace CapitalOnTap
 				{
 					{
 						"startDate",
-						list.Min()
+						dates.Min()
 					},
 					{
 						"endDate",
-						list.Max()
+						dates.Max()
 					},
 					{
 						"acType",
@@ -237,11 +227,11 @@ namespace CapitalOnTap
 					},
 					{
 						"accountNumber",
-						text3
+						defAccount
 					},
 					{
 						"balances",
-						dictionary
+						balances
 					}
 				};
 			}
