@@ -28,24 +28,23 @@ namespace HalifaxCC
       DataTable table = (DataTable) args["table"];
       string filePath = Conversions.ToString(args["filePath"]);
       string currency = Conversions.ToString(args["currency"]);
-      DataTable dataTable1 = (DataTable) args["accounts"];
+      DataTable accountTable = (DataTable) args["accounts"];
       string defAccount = Conversions.ToString(args["defAccount"]);
       ToolStripStatusLabel progress = (ToolStripStatusLabel) args["progress"];
-      Dictionary<string, double> dictionary1 = (Dictionary<string, double>) args["balances"];
-      Dictionary<string, int> dictionary2 = new Dictionary<string, int>();
-      { var withBlock = dictionary2;
-        withBlock.Add("Amount", 4);
-        withBlock.Add("Memo", 3);
-        withBlock.Add("FITID", 2); }
+      Dictionary<string, double> balances = (Dictionary<string, double>) args["balances"];
+      Dictionary<string, int> columnIndexes = new Dictionary<string, int>();
+      columnIndexes.Add("Amount", 4);
+      columnIndexes.Add("Memo", 3);
+      columnIndexes.Add("FITID", 2);
       // Counts rows per date so each transaction gets a sequence number within its day.
-      Dictionary<DateTime, int> dictionary3 = new Dictionary<DateTime, int>();
+      Dictionary<DateTime, int> rowsPerDate = new Dictionary<DateTime, int>();
       table.Rows.Clear();
-      dataTable1.Rows.Clear();
+      accountTable.Rows.Clear();
       Dictionary<string, int> errors = new Dictionary<string, int>();
-      string[] strArray = (string[]) null;
-      DataRow row = (DataRow) null;
-      DateTime result1 = DateTime.MinValue;
-      DateTime result2 = DateTime.MinValue;
+      string[] fields = null;
+      DataRow row = null;
+      DateTime date = DateTime.MinValue;
+      DateTime valueDate = DateTime.MinValue;
       // Quoted fields may contain commas, so quote handling is on.
       TextFieldParser textFieldParser = new TextFieldParser(filePath) { HasFieldsEnclosedInQuotes = true, Delimiters = new string[1]{ "," } };
       try
@@ -53,53 +52,52 @@ namespace HalifaxCC
         while (!textFieldParser.EndOfData)
         {
           progress.Text = "Loading Halifax CC CSV file .... line: " + Conversions.ToString(textFieldParser.LineNumber);
-          strArray = textFieldParser.ReadFields();
+          fields = textFieldParser.ReadFields();
           // Lines whose first field is not a d/M/yyyy date are skipped without being reported,
           // which is how header and blank lines drop out.
-          if (DateTime.TryParseExact(strArray[0].Trim(), "d/M/yyyy", (IFormatProvider) CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result1))
+          if (DateTime.TryParseExact(fields[0].Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out date))
           {
             // The counter advances before the amount is parsed, so a row that fails later still
             // uses up its sequence number.
-            if (dictionary3.ContainsKey(result1))
-              ++dictionary3[result1];
+            if (rowsPerDate.ContainsKey(date))
+              ++rowsPerDate[date];
             else
-              dictionary3.Add(result1, 1);
+              rowsPerDate.Add(date, 1);
             try
             {
               // Statement amounts are negated, so a charge of 12.50 is stored as -12.5. en-GB
               // parsing accepts the pound sign and thousands separators.
-              double num1 = double.Parse(strArray[4], NumberStyles.Any, (IFormatProvider) CultureInfo.GetCultureInfo("en-GB")) * -1.0;
+              double amount = double.Parse(fields[4], NumberStyles.Any, CultureInfo.GetCultureInfo("en-GB")) * -1.0;
               row = table.NewRow();
-              row["Date"] = (object) result1;
+              row["Date"] = date;
               if (table.Columns.Contains("valueDate"))
-                row["valueDate"] = DateTime.TryParseExact(strArray[1].Trim(), "d/M/yyyy", (IFormatProvider) CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out result2) ? (object) result2 : (object) DateTime.MinValue;
+                row["valueDate"] = DateTime.TryParseExact(fields[1].Trim(), "d/M/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, out valueDate) ? valueDate : DateTime.MinValue;
               // The date plus a three-digit daily counter form the ID. The seventh row on a date
               // ends in "007". A date with more than 999 rows gives a longer suffix.
-              row["FITID"] = (object) string.Format("FITID{0:yyyyMMdd}{1:D3}", (object) result1, (object) dictionary3[result1]);
-              if (!string.IsNullOrEmpty(strArray[2].Trim()))
-                row["Reference"] = (object) strArray[2].Trim();
-              if (!string.IsNullOrEmpty(strArray[3].Trim()))
-                row["Memo"] = (object) strArray[3].Trim();
-              if (!string.IsNullOrEmpty(strArray[3].Trim()))
-                row["Payee"] = (object) strArray[3].Trim();
-              row["Amount"] = (object) num1;
+              row["FITID"] = string.Format("FITID{0:yyyyMMdd}{1:D3}", date, rowsPerDate[date]);
+              if (!string.IsNullOrEmpty(fields[2].Trim()))
+                row["Reference"] = fields[2].Trim();
+              if (!string.IsNullOrEmpty(fields[3].Trim()))
+                row["Memo"] = fields[3].Trim();
+              if (!string.IsNullOrEmpty(fields[3].Trim()))
+                row["Payee"] = fields[3].Trim();
+              row["Amount"] = amount;
               // Only a strictly positive amount is a CREDIT. Zero counts as a DEBIT.
-              row["TRNTYPE"] = decimal.Compare(Conversions.ToDecimal(row["Amount"]), Decimal.Zero) > 0 ? (object) "CREDIT" : (object) "DEBIT";
-              row["Rate"] = (object) 1;
-              row["Currency"] = (object) currency;
-              row["Account"] = (object) defAccount;
+              row["TRNTYPE"] = decimal.Compare(Conversions.ToDecimal(row["Amount"]), Decimal.Zero) > 0 ? "CREDIT" : "DEBIT";
+              row["Rate"] = 1;
+              row["Currency"] = currency;
+              row["Account"] = defAccount;
               table.Rows.Add(row);
             }
             catch (Exception ex)
             {
               ProjectData.SetProjectError(ex);
-              Exception exception = ex;
               // Failures are grouped by message and counted, so one bad field repeated over many
               // lines is shown once with its total.
-              if (errors.ContainsKey(exception.Message))
-                checked { ++errors[exception.Message]; }
+              if (errors.ContainsKey(ex.Message))
+                checked { ++errors[ex.Message]; }
               else
-                errors.Add(exception.Message, 1);
+                errors.Add(ex.Message, 1);
               ProjectData.ClearProjectError();
             }
           }
@@ -115,54 +113,54 @@ namespace HalifaxCC
       if (table.Rows.Count == 0)
       {
         progress.Text = "ERROR: File does not contain any transactions.";
-        return (Dictionary<string, object>) null;
+        return null;
       }
       if (errors.Count > 0)
       {
         StringBuilder builder = new StringBuilder();
-        Array.ForEach<string>(errors.Keys.ToArray<string>(), (Action<string>) (x => builder.Append(x + " (" + Conversions.ToString(errors[x]) + ")\r\n")));
+        Array.ForEach(errors.Keys.ToArray(), x => builder.Append(x + " (" + Conversions.ToString(errors[x]) + ")\r\n"));
         MessageBox.Show(builder.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
         builder.Length = 0;
       }
       // One account row whose balance is the sum of all non-null amounts, in the order the host's
       // accounts table expects.
-      DataRow accountRow = dataTable1.NewRow();
+      DataRow accountRow = accountTable.NewRow();
       accountRow.ItemArray = new object[6]
       {
         defAccount,
         defAccount,
         "Credit Card",
         currency,
-        table.Rows.Cast<DataRow>().Where<DataRow>((Func<DataRow, bool>) (x => !Information.IsDBNull(RuntimeHelpers.GetObjectValue(((DataRow) x)["Amount"])))).Select<DataRow, Decimal>((Func<DataRow, Decimal>) (x => Conversions.ToDecimal(((DataRow) x)["Amount"]))).Sum(),
+        table.Rows.Cast<DataRow>().Where(x => !Information.IsDBNull(RuntimeHelpers.GetObjectValue(x["Amount"]))).Select(x => Conversions.ToDecimal(x["Amount"])).Sum(),
         1
       };
-      dataTable1.Rows.Add(accountRow);
+      accountTable.Rows.Add(accountRow);
       // Sorting by FITID as well keeps rows from the same day in file order.
       table.DefaultView.Sort = "Date, FITID ASC";
       // The table has at least one row at this point, so First and Last always have a value.
-      List<DateTime> list = ((IEnumerable<DateTime>) table.Rows.Cast<DataRow>().Select<DataRow, DateTime>((Func<DataRow, DateTime>) (x => Conversions.ToDate(x[1]))).OrderBy<DateTime, DateTime>((Func<DateTime, DateTime>) (q => q))).ToList<DateTime>();
+      List<DateTime> dates = table.Rows.Cast<DataRow>().Select(x => Conversions.ToDate(x[1])).OrderBy(q => q).ToList();
       progress.Text = "Ready ...";
       return new Dictionary<string, object>()
       {
         {
           "startDate",
-          (object) list.First<DateTime>()
+          dates.First()
         },
         {
           "endDate",
-          (object) list.Last<DateTime>()
+          dates.Last()
         },
         {
           "acType",
-          (object) "CC"
+          "CC"
         },
         {
           "multiCurrency",
-          (object) false
+          false
         },
         {
           "accountNumber",
-          (object) null
+          null
         }
       };
     }
@@ -174,7 +172,7 @@ namespace HalifaxCC
     {
       Text = "Halifax CC (UK)",
       DisplayStyle = ToolStripItemDisplayStyle.Text,
-      Tag = (object) Conversions.ToString(args["version"]),
+      Tag = Conversions.ToString(args["version"]),
       Size = new Size(140, 35),
       AutoSize = false,
       ForeColor = Color.Transparent,
