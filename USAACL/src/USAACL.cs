@@ -47,13 +47,11 @@ namespace USAACL
 			Dictionary<string, int> errors = new Dictionary<string, int>();
 			table.Rows.Clear();
 			accounts.Rows.Clear();
-			TextFieldParser textFieldParser = new TextFieldParser(filePath, Encoding.GetEncoding(1252));
-			textFieldParser.HasFieldsEnclosedInQuotes = true;
-			textFieldParser.Delimiters = new string[1] { "," };
-			TextFieldParser csv = textFieldParser;
+			TextFieldParser csv = new TextFieldParser(filePath, Encoding.GetEncoding(1252));
+			csv.HasFieldsEnclosedInQuotes = true;
+			csv.Delimiters = new string[1] { "," };
 			try
 			{
-				int num;
 				while (!csv.EndOfData)
 				{
 					try
@@ -86,7 +84,7 @@ namespace USAACL
 							// IDs are numbered per day in file order, e.g. the third row dated
 							// 2023-01-05 gets FITID20230105003. Reordering the file changes the
 							// IDs.
-							row["FITID"] = string.Format("FITID{0}{1}", key, (num = records[key]).ToString("D3"));
+							row["FITID"] = string.Format("FITID{0}{1}", key, records[key].ToString("D3"));
 							desc = csvRow[4].Trim();
 							row["Payee"] = desc;
 							table.Rows.Add(row);
@@ -95,17 +93,16 @@ namespace USAACL
 					catch (Exception ex)
 					{
 						ProjectData.SetProjectError(ex);
-						Exception ex2 = ex;
-						if (errors.ContainsKey(ex2.Message))
+						if (errors.ContainsKey(ex.Message))
 						{
 							checked
 							{
-								errors[ex2.Message]++;
+								errors[ex.Message]++;
 							}
 						}
 						else
 						{
-							errors.Add(ex2.Message, 1);
+							errors.Add(ex.Message, 1);
 						}
 						ProjectData.ClearProjectError();
 					}
@@ -115,7 +112,7 @@ namespace USAACL
 			{
 				if (csv != null)
 				{
-					((IDisposable)(object)csv).Dispose();
+					csv.Dispose();
 				}
 			}
 			if (table.Rows.Count > 0)
@@ -125,11 +122,11 @@ namespace USAACL
 				table.DefaultView.Sort = "Date, FITID ASC";
 				// Rows are filled only with Date, Amount, TRNTYPE, FITID and Payee here, so
 				// accounts and currencies come from whatever defaults the table's columns supply.
-				string[] array3 = table.Rows.Cast<DataRow>().Where(x => !Information.IsDBNull(x["Account"])).Select(x => Conversions.ToString(x["Account"])).ToArray().Distinct().ToArray();
-				foreach (string acct in array3)
+				string[] accountNames = table.Rows.Cast<DataRow>().Where(x => !Information.IsDBNull(x["Account"])).Select(x => Conversions.ToString(x["Account"])).ToArray().Distinct().ToArray();
+				foreach (string acct in accountNames)
 				{
-					string[] array4 = table.Rows.Cast<DataRow>().Where(x => x["Account"].Equals(acct)).Select(x => Conversions.ToString(x["Currency"])).ToArray().Distinct().ToArray();
-					foreach (string cur in array4)
+					string[] accountCurrencies = table.Rows.Cast<DataRow>().Where(x => x["Account"].Equals(acct)).Select(x => Conversions.ToString(x["Currency"])).ToArray().Distinct().ToArray();
+					foreach (string cur in accountCurrencies)
 					{
 						decimal amount = table.Rows.Cast<DataRow>().Where(x => Conversions.ToString(x["Account"]).Equals(acct) && Conversions.ToString(x["Currency"]).Equals(cur)).Select(x => Conversions.ToDecimal(x["Amount"]))
 							.Sum();
@@ -140,7 +137,7 @@ namespace USAACL
 						accounts.Rows.Add(newRow);
 					}
 				}
-				List<DateTime> list = (from q in table.Rows.Cast<DataRow>()
+				List<DateTime> dates = (from q in table.Rows.Cast<DataRow>()
 									   where !Information.IsDBNull(q["Date"])
 									   select Conversions.ToDate(q["Date"])
 					into q
@@ -159,8 +156,8 @@ namespace USAACL
 				GC.Collect();
 				return new Dictionary<string, object>
 				{
-					{ "startDate", list.First() },
-					{ "endDate", list.Last() },
+					{ "startDate", dates.First() },
+					{ "endDate", dates.Last() },
 					{ "rates", null },
 					{ "acType", "CR" },
 					{ "priCur", currency },
@@ -175,15 +172,14 @@ namespace USAACL
 			// shown.
 			if (errors.Keys.Count > 0)
 			{
-				string[] value2 = errors.Keys.ToArray();
+				string[] messages = errors.Keys.ToArray();
 				try
 				{
-					MessageBox.Show(string.Format("{0}{1}{2}{3}{4}", "The following errors occured:", "\r\n", "\r\n", string.Join("\r\n", value2.Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+					MessageBox.Show(string.Format("{0}{1}{2}{3}{4}", "The following errors occured:", "\r\n", "\r\n", string.Join("\r\n", messages.Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
 				}
-				catch (Exception ex3)
+				catch (Exception ex)
 				{
-					ProjectData.SetProjectError(ex3);
-					Exception ex4 = ex3;
+					ProjectData.SetProjectError(ex);
 					ProjectData.ClearProjectError();
 				}
 			}
