@@ -33,7 +33,7 @@ namespace BrimFinancial
             fields.Add("Date", 1);
             fields.Add("Amount", 3);
             Dictionary<DateTime,int> seqDates = new Dictionary<DateTime, int>();
-            var row = (DataRow)null;
+            DataRow row = null;
             string[] cols = null;
             Dictionary<string, int> errors = new Dictionary<string, int>();
 
@@ -74,7 +74,7 @@ namespace BrimFinancial
                             // digits, counted in file order: the third row dated 3/5/2024 becomes
                             // FITID20240305003. Reordering or filtering rows before this point
                             // changes the IDs already given to later rows.
-                            row["FITID"] = string.Format("FITID{0}{1:D3}", Strings.Format(dtTran, "yyyyMMdd"), (object)seqDates[dtTran]);
+                            row["FITID"] = string.Format("FITID{0}{1:D3}", Strings.Format(dtTran, "yyyyMMdd"), seqDates[dtTran]);
                             row["Date"] = dtTran;
                             row["Account"] = defAccount;
                             row["Currency"] = currency;
@@ -84,26 +84,25 @@ namespace BrimFinancial
                             // The file's sign is flipped, so a positive charge in the file becomes
                             // a negative (DEBIT) amount here. Parsing uses the invariant culture,
                             // so the decimal separator is always a dot.
-                            row["Amount"] = decimal.Multiply(decimal.Parse(cols[5].Trim(), (IFormatProvider)CultureInfo.InvariantCulture), decimal.MinusOne);
+                            row["Amount"] = decimal.Multiply(decimal.Parse(cols[5].Trim(), CultureInfo.InvariantCulture), decimal.MinusOne);
                             // Zero amounts are classed as DEBIT.
                             row["TRNTYPE"] = Conversions.ToDecimal(row["Amount"]) > 0M ? "CREDIT" : "DEBIT";
                             // When a cardmember is present the memo reads "Description  -
                             // Cardmember" with two spaces, since the format adds one and the
                             // suffix starts with another.
-                            row["Memo"] = string.Format("{0} {1}", cols[3].Trim(), !string.IsNullOrEmpty(cols[4].Trim()) ? string.Format(" - {0}", (object)cols[4].Trim()) : string.Empty).Trim();
+                            row["Memo"] = string.Format("{0} {1}", cols[3].Trim(), !string.IsNullOrEmpty(cols[4].Trim()) ? string.Format(" - {0}", cols[4].Trim()) : string.Empty).Trim();
                             // Payee is set only for debits and keeps the text before the first
                             // '#'; credits leave Payee empty.
-                            if (Conversions.ToDecimal(row["Amount"]) < 0M){ row["Payee"] = (object)cols[3].Trim().Split('#').FirstOrDefault<string>(); }
+                            if (Conversions.ToDecimal(row["Amount"]) < 0M){ row["Payee"] = cols[3].Trim().Split('#').FirstOrDefault(); }
                             if (!string.IsNullOrEmpty(cols[7].Trim())) { row["Reference"] = cols[7].Trim(); };
                              table.Rows.Add(row);
                         };
                     }catch (Exception ex){
                         ProjectData.SetProjectError(ex);
-                        Exception exception1 = ex;
-                        if (errors.ContainsKey(exception1.Message)){
-                            errors[exception1.Message] = checked(errors[exception1.Message] + 1);
+                        if (errors.ContainsKey(ex.Message)){
+                            errors[ex.Message] = checked(errors[ex.Message] + 1);
                         }else{ 
-                            errors.Add(exception1.Message, 1);
+                            errors.Add(ex.Message, 1);
                         };
                         ProjectData.ClearProjectError();
                     }
@@ -115,7 +114,7 @@ namespace BrimFinancial
                 progress.Text = "ERROR: File does not contain any transactions.";
                 if(errors.Count > 0){
                     var sb = new System.Text.StringBuilder();
-                    Array.ForEach<string>(errors.Keys.ToArray<string>(), x => sb.Append(x + " (" + Conversions.ToString(errors[x]) + ")\r\n"));
+                    Array.ForEach<string>(errors.Keys.ToArray(), x => sb.Append(x + " (" + Conversions.ToString(errors[x]) + ")\r\n"));
                     MessageBox.Show(sb.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
                     sb.Length = 0;
                 }
@@ -123,56 +122,55 @@ namespace BrimFinancial
          // Only the default view is sorted; the Rows collection keeps file order.
          table.DefaultView.Sort = "Date, FITID ASC";
                  // Split between CURRENCIES
-                 string[] array1 = table.Rows.Cast<object>().Select<object, string>((Func<object, string>)(x => Conversions.ToString(((DataRow)x)["Account"]))).Distinct<string>().ToArray<string>();
-                 List<string> list1 = (List<string>)null;
-                 DataRow row1 = (DataRow)null;
-                foreach (string key1 in array1)
+                 string[] cardNames = table.Rows.Cast<object>().Select(x => Conversions.ToString(((DataRow)x)["Account"])).Distinct().ToArray();
+                 List<string> cardCurrencies = null;
+                 DataRow accountRow = null;
+                foreach (string cardName in cardNames)
                  {
-                    var cardName = key1;
-                list1 = table.Rows.Cast<object>().Where<object>((Func<object, bool>)(x => Conversions.ToString(((DataRow)x)["Account"]).Equals(cardName))).Select<object, string>((Func<object, string>)(x => Conversions.ToString(((DataRow)x)["Currency"]))).Distinct<string>().ToList<string>();
-                         foreach(var accountCurrency in list1){ 
-                             row1 = accounts.NewRow();
-                             row1.ItemArray = new object[5]
+                cardCurrencies = table.Rows.Cast<object>().Where(x => Conversions.ToString(((DataRow)x)["Account"]).Equals(cardName)).Select(x => Conversions.ToString(((DataRow)x)["Currency"])).Distinct().ToList();
+                         foreach(var accountCurrency in cardCurrencies){ 
+                             accountRow = accounts.NewRow();
+                             accountRow.ItemArray = new object[5]
                              {
-                              (object) cardName,
-                              (object) cardName,
-                              (object) "Credit Card",
-                              (object) accountCurrency,
-                              table.Rows.Cast<object>().Where<object>((Func<object, bool>)(x => Conversions.ToString(((DataRow)x)["Account"]).Equals(cardName) &&  Conversions.ToString(((DataRow)x)["Currency"]) == accountCurrency)).Select<object, Decimal>((Func<object, Decimal>)(x => Conversions.ToDecimal(((DataRow)x)["Amount"]))).Sum()
+                              cardName,
+                              cardName,
+                              "Credit Card",
+                              accountCurrency,
+                              table.Rows.Cast<object>().Where(x => Conversions.ToString(((DataRow)x)["Account"]).Equals(cardName) &&  Conversions.ToString(((DataRow)x)["Currency"]) == accountCurrency).Select(x => Conversions.ToDecimal(((DataRow)x)["Amount"])).Sum()
                              };
-                            accounts.Rows.Add(row1);
+                            accounts.Rows.Add(accountRow);
                          }
                  }
                     // Column index 1 of the table must hold the transaction date for the start and
                     // end dates to be right; the list is never empty here because at least one row
                     // exists.
-                    List<DateTime> list2 = table.Rows.Cast<object>().Select<object, DateTime>((Func<object, DateTime>)(x => Conversions.ToDate(((DataRow)x)[1]))).OrderBy<DateTime, DateTime>((Func<DateTime, DateTime>)(q => q)).ToList<DateTime>();
+                    List<DateTime> transactionDates = table.Rows.Cast<object>().Select(x => Conversions.ToDate(((DataRow)x)[1])).OrderBy(q => q).ToList();
                      progress.Text = "Ready ...";
                      // The balances dictionary passed in is returned unchanged.
                      return new Dictionary<string, object>(){
                    {
                      "startDate",
-                     (object) list2.First<DateTime>()
+                     transactionDates.First()
                    },
                    {
                      "endDate",
-                     (object) list2.Last<DateTime>()
+                     transactionDates.Last()
                    },
                    {
                      "acType",
-                     (object) "CC"
+                     "CC"
                    },
                 {
                      "multiCurrency",
-                     (object) false
+                     false
                    },
                {
                      "accountNumber",
-                     (object) null
+                     null
                    },
                    {
                      "balances",
-                     (object) balances
+                     balances
                    }
                  };
                 
