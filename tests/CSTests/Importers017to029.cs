@@ -158,9 +158,8 @@ namespace CSTests
             using var form = TheProgram.Start();
             TheProgram.Load(form, "BarclaysBusinessCC.dll", TheProgram.Data("027/bbccnewest.csv"));
             Assert.Equal(2, TheProgram.Rows(form).Rows.Count);
-            var grid = (DataGridView)form.Controls.Find("DataGridView2", true).Single();
-            Assert.Equal(new DateTime(2023, 3, 15), (DateTime)grid.Rows[0].Cells[1].Value);
-            Assert.Equal(new DateTime(2023, 3, 16), (DateTime)grid.Rows[1].Cells[1].Value);
+            Assert.Equal(new DateTime(2023, 3, 15), (DateTime)form.DataGridView2.Rows[0].Cells[1].Value);
+            Assert.Equal(new DateTime(2023, 3, 16), (DateTime)form.DataGridView2.Rows[1].Cells[1].Value);
         }
 
         /// <summary>Without the ACE/Jet OLE DB provider the Excel-only importer reports its driver message and loads nothing.</summary>
