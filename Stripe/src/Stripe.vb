@@ -265,7 +265,7 @@ Public Class Stripe
                     ' counter, e.g. the second row of a day ends in "002". Otherwise it is the
                     ' memo text after the last ":" and before the first "|", e.g. "Payment: abc |
                     ' Shop" gives "abc".
-                    XferFIT = If(Not hdrs.Contains("MEMO") OrElse spls.Length < Array.IndexOf(hdrs, "MEMO"),
+                    XferFIT = If(Not hdrs.Contains("MEMO") OrElse spls.Length <= Array.IndexOf(hdrs, "MEMO"),
                                  "FITID" & Format(ddt, "yyyyMMdd") & validDates.Item(ddt).ToString("D3"),
                                  spls(Array.IndexOf(hdrs, "MEMO")).Split(":").Last.Split("|").First.Trim)
                     ' Removing this phrase gives a refund the same base id as its charge; "_ref"
@@ -276,7 +276,7 @@ Public Class Stripe
                     FXRow("Date") = ddt
                     FXRow("Account") = actSim
                     FXRow("Currency") = PriCurrency
-                    FXRow("FITID") = String.Format("{0}{1}", XferFIT, If(spls(Array.IndexOf(hdrs, "MEMO")).Contains("Refund"), "_ref", Nothing))
+                    FXRow("FITID") = String.Format("{0}{1}", XferFIT, If(hdrs.Contains("MEMO") AndAlso spls.Length > Array.IndexOf(hdrs, "MEMO") AndAlso spls(Array.IndexOf(hdrs, "MEMO")).Contains("Refund"), "_ref", Nothing))
                     ' Parsed as en-US regardless of machine culture, then sign-inverted.
                     FXRow("Amount") = Decimal.Parse(spls(Array.IndexOf(hdrs, "AMOUNT")), New CultureInfo("en-US")) * -1
                     ' DEPOSIT becomes a payout (XFER) with no fee row. GENERAL JOURNAL adds the
@@ -286,7 +286,7 @@ Public Class Stripe
                         Case "DEPOSIT"
                             Try
                                 FXRow("TRNTYPE") = "XFER"
-                                FXRow("Payee") = If(hdrs.Contains("NAME") AndAlso spls(Array.IndexOf(hdrs, "MEMO")).Contains("|"),
+                                FXRow("Payee") = If(hdrs.Contains("NAME") AndAlso hdrs.Contains("MEMO") AndAlso spls.Length > Array.IndexOf(hdrs, "MEMO") AndAlso spls(Array.IndexOf(hdrs, "MEMO")).Contains("|"),
                                                     spls(Array.IndexOf(hdrs, "MEMO")).Split("|").Last.Trim, "STRIPE TRANSFER")
                                 FXTable.Rows.Add(FXRow)
 
@@ -304,8 +304,8 @@ Public Class Stripe
                                 xFerName = If(hdrs.Contains("NAME") AndAlso spls.Length >= Array.IndexOf(hdrs, "NAME"), spls(Array.IndexOf(hdrs, "NAME")).Trim, Nothing)
                                 FXRow("Payee") = xFerName
 
-                                XferMemo = If(hdrs.Contains("MEMO") AndAlso spls.Length >= Array.IndexOf(hdrs, "MEMO"), spls(Array.IndexOf(hdrs, "MEMO")).Trim, Nothing)
-                                FXRow("Memo") = String.Format("{0} {1} - {2}", If(XferMemo.Contains("|"), XferMemo.Split("|").Last.Trim, Nothing),
+                                XferMemo = If(hdrs.Contains("MEMO") AndAlso spls.Length > Array.IndexOf(hdrs, "MEMO"), spls(Array.IndexOf(hdrs, "MEMO")).Trim, Nothing)
+                                FXRow("Memo") = String.Format("{0} {1} - {2}", If(XferMemo IsNot Nothing AndAlso XferMemo.Contains("|"), XferMemo.Split("|").Last.Trim, Nothing),
                                                                                If(hdrs.Contains("ACCNT"), spls(Array.IndexOf(hdrs, "ACCNT")).Trim, Nothing),
                                                                                xFerName)
                                 FXRow("TRNTYPE") = If(CDec(FXRow("Amount")) > 0, "CREDIT", "DEBIT")
@@ -353,7 +353,7 @@ Public Class Stripe
                             Try
                                 FXRow("TRNTYPE") = If(CDec(FXRow("Amount")) > 0, "CREDIT", "DEBIT")
                                 FXRow("Payee") = If(hdrs.Contains("NAME"), spls(Array.IndexOf(hdrs, "NAME")),
-                                                    If(hdrs.Contains("MEMO") AndAlso spls(Array.IndexOf(hdrs, "MEMO")).Contains("|"), spls(Array.IndexOf(hdrs, "MEMO")).Split("|").Last.Trim, Nothing))
+                                                    If(hdrs.Contains("MEMO") AndAlso spls.Length > Array.IndexOf(hdrs, "MEMO") AndAlso spls(Array.IndexOf(hdrs, "MEMO")).Contains("|"), spls(Array.IndexOf(hdrs, "MEMO")).Split("|").Last.Trim, Nothing))
                                 FXRow("Memo") = If(hdrs.Contains("ACCNT"), spls(Array.IndexOf(hdrs, "ACCNT")), If(hdrs.Contains("NAME"), spls(Array.IndexOf(hdrs, "NAME")), Nothing))
                                 FXTable.Rows.Add(FXRow)
 
@@ -658,39 +658,38 @@ Public Class Stripe
                     End While
                 Else
                     ' Any header field not in csvHead means no rows and no error. Column indexes
-                    ' come from csvHead, not from the file, so the file's columns must sit at the
-                    ' same positions.
+                    ' come from the file's own header line.
                     If textLine.Intersect(csvHeader).Count = textLine.Length Then
                         csvHdr.Clear()
                         Dim cIn = New CultureInfo("en-US")
                         Dim feeAmt As Double = 0
 
-                        If csvHead.Contains("Created (UTC)") Then
-                            csvHdr.Add("Date", (From t In csvHeader Where t.Equals("Created (UTC)") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("Created (UTC)") Then
+                            csvHdr.Add("Date", (From t In textLine Where t.Equals("Created (UTC)") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("Available On (UTC)") Then
-                            csvHdr.Add("aDate", (From t In csvHeader Where t.Equals("Available On (UTC)") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("Available On (UTC)") Then
+                            csvHdr.Add("aDate", (From t In textLine Where t.Equals("Available On (UTC)") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("id") Then
-                            csvHdr.Add("FITID", (From t In csvHeader Where t.Equals("id") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("id") Then
+                            csvHdr.Add("FITID", (From t In textLine Where t.Equals("id") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("Description") Then
-                            csvHdr.Add("Description", (From t In csvHeader Where t.Equals("Description") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("Description") Then
+                            csvHdr.Add("Description", (From t In textLine Where t.Equals("Description") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("Amount") Then
-                            csvHdr.Add("Amount", (From t In csvHeader Where t.Equals("Amount") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("Amount") Then
+                            csvHdr.Add("Amount", (From t In textLine Where t.Equals("Amount") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("Currency") Then
-                            csvHdr.Add("Currency", (From t In csvHeader Where t.Equals("Currency") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("Currency") Then
+                            csvHdr.Add("Currency", (From t In textLine Where t.Equals("Currency") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("Fee") Then
-                            csvHdr.Add("Fee", (From t In csvHeader Where t.Equals("Fee") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("Fee") Then
+                            csvHdr.Add("Fee", (From t In textLine Where t.Equals("Fee") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("Type") Then
-                            csvHdr.Add("Type", (From t In csvHeader Where t.Equals("Type") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("Type") Then
+                            csvHdr.Add("Type", (From t In textLine Where t.Equals("Type") Select Array.IndexOf(textLine, t)).First)
                         End If
-                        If csvHead.Contains("customer_name (metadata)") Then
-                            csvHdr.Add("Payee", (From t In csvHeader Where t.Equals("customer_name (metadata)") Select Array.IndexOf(csvHeader, t)).First)
+                        If textLine.Contains("customer_name (metadata)") Then
+                            csvHdr.Add("Payee", (From t In textLine Where t.Equals("customer_name (metadata)") Select Array.IndexOf(textLine, t)).First)
                         End If
 
                         While Not CsvReader.EndOfData
@@ -714,7 +713,7 @@ Public Class Stripe
                                     ' A zero amount is classed as DEBIT.
                                     FXRow("TRNTYPE") = If(CDbl(FXRow("Amount")) > 0, "CREDIT", "DEBIT")
                                     FXRow("Memo") = textLine(csvHdr("Description"))
-                                    FXRow("Payee") = textLine(csvHdr("Payee"))
+                                    FXRow("Payee") = If(csvHdr.ContainsKey("Payee"), textLine(csvHdr("Payee")), Nothing)
                                     FXTable.Rows.Add(FXRow)
 
                                     ' get fee
@@ -727,7 +726,7 @@ Public Class Stripe
                                         FXRow("Currency") = textLine(csvHdr("Currency")).Trim.ToUpper
                                         FXRow("TRNTYPE") = "FEE"
                                         FXRow("Memo") = String.Format("{0} Fee", textLine(csvHdr("Description")))
-                                        FXRow("Payee") = String.Format("{0} Fee", textLine(csvHdr("Payee")))
+                                        FXRow("Payee") = String.Format("{0} Fee", If(csvHdr.ContainsKey("Payee"), textLine(csvHdr("Payee")), Nothing))
                                         FXTable.Rows.Add(FXRow)
                                     End If
                                 End If
