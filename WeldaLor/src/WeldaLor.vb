@@ -1085,6 +1085,7 @@ Public Class WeldaLor
                         Catch ex As Exception
                             ' Any failure while opening or reading the workbook ends the load
                             ' with Nothing, and both tables stay cleared.
+                            excelConnection.Dispose()
                             MessageBox.Show(("Error connecting to Excel file." + (ControlChars.CrLf + ex.Message)), "Excel Error.",
                                             MessageBoxButtons.OK, MessageBoxIcon.Error)
                             Return Nothing
@@ -1110,7 +1111,7 @@ Public Class WeldaLor
                             ' wTable layout.
                             If x.ItemArray.Count < 2 Then
                                 Try
-                                    Using csvReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(CStr(x(0)))), Encoding.GetEncoding(1252)) With {.Delimiters = New String() {","}, .HasFieldsEnclosedInQuotes = True}
+                                    Using csvReader As New Microsoft.VisualBasic.FileIO.TextFieldParser(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(CStr(x(0)))), Encoding.UTF8) With {.Delimiters = New String() {","}, .HasFieldsEnclosedInQuotes = True}
                                         wRow = wTable.NewRow
                                         wRow.ItemArray = csvReader.ReadFields()
                                     End Using
@@ -1513,7 +1514,7 @@ Public Class WeldaLor
     End Function
 
     ''' <summary>
-    ''' Adds a payee unless a row with the same trimmed name already exists; the comparison is
+    ''' Adds a payee unless a row with the same trimmed name, cut to 32 characters, already exists; the comparison is
     ''' case-sensitive. Name and city are cut to 32 characters, state to 5 and postcode to 11.
     ''' An empty city, state or postcode leaves its column unset. payeeTable must already have
     ''' been set by LoadFile. Every failure, including a null argument, is swallowed and True is
@@ -1525,7 +1526,7 @@ Public Class WeldaLor
                               ByVal code As String) As Boolean
         Try
 
-            If Not payeeTable.Rows.Cast(Of DataRow).ToList().Select(Function(x) CStr(x("NAME"))).ToList().Contains(name.Trim) Then
+            If Not payeeTable.Rows.Cast(Of DataRow).ToList().Select(Function(x) CStr(x("NAME"))).ToList().Contains(limit_32.Match(name.Trim).Value) Then
                 Dim nRow As DataRow = payeeTable.NewRow
                 nRow("NAME") = limit_32.Match(name.Trim).Value
                 If Not String.IsNullOrEmpty(city.Trim) Then nRow("CITY") = limit_32.Match(city.Trim).Value
