@@ -318,8 +318,8 @@ Partial Public Class Form1
                              CType(If(My.Settings.QIFNum, uk, local), IFormatProvider))
                         ' A DEBIT with a positive amount is negated, so DEBIT 12.50 is written as
                         ' -12.50; amounts that are already negative keep their sign.
-                        qif.Append("T" & (CDbl(Amount) * If(CStr(currentTransaction("TRNTYPE")) = "DEBIT" AndAlso
-                                CDbl(Amount) > 0, -1, 1)).ToString("n2",
+                        qif.Append("T" & (Double.Parse(Amount, NumberStyles.Number, CType(If(My.Settings.QIFNum, uk, local), IFormatProvider)) * If(CStr(currentTransaction("TRNTYPE")) = "DEBIT" AndAlso
+                                Double.Parse(Amount, NumberStyles.Number, CType(If(My.Settings.QIFNum, uk, local), IFormatProvider)) > 0, -1, 1)).ToString("n2",
                        CType(If(sysLocale, uk, local), IFormatProvider)) & vbCrLf) 'Append Total
 
                         If CStr(currentTransaction("TRNTYPE")) = "CHECK" AndAlso Not IsDBNull(currentTransaction("Reference")) Then
