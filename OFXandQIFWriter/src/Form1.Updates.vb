@@ -52,6 +52,21 @@ Partial Public Class Form1
         SPLabel.StrapLine = "Downloading update ... " & CStr(e.ProgressPercentage) & "% Completed."
     End Sub
     Public Sub UpdateCallback(ByVal sender As Object, ByVal e As AsyncCompletedEventArgs)
+        If e.Cancelled OrElse e.Error IsNot Nothing Then
+            Try
+                If File.Exists(Path.Combine(downDir, "update.exe")) Then
+                    File.Delete(Path.Combine(downDir, "update.exe"))
+                End If
+            Catch ex1 As IO.IOException
+
+            Catch ex2 As UnauthorizedAccessException
+
+            End Try
+            SPLabel.StrapLine = "Update download did not complete ... "
+            rebootBool = False
+            CheckScripts()
+            Return
+        End If
         SPLabel.StrapLine = "Ready to install update ... "
         rebootBool = True
         CheckScripts()
