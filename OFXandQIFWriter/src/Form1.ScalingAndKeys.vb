@@ -14,6 +14,8 @@ Partial Public Class Form1
     Inherits Form
 
 #Region " Form Scaling "
+    Private appliedDPIScale As New SizeF(1, 1)
+
     Public Shared Function GetDPIForHost(ByVal frm As Form) As PointF
         Using g As Graphics = Graphics.FromHwnd(frm.Handle)
             Return New PointF(g.DpiX, g.DpiY)
@@ -36,7 +38,9 @@ Partial Public Class Form1
         Try
             ' The form is laid out for 120 DPI. Any exception from the rescale is swallowed, so a
             ' failed rescale leaves the current layout as it is.
-            Me.Scale(DPIScaleFactor(Me, New PointF(120, 120)))
+            Dim target As SizeF = DPIScaleFactor(Me, New PointF(120, 120))
+            Me.Scale(New SizeF(target.Width / appliedDPIScale.Width, target.Height / appliedDPIScale.Height))
+            appliedDPIScale = target
         Catch ex As Exception
         End Try
     End Sub
@@ -79,7 +83,7 @@ Partial Public Class Form1
                 Dim block As String() = Nothing
                 Dim last As String = Nothing
                 ' This snapshot is taken before the file is read. Buttons added by this loop are
-                ' not in it, so a later line in the file with the same name is not matched against
+                ' appended to it, so a later line in the file with the same name is matched against
                 ' them.
                 Dim arr As List(Of Object) = (From e1 In Me.ToolStrip2.Items.Cast(Of Object)()
                                               Where TypeOf e1 Is ToolStripButton
@@ -112,10 +116,11 @@ Partial Public Class Form1
                                     ' whose Tag starts with "CommonCSV". If there is no such
                                     ' button, the Tag is Nothing.
                                     Dim tag As String = (From z In Me.ToolStrip2.Items.Cast(Of Object)()
-                                                         Where TypeOf z Is ToolStripButton AndAlso CStr(CType(z, ToolStripButton).Tag).StartsWith("CommonCSV")
+                                                         Where TypeOf z Is ToolStripButton AndAlso If(CStr(CType(z, ToolStripButton).Tag), "").StartsWith("CommonCSV")
                                                          Select CStr(CType(z, ToolStripButton).Tag)).FirstOrDefault
                                     tsb = New ToolStripButton With {.Text = block.First, .Tag = tag, .Visible = True, .Size = New Size(150, 40), .AutoSize = False, .ForeColor = Color.Transparent, .AutoToolTip = False}
                                     Me.ToolStrip2.Items.Add(tsb)
+                                    arr.Add(tsb)
                                     crr.Add(block.First)
                                 Else
                                     tsb = (From y In arr Where CType(y, ToolStripButton).Text = block.First Select CType(y, ToolStripButton)).FirstOrDefault
@@ -123,7 +128,7 @@ Partial Public Class Form1
                                     ' Buttons not tagged "CommonCSV" are only made visible and
                                     ' listed as available. Continue While skips the dictionary
                                     ' update for them.
-                                    If Not CStr(tsb.Tag).StartsWith("CommonCSV") Then
+                                    If Not If(CStr(tsb.Tag), "").StartsWith("CommonCSV") Then
                                         cli.Add(block.First)
                                         Continue While
                                     Else
@@ -260,24 +265,32 @@ Partial Public Class Form1
                         IKeyName = String.Format("""{0}"",0", Application.ExecutablePath)
                         Dim TKey As String = String.Format(".{0}", ext)
                         Try
-                            Dim RootKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(Key, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.QueryValues Or RegistryRights.EnumerateSubKeys Or RegistryRights.Notify Or RegistryRights.ReadPermissions Or RegistryRights.ChangePermissions)
+                            Using RootKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(Key, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.QueryValues Or RegistryRights.SetValue Or RegistryRights.EnumerateSubKeys Or RegistryRights.Notify Or RegistryRights.ReadPermissions Or RegistryRights.ChangePermissions)
                             ' With no existing open command, the .Document ProgID keys are
                             ' created. The .ext key is written only when it is missing, so an
                             ' existing extension mapping stays as it is.
                             If IsNothing(RootKey) Then
-                                Registry.ClassesRoot.CreateSubKey(Key).SetValue("", ValName, RegistryValueKind.String)
-                                Registry.ClassesRoot.CreateSubKey(IKey).SetValue("", IKeyName, RegistryValueKind.String)
-                                If IsNothing(Registry.ClassesRoot.OpenSubKey(TKey)) Then
+                                Using CmdKey As RegistryKey = Registry.ClassesRoot.CreateSubKey(Key)
+                                    CmdKey.SetValue("", ValName, RegistryValueKind.String)
+                                End Using
+                                Using IconKey As RegistryKey = Registry.ClassesRoot.CreateSubKey(IKey)
+                                    IconKey.SetValue("", IKeyName, RegistryValueKind.String)
+                                End Using
+                                Dim TypeKeyExists As Boolean
+                                Using Probe As RegistryKey = Registry.ClassesRoot.OpenSubKey(TKey)
+                                    TypeKeyExists = Not IsNothing(Probe)
+                                End Using
+                                If Not TypeKeyExists Then
                                     'Create "Type Key"
-                                    Registry.ClassesRoot.CreateSubKey(TKey)
-                                    Dim TypeKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(TKey)
-                                    TypeKey.SetValue("", String.Format("{0}.Document", ext))
-                                    TypeKey.SetValue("Content Type", String.Format("text/{0}", ext))
+                                    Using TypeKey As RegistryKey = Registry.ClassesRoot.CreateSubKey(TKey)
+                                        TypeKey.SetValue("", String.Format("{0}.Document", ext))
+                                        TypeKey.SetValue("Content Type", String.Format("text/{0}", ext))
+                                    End Using
                                 End If
                                 msg.Add(String.Format("Added file Association for {0} Files.", ext.ToUpper))
                                 Me.SPLabel.StrapLine = String.Format("Added file Association for {0} Files.", ext.ToUpper)
                             Else
-                                Dim ValCount As String = CStr(RootKey.GetValue(Nothing))
+                                Dim ValCount As String = CStr(RootKey.GetValue(Nothing, ""))
                                 Dim BackUp As String = If(ext.Equals("qfx"), My.Settings.QFXFlag, My.Settings.QIFFlag)
                                 ' If the command already points at this executable, the command
                                 ' saved earlier in QFXFlag/QIFFlag is restored, or the command is
@@ -286,7 +299,7 @@ Partial Public Class Form1
                                 ' so pressing the key twice reverts the association.
                                 If ValCount.Contains(Application.ExecutablePath) Then
                                     If String.IsNullOrEmpty(BackUp) OrElse BackUp.Equals("None") Then
-                                        RootKey.SetValue("", Nothing)
+                                        RootKey.DeleteValue("", False)
                                         msg.Add(String.Format("De-associated {0} Files.", ext.ToUpper))
                                         Me.SPLabel.StrapLine = String.Format("De-associated {0} Files.", ext.ToUpper)
                                     Else
@@ -305,6 +318,7 @@ Partial Public Class Form1
                                     Me.SPLabel.StrapLine = String.Format("Set Association for {0} Files.", ext.ToUpper)
                                 End If
                             End If
+                            End Using
                         Catch ex1 As ArgumentNullException
                             msg.Add(String.Format("Error executing {0} Files' association.", ext.ToUpper))
                         Catch ex2 As ArgumentException
@@ -322,6 +336,7 @@ Partial Public Class Form1
                     ' The label receives every per-extension result joined by carriage returns
                     ' before it is hidden and removed.
                     Me.SPLabel.StrapLine = String.Join(vbCr, msg.ToArray)
+                    MessageBox.Show(String.Join(vbCrLf, msg.ToArray), "File association.", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     Me.SPLabel.Visible = False
                     Me.Controls.Remove(Me.SPLabel)
                 End If
