@@ -239,8 +239,10 @@ Partial Public Class Form1
         Try
             If Not Directory.Exists(DebugLogDir) Then Directory.CreateDirectory(DebugLogDir)
             ' Both steps share one Try, so if the log directory cannot be created the clipboard
-            ' step is skipped. All errors here are ignored.
+            ' step, which only a Debug build has, is skipped. All errors here are ignored.
+#If DEBUG Then
             Clipboard.SetText(ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.PerUserRoamingAndLocal).FilePath)
+#End If
         Catch ecb As Exception
         End Try
 
@@ -313,7 +315,7 @@ Partial Public Class Form1
                 Else
                     ToolStripStatusLabel1.Text = "Ready ..."
                     DataGridView1.Refresh()
-                    LoadCleanup(rpp, If(autoloadQFXQIF.ToLower.EndsWith("ofx"), "OFX", "QIF") & " File", autoloadQFXQIF, rP)
+                    LoadCleanup(rpp, If(autoloadQFXQIF.ToLower.Trim.EndsWith("qif"), "QIF", "OFX") & " File", autoloadQFXQIF, rP)
                     Exit For
                 End If
             End If
