@@ -220,17 +220,19 @@ Partial Public Class Form1
                 Return If(File.Exists(IO.Path.Combine(ProgramFilesx86(), "Microsoft Money 2005\MNYCoreFiles\mnyimprt.exe")), "money", String.Empty)
             End If
             Dim fileType As String = key.GetValue("")
+            key.Close()
             If IsNothing(fileType) Then
                 'fileType contains the name of the associated file type
                 Return If(File.Exists(IO.Path.Combine(ProgramFilesx86(), "Microsoft Money 2005\MNYCoreFiles\mnyimprt.exe")), "money", String.Empty)
             End If
-            Dim key2 As RegistryKey = key.OpenSubKey(fileType & "\shell\open\command")
+            Dim key2 As RegistryKey = Registry.ClassesRoot.OpenSubKey(fileType & "\shell\open\command")
             If key2 Is Nothing Then
                 Return If(File.Exists(IO.Path.Combine(ProgramFilesx86(), "Microsoft Money 2005\MNYCoreFiles\mnyimprt.exe")), "money", String.Empty)
             End If
             ' The command is split on double quotes. With "C:\a.exe" "%1", element 0 is empty and
             ' element 1 is the path. With C:\a.exe %1, element 0 is the whole command minus %1.
             Dim strPath As String() = Split(key2.GetValue(Nothing), Chr(34))
+            key2.Close()
             If strPath(0).Trim.Length > 0 Then
                 Return strPath(0).Replace("%1", "")
             Else
@@ -316,6 +318,7 @@ Partial Public Class Form1
         Dim b As New HatchBrush(HatchStyle.Percent70, Color.SaddleBrown, Color.SandyBrown)
         e.Graphics.SmoothingMode = SmoothingMode.HighQuality
         e.Graphics.FillRectangle(b, 0, 0, ToolStrip2.Width, ToolStrip2.Height)
+        b.Dispose()
     End Sub
     Private Sub ToolStrip_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles ToolStrip1.Paint, ToolStrip3.Paint
         Dim rect As New Rectangle(Point.Empty, CType(sender, ToolStrip).Size)
@@ -334,6 +337,7 @@ Partial Public Class Form1
             .GammaCorrection = True
         End With
         e.Graphics.FillRectangle(lgb, rect)
+        lgb.Dispose()
     End Sub
 
     Private Sub Form1_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
