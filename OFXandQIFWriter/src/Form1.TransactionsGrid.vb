@@ -116,10 +116,10 @@ Partial Public Class Form1
 
         TransCountLbl.Text = CType(sender, DataGridView).Rows.Cast(Of DataGridViewRow)().Where(Function(x) Not CBool(x.Cells("cb").Value)).Select(Function(x) x).Count.ToString
 
-        ' With no error text on the cell, it restores the padding saved in Tag and resets
+        ' With error text on the cell, it clears it, restores the padding saved in Tag and resets
         ' cellInError. The point (-2,-2) means no cell is in error; it cannot match a real cell or
         ' a header index of -1.
-        If String.IsNullOrEmpty(DataGridView1.Item(e.ColumnIndex, e.RowIndex).ErrorText) Then
+        If Not String.IsNullOrEmpty(DataGridView1.Item(e.ColumnIndex, e.RowIndex).ErrorText) Then
 
             With DataGridView1.Item(e.ColumnIndex, e.RowIndex)
 
@@ -128,6 +128,7 @@ Partial Public Class Form1
                 cellInError = New Drawing.Point(-2, -2)
                 ' Tag holds the padding saved when the cell failed validation.
                 If Not .Tag Is Nothing Then .Style.Padding = DirectCast(.Tag, Padding)
+                .Tag = Nothing
 
             End With
 
@@ -337,7 +338,7 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub DataGridView3_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView3.CellClick
 
-        If e.ColumnIndex = 7 Then
+        If e.ColumnIndex = 7 AndAlso e.RowIndex >= 0 Then
 
             UpdateGrid(False)
 
