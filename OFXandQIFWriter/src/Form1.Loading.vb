@@ -25,9 +25,10 @@ Partial Public Class Form1
 
                     '' Also update the ACCOUNT Column of the Host
                     For Each rr As DataGridViewRow In DataGridView1.Rows
-                        ' Every host row gets the new account name, not only rows of the edited
-                        ' sub-account.
-                        rr.Cells("Account").Value = .Cells("Name").Value
+                        ' Only host rows of the edited sub-account get the new account name.
+                        If Convert.ToString(rr.Cells("Account").Value).Trim = CStr(.Cells("Dummy").Value).Trim Then
+                            rr.Cells("Account").Value = .Cells("Name").Value
+                        End If
                     Next
 
                     '' Update dummy cell
@@ -123,7 +124,9 @@ Partial Public Class Form1
                 LongestText = "Dummy"
         End Select
         '' enable room for the SORT ICON (NOTSORTABLE halves room...))
-        e.Column.MinimumWidth = CInt(Me.CreateGraphics.MeasureString(LongestText, New Font("Tahoma", 9, FontStyle.Bold)).Width)
+        Using g As Graphics = Me.CreateGraphics(), f As New Font("Tahoma", 9, FontStyle.Bold)
+            e.Column.MinimumWidth = CInt(g.MeasureString(LongestText, f).Width)
+        End Using
         '' Disable Sorting
         e.Column.SortMode = DataGridViewColumnSortMode.NotSortable
 
