@@ -76,10 +76,10 @@ Partial Public Class Form1
                                 ' and USD give "GBPUSD". A failure on one row leaves that row's
                                 ' rate unchanged.
                                 If IsDBNull(rw.Cells("Rate")) = False AndAlso CDec(rw.Cells("Rate").Value).Equals(New Decimal(1)) Then
-                                    If TypeOf methodresult("rates") Is Dictionary(Of String, Double) AndAlso CType(methodresult("rates"), Dictionary(Of String, Double)).ContainsKey(CStr(methodresult("priCur")) & CStr(rw.Cells("Currency").Value)) Then
-                                        rw.Cells("Rate").Value = CType(methodresult("rates"), Dictionary(Of String, Double))(CStr(methodresult("priCur")) & CStr(rw.Cells("Currency").Value))
-                                    ElseIf CType(methodresult("rates"), Dictionary(Of String, Decimal)).ContainsKey(CStr(methodresult("priCur")) & CStr(rw.Cells("Currency").Value)) Then
-                                        rw.Cells("Rate").Value = CType(methodresult("rates"), Dictionary(Of String, Decimal))(CStr(methodresult("priCur")) & CStr(rw.Cells("Currency").Value))
+                                    If TypeOf methodresult("rates") Is Dictionary(Of String, Double) AndAlso CType(methodresult("rates"), Dictionary(Of String, Double)).ContainsKey(CStr(methodresult("priCur")).Trim() & CStr(rw.Cells("Currency").Value)) Then
+                                        rw.Cells("Rate").Value = CType(methodresult("rates"), Dictionary(Of String, Double))(CStr(methodresult("priCur")).Trim() & CStr(rw.Cells("Currency").Value))
+                                    ElseIf CType(methodresult("rates"), Dictionary(Of String, Decimal)).ContainsKey(CStr(methodresult("priCur")).Trim() & CStr(rw.Cells("Currency").Value)) Then
+                                        rw.Cells("Rate").Value = CType(methodresult("rates"), Dictionary(Of String, Decimal))(CStr(methodresult("priCur")).Trim() & CStr(rw.Cells("Currency").Value))
                                     End If
                                 End If
                             Catch ex As Exception
