@@ -157,7 +157,7 @@ Partial Public Class Form1
                              .ForeColor = Color.Transparent,
                              .AutoToolTip = False
                              })
-                        instScript.Add(CType(e.UserState, String).Split("|"c).First)
+                        instScript.Add(CType(e.UserState, String).Split("|"c).First.Trim())
                     End With
                 End If
             Case 2
@@ -268,6 +268,9 @@ Partial Public Class Form1
                     .ofxver = OFXVersion
                     If Not .GetRoot(head, errmsg, OFXVersion) Then
                         MessageBox.Show(If(String.IsNullOrEmpty(errmsg), "Unknow error occured. Please inform support with details to replicate.", $"The following error(s) occured writing OFX file: {vbCrLf}{vbCrLf}{errmsg}"), "Error writing OFX file.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        SPLabel.Visible = False
+                        Me.Controls.Remove(SPLabel)
+                        Exit Sub
                     End If
                 End With
                 ' Any version other than "1.02" takes the 2.02 XML path.
@@ -298,7 +301,7 @@ Partial Public Class Form1
                     Try
                         ' A Nothing encoding makes the writer use UTF-8, matching the declaration
                         ' written below.
-                        Dim tw As New XmlTextWriter(ofxFilename, Nothing)
+                        Using tw As New XmlTextWriter(ofxFilename, Nothing)
                         tw.WriteProcessingInstruction("xml", "version=""1.0"" encoding=""UTF-8""")
                         ' Formatting is set only after both processing instructions, so this line
                         ' break is written by hand.
@@ -307,6 +310,7 @@ Partial Public Class Form1
                         tw.Formatting = Formatting.Indented
                         head.WriteTo(tw)
                         tw.Close()
+                        End Using
                     Catch ex As Exception
                         MessageBox.Show("Please note the message below for support." & vbCr & ex.Message, "Error writing OFX 2.02 file.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
