@@ -223,7 +223,9 @@ Partial Public Class Form1
         ' The diameter is Height - 3 at offset 1. At the 17-pixel minimum height that gives a
         ' 14-pixel circle spanning pixels 1 to 15.
         Dim circSize As Rectangle = New Rectangle(New Point(1, 1), New Size(thisLabel.Height - 3, thisLabel.Height - 3))
-        e.Graphics.FillEllipse(New SolidBrush(thisLabel.ForeColor), circSize)
+        Using dotBrush As New SolidBrush(thisLabel.ForeColor)
+            e.Graphics.FillEllipse(dotBrush, circSize)
+        End Using
     End Sub
     'Global form handler for performing checking of logs and logs menu
     Private Sub DBGLabel_Click(sender As Object, e As EventArgs) Handles DBGLabel.Click
