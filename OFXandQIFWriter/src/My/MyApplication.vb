@@ -41,7 +41,7 @@ Partial Friend Class MyApplication
                 My.Settings.Save()
             End If
         Catch ex As ConfigurationErrorsException
-            My.Application.Log.WriteException(e.Exception, TraceEventType.Warning, $"Error resetting configuraion in iCreateOFX Basic {My.Application.Info.Version.ToString()} at {My.Computer.Clock.GmtTime.ToString()} {vbCrLf}StackTrace=> {e.Exception.StackTrace}.")
+            My.Application.Log.WriteException(ex, TraceEventType.Warning, $"Error resetting configuraion in iCreateOFX Basic {My.Application.Info.Version.ToString()} at {My.Computer.Clock.GmtTime.ToString()} {vbCrLf}StackTrace=> {ex.StackTrace}.")
         End Try
         Try
             ' CommonApplicationData is shared by all users of the machine.
