@@ -6,10 +6,10 @@ Partial Class Payees
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
-            If disposing AndAlso components IsNot Nothing Then
-                components.Dispose()
-                ep.Dispose()
-                ec.Dispose()
+            If disposing Then
+                If components IsNot Nothing Then components.Dispose()
+                If ep IsNot Nothing Then ep.Dispose()
+                If ec IsNot Nothing Then ec.Dispose()
             End If
         Finally
             MyBase.Dispose(disposing)
