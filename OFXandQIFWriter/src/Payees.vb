@@ -258,7 +258,7 @@ Public Class Payees
     End Sub
 
     Private Sub TransparentDGV1_DefaultValuesNeeded(sender As Object, e As DataGridViewRowEventArgs) Handles TransparentDGV1.DefaultValuesNeeded
-        curAdd = DirectCast(sender, DataGridView).CurrentCellAddress.Y 'get current cell's coords on entering new row
+        curAdd = DirectCast(sender, DataGridView).CurrentCellAddress.X 'get current cell's coords on entering new row
         If curAdd >= 0 AndAlso curAdd <= 7 Then
             Select Case curAdd
                 Case 0, 3, 5
