@@ -90,7 +90,7 @@ Public Class RegularOFX
         For Each _Account In accounts
             Try
                 Dim result = (From x In AccountsTable.Rows
-                              Where CType(x, DataRow)("Name").Equals(_Account)
+                              Where CType(x, DataRow)("Name").ToString().Trim().Equals(_Account)
                               Select CType(x, DataRow)).ToArray()
                 Dim newacc As DataRow
                 Try
@@ -102,7 +102,7 @@ Public Class RegularOFX
                 Catch ex As Exception
                 End Try
                 Dim _bankacctto = (From x In AccountsTable.Rows
-                                   Where CStr(CType(x, DataRow)("Name")).Equals(_Account)
+                                   Where CStr(CType(x, DataRow)("Name")).Trim().Equals(_Account)
                                    Select CStr(CType(x, DataRow)("AcType")).Trim()).FirstOrDefault()
                 ' "Current / Checking" and "Current Account" map to CHECKING, "Credit Card"
                 ' maps to CREDITCARD, and any other type maps to SAVINGS. If no account row
@@ -123,13 +123,15 @@ Public Class RegularOFX
                                         <DTSTART><%= FormatDates(startDate) %></DTSTART>,
                                         <DTEND><%= FormatDates(endDate) %></DTEND>)
                 For Each row In (From x In TranRows
-                                 Where x("Account").Equals(_Account)
+                                 Where Not IsDBNull(x("Account")) AndAlso CStr(x("Account")).Trim() = _Account
                                  Select x).ToArray()
-                    If CStr(row("Account")) = _Account Then
+                    If CStr(row("Account")).Trim() = _Account Then
                         bankTranList.Add(TransactionTag(row))
                     End If
                 Next
                 ledgerbalTag = New XElement("LEDGERBAL")
+                balList = Nothing
+                Dim acctBal As Decimal = Me.ledgerBal
                 ' BALLIST is written only when the account name has more than one row, one per
                 ' currency, and the version is not 1.02.
                 If result.Count > 1 AndAlso Not OFXver.Equals("1.02") Then
@@ -156,8 +158,8 @@ Public Class RegularOFX
                     ' rows and no ledger balance was set. The sum covers every row with this
                     ' account name.
                     If AccountsTable.Rows.Count > 1 AndAlso Me.ledgerBal.Equals(0D) Then
-                        Me.ledgerBal = (From x In AccountsTable.Rows
-                                        Where CType(x, DataRow)("Name").Equals(_Account)
+                        acctBal = (From x In AccountsTable.Rows
+                                        Where CType(x, DataRow)("Name").ToString().Trim().Equals(_Account)
                                         Select CDec(CType(x, DataRow)("Total"))).Sum()
                     End If
 
@@ -170,7 +172,7 @@ Public Class RegularOFX
                 ' TriState.False drops the leading zero, grouping and parentheses. So 0.5 is
                 ' written as ".50", 1234 as "1234.00" and -3 as "-3.00". TRNAMT, VALUE and
                 ' CURRATE follow the same rule.
-                ledgerbalTag.Add(New XElement("BALAMT", FormatNumber(Me.ledgerBal, 2, TriState.False, TriState.False, TriState.False)),
+                ledgerbalTag.Add(New XElement("BALAMT", FormatNumber(acctBal, 2, TriState.False, TriState.False, TriState.False)),
                                     <DTASOF><%= FormatDates(ledgerDate) %></DTASOF>)
                 If Not _actype = "CREDITCARD" Then
                     bankmsgsrsv1.Add(<STMTTRNRS>
