@@ -62,7 +62,7 @@ Partial Public Class PayPalDirect
                             ' Main St,".
                             If _City.Trim.Length = 0 AndAlso _Street.Contains(",") Then
                                 _City = _Street.Split(",").Last
-                                _Street = _Street.Replace(_City, String.Empty)
+                                _Street = _Street.Substring(0, _Street.Length - _City.Length)
                             End If
 
                             ' Values must follow the table's column order.
@@ -88,10 +88,10 @@ Partial Public Class PayPalDirect
 
             End If
         Catch ex As Exception
-
+            Return False
         End Try
 
-        ' Always True, even when no row was added.
+        ' True also when the payer was already listed or its row was skipped.
         Return True
 
     End Function
