@@ -44,7 +44,7 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
                         testVar = (From w As XElement In basicXML.Descendants Where w.Name.LocalName = "PayerDisplayName" Select w.Value).ToList
                         valueVar = (From w As XElement In detailsXML.Descendants Where w.Name.LocalName = "PaymentItem" Select MonthDay(w.Value)).ToList
 
-                        GRow("Memo") = If(testVar.First = "PayPal Access Card", "PayPal Access Card - ", String.Empty) & String.Join(", ", valueVar.ToArray)
+                        GRow("Memo") = If(testVar.FirstOrDefault = "PayPal Access Card", "PayPal Access Card - ", String.Empty) & String.Join(", ", valueVar.ToArray)
 
                     Else
                         testVar = (From w As XElement In detailsXML.Descendants Where w.Name.LocalName = "PaymentInfo" Select MonthDay(w.Value)).ToList
@@ -62,14 +62,14 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
                     ' The direction comes from the row's Amount column, not GrossAmount. An Amount
                     ' of 20 with display name "Shop" gives "Payment from: Shop". Payer is used
                     ' only when there is no PayerDisplayName.
-                    GRow("Memo") = If(testVar.First = "Refund", "Refund ", "Payment ") & If(CDec(GRow("Amount")) > 0, "from: ", "to: ") &
+                    GRow("Memo") = If(testVar.FirstOrDefault = "Refund", "Refund ", "Payment ") & If(CDec(GRow("Amount")) > 0, "from: ", "to: ") &
                         If(valueVar.Count = 0, othVar.First, valueVar.First)
                 Case Else
                     testVar = (From w As XElement In basicXML.Descendants Where w.Name.LocalName = "PayerDisplayName" Select w.Value).ToList
                     valueVar = (From w As XElement In basicXML.Descendants Where w.Name.LocalName = "PayerDisplayName" Select w.Value).ToList
                     othVar = (From w As XElement In basicXML.Descendants Where w.Name.LocalName = "Payer" Select w.Value).ToList
 
-                    GRow("Memo") = If(testVar.First = "Refund", "Refund ", "Payment ") & If(CDec(GRow("Amount")) > 0, "from: ", "to: ") &
+                    GRow("Memo") = If(testVar.FirstOrDefault = "Refund", "Refund ", "Payment ") & If(CDec(GRow("Amount")) > 0, "from: ", "to: ") &
                         If(valueVar.Count = 0, othVar.First, valueVar.First)
             End Select
         End If
