@@ -80,7 +80,7 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
   FXTable.Rows.Clear() : accountsTable.Rows.Clear() : ErrorProvider1.SetError(Label5, Nothing) ' refresh on button click
   ' The "u" pattern gives "yyyy-MM-dd HH:mm:ssZ" text. These fields hold the values captured at
   ' the moment Connect is clicked.
-  startDate = calStartDate.Value.ToString("u") : endDate = calEndDate.Value.ToString("u") : accountValue = CStr(ComboBox1.SelectedItem)
+  startDate = calStartDate.Value.ToUniversalTime().ToString("u") : endDate = calEndDate.Value.ToUniversalTime().ToString("u") : accountValue = CStr(ComboBox1.SelectedItem)
   ' Both buttons are disabled before the worker starts, because RunWorkerAsync throws if the
   ' worker is still busy.
   Button1.Enabled = False : Button2.Enabled = False : xwrk.RunWorkerAsync()
@@ -197,7 +197,7 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
   SplitContainer1.Panel1.BackColor = Color.Transparent : SplitContainer1.Panel2.BackColor = Color.Transparent
   ' Width and height are swapped because the brush is rotated 90 degrees, so the gradient runs
   ' top to bottom.
-  Dim g As New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, SplitContainer1.Height, SplitContainer1.Width),
+  Using g As New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, SplitContainer1.Height, SplitContainer1.Width),
    Color.Khaki, Color.SaddleBrown, 0.0F, False)
   ' The top half stays Khaki, then it fades to SaddleBrown.
   With g : .InterpolationColors = New Drawing2D.ColorBlend With {.Positions = {0.0F, 0.5F, 1.0F},
@@ -205,9 +205,12 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
   e.Graphics.FillRectangle(g, New Rectangle(0, 0, DirectCast(sender, SplitContainer).Width, DirectCast(sender, SplitContainer).Height))
   e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.Default
   ' The white "P" is drawn first, offset, so it shows as a shadow behind the blue one.
-  e.Graphics.DrawString("P", New Font("Tahoma", 34, FontStyle.Italic Or FontStyle.Bold), New SolidBrush(Color.White), New Point(1, 51))
-  e.Graphics.DrawString("P", New Font("Tahoma", 34, FontStyle.Italic Or FontStyle.Bold), New SolidBrush(Color.Blue), New Point(0, 53))
-  e.Graphics.DrawString("API", New Font("Tahoma", 10, FontStyle.Bold), New SolidBrush(Color.Orange), New Point(7, 110))
+  Using fP As New Font("Tahoma", 34, FontStyle.Italic Or FontStyle.Bold), fApi As New Font("Tahoma", 10, FontStyle.Bold)
+  e.Graphics.DrawString("P", fP, Brushes.White, New Point(1, 51))
+  e.Graphics.DrawString("P", fP, Brushes.Blue, New Point(0, 53))
+  e.Graphics.DrawString("API", fApi, Brushes.Orange, New Point(7, 110))
+  End Using
+  End Using
  End Sub
 
  Private Sub Button1_MouseHover(sender As System.Object, e As System.EventArgs) Handles Button1.MouseHover, Button2.MouseHover
@@ -225,15 +228,26 @@ Partial Public Class PayPalDirect : Inherits System.Windows.Forms.Form
   ' The disabled grey colours take precedence over the hover colours.
   If Not DirectCast(sender, Control).Enabled Then br1 = Color.LightGray : br2 = Color.Gray
   Using gBrush As Drawing.Brush = New Drawing2D.LinearGradientBrush(rect, br1, br2, Drawing2D.LinearGradientMode.Vertical)
-   Dim sFormat As Drawing.StringFormat = New Drawing.StringFormat() With {.Alignment = Drawing.StringAlignment.Center, .LineAlignment = Drawing.StringAlignment.Center}
+   Using sFormat As Drawing.StringFormat = New Drawing.StringFormat() With {.Alignment = Drawing.StringAlignment.Center, .LineAlignment = Drawing.StringAlignment.Center}
    g.FillRectangle(gBrush, rect)
    ' The caption is chosen by control Name, so renaming a button leaves it with no text.
    Select Case DirectCast(sender, Control).Name
-    Case "Button1" : e.Graphics.DrawString("Connect", New Font("Tahoma", 11, If(DirectCast(sender, Control).Enabled, FontStyle.Bold, FontStyle.Italic)), New SolidBrush(If(DirectCast(sender, Control).Enabled, Color.DarkGreen, Color.Gray)), DirectCast(sender, Control).ClientRectangle, sFormat)
-    Case "Button2" : e.Graphics.DrawString("Exit / Close", New Font("Tahoma", 10, If(DirectCast(sender, Control).Enabled, FontStyle.Bold, FontStyle.Italic)), New SolidBrush(Color.Black), DirectCast(sender, Control).ClientRectangle, sFormat)
+    Case "Button1"
+     Using f As New Font("Tahoma", 11, If(DirectCast(sender, Control).Enabled, FontStyle.Bold, FontStyle.Italic)), b As New SolidBrush(If(DirectCast(sender, Control).Enabled, Color.DarkGreen, Color.Gray))
+      e.Graphics.DrawString("Connect", f, b, DirectCast(sender, Control).ClientRectangle, sFormat)
+     End Using
+    Case "Button2"
+     Using f As New Font("Tahoma", 10, If(DirectCast(sender, Control).Enabled, FontStyle.Bold, FontStyle.Italic))
+      e.Graphics.DrawString("Exit / Close", f, Brushes.Black, DirectCast(sender, Control).ClientRectangle, sFormat)
+     End Using
    End Select
    ' The 2-pixel border is drawn only on enabled buttons.
-   If DirectCast(sender, Control).Enabled Then e.Graphics.DrawRectangle(New Pen(Color.SaddleBrown, 2), 1, 1, DirectCast(sender, Control).Width - 2, DirectCast(sender, Control).Height - 2)
+   If DirectCast(sender, Control).Enabled Then
+    Using bp As New Pen(Color.SaddleBrown, 2)
+     e.Graphics.DrawRectangle(bp, 1, 1, DirectCast(sender, Control).Width - 2, DirectCast(sender, Control).Height - 2)
+    End Using
+   End If
+   End Using
   End Using
  End Sub
 
