@@ -31,6 +31,10 @@ Partial Public Class PayPalDirect
     Public ledgerEnd As Date
     Private addRowsErrors As List(Of String)
 
+    <System.Runtime.InteropServices.DllImport("user32.dll")>
+    Private Shared Function DestroyIcon(hIcon As IntPtr) As Boolean
+    End Function
+
     ''' <summary>
     ''' Scale factor is DpiX / 96, except at exactly 120 DPI where it is 1. For example, 144 DPI
     ''' scales by 1.5. Any failure leaves the layout unscaled.
@@ -54,13 +58,24 @@ Partial Public Class PayPalDirect
         ' Following code will set the icon of your form
         Try
             Dim bm As Bitmap = New Bitmap(64, 64, PixelFormat.Format64bppPArgb)
-            Dim g3 As Graphics = Graphics.FromImage(bm)
-            g3.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
-            g3.FillRectangle(Brushes.SaddleBrown, 0, 0, 63, 63)
-            g3.FillRectangle(Brushes.Khaki, 5, 5, 53, 53)
-            bm.MakeTransparent(bm.GetPixel(0, 0))
-            Me.Icon = Icon.FromHandle(bm.GetHicon())
-            bm.Dispose()
+            Try
+                Using g3 As Graphics = Graphics.FromImage(bm)
+                    g3.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
+                    g3.FillRectangle(Brushes.SaddleBrown, 0, 0, 63, 63)
+                    g3.FillRectangle(Brushes.Khaki, 5, 5, 53, 53)
+                End Using
+                bm.MakeTransparent(bm.GetPixel(0, 0))
+                Dim hIcon As IntPtr = bm.GetHicon()
+                Try
+                    Using tmpIcon As Icon = Icon.FromHandle(hIcon)
+                        Me.Icon = DirectCast(tmpIcon.Clone(), Icon)
+                    End Using
+                Finally
+                    DestroyIcon(hIcon)
+                End Try
+            Finally
+                bm.Dispose()
+            End Try
 
         Catch ex As Exception
             ' If drawing the icon fails, the executable's own icon is used instead.
