@@ -38,7 +38,7 @@ Public Class PayPalDirectAPI : Implements IBasicInterface
         accountsTable.Columns(0).DefaultValue = defAccount
         accountsTable.Columns(1).DefaultValue = defAccount
 
-        Dim newPayPal As New PayPalDirect With {.FXTable = FXtable, .accountsTable = accountsTable, .payeeTable = payeeTable}
+        Using newPayPal As New PayPalDirect With {.FXTable = FXtable, .accountsTable = accountsTable, .payeeTable = payeeTable}
         newPayPal.priCur = priCur
         ' When there are no rows, the error text is shown even if the user cancelled.
         If newPayPal.ShowDialog.Equals(DialogResult.Cancel) OrElse FXtable.Rows.Count = 0 Then
@@ -65,6 +65,7 @@ Public Class PayPalDirectAPI : Implements IBasicInterface
             newPayPal.Close()
             Return result
         End If
+        End Using
     End Function
     ''' <summary>
     ''' The host version is kept in Tag, and AutoSize is off so the 140x35 size holds.
