@@ -84,7 +84,7 @@ Public Class DALTAZA_UK
 
             ' The first record is treated as the header, or as the preamble line of an Internet
             ' Banking export.
-            fileFields = textParser.ReadFields
+            fileFields = If(textParser.ReadFields, New String() {})
 
             ' Drops blank fields so trailing commas do not change the field count that picks the
             ' layout.
@@ -92,7 +92,7 @@ Public Class DALTAZA_UK
 
             ' Internet Banking exports start with a preamble. Records are skipped until one starts
             ' with "Date", which switches to the debit/credit layout.
-            If fileFields(0).Equals("DALTAZA Internet Banking") Then
+            If fileFields.Count > 0 AndAlso fileFields(0).Equals("DALTAZA Internet Banking") Then
                 Do Until textParser.EndOfData
                     fileFields = textParser.ReadFields
                     fileFields = fileFields.Where(Function(x) Not String.IsNullOrEmpty(x.Trim)).Select(Function(x) x.Trim()).ToArray
@@ -108,7 +108,7 @@ Public Class DALTAZA_UK
                         Exit Do
                     End If
                 Loop
-                If fileFields Is Nothing Then
+                If fileFields.Count = 0 OrElse Not fileFields(0).Equals("Date") Then
                     MessageBox.Show($"File format not recognised.{vbCrLf}Either try the .NET script or ensure the first line of the file is the header with the columns: {vbCrLf}{String.Join(",", columnsWithIndex.Keys.ToArray)}", "File format error")
                     Return Nothing
                 End If
