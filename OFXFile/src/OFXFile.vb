@@ -176,11 +176,11 @@ Public Class OFXFile : Implements IBasicInterface
             If Not closes.Contains(tag) Then ' The tag is not closed
                 ' 1. Remove any trailing lines/formatting in the open tag
                 UpdateLabel("Removing trailing lines ...")
-                ' The bracketed part is a character class, so the match ends on a single character
-                ' from that set, usually a line break. The replacement trims the match and appends
+                ' The last group matches a line break, so the match ends on a line break. The
+                ' replacement trims the match and appends
                 ' the closing tag and CRLF, so "<TRNAMT>-10.00" plus a line break becomes
                 ' "<TRNAMT>-10.00</TRNAMT>" followed by CRLF.
-                Dim tagWGarbage As MatchCollection = Regex.Matches(fText, "<" & tag & ">([^>]*)[(\r|\n|\r\n)]", RegexOptions.Compiled)
+                Dim tagWGarbage As MatchCollection = Regex.Matches(fText, "<" & tag & ">([^>]*)(\r\n|\r|\n)", RegexOptions.Compiled)
                 ' Array to hold matches
                 matchesArr = tagWGarbage.Cast(Of Match).ToArray
                 For Each m As Match In tagWGarbage
@@ -262,7 +262,7 @@ Public Class OFXFile : Implements IBasicInterface
                     accountID = If(IsNothing(msg...<ACCTID>.Value.ToString.Trim), "1234567890", msg...<ACCTID>.Value.ToString.Trim)
                     ' nativeCur is overwritten by each statement's CURDEF. The value returned as
                     ' "priCur" therefore comes from the last statement read.
-                    nativeCur = If(IsNothing(msg...<CURDEF>.Value.ToString.Trim), nativeCur, msg...<CURDEF>.Value.ToString.Trim)
+                    nativeCur = If(IsNothing(msg...<CURDEF>.Value), nativeCur, msg...<CURDEF>.Value.ToString.Trim)
                     ' NOTE: if a/c number is too long the account match will fail
                     ' So if we know it is longer than say 22 chars, just pick the first 22 ...
                     If accountID.Length > 22 Then
@@ -497,7 +497,7 @@ Public Class OFXFile : Implements IBasicInterface
                         Dim mCur As String = Nothing
                         Dim bdt As Date = Nothing
                         For Each bal As XElement In (From el In msg...<BALLIST>.Descendants() Where el.Name.LocalName = "BAL" Select el).ToList
-                            mCur = bal...<CURRENCY>...<CURSYM>.Value.Trim
+                            mCur = bal...<CURRENCY>...<CURSYM>.Value?.Trim
                             allBal = ParseDecimal(bal...<VALUE>.Value)
                             ' A balance with no CURRATE is stored with a rate of 0.
                             curBal = If(IsNothing(bal...<CURRENCY>...<CURRATE>.Value), Decimal.Zero, ParseDecimal(bal...<CURRENCY>...<CURRATE>.Value))
@@ -532,7 +532,7 @@ Public Class OFXFile : Implements IBasicInterface
                             ' FX rate records must be datestamped with the balance date presented
                             If Not IsNothing(mCur) AndAlso Not msg...<CURDEF>.Value.Trim = mCur Then
                                 SyncLock xLock
-                                    FXUpdate(If(IsNothing(curBal), Decimal.One, curBal),
+                                    FXUpdate(If(curBal = Decimal.Zero, Decimal.One, curBal),
                                          mCur & msg...<CURDEF>.Value.Trim,
                                                 bdt,
                                                 FXRates)
@@ -692,7 +692,7 @@ Public Class OFXFile : Implements IBasicInterface
         .TextAlign = ContentAlignment.MiddleCenter,
         .BackColor = Color.Transparent,
         .Font = New Font("Tahoma", 15),
-        .ForeColor = Color.Transparent,
+        .ForeColor = Color.Black,
         .Parent = XLblPanel,
         .Dock = DockStyle.Fill
         }
@@ -713,9 +713,10 @@ Public Class OFXFile : Implements IBasicInterface
 
     Private Sub Xform(sender As Object, e As PaintEventArgs) Handles XDialog.Paint
         Try
-            Dim br As New HatchBrush(HatchStyle.Percent70, Color.SaddleBrown, Color.SandyBrown)
-            e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
-            e.Graphics.FillRectangle(br, 0, 0, DirectCast(sender, Form).Width, DirectCast(sender, Form).Height)
+            Using br As New HatchBrush(HatchStyle.Percent70, Color.SaddleBrown, Color.SandyBrown)
+                e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
+                e.Graphics.FillRectangle(br, 0, 0, DirectCast(sender, Form).Width, DirectCast(sender, Form).Height)
+            End Using
         Catch ex As Exception
         End Try
 
