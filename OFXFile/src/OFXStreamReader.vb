@@ -85,6 +85,7 @@ Public Class StreamChildEnumerator
                         End If
                         
                     Catch ex As Exception
+                        Throw
                     End Try
                     
             End Select
