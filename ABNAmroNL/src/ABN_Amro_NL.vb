@@ -114,9 +114,11 @@ Click on the help button below to download and install the Microsoft Access Data
                                 adapter.Fill(table)
                             End Using
                             connection.Close()
-                        Catch ex As OleDb.OleDbException
+                        Catch ex As Exception
                             MessageBox.Show("Error connecting to Excel file." & vbNewLine & ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                             Return Nothing
+                        Finally
+                            connection.Dispose()
                         End Try
 
                         For Each tRow As DataRow In table.Rows
@@ -136,7 +138,7 @@ Click on the help button below to download and install the Microsoft Access Data
                                         dataRow.Item("Amount") = tRow(6)
                                         ' A zero amount is classed as DEBIT.
                                         dataRow.Item("TRNTYPE") = If(CDbl(dataRow("Amount")) > 0, "CREDIT", "DEBIT")
-                                        If tRow.ItemArray.Length > 7 AndAlso tRow(7).Trim.Contains("Naam:") Then
+                                        If tRow.ItemArray.Length > 7 AndAlso Not IsDBNull(tRow(7)) AndAlso tRow(7).Trim.Contains("Naam:") Then
                                             If tRow(7).Contains("Omschrijving:") Then
                                                 dataRow.Item("Reference") = tRow(7).Substring(tRow(7).IndexOf("Omschrijving:")).Trim
                                             End If
@@ -153,7 +155,7 @@ Click on the help button below to download and install the Microsoft Access Data
                                             End If
                                             ' The memo is everything before "Naam:".
                                             dataRow.Item("Memo") = tRow(7).Substring(0, tRow(7).IndexOf("Naam:")).Trim
-                                        ElseIf tRow.ItemArray.Length > 7 AndAlso tRow(7).Contains("NR:") Then
+                                        ElseIf tRow.ItemArray.Length > 7 AndAlso Not IsDBNull(tRow(7)) AndAlso tRow(7).Contains("NR:") Then
                                             ' The reference is the first space-separated token
                                             ' starting at "NR:", such as "NR:12345".
                                             dataRow.Item("Reference") = tRow(7).Substring(tRow(7).IndexOf("NR:")).ToString.Split(" ").First.Trim
@@ -169,7 +171,7 @@ Click on the help button below to download and install the Microsoft Access Data
                                                 dataRow.Item("Reference") = CStr(dataRow.Item("Reference")).Replace("NR:", "")
                                             End If
                                         Else
-                                            If tRow.ItemArray.Length > 7 Then dataRow.Item("Memo") = tRow(7).Trim
+                                            If tRow.ItemArray.Length > 7 AndAlso Not IsDBNull(tRow(7)) Then dataRow.Item("Memo") = tRow(7).Trim
                                         End If
 
                                         If runningIds.ContainsKey(transDate) Then
@@ -217,7 +219,7 @@ Click on the help button below to download and install the Microsoft Access Data
                             parsedText = textParser.ReadFields()
                             ' Blank dates and lines whose third field is not a yyyyMMdd-style date
                             ' are skipped, which covers header lines.
-                            If Not String.IsNullOrEmpty(parsedText(2).Trim) AndAlso Date.TryParseExact(parsedText(2).Trim, {"yyyyMd", "yyyyMdd", "yyyyMMdd"}, Nothing, Globalization.DateTimeStyles.None, transDate) Then
+                            If parsedText IsNot Nothing AndAlso parsedText.Length > 2 AndAlso Not String.IsNullOrEmpty(parsedText(2).Trim) AndAlso Date.TryParseExact(parsedText(2).Trim, {"yyyyMd", "yyyyMdd", "yyyyMMdd"}, Nothing, Globalization.DateTimeStyles.None, transDate) Then
                                 Try
                                     dataRow = transactionsTable.NewRow
                                     dataRow.Item("Date") = transDate
@@ -318,12 +320,11 @@ Click on the help button below to download and install the Microsoft Access Data
                         MessageBox.Show(message.ToString, "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
                         message.Length = 0
                     End If
-                    ' startDate and endDate are the first and last dates in file order, not the
-                    ' earliest and latest, so they are a true range only when the file is
-                    ' chronological.
+                    ' startDate and endDate are the earliest and latest dates found, whatever
+                    ' the order of the file.
                     Return New Dictionary(Of String, Object) From {
-                        {"startDate", dates.First},
-                        {"endDate", dates.Last},
+                        {"startDate", dates.Min},
+                        {"endDate", dates.Max},
                         {"acType", "SA"},
                         {"multiCurrency", False},
                         {"accountNumber", AcNo},
