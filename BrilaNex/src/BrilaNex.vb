@@ -88,6 +88,7 @@ Public Class BrilaNex
                     End Using
                     cn.Close()
                 Catch ex As Exception
+                    cn.Dispose()
                     MessageBox.Show($"Error connecting to Excel file.{vbCrLf}{ex.Message}", "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return Nothing
                 End Try
@@ -288,10 +289,10 @@ Public Class BrilaNex
                                                 descr = CStr(datarow(ColumnIndexes(field)).Trim)
                                                 memo = If(descr.Length >= 24, descr.Substring(0, 24).Trim, descr)
 
-                                                ' Descriptions shorter than 24 characters give an
-                                                ' empty-string payee rather than DBNull, so it still
+                                                ' Descriptions shorter than 24 characters are used
+                                                ' whole as the payee rather than DBNull, so it still
                                                 ' passes the test at 236.
-                                                If CDec(tran("Amount")) < 0 Then tran("Payee") = If(descr.Length >= 24, descr.Substring(0, 24).Trim, String.Empty)
+                                                If CDec(tran("Amount")) < 0 Then tran("Payee") = If(descr.Length >= 24, descr.Substring(0, 24).Trim, descr)
                                                 tran("Memo") = Regex.Replace(descr, "\s+", " ")
                                                 Try
                                                     If CDec(tran("Amount")) < 0 AndAlso Not IsDBNull(tran("Payee")) Then
@@ -309,7 +310,7 @@ Public Class BrilaNex
                                         Case "MEMO", "MEMO1", "MEMO2"
                                             tran("Memo") = If(IsDBNull(tran("Memo")), CStr(datarow(ColumnIndexes(field))), String.Join(" ", tran("Memo"), CStr(datarow(ColumnIndexes(field))).Trim))
                                         Case "FITID", "Currency", "Account", "Reference", "Payee", "Memo", "Details", "TRNTYPE"
-                                            If Not IsDBNull(datarow(ColumnIndexes(field))) AndAlso ColumnIndexes(field) < lastCol Then tran(If(field.Equals("Details"), "Payee", field)) = CStr(datarow(ColumnIndexes(field))).Trim
+                                            If Not IsDBNull(datarow(ColumnIndexes(field))) AndAlso ColumnIndexes(field) <= lastCol Then tran(If(field.Equals("Details"), "Payee", field)) = CStr(datarow(ColumnIndexes(field))).Trim
                                         Case "CheckNo"
                                             If Not String.IsNullOrEmpty(CStr(datarow(ColumnIndexes(field)))) AndAlso IsNumeric(datarow(ColumnIndexes(field)).Trim) Then
                                                 tran("Memo") = $"Check No. {datarow(ColumnIndexes(field))}"
@@ -447,7 +448,7 @@ Public Class BrilaNex
                                                         tran("Payee") = If(CDec(tran("Amount")) <= 0, If(Not memo.Contains("*"), memo, If(memo(memo.IndexOf("*"c) - 1).Equals(" "c),
                                                                                              memo.Substring(memo.IndexOf("*"c) + 1), memo.Substring(0, memo.IndexOf("*"c)))), Nothing)
                                                     Else
-                                                        If CDec(tran("Amount")) < 0 Then tran("Payee") = If(descr.Length >= 24, descr.Substring(0, 24).Trim, String.Empty)
+                                                        If CDec(tran("Amount")) < 0 Then tran("Payee") = If(descr.Length >= 24, descr.Substring(0, 24).Trim, descr)
                                                         tran("Memo") = Regex.Replace(descr, "\s+", " ")
                                                     End If
                                                     Try
@@ -625,10 +626,10 @@ Public Class BrilaNex
         Dim soundNumber As Double = 0.0
         Dim glue As String = String.Empty
         Dim ia(0) As String
-        ' The fallback text keeps only digits, '.', ',' and spaces. Signs, parentheses and
-        ' currency symbols are removed.
+        ' The fallback text keeps only digits, '.', ',', '-' and spaces. Plus signs, parentheses
+        ' and currency symbols are removed.
         ia(0) = New String(value.ToCharArray.Where(Function(x) IsNumeric(x) OrElse
-                                                   {".", ",", " "}.Contains(x)).Select(Function(x) x).ToArray)
+                                                   {".", ",", " ", "-"}.Contains(x)).Select(Function(x) x).ToArray)
         Dim test As String = String.Join(glue, ia)
         If Double.TryParse(value, NumberStyles.Currency, CultureInfo.CurrentCulture, soundNumber) OrElse
                                                    Double.TryParse(test, NumberStyles.Currency, CultureInfo.CurrentCulture, soundNumber) Then
