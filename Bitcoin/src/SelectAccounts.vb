@@ -58,8 +58,8 @@ Public Class SelectAccounts
     Private CurrencyList As List(Of String) = New List(Of String)
     Private ep As ErrorProvider = New ErrorProvider
     ''' <summary>
-    ''' The editing control the error icon attaches to. CellValidating sets it before calling
-    ''' SetDGError.
+    ''' The editing control, or the grid when no editor is open, that the error icon attaches to.
+    ''' CellValidating sets it before calling SetDGError.
     ''' </summary>
     Private ec As Control = Nothing
 
@@ -79,6 +79,7 @@ Public Class SelectAccounts
         gbrush.InterpolationColors = cBlend
         gbrush.RotateTransform(90)
         e.Graphics.FillRectangle(gbrush, testsplitcontainer.ClientRectangle)
+        gbrush.Dispose()
     End Sub
 
     ''' <summary>
@@ -92,7 +93,7 @@ Public Class SelectAccounts
             ' Rows missing an alias or address are skipped. An empty currency later falls back to
             ' factor 1 and "USD".
             If Not String.IsNullOrEmpty(rw.Cells(0).FormattedValue) AndAlso Not String.IsNullOrEmpty(rw.Cells(1).FormattedValue) Then
-                acts.Add(rw.Cells(0).FormattedValue.ToString, rw.Cells(1).FormattedValue.ToString)
+                acts.Add(rw.Cells(0).FormattedValue.ToString, rw.Cells(1).FormattedValue.ToString.Trim)
             End If
         Next
         ' Nothing was fetched yet, so the buttons stay enabled and the user can correct the grid.
@@ -126,7 +127,7 @@ Public Class SelectAccounts
                     Dim subXel As List(Of XElement) = XElement.Load(JsonReaderWriterFactory.CreateJsonReader(System.Text.Encoding.Unicode.GetBytes(theStream.ReadToEnd), New System.Xml.XmlDictionaryReaderQuotas())).Descendants.Where(Function(x) x.Parent.Name.LocalName = "rates").Select(Function(x) x).ToList
                     For Each item As XElement In subXel
                         Me.LoadLabel.Text = "Adding BTC FX rates ...." & vbNewLine & vbNewLine & item.Name.LocalName & " : " & item.Value
-                        accurrDict.Add(item.Name.LocalName.Trim, If(IsNumeric(item.Value), item.Value, Decimal.Parse(item.Value, Globalization.NumberStyles.Any, New Globalization.CultureInfo("en-US"))))
+                        accurrDict.Add(item.Name.LocalName.Trim, Decimal.Parse(item.Value, Globalization.NumberStyles.Any, New Globalization.CultureInfo("en-US")))
                     Next
                 End Using
             Catch ex As Exception
@@ -136,7 +137,8 @@ Public Class SelectAccounts
         For Each SelACSelKey In acts.Keys
             ' Finds the grid row whose address matches this alias's address and reads its Currency
             ' cell. With no match, selAccur is Nothing, the factor is 1 and the currency is "USD".
-            Dim selAccur As String = CType(DataGridView1.Rows.Cast(Of Object).Where(Function(x) CType(x, DataGridViewRow).Cells(1).Value = acts(SelACSelKey)).Select(Function(x) CType(x, DataGridViewRow).Cells(2).Value).FirstOrDefault, String)
+            Dim selAccur As String = CType(DataGridView1.Rows.Cast(Of Object).Where(Function(x) Convert.ToString(CType(x, DataGridViewRow).Cells(1).Value).Trim = acts(SelACSelKey)).Select(Function(x) CType(x, DataGridViewRow).Cells(2).Value).FirstOrDefault, String)
+            If selAccur IsNot Nothing Then selAccur = selAccur.ToUpper.Trim
             Me.LoadLabel.Text = "Getting transaction(s) for a/c alias:" & vbNewLine & SelACSelKey
             Using wClient As WebClient = New WebClient
                 Try
@@ -150,7 +152,7 @@ Public Class SelectAccounts
                                 ' Converts with amount * (1 / rate("BTC")) * rate(currency). For
                                 ' example, 0.5 with BTC = 0.004 and EUR = 0.9 gives 0.5 * 250 *
                                 ' 0.9 = 112.5.
-                                strAmount = If(IsNumeric(item...<amount>.Value), CDec(item...<amount>.Value), Decimal.Parse(item...<amount>.Value, Globalization.NumberStyles.Any, New Globalization.CultureInfo("en-US"))) * (1 / accurrDict("BTC")) * If(accurrDict.ContainsKey(CStr(selAccur)), accurrDict(selAccur), 1)
+                                strAmount = Decimal.Parse(item...<amount>.Value, Globalization.NumberStyles.Any, New Globalization.CultureInfo("en-US")) * (1 / accurrDict("BTC")) * If(accurrDict.ContainsKey(CStr(selAccur)), accurrDict(selAccur), 1)
                                 ' The ID is "FITID" plus the UTC time to the second, in 14 digits.
                                 ' fitDict counts how many transactions share each second, across
                                 ' all addresses.
@@ -187,7 +189,7 @@ Public Class SelectAccounts
                         End If
                     End Using
                 Catch ex As Exception
-
+                    MessageBox.Show("Error fetching transactions for a/c alias:" & vbNewLine & SelACSelKey & vbNewLine & ex.Message, "Transactions", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
 
             End Using
@@ -203,7 +205,7 @@ Public Class SelectAccounts
                     ' 1. The order must match the columns of accountsTable.
                     Armrow.ItemArray = New Object() {SelACSelKey, SelACSelKey, "Savings / Deposit",
                                                      If(accurrDict.ContainsKey(CStr(selAccur)), selAccur, "USD"),
-                                                    CDec(subXel) * (1 / accurrDict.Item("BTC")) * If(accurrDict.ContainsKey(CStr(selAccur)), accurrDict.Item(selAccur), 1),
+                                                    Decimal.Parse(subXel, Globalization.NumberStyles.Any, New Globalization.CultureInfo("en-US")) * (1 / accurrDict.Item("BTC")) * If(accurrDict.ContainsKey(CStr(selAccur)), accurrDict.Item(selAccur), 1),
                                                      1}
                     accountsTable.Rows.Add(Armrow)
 
@@ -236,6 +238,7 @@ Public Class SelectAccounts
         gbrush.InterpolationColors = cBlend
         gbrush.RotateTransform(90)
         e.Graphics.FillRectangle(gbrush, testtablelayoutpanel1.ClientRectangle)
+        gbrush.Dispose()
     End Sub
     ''' <summary>
     ''' The Currency column is unbound and added after binding, so it is index 2. Its values live
@@ -294,7 +297,7 @@ Public Class SelectAccounts
     ''' </summary>
     Private Sub DataGridView1_CellValidating(sender As Object, e As DataGridViewCellValidatingEventArgs) Handles DataGridView1.CellValidating
         If Not Me.DataGridView1.Rows.Item(e.RowIndex).IsNewRow Then
-            ec = CType(sender, DataGridView).EditingControl
+            ec = If(CType(sender, DataGridView).EditingControl, CType(sender, DataGridView))
             Select Case e.ColumnIndex
                 Case 0
                     If e.FormattedValue.ToString.Length > 12 OrElse e.FormattedValue.ToString.Length < 5 Then
