@@ -38,7 +38,7 @@ Module ValidateBitCoinAddress
         If MatchString(s, pattern) Then
             ' An empty result means decoding failed, the length was not 25 bytes, or the checksum
             ' did not match.
-            If get_bcaddress_version(s) <> "" Then
+            If get_bcaddress_version(s.Trim()) <> "" Then
                 Return True
             Else
                 Return False
@@ -83,6 +83,7 @@ Module ValidateBitCoinAddress
         first_sha = hs.ComputeHash(vh160)
 
         second_sha = hs.ComputeHash(first_sha)
+        hs.Dispose()
 
         vcp = New Byte(3) {second_sha(0), second_sha(1), second_sha(2), second_sha(3)}
 
@@ -198,6 +199,7 @@ Module ValidateBitCoinAddress
             For temp = Len(v) - 1 To 0 Step -1
                 i += 1
                 that = chars.IndexOf(Mid(v, i, 1))
+                If that < 0 Then Return Nothing
                 num = num + (BigInteger.Pow(base, CInt(temp)) * that)
             Next temp
 
