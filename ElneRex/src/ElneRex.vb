@@ -80,6 +80,8 @@ Public Class ElneRex : Implements IBasicInterface
             Catch ex As Exception
                 MessageBox.Show("Error connecting to Excel file." & vbCrLf & ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing
+            Finally
+                threadConnection.Dispose()
             End Try
 
             ' The default pair has DateTime.MinValue as its key and 0 as its balance. The first
@@ -117,11 +119,11 @@ Public Class ElneRex : Implements IBasicInterface
                 defAccount = If(IsNothing(accountData) OrElse accountData.Length < 10, defAccount, accountData.Trim().Substring(accountData.Length - 10))
 
                 ' Currency is the last cell of the first row that has a cell equal to "Divisa:".
-                ' If no such row exists, currency is Nothing.
-                currency = CStr(fileTable.Rows.Cast(Of DataRow) _
+                ' If no such row exists, the host's currency is kept.
+                currency = If(CStr(fileTable.Rows.Cast(Of DataRow) _
                     .Where(Function(x) x.ItemArray.Contains("Divisa:") AndAlso Not IsDBNull(x(x.ItemArray.Count - 1))) _
                     .Select(Function(x) x(x.ItemArray.Count - 1)) _
-                    .FirstOrDefault())
+                    .FirstOrDefault()), currency)
 
                 ' en-GB reads the day before the month in the default parse.
                 Dim corp As CultureInfo = CultureInfo.CreateSpecificCulture("en-GB")
@@ -133,11 +135,11 @@ Public Class ElneRex : Implements IBasicInterface
                         If Not IsDBNull(row(0)) Then
                             ' Cells the provider already typed as dates are used as they are. Text
                             ' is parsed with en-GB, or exactly with the host's format, and a
-                            ' failed parse yields DateTime.MinValue.
-                            Dim dateTaken As DateTime? = If(TypeOf (row(0)) Is String, If(dateformat.Equals("Default"), If(DateTime.TryParse(CStr(row(0)), corp, DateTimeStyles.None, addedDateStr), addedDateStr, DateTime.MinValue),
-                                                                           If(DateTime.TryParseExact(CStr(row(0)), dateformat, CultureInfo.InvariantCulture, DateTimeStyles.None, addedDateStr), addedDateStr, DateTime.MinValue)), row(0))
-                            Dim valueDate As DateTime? = If(TypeOf (row(1)) Is String, If(dateformat.Equals("Default"), If(DateTime.TryParse(CStr(row(1)), corp, DateTimeStyles.None, baseline), baseline, DateTime.MinValue),
-                                                                           If(DateTime.TryParseExact(CStr(row(1)), dateformat, CultureInfo.InvariantCulture, DateTimeStyles.None, baseline), baseline, DateTime.MinValue)), row(1))
+                            ' failed parse yields Nothing.
+                            Dim dateTaken As DateTime? = If(TypeOf (row(0)) Is String, If(dateformat.Equals("Default"), If(DateTime.TryParse(CStr(row(0)), corp, DateTimeStyles.None, addedDateStr), addedDateStr, CType(Nothing, DateTime?)),
+                                                                           If(DateTime.TryParseExact(CStr(row(0)), dateformat, CultureInfo.InvariantCulture, DateTimeStyles.None, addedDateStr), addedDateStr, CType(Nothing, DateTime?))), row(0))
+                            Dim valueDate As DateTime? = If(TypeOf (row(1)) Is String, If(dateformat.Equals("Default"), If(DateTime.TryParse(CStr(row(1)), corp, DateTimeStyles.None, baseline), baseline, CType(Nothing, DateTime?)),
+                                                                           If(DateTime.TryParseExact(CStr(row(1)), dateformat, CultureInfo.InvariantCulture, DateTimeStyles.None, baseline), baseline, CType(Nothing, DateTime?))), row(1))
 
                             If IsNothing(dateTaken) OrElse IsNothing(valueDate) Then
                                 Dim errStr = $"Unable to parse date: {If(IsNothing(dateTaken), row(0), row(1))}"
