@@ -96,7 +96,7 @@ Public Class BririVio
                                 End If
                             Catch ex As Exception
                                 ' Errors are counted per distinct message. They are only shown
-                                ' when no row loaded at all.
+                                ' when no row loaded at all, or when the load fails afterwards.
                                 If errorMessages.ContainsKey(ex.Message) Then
                                     errorMessages(ex.Message) += 1
                                 Else
@@ -239,7 +239,6 @@ Public Class BririVio
                         Catch ex2 As Exception
                         End Try
 
-                        dataDates = (From d As DataRow In table.Rows Order By d.Item(1) Select CDate(d.Item(1))).ToList()
                         If dataDates.Count <> 2 Then dataDates = (From row As DataRow In table.Rows Select q = CDate(row.Item(1)) Order By q).ToList()
                     End If
                     Return New Dictionary(Of String, Object) From {
@@ -262,6 +261,15 @@ Public Class BririVio
 
             End While
         End Using
+
+        If errorMessages.Count > 0 Then
+            Dim errorString As New StringBuilder()
+            Array.ForEach(errorMessages.Keys.ToArray(), Sub(x)
+                                                            errorString.Append(x & " (" & errorMessages(x) & ")" & vbNewLine)
+                                                        End Sub)
+            MessageBox.Show(errorString.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            errorMessages.Clear()
+        End If
 
         Return Nothing
     End Function
