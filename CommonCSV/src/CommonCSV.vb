@@ -76,8 +76,7 @@ Public Class CommonCSV
         Return New OleDbConnection(String.Format("Provider=Microsoft.ACE.OLEDB.12.0;Data Source={0};Extended Properties={1}{2}{3};", filePath, """", If(fileIsHTML, "HTML Import;HDR=No;IMEX=1", "Excel 12.0;HDR=No"), """"))
       ElseIf (Not IsNothing((From x In allSourcesList Where x.StartsWith("Microsoft.ACE.OLEDB") Select x).FirstOrDefault)) Then
         '   xls & xlsx : recent (1706)
-        Dim strProvider As String = (From x In allSourcesList Where x.StartsWith("Microsoft.ACE.OLEDB") Select x).FirstOrDefault.Replace("Microsoft.ACE.OLEDB", String.Empty).Trim
-        Return New OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}{3}{4};", (From x In allSourcesList Where x.StartsWith("Microsoft.ACE.OLEDB") Select x).FirstOrDefault.Trim, filePath, """", If(fileIsHTML, "HTML Import;HDR=No;IMEX=1", $"Excel {strProvider};HDR=No"), """"))
+        Return New OleDbConnection(String.Format("Provider={0};Data Source={1};Extended Properties={2}{3}{4};", (From x In allSourcesList Where x.StartsWith("Microsoft.ACE.OLEDB") Select x).FirstOrDefault.Trim, filePath, """", If(fileIsHTML, "HTML Import;HDR=No;IMEX=1", "Excel 12.0;HDR=No"), """"))
       ElseIf allSourcesList.Contains("Microsoft.Jet.OLEDB.4.0") Then
         '   xls : older verisons
         Return New OleDbConnection(String.Format("Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0};Extended Properties={1}Excel 8.0;HDR=YES;IMEX=1{2}", filePath, """", """"))
@@ -185,9 +184,9 @@ Public Class CommonCSV
       '   1.0.2.7 : 09/Feb/22 - Amend to use full field list
       Dim supportFields As String() = New String() {"Date", "FITID", "ID", "Memo", "Details", "Description", "Payee", "Reference", "TRNTYPE", "Currency", "Account", "Amount", "Amount (Credit)", "Amount (Debit)", "Amount (Single)", "Debit", "Credit", "Balance"}
 
-      ' The extension test is case-sensitive, so any other file, including '.XLSX', goes through
+      ' The extension test ignores case; any other file goes through
       ' the CSV flow.
-      If filePath.EndsWith("xls") OrElse filePath.EndsWith("xlsx") Then
+      If filePath.EndsWith("xls", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith("xlsx", StringComparison.OrdinalIgnoreCase) Then
 
         '   The source is an Excel spreadsheet
 
@@ -215,6 +214,7 @@ Public Class CommonCSV
           Catch se As Exception
             MessageBox.Show("Error connecting to Excel file." & vbCrLf & se.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             If DebugFlag Then File.AppendAllText(DebugLogFolder, $"{My.Computer.Clock.GmtTime} - XL - Error Connecting to Excel file - {se.Message} => {se.StackTrace}{vbCrLf}")
+            connStr.Dispose()
             Return Nothing
           End Try
 
@@ -272,7 +272,9 @@ Public Class CommonCSV
           If headerMap.Count = 0 Then
 
             MessageBox.Show($"Unable to get header row, using default header.{vbCrLf}{vbCrLf}{String.Join(",", fileMap)}", "Header error", MessageBoxButtons.OK, MessageBoxIcon.Asterisk)
-            Array.ForEach(fileMap, Sub(x) headerMap.Add(x, Array.IndexOf(fileMap, x)))
+            Array.ForEach(fileMap.First.Split(","c), Sub(check)
+                                                       headerMap.Add(check.Split(";"c).First.Trim, CInt(check.Split(";"c).Last.Trim))
+                                                     End Sub)
 
           End If
 
@@ -765,7 +767,7 @@ Public Class CommonCSV
     cnnCSV.DataSource = filepath
     cnnCSV.Add("Extended Properties", "Excel 12.0 Xml;HDR=YES")
 
-    Dim connStr As New OleDbConnection(cnnCSV.ConnectionString)
+    Using connStr As New OleDbConnection(cnnCSV.ConnectionString)
     connStr.Open()
     Dim dt As DataTable = connStr.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
     Dim fsearchCommand = "SELECT * FROM [" + CStr(dt.Rows(0).Item("TABLE_NAME")) + "]"
@@ -773,6 +775,7 @@ Public Class CommonCSV
       oleAdapt.Fill(dtExcel)
     End Using
     connStr.Close()
+    End Using
 
     Dim sw As New StringBuilder
     Dim miniLine As New List(Of String)
