@@ -22,7 +22,7 @@ Public Class TalvaVia
             If availableOleDBDrivers.Contains("Microsoft.ACE.OLEDB.12.0") Then
                 con = New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + filePath + ";Extended Properties=""Excel 12.0;HDR=NO;""")
             ElseIf Not IsNothing(availableOleDBDrivers.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault()) Then
-                con = New OleDbConnection("Provider=" + availableOleDBDrivers.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault().Trim + ";Data Source=" + filePath + ";Extended Properties=""Excel 12.0;HDR=YES;""")
+                con = New OleDbConnection("Provider=" + availableOleDBDrivers.Where(Function(x) x.StartsWith("Microsoft.ACE.OLEDB")).Select(Function(x) x).FirstOrDefault().Trim + ";Data Source=" + filePath + ";Extended Properties=""Excel 12.0;HDR=NO;""")
             ElseIf fi.Extension.Equals(".xls", StringComparison.OrdinalIgnoreCase) AndAlso availableOleDBDrivers.Contains("Microsoft.Jet.OLEDB.4.0") Then
                 con = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + filePath + ";Extended Properties=""Excel 8.0;HDR=NO;IMEX=1""")
             Else
@@ -78,7 +78,7 @@ Public Class TalvaVia
             defAccount = "1234567890"
         End Try
 
-        If filePath.EndsWith("xlsx") OrElse filePath.EndsWith("xls") Then
+        If filePath.EndsWith("xlsx", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith("xls", StringComparison.OrdinalIgnoreCase) Then
             Dim con = GetConnection(filePath)
             Dim dtExcel As New DataTable
             Dim amount As Decimal = 0
@@ -106,6 +106,7 @@ Public Class TalvaVia
                 con.Close()
             Catch ex As Exception
                 MessageBox.Show("Error connecting to Excel file." + vbNewLine + ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                con.Dispose()
                 Return Nothing
             End Try
 
@@ -134,8 +135,8 @@ Public Class TalvaVia
                             ' from Deposit. NumberStyles.Any accepts "-12.50" and "(12.50)", so an
                             ' expense already signed stays negative and "12.50" in Expense becomes
                             ' -12.50.
-                            amount = Double.Parse(If(String.IsNullOrEmpty(r(headers("Expense")).Trim), r(headers("Deposit")).Trim, r(headers("Expense")).Trim), NumberStyles.Any, c)
-                            amount *= If(Not String.IsNullOrEmpty(r(headers("Expense")).Trim) AndAlso amount > 0, -1, 1)
+                            amount = Double.Parse(If(String.IsNullOrEmpty(r(headers("Expense")).ToString.Trim), r(headers("Deposit")).ToString.Trim, r(headers("Expense")).ToString.Trim), NumberStyles.Any, c)
+                            amount *= If(Not String.IsNullOrEmpty(r(headers("Expense")).ToString.Trim) AndAlso amount > 0, -1, 1)
                         Else
                             If dic.ContainsKey(errMsgHead) Then
                                 dic(errMsgHead) += 1
@@ -159,31 +160,31 @@ Public Class TalvaVia
                         End If
 
                         drNew("FITID") = "FITID" & Format(tDate, "yyyyMMdd") & dCount(tDate).ToString("D3")
-                        drNew("TRNTYPE") = If(headers.ContainsKey("Check #") AndAlso Not String.IsNullOrEmpty(r(headers("Check #")).Trim), "CHECK", If(drNew("Amount") > 0, "CREDIT", "DEBIT"))
-                        drNew("Reference") = If(headers.ContainsKey("Check #") AndAlso Not String.IsNullOrEmpty(r(headers("Check #")).Trim), r(headers("Check #")).Trim, Nothing)
-                        drNew("Memo") = If(headers.ContainsKey("Transaction"), r(headers("Transaction")).Trim, Nothing)
-                        drNew("Payee") = If(headers.ContainsKey("Category"), r(headers("Category")).Trim, Nothing)
+                        drNew("TRNTYPE") = If(headers.ContainsKey("Check #") AndAlso Not String.IsNullOrEmpty(r(headers("Check #")).ToString.Trim), "CHECK", If(drNew("Amount") > 0, "CREDIT", "DEBIT"))
+                        drNew("Reference") = If(headers.ContainsKey("Check #") AndAlso Not String.IsNullOrEmpty(r(headers("Check #")).ToString.Trim), r(headers("Check #")).ToString.Trim, Nothing)
+                        drNew("Memo") = If(headers.ContainsKey("Transaction"), r(headers("Transaction")).ToString.Trim, Nothing)
+                        drNew("Payee") = If(headers.ContainsKey("Category"), r(headers("Category")).ToString.Trim, Nothing)
 
-                        If headers.ContainsKey("Transaction") AndAlso r(headers("Transaction")).Trim.StartsWith("DD:") Then
+                        If headers.ContainsKey("Transaction") AndAlso r(headers("Transaction")).ToString.Trim.StartsWith("DD:") Then
                             drNew("TRNTYPE") = "DIRECTDEBIT"
-                            drNew("Payee") = r(headers("Transaction")).Split(","c).First.Trim
-                            drNew("Memo") = r(headers("Transaction")).Split(","c).Last.Trim
-                        ElseIf headers.ContainsKey("Category") AndAlso r(headers("Category")).Trim.StartsWith("Bank Fee") Then
+                            drNew("Payee") = r(headers("Transaction")).ToString.Split(","c).First.Trim
+                            drNew("Memo") = r(headers("Transaction")).ToString.Split(","c).Last.Trim
+                        ElseIf headers.ContainsKey("Category") AndAlso r(headers("Category")).ToString.Trim.StartsWith("Bank Fee") Then
                             drNew("TRNTYPE") = "FEE"
-                        ElseIf headers.ContainsKey("Category") AndAlso {"Transfer In", "Transfer Out"}.Contains(r(headers("Category")).Trim) Then
+                        ElseIf headers.ContainsKey("Category") AndAlso {"Transfer In", "Transfer Out"}.Contains(r(headers("Category")).ToString.Trim) Then
                             drNew("TRNTYPE") = "XFER"
-                        ElseIf headers.ContainsKey("Transaction") AndAlso r(headers("Transaction")).Trim.Equals("ATM") Then
+                        ElseIf headers.ContainsKey("Transaction") AndAlso r(headers("Transaction")).ToString.Trim.Equals("ATM") Then
                             drNew("TRNTYPE") = "ATM"
                         ElseIf CDec(drNew("Amount")) < 0 Then
-                            drNew("Payee") = If(headers.ContainsKey("Transaction"), r(headers("Transaction")).Trim, Nothing)
-                            drNew("Memo") = If(headers.ContainsKey("Category"), r(headers("Category")).Trim, Nothing)
+                            drNew("Payee") = If(headers.ContainsKey("Transaction"), r(headers("Transaction")).ToString.Trim, Nothing)
+                            drNew("Memo") = If(headers.ContainsKey("Category"), r(headers("Category")).ToString.Trim, Nothing)
 
-                            If headers.ContainsKey("Transaction") AndAlso Not String.IsNullOrEmpty(r(headers("Transaction")).Trim) Then
-                                If Not payees.Contains(r(headers("Transaction")).Trim) Then payees.Add(r(headers("Transaction")).Trim)
+                            If headers.ContainsKey("Transaction") AndAlso Not String.IsNullOrEmpty(r(headers("Transaction")).ToString.Trim) Then
+                                If Not payees.Contains(r(headers("Transaction")).ToString.Trim) Then payees.Add(r(headers("Transaction")).ToString.Trim)
                             End If
                         End If
 
-                        If headers.ContainsKey("Note") AndAlso Not String.IsNullOrEmpty(r(headers("Note"))) Then
+                        If headers.ContainsKey("Note") AndAlso Not String.IsNullOrEmpty(r(headers("Note")).ToString) Then
                             drNew("Memo") = String.Join(" - ", drNew("Memo"), r(headers("Note")))
                         End If
 
@@ -352,23 +353,23 @@ Public Class TalvaVia
                     End If
                 End While
             End Using
+        End If
 
-            If payees.Count > 0 Then
-                ' The existing names are re-read here so that payees added during this load are
-                ' seen.
-                existingPayees = (From x As Object In dtPayees.Rows Select CStr(CType(x, DataRow)("NAME"))).ToList
+        If payees.Count > 0 Then
+            ' The existing names are re-read here so that payees added during this load are
+            ' seen.
+            existingPayees = (From x As Object In dtPayees.Rows Select CStr(CType(x, DataRow)("NAME"))).ToList
 
-                ' Payee names are stored with runs of whitespace collapsed to one space and cut to
-                ' 32 characters.
-                Dim d = New Regex(".{0,32}")
-                For Each payee In payees
-                    If Not String.IsNullOrEmpty(payee) AndAlso Not existingPayees.Contains(payee) Then
-                        Dim rowP = dtPayees.NewRow
-                        rowP("NAME") = d.Match(Regex.Replace(payee.Trim, "\s+", " ")).Value.Trim
-                        dtPayees.Rows.Add(rowP)
-                    End If
-                Next
-            End If
+            ' Payee names are stored with runs of whitespace collapsed to one space and cut to
+            ' 32 characters.
+            Dim d = New Regex(".{0,32}")
+            For Each payee In payees
+                If Not String.IsNullOrEmpty(payee) AndAlso Not existingPayees.Contains(d.Match(Regex.Replace(payee.Trim, "\s+", " ")).Value.Trim) Then
+                    Dim rowP = dtPayees.NewRow
+                    rowP("NAME") = d.Match(Regex.Replace(payee.Trim, "\s+", " ")).Value.Trim
+                    dtPayees.Rows.Add(rowP)
+                End If
+            Next
         End If
 
         ' Without this check, dates.First below would throw on an empty table.
