@@ -310,14 +310,12 @@ Public Class Nationwide
                                                     tx_Type = "INT"
                                                 Case cXML(row(kvp.Value).ToString.ToLower.Trim).StartsWith("cash machine wdl")
                                                     tx_Type = "ATM"
-                                                Case cXML(row(kvp.Value).ToString.ToLower.Trim).StartsWith("visa")
-                                                    tx_Type = "POS"
                                                 Case cXML(row(kvp.Value).ToString.ToLower.Trim).StartsWith("visa cash")
                                                     tx_Type = "ATM"
+                                                Case cXML(row(kvp.Value).ToString.ToLower.Trim).StartsWith("visa")
+                                                    tx_Type = "POS"
                                                 Case cXML(row(kvp.Value).ToString.ToLower.Trim).StartsWith("standing order")
                                                     tx_Type = "REPEATPMT"
-                                                Case row(kvp.Value).ToString.Trim.Contains("fee")
-                                                    tx_Type = "FEE"
                                                 Case {"Non-UK commission fee", "Non-UK cash wdl fee"}.Contains(row(kvp.Value).ToString.Trim)
                                                     tx_Type = "FEE"
                                                 Case cXML(row(kvp.Value).ToString.ToLower.Trim).Equals("cheque")
@@ -326,6 +324,8 @@ Public Class Nationwide
                                                     tx_Type = "PAYMENT"
                                                 Case row(kvp.Value).ToString.Trim.StartsWith("Cheque deposit")
                                                     tx_Type = "DEP"
+                                                Case row(kvp.Value).ToString.Trim.Contains("fee")
+                                                    tx_Type = "FEE"
                                                 Case cXML(row(kvp.Value).ToString.ToLower.Trim).StartsWith("atm deposit") OrElse cXML(row(kvp.Value).ToString.ToLower.Trim).StartsWith("atm withdrawal")
                                                     tx_Type = "ATM"
                                             End Select
@@ -468,9 +468,10 @@ Public Class Nationwide
             For Each n In Payees
                 Try
                     If String.IsNullOrEmpty(n) Then Continue For
-                    If Not (From i In payeeTable.Rows.Cast(Of Object)() Select CStr(CType(i, DataRow)("NAME"))).ToList.Contains(n) Then
+                    Dim payeeName As String = payeeRegex.Match(Regex.Replace(n.Trim(), "\s+", " ")).Value.Trim
+                    If Not (From i In payeeTable.Rows.Cast(Of Object)() Select CStr(CType(i, DataRow)("NAME"))).ToList.Contains(payeeName) Then
                         Dim p As DataRow = payeeTable.NewRow
-                        p("NAME") = payeeRegex.Match(Regex.Replace(n.Trim(), "\s+", " ")).Value.Trim
+                        p("NAME") = payeeName
                         payeeTable.Rows.Add(p)
                     End If
                 Catch ex As Exception
