@@ -67,7 +67,7 @@ Public Class NatWest
                             row("FITID") = "FITID" & Format(_Date, "yyyyMMdd") & TRNCtr(_Date).ToString("D3")
                             ' A non-empty column 16 marks a debit; otherwise column 17 is read as
                             ' a credit. The amount keeps the sign it has in the file.
-                            row("Amount") = Decimal.Parse(tline(If(String.IsNullOrEmpty(tline(16).Trim), 17, 16)))
+                            row("Amount") = Decimal.Parse(tline(If(String.IsNullOrEmpty(tline(16).Trim), 17, 16)), ukCulture)
                             row("TRNTYPE") = If(String.IsNullOrEmpty(tline(16).Trim), "CREDIT", "DEBIT")
                             row("Currency") = tline(4).Trim
                             row("Account") = tline(1).Trim
@@ -175,7 +175,7 @@ Public Class NatWest
                     Dim R = dtAccounts.NewRow
                     ' Adds one account row for each account and currency pair, holding that pair's
                     ' summed amount. Value order must match the column order of dtAccounts.
-                    R.ItemArray = {acct, acct, "Current / Checking", cur, CStr(Amount), 1}
+                    R.ItemArray = {acct, acct, "Current / Checking", cur, Amount, 1}
                     dtAccounts.Rows.Add(R)
                 Next
             Next
