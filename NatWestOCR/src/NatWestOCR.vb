@@ -85,7 +85,7 @@ Public Class NatWestOCR
                     accounts.Clear()
                     accountsTable.Columns("Account").DefaultValue = "0123456789"
                     accountsTable.Columns("Currency").DefaultValue = currency
-                    If .FileName.EndsWith("xls") OrElse .FileName.EndsWith("xlsx") Then
+                    If .FileName.ToLowerInvariant.EndsWith("xls") OrElse .FileName.ToLowerInvariant.EndsWith("xlsx") Then
                         Dim connect As OleDbConnection = GetConnection(.FileName)
                         Dim worksheet1 As New DataTable
                         If IsNothing(connect) Then
@@ -104,6 +104,8 @@ Public Class NatWestOCR
                             Catch ex As Exception
                                 MessageBox.Show("Error connecting to Excel file." & vbCrLf & ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                 Return Nothing
+                            Finally
+                                connect.Dispose()
                             End Try
                             Dim uniqueAccount As Integer = 1
                             For Each r As DataRow In worksheet1.Rows
@@ -167,6 +169,8 @@ Public Class NatWestOCR
                             Next
                         End If
                     End If
+                Else
+                    Return Nothing
                 End If
             End With
         End Using
