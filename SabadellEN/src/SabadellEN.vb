@@ -89,6 +89,8 @@ Public Class SabadellEN
             Catch e As Exception
                 MessageBox.Show("Error connecting to Excel file." & vbNewLine & e.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing
+            Finally
+                cnnXLS.Dispose()
             End Try
 
             Dim dataRow As DataRow = Nothing
