@@ -269,6 +269,7 @@ Public Class FENSANOR
                 ipBalance = Decimal.Parse(colValues(6).Trim, NumberStyles.Any, CultureInfo.GetCultureInfo("en-GB"))
 
                 ipTable.Rows.Add(ipRow)
+                If Not IsDBNull(ipRow("Payee")) AndAlso Not payeeList.Contains(CStr(ipRow("Payee"))) Then payeeList.Add(CStr(ipRow("Payee")))
 
               Catch ex As Exception
                 If Errors.ContainsKey(ex.Message) = True Then
@@ -315,7 +316,7 @@ Public Class FENSANOR
           If String.IsNullOrEmpty(pye) = True Then
             Continue For
           End If
-          If Not (From r In ipPayeeTable.Rows Select CStr(DirectCast(r, DataRow)("NAME"))).ToList.Contains(pye) Then
+          If Not (From r In ipPayeeTable.Rows Select CStr(DirectCast(r, DataRow)("NAME"))).ToList.Contains(regex2.Match(Regex.Replace(pye.Trim, "\s+", " ")).Value.Trim) Then
             Dim ipPayRow = ipPayeeTable.NewRow
             ipPayRow("NAME") = regex2.Match(Regex.Replace(pye.Trim, "\s+", " ")).Value.Trim
             ipPayeeTable.Rows.Add(ipPayRow)
