@@ -80,6 +80,7 @@ Public Class ServiceOne
             Catch ex As Exception
                 MessageBox.Show("Error connecting to Excel file." & vbCrLf &
                                 ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                excelConnection.Dispose()
                 Return Nothing
             End Try
         End If
@@ -98,13 +99,13 @@ Public Class ServiceOne
                 ' amount. The rest of the sheet still loads.
                 Try
 
-                    If IsDate(sheetrow.Item(1)) OrElse DateTime.TryParseExact(CType(sheetrow.Item(1), String), If(dateFormat = "Default", possibleDateFormats.ToArray, {dateFormat}), Nothing, DateTimeStyles.None, datum) Then
+                    If TypeOf sheetrow.Item(1) Is Date OrElse (dateFormat = "Default" AndAlso IsDate(sheetrow.Item(1))) OrElse DateTime.TryParseExact(CType(sheetrow.Item(1), String), If(dateFormat = "Default", possibleDateFormats.ToArray, {dateFormat}), Nothing, DateTimeStyles.None, datum) Then
 
                         row = csvTable.NewRow
                         ' Only the capital letters of columns 4 and 3 reach the memo.
                         Dim desc As String = $"{CType(sheetrow.Item(4), String)}{CType(sheetrow.Item(3), String)}"
 
-                        row.Item("Date") = If(IsDate(sheetrow.Item(1)), sheetrow.Item(1), datum)
+                        row.Item("Date") = If(TypeOf sheetrow.Item(1) Is Date OrElse (dateFormat = "Default" AndAlso IsDate(sheetrow.Item(1))), sheetrow.Item(1), datum)
                         row.Item("Currency") = currency
                         row.Item("Account") = defaultAccount
                         ' The memo is the last hyphen-separated part of column 2, the capitals, a
