@@ -89,7 +89,7 @@ Public Class StarMoney
         Next
 
         'read using fileio
-        If filePath.EndsWith(".xls") OrElse filePath.EndsWith(".xlsx") Then
+        If filePath.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Then
             Dim cn As OleDbConnection = getConnection(filePath)
             Dim tblExcel As New DataTable
             If IsNothing(cn) Then
@@ -113,6 +113,7 @@ Public Class StarMoney
                 End Using
                 cn.Close()
             Catch ex As Exception
+                cn.Dispose()
                 MessageBox.Show("Error connecting to Excel file." & vbCrLf & ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing
             End Try
@@ -121,15 +122,20 @@ Public Class StarMoney
             xLines.Columns.AddRange(New DataColumn() {New DataColumn, New DataColumn, New DataColumn, New DataColumn,
                                               New DataColumn, New DataColumn, New DataColumn, New DataColumn})
             For Each row In tblExcel.Rows
-                progress.Text = "Loading Star Money file .... line: " & CStr(tblExcel.Rows.IndexOf(dr1))
+                progress.Text = "Loading Star Money file .... line: " & CStr(tblExcel.Rows.IndexOf(row))
                 If row.ItemArray.Count < 2 Then
                     ' A sheet read as one column holds the whole semicolon line in one cell,
                     ' so that cell is split again here.
-                    Using tf As New Microsoft.VisualBasic.FileIO.TextFieldParser(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(CStr(row(0)))), System.Text.Encoding.GetEncoding(1252))
+                    Using tf As New Microsoft.VisualBasic.FileIO.TextFieldParser(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(CStr(row(0)))), System.Text.Encoding.UTF8)
                         tf.Delimiters = New String() {";"}
                         tf.HasFieldsEnclosedInQuotes = True
+                        Dim fields As String() = tf.ReadFields
+                        xLines = New DataTable
+                        For i As Integer = 1 To fields.Length
+                            xLines.Columns.Add()
+                        Next
                         dr1 = xLines.NewRow
-                        dr1.ItemArray = tf.ReadFields
+                        dr1.ItemArray = fields
                     End Using
                 Else
                     dr1 = row
@@ -171,11 +177,16 @@ Public Class StarMoney
                             tr("Amount") = amount
                             tbl.Rows.Add(tr)
                         Catch ex As Exception
+                            If errors.ContainsKey(ex.Message) Then
+                                errors.Item(ex.Message) += 1
+                            Else
+                                errors.Add(ex.Message, 1)
+                            End If
                         End Try
                     End If
-                ElseIf IsDate(dr1(0)) OrElse DateTime.TryParseExact(CStr(dr1(0)), "d.M.yyyy", Nothing, DateTimeStyles.AssumeLocal, dt) Then
-                    If IsDate(dr1(0)) Then
-                        dt = CType(dr1(0), DateTime)
+                ElseIf dr1.ItemArray.Count > 5 AndAlso (TypeOf dr1(5) Is Date OrElse DateTime.TryParseExact(Convert.ToString(dr1(5)), "d.M.yyyy", Nothing, DateTimeStyles.AssumeLocal, dt)) Then
+                    If TypeOf dr1(5) Is Date Then
+                        dt = CType(dr1(5), DateTime)
                     End If
                     Try
                         amount = If(TypeOf dr1(9) IsNot String, CType(dr1(9), Decimal), Decimal.Parse(CStr(dr1(9)), NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE")))
@@ -259,7 +270,7 @@ Public Class StarMoney
                             Catch ex As Exception
                             End Try
                         End If
-                    ElseIf DateTime.TryParseExact(str(5).Trim, "d.M.yyyy", Nothing, DateTimeStyles.AssumeLocal, dt) Then
+                    ElseIf str.Count > 5 AndAlso DateTime.TryParseExact(str(5).Trim, "d.M.yyyy", Nothing, DateTimeStyles.AssumeLocal, dt) Then
                         Try
                             amount = Decimal.Parse(str(9).Trim, NumberStyles.Any, CultureInfo.GetCultureInfo("de-DE"))
                             Dim tr As DataRow = tbl.NewRow
