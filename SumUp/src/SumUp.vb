@@ -54,7 +54,12 @@ Public Class SumUp
                             ' Only rows whose status column reads "Successful" are used. With
                             ' dateFormat "Default", column 1 may be "yyyy-M-d H:mm:ss" or
                             ' "yyyy-M-dd H:mm:ss".
-                            If currentRow(4).Trim.Equals("Successful") Then
+                            'tries to find the account number
+                            If currentRow(0).Trim = "Card:" Then
+                                ' The account is padded to nine characters, so "1234" becomes
+                                ' "XXXXX1234".
+                                defAccount = currentRow(1).Trim.PadLeft(9, "X")
+                            ElseIf currentRow(4).Trim.Equals("Successful") Then
                                 'Check if parsing works
                                 If Date.TryParseExact(currentRow(1).Trim, If(dateFormat <> "Default", dateFormat, New String() {"yyyy-M-d H:mm:ss", "yyyy-M-dd H:mm:ss"}), CultureInfo.InvariantCulture, DateTimeStyles.None, curDate) Then
                                     Dim importRow As DataRow = table.NewRow
@@ -89,12 +94,6 @@ Public Class SumUp
 
                                     'add date to list that later determines start and end date of the entire import range
                                     If Not dates.Contains(curDate) Then dates.Add(curDate)
-
-                                    'tries to find the account number
-                                ElseIf currentRow(0).Trim = "Card:" Then
-                                    ' The account is padded to nine characters, so "1234" becomes
-                                    ' "XXXXX1234".
-                                    defAccount = currentRow(1).Trim.PadLeft(9, "X")
                                 End If
                             End If
                         Catch ex As Exception
@@ -106,6 +105,8 @@ Public Class SumUp
                         End Try
                     End While
                 End Using
+            Else
+                Return Nothing
             End If
         End Using
 
@@ -147,6 +148,7 @@ Public Class SumUp
                 {"accountNumber", defAccount}
             }
         Catch exx As Exception
+            MessageBox.Show(exx.Message, "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return Nothing
         End Try
     End Function
