@@ -51,7 +51,7 @@ Public Class AmexFSB
         Dim amount As Decimal = 0D
         Dim payee As String = Nothing
         Dim isCreditCard As Boolean = False
-        If filePath.EndsWith(".xls") OrElse filePath.EndsWith(".xlsx") Then
+        If filePath.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Then
             Dim oleDbConnection As OleDbConnection = GetConnection(filePath)
             Dim excelDataTable As New DataTable()
             If IsNothing(oleDbConnection) Then

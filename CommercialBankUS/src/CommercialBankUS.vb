@@ -69,9 +69,8 @@ Public Class CommercialBankUS
         Dim skipTransType As New List(Of String)
         Dim transAmount As Decimal = 0
 
-        ' The extension check is case-sensitive; any other name, including ".XLS", goes to the
-        ' comma-separated reader.
-        If filePath.EndsWith(".xls") OrElse filePath.EndsWith(".xlsx") Then
+        ' The extension check ignores case; any other name goes to the comma-separated reader.
+        If filePath.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Then
             ' Read the Excel file
             Dim Conn As OleDbConnection = getConnection(filePath)
             Dim dt As New DataTable

@@ -64,8 +64,8 @@ Public Class DALLALIN
         Dim frenchCulture As CultureInfo = CultureInfo.CreateSpecificCulture("fr-CA")
 
 
-        ' The extension test is case-sensitive, so ".XLSX" goes to the CSV branch.
-        If filePath.EndsWith("xlsx") OrElse filePath.EndsWith("xls") Then  'Excel File
+        ' The extension test ignores case; any other name goes to the CSV branch.
+        If filePath.EndsWith("xlsx", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith("xls", StringComparison.OrdinalIgnoreCase) Then  'Excel File
             Dim excelConn = GetConnection(filePath)
             Dim excelTable = New DataTable
 

@@ -101,8 +101,8 @@ Public Class DALTAZA_FR
         table.Rows.Clear()
         actable.Rows.Clear()
 
-        ' This check is case-sensitive, so every other ending goes to the pipe-text reader.
-        If filePath.EndsWith("xlsx") Or filePath.EndsWith("xls") Then
+        ' This check ignores case; every other ending goes to the pipe-text reader.
+        If filePath.EndsWith("xlsx", StringComparison.OrdinalIgnoreCase) Or filePath.EndsWith("xls", StringComparison.OrdinalIgnoreCase) Then
             Dim connection As Data.OleDb.OleDbConnection = getConnection(filePath)
             Dim excelData As New DataTable
             If IsNothing(connection) Then

@@ -75,8 +75,7 @@ Public Class Dralavel
         Dim list As New List(Of String)
         Dim transactionAmount As Decimal = Nothing
 
-        ' The check is case-sensitive, so ".XLS" goes to the text path.
-        If filePath.EndsWith(".xls") OrElse filePath.EndsWith(".xlsx") Then
+        If filePath.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Then
 
             Dim excelConn As OleDbConnection = getConnection(filePath)
             Dim ds As New DataTable

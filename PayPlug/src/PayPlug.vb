@@ -46,9 +46,8 @@ Public Class PayPlug
                                Select CChar(ci.NumberFormat.CurrencySymbol)).Union({CChar(Space(1))})
         Dim separators = separators_chars.Union((From x In sChars Select ChrW(x)).ToArray).Distinct.ToArray
 
-        ' The extension test is case-sensitive, so a name ending in ".XLSX" goes down the
-        ' delimited-text path.
-        If filePath.EndsWith(".xls") OrElse filePath.EndsWith(".xlsx") Then
+        ' The extension test ignores case; any other name goes down the delimited-text path.
+        If filePath.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Then
             Dim con = GetConnection(filePath)
             Dim excelData = New DataTable
             If IsNothing(con) Then

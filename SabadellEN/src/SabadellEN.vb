@@ -52,7 +52,7 @@ Public Class SabadellEN
         table.Rows.Clear()
         accounts.Rows.Clear()
 
-        If filePath.EndsWith(".xls") OrElse filePath.EndsWith(".xlsx") Then
+        If filePath.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse filePath.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Then
 
             ' Keeps at most the first 22 characters of the account text once its spaces are
             ' removed.
@@ -153,8 +153,7 @@ Public Class SabadellEN
 
             Next
         Else
-            ' EndsWith is case-sensitive, so an uppercase extension also lands here and the method
-            ' returns Nothing.
+            ' Any other extension lands here and the method returns Nothing.
             MessageBox.Show("FIle format not supported.", "This script only supports *.xls and / or *.xlsx files", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
 

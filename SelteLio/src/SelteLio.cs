@@ -98,9 +98,8 @@ namespace SelteLio
             Dictionary<DateTime, int> rowsPerDate = new Dictionary<DateTime, int>();
             table.Rows.Clear();
             accounts.Rows.Clear();
-            // The extension check is case-sensitive, so "FILE.XLSX" is parsed as CSV. The "xls"
-            // test also matches names ending in "xlsx".
-            if (filePath.EndsWith("xlsx") | filePath.EndsWith("xls"))
+            // The extension check ignores case. The "xls" test also matches names ending in "xlsx".
+            if (filePath.EndsWith("xlsx", StringComparison.OrdinalIgnoreCase) | filePath.EndsWith("xls", StringComparison.OrdinalIgnoreCase))
             {
                 OleDbConnection oleDbConnection = getConnection(filePath);
                 DataTable sheetTable = new DataTable();

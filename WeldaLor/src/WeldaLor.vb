@@ -1049,9 +1049,8 @@ Public Class WeldaLor
                     End If
                 Next
                 Dim fileExt As String = dialog.FileName()
-                ' fileExt holds the full chosen path. The suffix test is case-sensitive, so
-                ' "FILE.XLSX" falls through to the delimited-text branch.
-                If fileExt.EndsWith(".xls") OrElse fileExt.EndsWith(".xlsx") Then
+                ' fileExt holds the full chosen path. The suffix test ignores case.
+                If fileExt.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) OrElse fileExt.EndsWith(".xlsx", StringComparison.OrdinalIgnoreCase) Then
                     Dim excelConnection As OleDbConnection = (getConnection(fileExt))
                     Dim workingTable As DataTable = New DataTable()
                     ' dt and acDt are already cleared, so returning here leaves both empty.
