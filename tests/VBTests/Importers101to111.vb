@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class Importers101to111
 
-    ''' <summary>The failed sale TX002 and the "Card:" line give no rows; the sale's fee is a row of its own; the sale's memo is its payment type.</summary>
+    ''' <summary>The failed sale TX002 and the "Card:" line give no rows; the sale's fee is a row of its own; the sale's memo is its payment type. The short "Card:,1234" line that comes first gives the rows' account, without an error.</summary>
     <Fact>
     Public Sub SumUpLoadsSuccessfulSaleAndItsFee()
         Using form As Form1 = TheProgram.Start()
@@ -17,6 +17,8 @@ Public Class Importers101to111
             Assert.Equal("POS", CStr(rows(0)("Memo")))
             Assert.Equal(-0.24D, CDec(rows(1)("Amount")))
             Assert.Equal("FEE", CStr(rows(1)("TRNTYPE")))
+            Assert.Equal({"XXXXX1234", "XXXXX1234"}, rows.Select(Function(r) CStr(r("Account"))).ToArray)
+            Assert.DoesNotContain(TheProgram.Dialogs, Function(d) d.StartsWith("Errors loading file."))
             Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
             Assert.Equal("Current / Checking", CStr(account("AcType")))
             Assert.Equal(12.26D, CDec(account("Balance")))

@@ -23,6 +23,23 @@ Public Class StripeTests
         End Using
     End Sub
 
+    ''' <summary>A balance export's columns, fewer than the known header's and in another order, are found by the file's own header line.</summary>
+    <Fact>
+    Public Sub CsvBalanceExportReadsColumnsByItsOwnHeader()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "Stripe.dll", TheProgram.Data("001/balance.csv"))
+            Dim rows = ByFitid(form)
+            Assert.Equal(2, rows.Count)
+            Assert.Equal(New Date(2023, 3, 16, 10, 45, 0), CDate(rows("ch_789")("Date")))
+            Assert.Equal(50D, CDec(rows("ch_789")("Amount")))
+            Assert.Equal("CREDIT", CStr(rows("ch_789")("TRNTYPE")))
+            Assert.Equal("John Smith", CStr(rows("ch_789")("Payee")))
+            Assert.Equal("Order 42", CStr(rows("ch_789")("Memo")))
+            Assert.Equal(-1.75D, CDec(rows("ch_789_FEE")("Amount")))
+            Assert.Equal("FEE", CStr(rows("ch_789_FEE")("TRNTYPE")))
+        End Using
+    End Sub
+
     ''' <summary>The file's !SPL header orders its columns unlike !TRNS: TRNS lines are read by the TRNS header.</summary>
     <Fact>
     Public Sub IifLoadsGeneralJournalWithItsFee()
