@@ -8,4 +8,18 @@ Public Class ProgramTests
             Assert.True(form.ToolStripComboBox1.Items.Count > 1)
         End Using
     End Sub
+
+    ''' <summary>Renaming one account in the accounts grid renames only that account's transactions.</summary>
+    <Fact>
+    Public Sub RenamingAnAccountRenamesOnlyItsTransactions()
+        Using form = TheProgram.Start()
+            TheProgram.Load(form, "OFXFile.dll", TheProgram.Data("007/two_accounts.ofx"))
+            Dim card = form.DataGridView3.Rows.Cast(Of DataGridViewRow).Single(Function(r) CStr(r.Cells("Name").Value) = "22222222")
+            form.DataGridView3.CurrentCell = card.Cells("Name")
+            form.DataGridView3.BeginEdit(True)
+            form.DataGridView3.EditingControl.Text = "Card"
+            form.DataGridView3.EndEdit()
+            Assert.Equal({"11111111", "11111111", "Card"}, TheProgram.Rows(form).Rows.Cast(Of DataRow).OrderBy(Function(r) CStr(r("FITID"))).Select(Function(r) CStr(r("Account"))))
+        End Using
+    End Sub
 End Class

@@ -59,6 +59,24 @@ Public Class WriterTests
         End Using
     End Sub
 
+    ''' <summary>Two statements in one load whose totals cancel out, so no closing balance is set (0): each
+    ''' statement's LEDGERBAL is its own account's total, and the bank's BALLIST stays with the bank.</summary>
+    <Fact>
+    Public Sub Ofx202GivesEachAccountItsOwnLedgerBalance()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "OFXFile.dll", TheProgram.Data("007/two_accounts.ofx"))
+            Assert.Equal(0D, CDec(form.DataGridView2(1, 3).Value))
+            form.OFX2.Checked = True
+            Dim ofx = XDocument.Load(Save(form.OFX, ".ofx"))
+            Dim bank As XElement = ofx.Descendants("STMTRS").Single()
+            Dim card As XElement = ofx.Descendants("CCSTMTRS").Single()
+            Assert.Equal("350.00", bank.Element("LEDGERBAL").Element("BALAMT").Value)
+            Assert.Equal(2, bank.Element("BALLIST").Elements("BAL").Count)
+            Assert.Equal("-350.00", card.Element("LEDGERBAL").Element("BALAMT").Value)
+            Assert.Null(card.Element("BALLIST"))
+        End Using
+    End Sub
+
     ''' <summary>1.02 with SGML: leaf values lose their closing tags; the file loads back through OFX File.</summary>
     <Fact>
     Public Sub Ofx102SgmlLoadsBackThroughOfxFile()
