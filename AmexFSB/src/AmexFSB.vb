@@ -75,6 +75,7 @@ Public Class AmexFSB
                     End Using
                     oleDbConnection.Close()
                 Catch ex As Exception
+                    oleDbConnection.Dispose()
                     MessageBox.Show("Error connecting to Excel file." & vbCrLf & ex.Message, "Excel Error.",
                                     MessageBoxButtons.OK,
                                     MessageBoxIcon.Error)

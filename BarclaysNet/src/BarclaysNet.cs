@@ -96,6 +96,7 @@ namespace BarclaysNet
                 }
                 catch (Exception ex)
                 {
+                    dbCon.Dispose();
                     MessageBox.Show("Error connecting to Excel file.\r\n" + ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                     return null; // If we cannot connect to the file there is nothing further to do, so quit the process.
                 }

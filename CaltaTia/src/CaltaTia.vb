@@ -118,6 +118,7 @@ Public Class CaltaTia
                 End Using
                 ExcelCn.Close()
             Catch ex As Exception
+                ExcelCn.Dispose()
                 MessageBox.Show("Error connecting to Excel file." & Chr(13) & Chr(10) & ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing
             End Try

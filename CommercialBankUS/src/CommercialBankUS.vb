@@ -97,6 +97,7 @@ Public Class CommercialBankUS
                 End Using
                 Conn.Close()
             Catch ex4 As Exception
+                Conn.Dispose()
                 MessageBox.Show("Error connecting to Excel file." & vbCrLf &
                                 ex4.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing

@@ -101,6 +101,7 @@ Public Class DALLALIN
 
                 excelConn.Close()
             Catch ex As Exception
+                excelConn.Dispose()
                 MessageBox.Show("Error connecting to Excel file." & vbNewLine & ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing
             End Try

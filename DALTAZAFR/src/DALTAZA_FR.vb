@@ -125,6 +125,7 @@ Public Class DALTAZA_FR
                 End Using
                 connection.Close()
             Catch ex As Exception
+                connection.Dispose()
                 MessageBox.Show("Error connecting to Excel file." + vbNewLine + ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing
             End Try

@@ -79,6 +79,7 @@ Public Class NormeRio
                 conx.Close()
 
             Catch ex As Exception
+                conx.Dispose()
                 MessageBox.Show("Error connecting to Excel file." & vbCrLf & ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing
             End Try

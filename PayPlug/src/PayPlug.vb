@@ -73,6 +73,7 @@ Public Class PayPlug
                 End Using
                 con.Close()
             Catch ex As Exception
+                con.Dispose()
                 MessageBox.Show("Error connecting to Excel file." & vbCrLf &
                                 ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Return Nothing

@@ -131,6 +131,7 @@ namespace SelteLio
                 }
                 catch (Exception ex)
                 {
+                    oleDbConnection.Dispose();
                     ProjectData.SetProjectError(ex);
                     MessageBox.Show("Error connecting to Excel file.\r\n" + ex.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                     ProjectData.ClearProjectError();
