@@ -61,8 +61,7 @@ namespace MWEF
 
                 if (line.ShowDialog() == DialogResult.OK)
                 {
-                    // Both tables are cleared only after a file is chosen, so cancelling keeps the
-                    // previous import.
+                    // Both tables are cleared only after a file is chosen; cancelling returns null.
                     table.Rows.Clear();
                     AccountsT.Rows.Clear();
 
@@ -149,6 +148,10 @@ namespace MWEF
                             }
                         }
                     }
+                }
+                else
+                {
+                    return null;
                 }
             }
 

@@ -113,7 +113,7 @@ namespace RabobankNL
                 if (openFileDialog.ShowDialog() == DialogResult.OK)
                 {
                     // Both tables are cleared only after the user confirms a file. Cancelling
-                    // leaves the previous data intact.
+                    // returns null.
                     table.Rows.Clear();
                     accounts.Clear();
                     filePath = openFileDialog.FileName;
@@ -239,6 +239,10 @@ namespace RabobankNL
                             }
                         }
                     }
+                }
+                else
+                {
+                    return null;
                 }
             }
 

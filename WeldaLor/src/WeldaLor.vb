@@ -102,9 +102,8 @@ Public Class WeldaLor
                 .Filter = "Galtatia Credit Card File (*.csv,*.txt,*.tsv,*.xls,*.xlsx)|*.csv;*.txt;*.tsv;*.xls;*.xlsx"}
 
             If (dialog.ShowDialog() = DialogResult.OK) Then
-                ' The tables are cleared only after a file is chosen. On cancel this block is
-                ' skipped and the checks below run on dt as it was passed in; an empty table
-                ' returns Nothing.
+                ' The tables are cleared only after a file is chosen. On cancel nothing is
+                ' loaded and Nothing is returned.
                 dt.Rows.Clear()
                 acDt.Rows.Clear()
                 ' The currency passed in args is replaced, and GBP becomes the fallback for
@@ -1423,6 +1422,8 @@ Public Class WeldaLor
                 End If
 
                 tDescDict = Nothing
+            Else
+                Return Nothing
             End If
         End Using
 
