@@ -170,7 +170,7 @@ Public Class BririVio
                                         Dim payee As String = data(10).Trim
                                         newRow("Payee") = payee
                                         Dim RgxUrl As New Regex(".{0,32}")
-                                        If Not (From x As DataRow In payeeTable.Rows Select CStr(x.Item("NAME"))).ToList.Contains(payee) Then
+                                        If Not (From x As DataRow In payeeTable.Rows Select CStr(x.Item("NAME"))).ToList.Contains(RgxUrl.Match(Regex.Replace(payee.Trim(), "\s+", " ")).Value.Trim()) Then
                                             Dim newpayee As DataRow = payeeTable.NewRow
                                             ' Whitespace runs collapse to one space, and the
                                             ' stored name keeps at most its first 32 characters.

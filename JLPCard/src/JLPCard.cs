@@ -413,7 +413,7 @@ namespace JLPCard
 
                             // Names already in the payee table are skipped, compared on the name
                             // part before the first "|".
-                            if (!payeeTable.Rows.Cast<DataRow>().Select((x) => Conversions.ToString(x["NAME"])).ToList().Contains(p.Split('|').First()))
+                            if (!payeeTable.Rows.Cast<DataRow>().Select((x) => Conversions.ToString(x["NAME"])).ToList().Contains(charLimit.Match(Regex.Replace(p.Split('|').First().Trim(), @"\s+", " ")).Value.Trim()))
                             {
                                 var row = payeeTable.NewRow();
                                 row["NAME"] = charLimit.Match(Regex.Replace(p.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();

@@ -410,7 +410,7 @@ Public Class OFXFile : Implements IBasicInterface
                             Try
                                 ' Existing payees
                                 Dim exPayess As List(Of String) = (From p In Payees.Rows Select CStr(CType(p, DataRow)("NAME"))).ToList
-                                If Not exPayess.Contains(Trn...<PAYEE>...<NAME>.Value.Trim) Then
+                                If Not exPayess.Contains(Regex.Replace(Trn...<PAYEE>...<NAME>.Value.Trim, "\s+", " ")) Then
                                     Dim row As DataRow = Payees.NewRow
                                     row("NAME") = Regex.Replace(Trn...<PAYEE>...<NAME>.Value.Trim, "\s+", " ")
                                     row("ADDR1") = Regex.Replace(Trn...<PAYEE>...<ADDR1>.Value.Trim, "\s+", " ")

@@ -250,7 +250,7 @@ Public Class QIFFile : Implements IBasicInterface
                                 ' over payeeTable, so a payee added here is seen by later records
                                 ' and not added twice.
                                 ddates = oqitems.Keys.Where(Function(x) x.StartsWith("AD")).Select(Function(x) x).ToList
-                                If ddates.Count > 0 AndAlso Not IsDBNull(nrow("Payee")) AndAlso Not existingPayees.Contains(nrow("Payee")) Then
+                                If ddates.Count > 0 AndAlso Not IsDBNull(nrow("Payee")) AndAlso Not existingPayees.Contains(Regex.Replace(nrow("Payee"), "\s+", " ")) Then
                                     Dim ptrw = payeeTable.NewRow
                                     ptrw("NAME") = Regex.Replace(nrow("Payee"), "\s+", " ")
                                     For Each n In ddates

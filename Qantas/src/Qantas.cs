@@ -253,7 +253,7 @@ namespace Qantas
             {
                 try
                 {
-                    if (!pnames.Contains(name))
+                    if (!pnames.Contains(limit_32.Match(name.Trim()).Value))
                     {
                         DataRow dr_payee = thetable.NewRow();
                         dr_payee["NAME"] = limit_32.Match(name.Trim()).Value;

@@ -270,7 +270,7 @@ Public Class Quicken
                         ' 32.
                         Dim nameRegex As New Regex(".{0,32}")
                         For Each pay In payeeList
-                            If Not String.IsNullOrEmpty(pay) AndAlso Not payeeTable.Rows.Cast(Of DataRow).Select(Function(x) CStr(x("NAME"))).ToList.Contains(pay) Then
+                            If Not String.IsNullOrEmpty(pay) AndAlso Not payeeTable.Rows.Cast(Of DataRow).Select(Function(x) CStr(x("NAME"))).ToList.Contains(nameRegex.Match(Regex.Replace(pay.Trim, "\s+", " ")).Value.Trim) Then
                                 Dim payeeRow As DataRow = payeeTable.NewRow
                                 ' replaces multiple whitespace characters with a single whitespace (" ") character
                                 payeeRow("NAME") = nameRegex.Match(Regex.Replace(pay.Trim, "\s+", " ")).Value.Trim

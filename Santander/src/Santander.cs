@@ -320,7 +320,7 @@ namespace Santander
                         // while the stored name is normalized and cut, so two long names with the
                         // same first 32 characters can both be added.
                         if (!string.IsNullOrEmpty(payee) && !(from x in payeeTable.Rows.Cast<object>()
-                                                            select Conversions.ToString(((DataRow)x)["NAME"])).ToList().Contains(payee))
+                                                            select Conversions.ToString(((DataRow)x)["NAME"])).ToList().Contains(regex.Match(Regex.Replace(payee.Trim(), "\\s+", " ")).Value.Trim()))
                         {
                             DataRow payeeRow = payeeTable.NewRow();
                             payeeRow["NAME"] = regex.Match(Regex.Replace(payee.Trim(), "\\s+", " ")).Value.Trim();

@@ -300,7 +300,7 @@ Public Class UOB_SG
                             ' Matching uses the untrimmed payee against stored names. A NAME cell
                             ' holding DBNull makes CStr throw, and that failure is counted in
                             ' errors.
-                            If Not payeeTable.Rows.Cast(Of Object).Select(Function(x) CStr(DirectCast(x, DataRow)("NAME"))).ToList.Contains(payee) Then
+                            If Not payeeTable.Rows.Cast(Of Object).Select(Function(x) CStr(DirectCast(x, DataRow)("NAME"))).ToList.Contains(payeeRegex.Match(Text.RegularExpressions.Regex.Replace(payee.Trim, "\s+", " ")).Value.Trim) Then
                                 Dim p As DataRow = payeeTable.NewRow
                                 ' Runs of whitespace collapse to one space, and the name is cut to
                                 ' its first 32 characters.

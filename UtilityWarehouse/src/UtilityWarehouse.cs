@@ -267,7 +267,7 @@ namespace UtilityWarehouse
 
                             // Add payee if not known yet, name cut to at most 32 characters
                             if (!payeeTable.Rows.Cast<object>().Select((object x) => Conversions.ToString(((DataRow)x)["NAME"])).ToList()
-                                .Contains(item.Split('|').First()))
+                                .Contains(payeeShortener.Match(Regex.Replace(item.Split('|').First().Trim(), @"\s+", " ")).Value.Trim()))
                             {
                                 DataRow payeeRow = payeeTable.NewRow();
                                 payeeRow["NAME"] = payeeShortener.Match(Regex.Replace(item.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();
