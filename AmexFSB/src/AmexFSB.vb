@@ -93,7 +93,7 @@ Public Class AmexFSB
                         Using lineParser As TextFieldParser = New TextFieldParser(
                                 New MemoryStream(
                                     Encoding.UTF8.GetBytes(CStr(dataRow(0)))),
-                                Encoding.GetEncoding(1252))
+                                Encoding.UTF8)
                             lineParser.Delimiters = New String() {";"}
                             lineParser.HasFieldsEnclosedInQuotes = True
                             amexRow = excelFilteredDataTable.NewRow()

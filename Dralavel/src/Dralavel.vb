@@ -125,7 +125,7 @@ Public Class Dralavel
                 ' A single-column row is treated as a whole ';'-delimited line and split into
                 ' fields.
                 If dsRow.ItemArray.Count < 2 Then
-                    Using txtParser As New TextFieldParser(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(CStr(dsRow(0)))), Encoding.GetEncoding(1252))
+                    Using txtParser As New TextFieldParser(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(CStr(dsRow(0)))), Encoding.UTF8)
                         txtParser.Delimiters = {";"}
                         txtParser.HasFieldsEnclosedInQuotes = True
                         row = ds2.NewRow
