@@ -198,6 +198,23 @@ Public Class Importers002to016
         End Using
     End Sub
 
+    ''' <summary>A "-$" amount, whose symbol the culture does not take, keeps its minus: a refund, as "-100.00" is.</summary>
+    <Fact>
+    Public Sub BrilaNexKeepsSignOfForeignSymbolAmount()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Using form As Form1 = TheProgram.Start()
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+            Try
+                TheProgram.Load(form, "BrilaNex.dll", TheProgram.Data("016/brilanex_usd.csv"))
+                Dim refund As DataRow = TheProgram.Rows(form).Rows.Cast(Of DataRow).Single()
+                Assert.Equal(5D, CDec(refund("Amount")))
+                Assert.Equal("CREDIT", CStr(refund("TRNTYPE")))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>Without the OLE DB provider an Excel file ends in the program's load-error box.</summary>
     <Theory>
     <InlineData("AmexFSB.dll")>

@@ -142,9 +142,10 @@ Public Class Importers053to069
         End Using
     End Sub
 
-    ''' <summary>The card layout (one account per card) and the current-account layout (balance from the last line).</summary>
+    ''' <summary>The card layout (one account per card; "." or "," decimals) and the current-account layout (balance from the last line).</summary>
     <Theory>
     <InlineData("068/068cc.csv", 2, "*****4321", -45.6, "COUNTDOWN AUCKLAND", "Credit Card", 54.4)>
+    <InlineData("068/068ccfr.csv", 2, "*****4321", -45.6, "COUNTDOWN AUCKLAND", "Credit Card", 54.4)>
     <InlineData("068/068cur.csv", 1, "38-9000-0123456-00", -120.0, "POWER BILL", "Checking", 1880.0)>
     Public Sub KiwiBankLoadsBothLayouts(file As String, count As Integer, acct As String, amount As Double, memo As String, acType As String, balance As Double)
         Using form As Form1 = TheProgram.Start()

@@ -23,11 +23,20 @@ Public Class Importers079to099
         End Using
     End Sub
 
-    ''' <summary>The account number comes from the rows; the header line gives no row.</summary>
-    <Fact>
-    Public Sub NatWestLoadsStatement()
+    ''' <summary>The account number comes from the rows; the header line gives no row. The file's "." amounts are read as such under a "," culture too.</summary>
+    <Theory>
+    <InlineData("en-GB")>
+    <InlineData("de-DE")>
+    Public Sub NatWestLoadsStatement(culture As String)
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
         Using form As Form1 = TheProgram.Start()
-            Dim rows = LoadRows(form, "NatWest.dll", "080/080.csv")
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+            Dim rows As List(Of DataRow)
+            Try
+                rows = LoadRows(form, "NatWest.dll", "080/080.csv")
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = before
+            End Try
             Assert.Equal(3, rows.Count)
             Assert.Equal(New Date(2024, 3, 5), CDate(rows(0)("Date")))
             Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
