@@ -144,7 +144,7 @@ Public Class Importers079to099
         End Using
     End Sub
 
-    ''' <summary>The account line gives the account; debits, credits, cheques and interest are typed; the newest balance closes.</summary>
+    ''' <summary>The account line gives the account; debits, credits, cheques and interest are typed; the newest balance closes; payees join the payee list.</summary>
     <Fact>
     Public Sub FensanorLoadsStatement()
         Using form As Form1 = TheProgram.Start()
@@ -158,6 +158,7 @@ Public Class Importers079to099
             Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
             Assert.Equal("12345678901", CStr(account("Name")))
             Assert.Equal(4512D, CDec(account("Balance")))
+            Assert.Contains(form.payeeTable.Rows.Cast(Of DataRow), Function(p) CStr(p("NAME")) = "JOHN SMITH")
         End Using
     End Sub
 
