@@ -60,7 +60,7 @@ Public Class NatWestOCR
     ''' load failure, or when no rows are imported.
     ''' </summary>
     Public Function LoadFile(args As System.Collections.Generic.Dictionary(Of String, Object)) As System.Collections.Generic.Dictionary(Of String, Object) Implements IBasicInterface.LoadFile
-        Dim accountsTable As DataTable = args("table")
+        Dim transactionsTable As DataTable = args("table")
         Dim FilePath As String = args("filePath")
         Dim currency As String = args("currency")
         Dim dateformat As String = args("dateFormat")
@@ -81,10 +81,10 @@ Public Class NatWestOCR
                 If .ShowDialog = Windows.Forms.DialogResult.OK Then
                     ' Earlier data is cleared only after a file is chosen, so cancelling leaves
                     ' the tables as they were.
-                    accountsTable.Rows.Clear()
+                    transactionsTable.Rows.Clear()
                     accounts.Clear()
-                    accountsTable.Columns("Account").DefaultValue = "0123456789"
-                    accountsTable.Columns("Currency").DefaultValue = currency
+                    transactionsTable.Columns("Account").DefaultValue = "0123456789"
+                    transactionsTable.Columns("Currency").DefaultValue = currency
                     If .FileName.ToLowerInvariant.EndsWith("xls") OrElse .FileName.ToLowerInvariant.EndsWith("xlsx") Then
                         Dim connect As OleDbConnection = GetConnection(.FileName)
                         Dim worksheet1 As New DataTable
@@ -113,9 +113,9 @@ Public Class NatWestOCR
                                 ' headers and blank rows are skipped.
                                 If IsDate(r(0)) Then
                                     Try
-                                        nRw = accountsTable.NewRow
+                                        nRw = transactionsTable.NewRow
                                         nRw("Date") = r(0)
-                                        If accountsTable.Columns.Contains("valueDate") Then nRw("valueDate") = r(If(IsDate(r(1)), 1, 0))
+                                        If transactionsTable.Columns.Contains("valueDate") Then nRw("valueDate") = r(If(IsDate(r(1)), 1, 0))
                                         ' When column 5 is empty the amount comes from column 6 as
                                         ' a positive value. Otherwise column 5 is negated, so
                                         ' 12.50 becomes -12.5. NumberStyles.Any accepts currency
@@ -149,7 +149,7 @@ Public Class NatWestOCR
                                         Else
                                             nRw("FITID") = r(2)
                                         End If
-                                        accountsTable.Rows.Add(nRw)
+                                        transactionsTable.Rows.Add(nRw)
                                     Catch ex As Exception
                                         ' An error mentioning FITID is taken as a duplicate ID.
                                         ' The row is flagged and given a suffix from a counter
@@ -160,7 +160,7 @@ Public Class NatWestOCR
                                             nRw("FITID") = String.Format("{0}_{1:D3}", nRw("FITID"), uniqueAccount)
                                             uniqueAccount += 1
                                             Try
-                                                accountsTable.Rows.Add(nRw)
+                                                transactionsTable.Rows.Add(nRw)
                                             Catch ex1 As Exception
                                             End Try
                                         End If
@@ -174,12 +174,12 @@ Public Class NatWestOCR
                 End If
             End With
         End Using
-        If accountsTable.Rows.Count > 0 Then
+        If transactionsTable.Rows.Count > 0 Then
             progressBar.Text = "Ready ... "
             ' This sorts only the view, and the Rows order is unchanged.
-            accountsTable.DefaultView.Sort = "Date, FITID ASC"
-            For Each acct In (From x In accountsTable.Rows Where Not IsDBNull(DirectCast(x, DataRow)("Account")) Select CStr(DirectCast(x, DataRow)("Account"))).ToArray.Distinct.ToArray
-                Dim total As Decimal = (From x In accountsTable.Rows Where CStr(DirectCast(x, DataRow)("Account")).Equals(acct) Select CDec(DirectCast(x, DataRow)("Amount"))).Sum
+            transactionsTable.DefaultView.Sort = "Date, FITID ASC"
+            For Each acct In (From x In transactionsTable.Rows Where Not IsDBNull(DirectCast(x, DataRow)("Account")) Select CStr(DirectCast(x, DataRow)("Account"))).ToArray.Distinct.ToArray
+                Dim total As Decimal = (From x In transactionsTable.Rows Where CStr(DirectCast(x, DataRow)("Account")).Equals(acct) Select CDec(DirectCast(x, DataRow)("Amount"))).Sum
                 aRow = accounts.NewRow
                 ' The order must match the columns of the accounts table.
                 aRow.ItemArray = {acct, acct, "Credit Card", currency, total}
@@ -187,8 +187,8 @@ Public Class NatWestOCR
             Next
             ' Sorted so that First and Last give the statement range; the rows exist, so the list
             ' is not empty.
-            Dim dates As List(Of Date) = (From x In accountsTable.Rows Where Not IsDBNull(DirectCast(x, DataRow)("Date")) Select CDate(DirectCast(x, DataRow)("Date"))).OrderBy(Function(q) q).ToList
-            Dim currencies As List(Of String) = (From x In accountsTable.Rows Where Not IsDBNull(DirectCast(x, DataRow)("Currency")) Select CStr(DirectCast(x, DataRow)("Currency"))).ToArray.Distinct.ToList
+            Dim dates As List(Of Date) = (From x In transactionsTable.Rows Where Not IsDBNull(DirectCast(x, DataRow)("Date")) Select CDate(DirectCast(x, DataRow)("Date"))).OrderBy(Function(q) q).ToList
+            Dim currencies As List(Of String) = (From x In transactionsTable.Rows Where Not IsDBNull(DirectCast(x, DataRow)("Currency")) Select CStr(DirectCast(x, DataRow)("Currency"))).ToArray.Distinct.ToList
             ' A single currency found in the rows replaces the requested one.
             If currencies.Count = 1 AndAlso Not currencies.First.Equals(currency) Then
                 currency = currencies.First
