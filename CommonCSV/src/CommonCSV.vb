@@ -192,8 +192,8 @@ Public Class CommonCSV
 
         Dim dtExcel As New DataTable
         Try
-          Dim connStr As OleDbConnection = Me.GetConnection(filePath)
-          If IsNothing(connStr) Then
+          Dim connection As OleDbConnection = Me.GetConnection(filePath)
+          If IsNothing(connection) Then
             '   1.0.1.7 : 30/Jan/21 - Add Excel file check
             MessageBox.Show("Cannot load Excel file without either:" & ControlChars.CrLf &
                             "1. Excel being installed." & ControlChars.CrLf &
@@ -204,17 +204,17 @@ Public Class CommonCSV
           End If
 
           Try
-            connStr.Open()
-            Dim dt As DataTable = connStr.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
+            connection.Open()
+            Dim dt As DataTable = connection.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
             ' Only the first table listed by the schema is loaded; other sheets are ignored.
-            Using oleAdapt As New OleDbDataAdapter("SELECT * FROM [" & CStr(dt.Rows(0)("TABLE_NAME")) & "]", connStr)
+            Using oleAdapt As New OleDbDataAdapter("SELECT * FROM [" & CStr(dt.Rows(0)("TABLE_NAME")) & "]", connection)
               oleAdapt.Fill(dtExcel)
             End Using
-            connStr.Close()
+            connection.Close()
           Catch se As Exception
             MessageBox.Show("Error connecting to Excel file." & vbCrLf & se.Message, "Excel Error.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             If DebugFlag Then File.AppendAllText(DebugLogFolder, $"{My.Computer.Clock.GmtTime} - XL - Error Connecting to Excel file - {se.Message} => {se.StackTrace}{vbCrLf}")
-            connStr.Dispose()
+            connection.Dispose()
             Return Nothing
           End Try
 
@@ -767,14 +767,14 @@ Public Class CommonCSV
     cnnCSV.DataSource = filepath
     cnnCSV.Add("Extended Properties", "Excel 12.0 Xml;HDR=YES")
 
-    Using connStr As New OleDbConnection(cnnCSV.ConnectionString)
-    connStr.Open()
-    Dim dt As DataTable = connStr.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
+    Using connection As New OleDbConnection(cnnCSV.ConnectionString)
+    connection.Open()
+    Dim dt As DataTable = connection.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, New Object() {Nothing, Nothing, Nothing, "TABLE"})
     Dim fsearchCommand = "SELECT * FROM [" + CStr(dt.Rows(0).Item("TABLE_NAME")) + "]"
-    Using oleAdapt As New OleDbDataAdapter(fsearchCommand, connStr)
+    Using oleAdapt As New OleDbDataAdapter(fsearchCommand, connection)
       oleAdapt.Fill(dtExcel)
     End Using
-    connStr.Close()
+    connection.Close()
     End Using
 
     Dim sw As New StringBuilder
