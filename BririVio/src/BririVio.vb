@@ -106,18 +106,10 @@ Public Class BririVio
                         End While
                         If table.Rows.Count = 0 Then
                             progress.Text = "ERROR: File does not contain any transactions that were successfully parsed."
-                            If errorMessages.Count > 0 Then
-                                Dim errorString As New StringBuilder()
-                                Array.ForEach(errorMessages.Keys.ToArray(), Sub(x)
-                                                                                errorString.Append(x & " (" & errorMessages(x) & ")" & vbNewLine)
-                                                                            End Sub)
-                                MessageBox.Show(errorString.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                                errorString.Length = 0
-                                errorMessages.Clear()
-                            End If
 
                             ' Leaves the Try with the parser already at the end of the file, so
-                            ' the outer loop stops and the function returns Nothing.
+                            ' the outer loop stops; the errors are shown at the end and the
+                            ' function returns Nothing.
                             Exit Try
                         End If
                         ' The check above guarantees at least one row, so First and Last have a
@@ -201,15 +193,6 @@ Public Class BririVio
                     End While
                     If table.Rows.Count = 0 Then
                         progress.Text = "ERROR: File does not contain any transactions that were successfully parsed."
-                        If errorMessages.Count > 0 Then
-                            Dim errorString As New StringBuilder()
-                            Array.ForEach(errorMessages.Keys.ToArray(), Sub(x)
-                                                                            errorString.Append(x & " (" & errorMessages(x) & ")" & vbNewLine)
-                                                                        End Sub)
-                            MessageBox.Show(errorString.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                            errorString.Length = 0
-                            errorMessages.Clear()
-                        End If
 
                         Exit Try
                     End If
