@@ -162,11 +162,12 @@ Public Class BririVio
                                         Dim payee As String = data(10).Trim
                                         newRow("Payee") = payee
                                         Dim RgxUrl As New Regex(".{0,32}")
-                                        If Not (From x As DataRow In payeeTable.Rows Select CStr(x.Item("NAME"))).ToList.Contains(RgxUrl.Match(Regex.Replace(payee.Trim(), "\s+", " ")).Value.Trim()) Then
+                                        Dim payeeName As String = RgxUrl.Match(Regex.Replace(payee.Trim(), "\s+", " ")).Value.Trim()
+                                        If Not (From x As DataRow In payeeTable.Rows Select CStr(x.Item("NAME"))).ToList.Contains(payeeName) Then
                                             Dim newpayee As DataRow = payeeTable.NewRow
                                             ' Whitespace runs collapse to one space, and the
                                             ' stored name keeps at most its first 32 characters.
-                                            newpayee("NAME") = RgxUrl.Match(Regex.Replace(payee.Trim(), "\s+", " ")).Value.Trim()
+                                            newpayee("NAME") = payeeName
                                             If data.Count > 11 AndAlso Not String.IsNullOrEmpty(data(11).Trim) Then newpayee("ADDR1") = data(11)
                                             If data.Count > 12 AndAlso Not String.IsNullOrEmpty(data(12).Trim) Then newpayee("POSTALCODE") = data(12)
                                             If data.Count > 13 AndAlso Not String.IsNullOrEmpty(data(13).Trim) Then newpayee("COUNTRY") = data(13)

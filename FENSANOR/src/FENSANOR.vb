@@ -316,9 +316,10 @@ Public Class FENSANOR
           If String.IsNullOrEmpty(pye) = True Then
             Continue For
           End If
-          If Not (From r In ipPayeeTable.Rows Select CStr(DirectCast(r, DataRow)("NAME"))).ToList.Contains(regex2.Match(Regex.Replace(pye.Trim, "\s+", " ")).Value.Trim) Then
+          Dim payeeName As String = regex2.Match(Regex.Replace(pye.Trim, "\s+", " ")).Value.Trim
+          If Not (From r In ipPayeeTable.Rows Select CStr(DirectCast(r, DataRow)("NAME"))).ToList.Contains(payeeName) Then
             Dim ipPayRow = ipPayeeTable.NewRow
-            ipPayRow("NAME") = regex2.Match(Regex.Replace(pye.Trim, "\s+", " ")).Value.Trim
+            ipPayRow("NAME") = payeeName
             ipPayeeTable.Rows.Add(ipPayRow)
           End If
         Catch ex As Exception

@@ -413,10 +413,11 @@ namespace JLPCard
 
                             // Names already in the payee table are skipped, compared on the name
                             // part before the first "|".
-                            if (!payeeTable.Rows.Cast<DataRow>().Select((x) => Conversions.ToString(x["NAME"])).ToList().Contains(charLimit.Match(Regex.Replace(p.Split('|').First().Trim(), @"\s+", " ")).Value.Trim()))
+                            string payeeName = charLimit.Match(Regex.Replace(p.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();
+                            if (!payeeTable.Rows.Cast<DataRow>().Select((x) => Conversions.ToString(x["NAME"])).ToList().Contains(payeeName))
                             {
                                 var row = payeeTable.NewRow();
-                                row["NAME"] = charLimit.Match(Regex.Replace(p.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();
+                                row["NAME"] = payeeName;
                                 row["ADDR1"] = p.Split('|')[1].Trim();
                                 // Falls back to the current UI region when the code from the file
                                 // is empty or unknown.

@@ -410,9 +410,10 @@ Public Class OFXFile : Implements IBasicInterface
                             Try
                                 ' Existing payees
                                 Dim exPayess As List(Of String) = (From p In Payees.Rows Select CStr(CType(p, DataRow)("NAME"))).ToList
-                                If Not exPayess.Contains(Regex.Replace(Trn...<PAYEE>...<NAME>.Value.Trim, "\s+", " ")) Then
+                                Dim payeeName As String = Regex.Replace(Trn...<PAYEE>...<NAME>.Value.Trim, "\s+", " ")
+                                If Not exPayess.Contains(payeeName) Then
                                     Dim row As DataRow = Payees.NewRow
-                                    row("NAME") = Regex.Replace(Trn...<PAYEE>...<NAME>.Value.Trim, "\s+", " ")
+                                    row("NAME") = payeeName
                                     row("ADDR1") = Regex.Replace(Trn...<PAYEE>...<ADDR1>.Value.Trim, "\s+", " ")
                                     row("CITY") = Regex.Replace(Trn...<PAYEE>...<CITY>.Value.Trim, "\s+", " ")
                                     row("STATE") = Regex.Replace(Trn...<PAYEE>...<STATE>.Value.Trim, "\s+", " ")

@@ -245,18 +245,18 @@ namespace Qantas
         private void AddPayess(string[] names, ref DataTable thetable)
         {
 
-            // Existing names are tracked as given, so duplicates are caught before truncation to
-            // 32 characters.
+            // Names are compared as they are stored, cut to 32 characters.
             var pnames = thetable.Rows.Cast<DataRow>().Select(x => Conversions.ToString(x["NAME"])).ToList();
 
             foreach (string name in names)
             {
                 try
                 {
-                    if (!pnames.Contains(limit_32.Match(name.Trim()).Value))
+                    string payeeName = limit_32.Match(name.Trim()).Value;
+                    if (!pnames.Contains(payeeName))
                     {
                         DataRow dr_payee = thetable.NewRow();
-                        dr_payee["NAME"] = limit_32.Match(name.Trim()).Value;
+                        dr_payee["NAME"] = payeeName;
                         thetable.Rows.Add(dr_payee);
                     }
                 }

@@ -316,9 +316,8 @@ namespace Santander
                 {
                     try
                     {
-                        // The duplicate check compares the untrimmed payee with existing names,
-                        // while the stored name is normalized and cut, so two long names with the
-                        // same first 32 characters can both be added.
+                        // The duplicate check compares the payee as it is stored, normalized and
+                        // cut to 32 characters.
                         if (!string.IsNullOrEmpty(payee) && !(from x in payeeTable.Rows.Cast<object>()
                                                             select Conversions.ToString(((DataRow)x)["NAME"])).ToList().Contains(regex.Match(Regex.Replace(payee.Trim(), "\\s+", " ")).Value.Trim()))
                         {

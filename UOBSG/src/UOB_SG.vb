@@ -297,14 +297,15 @@ Public Class UOB_SG
                     For Each payee In payees
                         Try
                             If String.IsNullOrEmpty(payee) Then Continue For
-                            ' Matching uses the untrimmed payee against stored names. A NAME cell
+                            ' Matching uses the payee as it is stored. A NAME cell
                             ' holding DBNull makes CStr throw, and that failure is counted in
                             ' errors.
-                            If Not payeeTable.Rows.Cast(Of Object).Select(Function(x) CStr(DirectCast(x, DataRow)("NAME"))).ToList.Contains(payeeRegex.Match(Text.RegularExpressions.Regex.Replace(payee.Trim, "\s+", " ")).Value.Trim) Then
+                            Dim payeeName As String = payeeRegex.Match(Text.RegularExpressions.Regex.Replace(payee.Trim, "\s+", " ")).Value.Trim
+                            If Not payeeTable.Rows.Cast(Of Object).Select(Function(x) CStr(DirectCast(x, DataRow)("NAME"))).ToList.Contains(payeeName) Then
                                 Dim p As DataRow = payeeTable.NewRow
                                 ' Runs of whitespace collapse to one space, and the name is cut to
                                 ' its first 32 characters.
-                                p("NAME") = payeeRegex.Match(Text.RegularExpressions.Regex.Replace(payee.Trim, "\s+", " ")).Value.Trim
+                                p("NAME") = payeeName
                                 payeeTable.Rows.Add(p)
                             End If
                         Catch ex As Exception

@@ -266,11 +266,12 @@ namespace UtilityWarehouse
                             }
 
                             // Add payee if not known yet, name cut to at most 32 characters
+                            string payeeName = payeeShortener.Match(Regex.Replace(item.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();
                             if (!payeeTable.Rows.Cast<object>().Select((object x) => Conversions.ToString(((DataRow)x)["NAME"])).ToList()
-                                .Contains(payeeShortener.Match(Regex.Replace(item.Split('|').First().Trim(), @"\s+", " ")).Value.Trim()))
+                                .Contains(payeeName))
                             {
                                 DataRow payeeRow = payeeTable.NewRow();
-                                payeeRow["NAME"] = payeeShortener.Match(Regex.Replace(item.Split('|').First().Trim(), @"\s+", " ")).Value.Trim();
+                                payeeRow["NAME"] = payeeName;
                                 // CITY is the last space-separated word of the place text.
                                 payeeRow["CITY"] = item.Split('|').Last().Trim().Split(' ').Last().Trim();
                                 // ADDR1 is the place with every occurrence of the city word

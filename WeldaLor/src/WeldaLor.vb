@@ -1526,9 +1526,10 @@ Public Class WeldaLor
                               ByVal code As String) As Boolean
         Try
 
-            If Not payeeTable.Rows.Cast(Of DataRow).ToList().Select(Function(x) CStr(x("NAME"))).ToList().Contains(limit_32.Match(name.Trim).Value) Then
+            Dim payeeName As String = limit_32.Match(name.Trim).Value
+            If Not payeeTable.Rows.Cast(Of DataRow).ToList().Select(Function(x) CStr(x("NAME"))).ToList().Contains(payeeName) Then
                 Dim nRow As DataRow = payeeTable.NewRow
-                nRow("NAME") = limit_32.Match(name.Trim).Value
+                nRow("NAME") = payeeName
                 If Not String.IsNullOrEmpty(city.Trim) Then nRow("CITY") = limit_32.Match(city.Trim).Value
                 If Not String.IsNullOrEmpty([state].Trim) Then nRow("STATE") = limit_5.Match([state].Trim).Value
                 If Not String.IsNullOrEmpty(code.Trim) Then nRow("POSTALCODE") = limit_11.Match(code.Trim).Value
