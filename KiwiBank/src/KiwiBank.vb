@@ -40,7 +40,7 @@ Public Class KiwiBank
                     ' "*****1234"; longer ones are kept as is.
                     NewRow("Account") = Arr(2).Trim().PadLeft(9, "*"c)
 
-                    ' If it uses , as the decimal separator, it's fr-CA. Otherwise, en-CA
+                    ' If it uses , as the decimal separator (a comma and no point), it's fr-CA. Otherwise, en-CA
                     NewRow("Amount") = Decimal.Parse(Arr(3).Trim(), NumberStyles.Currency, New Globalization.CultureInfo(If(Arr(3).Contains(",") AndAlso Not Arr(3).Contains("."), "fr-CA", "en-CA")))
                     ' Positive amounts are credits; negative amounts are debits.
                     NewRow("TRNTYPE") = If(CType(NewRow("Amount"), Decimal) > Decimal.Zero, "CREDIT", "DEBIT")
@@ -130,7 +130,7 @@ Public Class KiwiBank
 
                     NewRow("Account") = Arr(0).Trim()
 
-                    ' If it uses , as the decimal separator, it's fr-CA. Otherwise, en-CA
+                    ' If it uses , as the decimal separator (a comma and no point), it's fr-CA. Otherwise, en-CA
                     NewRow("Amount") = Decimal.Parse(Arr(13).Trim(), NumberStyles.Currency, New Globalization.CultureInfo(If(Arr(13).Contains(",") AndAlso Not Arr(13).Contains("."), "fr-CA", "en-CA")))
                     NewRow("TRNTYPE") = If(CType(NewRow("Amount"), Decimal) > Decimal.Zero, "CREDIT", "DEBIT")
 

@@ -118,9 +118,7 @@ Public Class StarMoney
                 Return Nothing
             End Try
             Dim dr1 As DataRow = Nothing
-            Dim xLines As New DataTable
-            xLines.Columns.AddRange(New DataColumn() {New DataColumn, New DataColumn, New DataColumn, New DataColumn,
-                                              New DataColumn, New DataColumn, New DataColumn, New DataColumn})
+            Dim xLines As DataTable
             For Each row In tblExcel.Rows
                 progress.Text = "Loading Star Money file .... line: " & CStr(tblExcel.Rows.IndexOf(row))
                 If row.ItemArray.Count < 2 Then
