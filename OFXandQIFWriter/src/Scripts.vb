@@ -141,7 +141,7 @@ Public Class Scripts
                         saveloc = Path.Combine(saveloc, "plugins")
                         saveloc = If(CStr(selButCell.Value) = "Download", saveloc, Path.Combine(saveloc, "upgrades"))
                         If Not Directory.Exists(saveloc) Then Directory.CreateDirectory(saveloc)
-                        saveloc = Path.Combine(saveloc, scriptFile)
+                        saveloc = Path.Combine(saveloc, Path.GetFileName(scriptFile))
                         Try
                             RemoveHandler wClient.DownloadFileCompleted, AddressOf DownloadFileCallback2
                         Catch ex As Exception
