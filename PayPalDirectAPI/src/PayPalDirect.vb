@@ -83,9 +83,13 @@ Partial Public Class PayPalDirect
         End Try
 
         Try
-            ' Carries earlier user settings over and saves them before any of them are read below.
-            My.Settings.Upgrade()
-            My.Settings.Save()
+            ' Carries earlier user settings over once, as UpdateFlag stays empty only until the
+            ' first save, and saves them before any of them are read below.
+            If String.IsNullOrEmpty(My.Settings.UpdateFlag) Then
+                My.Settings.Upgrade()
+                My.Settings.UpdateFlag = "Done"
+                My.Settings.Save()
+            End If
         Catch ex As Exception
         End Try
 

@@ -107,6 +107,18 @@ Namespace My
                 Me("ApiUrl") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property UpdateFlag() As String
+            Get
+                Return CType(Me("UpdateFlag"),String)
+            End Get
+            Set
+                Me("UpdateFlag") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
