@@ -47,9 +47,13 @@ Partial Public Class PayPalDirect
                             Dim _PostalCode = (From q In PayerName.Descendants() Where q.Name.LocalName = "PostalCode" Select q.Value).DefaultIfEmpty("N/A").FirstOrDefault
 
                             Dim itm = payeeTable.NewRow
-                            ' Throws when _Country is missing or not a known region code; the
-                            ' inner Catch then skips the row without adding it.
-                            Dim iso As New System.Globalization.RegionInfo(_Country)
+                            ' When _Country is missing or not a known region code, iso stays
+                            ' Nothing and the row takes the COUNTRY column's default.
+                            Dim iso As String = Nothing
+                            Try
+                                iso = New System.Globalization.RegionInfo(_Country).ThreeLetterISORegionName
+                            Catch ex As ArgumentException
+                            End Try
 
                             ' A state longer than five characters moves onto the city, and the
                             ' country replaces it, e.g. "Paris" with "Ile-de-France" becomes
@@ -73,7 +77,7 @@ Partial Public Class PayPalDirect
                                 If(String.IsNullOrEmpty(_City.Trim), "N/A", _City),
                                 If(String.IsNullOrEmpty(_State), _Country, _State),
                                 If(String.IsNullOrEmpty(_PostalCode), "N/A", _PostalCode),
-                                iso.ThreeLetterISORegionName,
+                                iso,
                                 PayerEmail}
 
                             payeeTable.Rows.Add(itm)

@@ -83,12 +83,16 @@ Partial Public Class PayPalDirect
                         paymentLocationCode = dXML.Descendants.Descendants.Where(Function(q) q.Name.LocalName = "Country").Select(Function(q) CStr(q).Trim).FirstOrDefault
                     End If
                     ' RegionInfo expects a region code such as "US", whose
-                    ' ThreeLetterISORegionName is "USA". An empty or unknown code throws, and the
-                    ' catch then leaves the row out of payeeTable.
-                    Dim paymentCountry As RegionInfo = New RegionInfo(paymentLocationCode)
+                    ' ThreeLetterISORegionName is "USA". With an empty or unknown code the row
+                    ' takes the COUNTRY column's default.
+                    Dim paymentCountry As String = Nothing
+                    Try
+                        paymentCountry = New RegionInfo(paymentLocationCode).ThreeLetterISORegionName
+                    Catch ex As ArgumentException
+                    End Try
                     ' The first column is left as Nothing. The rest are the merchant name,
                     ' location, location code, three-letter region and receiver.
-                    payeeRow.ItemArray = {Nothing, paymentDescription.Substring(0, 22).Trim, "N/A", paymentDescription.Substring(23), paymentLocationCode, "N/A", paymentCountry.ThreeLetterISORegionName, countryCode}
+                    payeeRow.ItemArray = {Nothing, paymentDescription.Substring(0, 22).Trim, "N/A", paymentDescription.Substring(23), paymentLocationCode, "N/A", paymentCountry, countryCode}
                     payeeTable.Rows.Add(payeeRow)
                 Catch ex As Exception
 

@@ -95,6 +95,8 @@ Public Class PayPalDirectTests
                 Assert.True(CBool(rows("6MB77311PZ0415286")("cb")))
                 Assert.False(CBool(ann("cb")))
                 Assert.Contains(form.payeeTable.Rows.Cast(Of DataRow), Function(p) CStr(p("NAME")) = "Ann Smith")
+                ' Bob Jones's payment has no country: his row takes the region of the user.
+                Assert.Contains(form.payeeTable.Rows.Cast(Of DataRow), Function(p) CStr(p("NAME")) = "Bob Jones" AndAlso CStr(p("COUNTRY")) = "GBR")
                 Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
                 Assert.Equal("Shop", CStr(account("Name")))
                 Assert.Equal("GBP", CStr(account("Currency")))
