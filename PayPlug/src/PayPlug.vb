@@ -227,33 +227,38 @@ Public Class PayPlug
                 While Not rl.EndOfData
                     Try
                         Dim cAmntCols = {"Montant", "Amount", "Refunded Amount", "Montant Remboursé"}.Intersect(header).Distinct.ToArray
-                        splated = rl.ReadFields()
+                        ' The rows are all read once here, so that every culture below is tried
+                        ' on each of them.
+                        Dim rows As New List(Of String())
+                        While Not rl.EndOfData
+                            rows.Add(rl.ReadFields)
+                        End While
                         For Each i In cAmntCols
                             Dim tempCulture As Globalization.CultureInfo = Nothing
-                            ' Trial order here starts with fr-FR. If no culture fits, the current
-                            ' culture is used below.
+                            ' Trial order here starts with fr-FR. The first culture under which the
+                            ' column's every non-empty cell parses is chosen; if none fits, the
+                            ' current culture is used below.
                             For Each c In {New Globalization.CultureInfo("fr-FR"), System.Globalization.CultureInfo.CurrentUICulture, System.Globalization.CultureInfo.CurrentCulture, New Globalization.CultureInfo("en-US")}
                                 tempCulture = c
                                 Dim dec As Decimal = 0
-                                While Not rl.EndOfData
-                                    splated = rl.ReadFields
-                                    For Each l In splated
+                                For Each splated In rows
+                                    For Each l In splated.Skip(Array.IndexOf(header, i)).Take(1)
                                         If Not String.IsNullOrEmpty(l.Trim) _
                                                 AndAlso Not Decimal.TryParse(l.ToString.Trim.Trim(separators).Trim, Globalization.NumberStyles.Number Or Globalization.NumberStyles.AllowCurrencySymbol, c, dec) Then
                                             tempCulture = Nothing
                                             Exit For
                                         End If
                                     Next
-                                    If Not IsNothing(tempCulture) Then
-                                        If {"Montant", "Amount"}.Contains(i) Then
-                                            amntCulture = c
-                                            Exit For
-                                        Else
-                                            refCulture = c
-                                            Exit For
-                                        End If
+                                Next
+                                If Not IsNothing(tempCulture) Then
+                                    If {"Montant", "Amount"}.Contains(i) Then
+                                        amntCulture = c
+                                        Exit For
+                                    Else
+                                        refCulture = c
+                                        Exit For
                                     End If
-                                End While
+                                End If
                             Next
                         Next
                     Catch ex As Exception

@@ -74,6 +74,17 @@ Public Class Importers079to099
         End Using
     End Sub
 
+    ''' <summary>Amounts with a decimal comma ("12,50") in a file full of text columns are read as fr-FR under the en-GB test culture, refunds too.</summary>
+    <Fact>
+    Public Sub PayPlugReadsDecimalCommaAmounts()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "PayPlug.dll", "084/084c.csv")
+            Assert.Equal({"pay_001", "pay_002"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal(-24.5D, CDec(rows(1)("Amount")))
+        End Using
+    End Sub
+
     ''' <summary>The test answers "Yes" to the split question: split rows keep the parent's payee, memo, type and reference;
     ''' debit splits are negative; a split after a split is kept; the line after a split group at the end loads.</summary>
     <Fact>
