@@ -55,6 +55,7 @@ Public Class UOB_SG
                 ' untouched, and LoadFile returns Nothing.
                 table.Rows.Clear()
                 accountTable.Rows.Clear()
+                actionDictionary.Clear()
                 Dim dates As New List(Of Date)
                 Dim headers As New List(Of String)
                 Using MyReader As New FileIO.TextFieldParser(filePath)
@@ -76,8 +77,8 @@ Public Class UOB_SG
                                             Case "D1"
                                                 For Each item In line
                                                     ' actionDictionary is a class field that LoadFile
-                                                    ' never clears, so it persists across calls on the
-                                                    ' same instance. A header name already present keeps
+                                                    ' clears once a file is chosen, so it starts empty
+                                                    ' for every load. A header name already present keeps
                                                     ' its first column index, and Array.IndexOf gives
                                                     ' the first match when a name repeats in the row.
                                                     If Not String.IsNullOrEmpty(item.Trim) AndAlso Not actionDictionary.ContainsKey(item.Trim) Then

@@ -202,8 +202,9 @@ on_error:
                             row = dt.NewRow()
                             row("Date") = dtDate
                             ' Leading "--" is removed, so "--12.50" becomes 12.50 (CREDIT).
-                            ' Parsing uses the current culture.
-                            row("Amount") = Decimal.Parse(line(6).Replace("--", String.Empty).Trim())
+                            ' Parsing uses the invariant culture, so the point is the decimal mark
+                            ' whatever the user's culture.
+                            row("Amount") = Decimal.Parse(line(6).Replace("--", String.Empty).Trim(), CultureInfo.InvariantCulture)
                             row("TRNTYPE") = If(CDec(row("Amount")) > 0, "CREDIT", "DEBIT")
                             If iCounter.ContainsKey(key) Then
                                 iCounter(key) = iCounter(key) + 1

@@ -48,6 +48,39 @@ Public Class Importers101to111
         End Using
     End Sub
 
+    ''' <summary>One importer object loads the marker file twice: the second load finds the column headers again and gives the same rows.</summary>
+    <Fact>
+    Public Sub UobLoadsTwiceWithOneImporter()
+        Using form As Form1 = TheProgram.Start()
+            Dim button = TheProgram.Load(form, "UOBSG.dll", TheProgram.Data("106/106a.csv"))
+            Dim type As Type = AppDomain.CurrentDomain.GetAssemblies.First(Function(a) a.FullName = CStr(button.Tag)).GetTypes.First(Function(t) t.Name = "UOB_SG")
+            Dim importer As Object = Activator.CreateInstance(type)
+            Dim table As DataTable = TheProgram.Rows(form).Clone, payees As New DataTable
+            payees.Columns.Add("NAME")
+            ' Its own file dialog is answered with the sample.
+            Using answerer As New Timer With {.Interval = 100}
+                AddHandler answerer.Tick, Sub()
+                                              For Each dialog In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList
+                                                  Dim fileName = TheProgram.All(dialog).OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                                                  If fileName Is Nothing Then
+                                                      dialog.Close()
+                                                  Else
+                                                      fileName.Text = TheProgram.Data("106/106a.csv")
+                                                      TheProgram.All(dialog).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                                                  End If
+                                              Next
+                                          End Sub
+                answerer.Start()
+                For pass = 1 To 2
+                    type.GetMethod("LoadFile").Invoke(importer, {New Dictionary(Of String, Object) From {
+                        {"table", table}, {"filePath", Nothing}, {"currency", "SGD"}, {"accounts", TheProgram.Accounts(form).Clone}, {"payeeTable", payees},
+                        {"defAccount", "1"}, {"progress", New ToolStripStatusLabel}, {"balances", New Dictionary(Of String, Double)}}})
+                    Assert.Equal({-12.5D, 1000D}, table.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray)
+                Next
+            End Using
+        End Using
+    End Sub
+
     ''' <summary>The header is no row; amounts are inverted ("($100.00)" is a payment in); the first line's balance is the account's.</summary>
     <Fact>
     Public Sub UsaaLoadsCardStatement()
@@ -67,11 +100,20 @@ Public Class Importers101to111
         End Using
     End Sub
 
-    ''' <summary>A file without a header is read by position from its first line; "--" marks money in.</summary>
-    <Fact>
-    Public Sub UsaaLoadsHeaderlessFileFromItsFirstLine()
+    ''' <summary>A file without a header is read by position from its first line; "--" marks money in. Its "." amounts are read as such under a "," culture too.</summary>
+    <Theory>
+    <InlineData("en-GB")>
+    <InlineData("de-DE")>
+    Public Sub UsaaLoadsHeaderlessFileFromItsFirstLine(culture As String)
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
         Using form As Form1 = TheProgram.Start()
-            Dim rows = TheProgram.LoadRows(form, "USAA.dll", "107/107c.csv")
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+            Dim rows As List(Of DataRow)
+            Try
+                rows = TheProgram.LoadRows(form, "USAA.dll", "107/107c.csv")
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = before
+            End Try
             Assert.Equal({"FITID20240305001", "FITID20240306001"}, rows.Select(Function(r) CStr(r("FITID"))).ToArray)
             Assert.Equal(-4.5D, CDec(rows(0)("Amount")))
             Assert.Equal("COFFEE SHOP", CStr(rows(0)("Payee")))
