@@ -221,13 +221,9 @@ namespace AmazonCSV
                                             // stays open and keeps collecting.
                                             if (DateTime.TryParseExact(postedDate, "yyyy-M-dTHH:mm:sszzz", CultureInfo.InvariantCulture, DateTimeStyles.None, out dateVal))
                                             {
-                                                // Groups that sum to exactly 0.0 are never written
-                                                // out and are never cleared, so later rows with a
-                                                // new key keep arriving at this check.
-                                                if (sRow[sRow.Keys.ElementAtOrDefault(0)] == 0.0)
-                                                {
-                                                }
-                                                else
+                                                // Groups that sum to exactly 0.0 are not written
+                                                // out; the row that closes any group starts the next.
+                                                if (sRow[sRow.Keys.ElementAtOrDefault(0)] != 0.0)
                                                 {
                                                     newRow = co.NewRow();
                                                     if (keyCount.ContainsKey(dateVal))
@@ -255,14 +251,14 @@ namespace AmazonCSV
                                                     // separately.
                                                     newRow["Account"] = defAccount + (string.IsNullOrEmpty(groupRow[16]) ? null : groupRow[16].Trim());
                                                     co.Rows.Add(newRow);
-                                                    principal = Operators.CompareString((string)data[23], "Principal", false) == 0;
-                                                    // The row that triggered the close starts the next
-                                                    // group with its own key, amount and posted date.
-                                                    postedDate = Conversions.ToString(data[17]);
-                                                    sRow.Clear();
-                                                    sRow.Add(Conversions.ToString(data[6]) + " " + Conversions.ToString(data[7]), Versioned.IsNumeric((object)data[24]) ? Conversions.ToDouble(Conversions.ToString(data[24])) : 0.0);
-                                                    groupRow = data;
                                                 }
+                                                principal = Operators.CompareString((string)data[23], "Principal", false) == 0;
+                                                // The row that triggered the close starts the next
+                                                // group with its own key, amount and posted date.
+                                                postedDate = Conversions.ToString(data[17]);
+                                                sRow.Clear();
+                                                sRow.Add(Conversions.ToString(data[6]) + " " + Conversions.ToString(data[7]), Versioned.IsNumeric((object)data[24]) ? Conversions.ToDouble(Conversions.ToString(data[24])) : 0.0);
+                                                groupRow = data;
                                             }
                                             else
                                             {
@@ -312,6 +308,10 @@ namespace AmazonCSV
                         // carry a zero-padded counter, so they sort in the order they were added.
                         co.DefaultView.Sort = "Date,FITID ASC";
 
+                        // Rows that could not be read are reported as when no row was added.
+                        if (errorMessages.Count > 0)
+                            MessageBox.Show(string.Concat(errorMessages.Keys.Select(x => x + " (" + Conversions.ToString(errorMessages[x]) + ")\r\n")), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+
                         progress.Text = "Ready ...";
                         return new Dictionary<string, object>()
                     {
@@ -323,8 +323,7 @@ namespace AmazonCSV
                     };
                     }
 
-                    // Reached only when no rows were added. If rows were produced, errors are
-                    // returned without ever being shown.
+                    // Reached only when no rows were added.
                     if (errorMessages.Count > 0)
                     {
                         StringBuilder sb;

@@ -85,6 +85,30 @@ namespace CSTests
             Assert.Equal(new DateTime(2023, 3, 7), ((DateTime)rows["333-CCC"]["Date"]).Date);
         }
 
+        /// <summary>A group whose lines sum to zero is left out; the groups after it are still written.</summary>
+        [Fact]
+        public void AmazonSettlementSkipsOnlyTheZeroGroup()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "AmazonCSV.dll", TheProgram.Data("013/settlement-zero.txt"));
+            var rows = TheProgram.Rows(form).Rows.Cast<DataRow>().ToDictionary(r => (string)r["Payee"]);
+            Assert.Equal(new[] { "222-BBB", "333-CCC" }, rows.Keys.OrderBy(k => k));
+            Assert.Equal(new DateTime(2023, 3, 6), ((DateTime)rows["222-BBB"]["Date"]).Date);
+            Assert.Equal(10m, (decimal)rows["222-BBB"]["Amount"]);
+            Assert.Equal(new DateTime(2023, 3, 7), ((DateTime)rows["333-CCC"]["Date"]).Date);
+            Assert.Equal(-3m, (decimal)rows["333-CCC"]["Amount"]);
+        }
+
+        /// <summary>A settlement line whose amount cannot be read is reported, also when the other lines load.</summary>
+        [Fact]
+        public void AmazonSettlementReportsUnreadableLineBesideLoadedOnes()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "AmazonCSV.dll", TheProgram.Data("013/settlement-bad.txt"));
+            Assert.Equal(2, TheProgram.Rows(form).Rows.Count);
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Errors loading file."));
+        }
+
         /// <summary>The header layout: de-DE amounts, charges negated, the payee is the text before '*'.</summary>
         [Fact]
         public void AmexDELoadsStatement()
