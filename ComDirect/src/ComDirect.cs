@@ -91,7 +91,7 @@ namespace ComDirect
                             colDict.Add("Amount", Array.IndexOf(iFields, iFields.Where(x => x.StartsWith("Umsatz in")).Select(x => x).FirstOrDefault()));
                             // The currency is the last three characters of that header, so "Umsatz
                             // in EUR" gives "EUR".
-                            currCode = iFields.Where(x => x.StartsWith("Umsatz in")).Select(x => x).FirstOrDefault().Trim().Substring(iFields.Where(x => x.StartsWith("Umsatz in")).Select(x => x).FirstOrDefault().Trim().Length - 3);
+                            currCode = iFields.Where(x => x.StartsWith("Umsatz in")).Select(x => x).FirstOrDefault()?.Trim().Substring(iFields.Where(x => x.StartsWith("Umsatz in")).Select(x => x).FirstOrDefault().Trim().Length - 3);
 
                             // catch column headers
                         }
@@ -251,6 +251,9 @@ namespace ComDirect
                 var cCodes = iTable.Rows.Cast<object>().Where(x => !Information.IsDBNull(((DataRow)x)["Currency"])).Select(x => Conversions.ToString(((DataRow)x)["Currency"])).ToArray().Distinct().ToList();
                 // When all rows share one currency, that currency becomes the primary one.
                 if (cCodes.Count == 1 && !cCodes.First().Equals(currCode)) currCode = cCodes.First();
+                // Lines that could not be read are reported as when no row was read.
+                if (iDict.Keys.Count > 0)
+                    _ = MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", iDict.Keys.ToArray().Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
 
                 GC.WaitForPendingFinalizers();
                 GC.Collect();

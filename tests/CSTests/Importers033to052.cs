@@ -74,5 +74,26 @@ namespace CSTests
             Assert.Equal(0, TheProgram.Rows(form).Rows.Count);
             Assert.Contains(report, string.Join("\n", TheProgram.Dialogs) + "\n" + TheProgram.Status(form));
         }
+
+        /// <summary>ComDirect: a header without an "Umsatz in" column loads no rows and ends in no script error.</summary>
+        [Fact]
+        public void ComDirectWithoutAmountColumnLoadsNothing()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "ComDirect.dll", TheProgram.Data("043/043noamount.csv"));
+            Assert.Equal(0, TheProgram.Rows(form).Rows.Count);
+            Assert.Empty(TheProgram.Dialogs);
+            Assert.Contains("No transactions found.", TheProgram.Status(form));
+        }
+
+        /// <summary>ComDirect: a malformed line is reported, also when the other lines load.</summary>
+        [Fact]
+        public void ComDirectReportsMalformedLineBesideLoadedOnes()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "ComDirect.dll", TheProgram.Data("043/043malformed.csv"));
+            Assert.Equal(2, TheProgram.Rows(form).Rows.Count);
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Error parsing file."));
+        }
     }
 }
