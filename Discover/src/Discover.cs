@@ -150,6 +150,10 @@ namespace Discover
                 if (allCurrencies.Count == 1 && !allCurrencies.First().Equals(currency))
                     currency = allCurrencies.First();
 
+                // Rows that could not be read are reported as when nothing is imported.
+                if (errMessage.Keys.Count > 0)
+                    MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", errMessage.Keys.Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
 

@@ -87,6 +87,16 @@ namespace CSTests
             Assert.Equal(74.01m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
+        /// <summary>A row whose amount cannot be read is reported, also when the other rows load.</summary>
+        [Fact]
+        public void DiscoverReportsUnreadableRowBesideLoadedOnes()
+        {
+            using var form = TheProgram.Start();
+            var rows = Load(form, "Discover.dll", "056/056bad.csv");
+            Assert.Equal(new[] { "FITID20240305001", "FITID20240307001" }, rows.Keys.OrderBy(k => k));
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Error parsing file."));
+        }
+
         /// <summary>The account comes from the file name; a file without a balance column starts at 0.</summary>
         [Theory]
         [InlineData("058/Statement_12345678.csv", 2, "12345678", 987.5)]
