@@ -81,11 +81,11 @@ public class USAAUS : IBasicInterface
                 {
                     while (!parser.EndOfData)
                     {
-                        // Reading happens outside the try, so a malformed line throws out of the
-                        // loop instead of being counted as a row error.
-                        fields = parser.ReadFields();
+                        // Reading happens inside the try, so a malformed line is counted as a row
+                        // error and the loop goes on with the next line.
                         try
                         {
+                            fields = parser.ReadFields();
                             Type dateType = typeof(DateTime);
                             string methodName = "TryParseExact";
                             object[] lateArgs = new object[5];
@@ -319,6 +319,10 @@ public class USAAUS : IBasicInterface
                     currency = Enumerable.First(currencyList);
                 }
 
+                // Rows that could not be read are reported as when nothing parsed.
+                if (errors.Keys.Count > 0)
+                    MessageBox.Show($"The following errors occured:{Environment.NewLine}{Environment.NewLine}{string.Join(Environment.NewLine, Enumerable.Take(Enumerable.ToArray(errors.Keys), 5))}{Environment.NewLine}", "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+
                 // A forced collection after the import runs.
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
@@ -343,8 +347,7 @@ public class USAAUS : IBasicInterface
                 };
             }
 
-            // Errors are shown only when nothing parsed. Partial successes return without
-            // reporting the skipped rows.
+            // Nothing parsed: the errors are shown and null is returned.
             if (errors.Keys.Count > 0)
             {
                 try

@@ -136,6 +136,17 @@ namespace CSTests
             Assert.Equal(75.5m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
+        /// <summary>A malformed line in the named-column layout is reported and dropped; the lines after it load.</summary>
+        [Fact]
+        public void UsaaUsReportsMalformedLineAndLoadsTheRest()
+        {
+            using var form = TheProgram.Start();
+            var rows = TheProgram.LoadRows(form, "USAAUS.dll", "109/109c.csv");
+            Assert.Equal(new[] { "FITID20240305001", "FITID20240307001" }, rows.Select(r => (string)r["FITID"]));
+            Assert.Equal(1000m, (decimal)rows[1]["Amount"]);
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Error parsing file."));
+        }
+
         /// <summary>The zero line is dropped; the unreadable amount is reported and dropped.</summary>
         [Fact]
         public void UtilityWarehouseDropsZeroAndReportsBadAmount()
