@@ -102,11 +102,11 @@ Public Class QIFFile : Implements IBasicInterface
                     If line.Trim() = "!Type:Cat" Then
                         Do
                             line = st.ReadLine
-                            If line.Trim.StartsWith("!") Then Exit Do
+                            If line.Trim.StartsWith("!") Then nobule = True : Exit Do
                             If line.StartsWith("N") Then
                                 cflag = line.Substring(1).Trim
                                 line = st.ReadLine
-                                If line.StartsWith("D") Then
+                                If Not IsNothing(line) AndAlso line.StartsWith("D") Then
                                     If line.Trim.Length > 1 Then cflagc.Add(cflag, line.Substring(1).Trim)
                                 End If
                             End If
@@ -176,7 +176,7 @@ Public Class QIFFile : Implements IBasicInterface
                                 Next
                             End If
                         End If
-                    Loop
+                    Loop Until st.EndOfStream
 
                 ElseIf sfdt.Contains(line.Trim) Then
                     ' Bank maps to Current / Checking, Oth L to Savings / Deposit, and Cash, CC

@@ -64,6 +64,29 @@ Public Class Importers002to016
         End Using
     End Sub
 
+    ''' <summary>A file that ends inside an account block with no closing caret still loads the records before it.</summary>
+    <Fact>
+    Public Sub QIFFileEndsInsideAnAccountBlock()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "QIFFile.dll", TheProgram.Data("005/unclosed.qif"))
+            Dim tesco As DataRow = TheProgram.Rows(form).Rows.Cast(Of DataRow).Single()
+            Assert.Equal(-12.5D, CDec(tesco("Amount")))
+            Assert.Equal("TESCO STORES", CStr(tesco("Payee")))
+        End Using
+    End Sub
+
+    ''' <summary>The section after a category list loads and uses its descriptions; a list ending in an N line at the end of file is no error.</summary>
+    <Fact>
+    Public Sub QIFFileLoadsTheSectionAfterACategoryList()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "QIFFile.dll", TheProgram.Data("005/categories.qif"))
+            Dim tesco As DataRow = TheProgram.Rows(form).Rows.Cast(Of DataRow).Single()
+            Assert.Equal(-12.5D, CDec(tesco("Amount")))
+            Assert.Equal("Groceries", CStr(tesco("Memo")))
+            Assert.DoesNotContain(TheProgram.Dialogs, Function(d) d.Contains("Script Error"))
+        End Using
+    End Sub
+
     ''' <summary>The account comes from the file name; the Type code gives TRNTYPE; an undated line is reported.</summary>
     <Fact>
     Public Sub DaltazaUKLoadsTypedLayout()
