@@ -90,6 +90,7 @@ Public Class FairFX
 
                             If Not String.IsNullOrEmpty(dataArr(13).Trim) Then transRow("Payee") = dataArr(13).Trim
                             OFXTable.Rows.Add(transRow)
+                            newPayees.Add(dataArr(13).Trim)
                             ' A value in column 12 adds a separate FEE row. Its FITID is the
                             ' parent's plus "_FEE", its Reference is the parent's FITID, and its
                             ' sign follows the same column 9 rule.

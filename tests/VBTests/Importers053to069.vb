@@ -30,6 +30,8 @@ Public Class Importers053to069
     <Fact>
     Public Sub FairFXLoadsTwoLinesOnOneDay()
         Using form As Form1 = TheProgram.Start()
+            ' The payee list is kept between runs, so an earlier run's entry is taken out first.
+            form.payeeTable.Rows.Cast(Of DataRow).Where(Function(p) CStr(p("NAME")) = "CAFE DE PARIS").ToList.ForEach(Sub(p) form.payeeTable.Rows.Remove(p))
             TheProgram.Load(form, "FairFX.dll", TheProgram.Data("057/057.csv"))
             Dim rows = ByFitid(form)
             Assert.Equal(3, rows.Count)
@@ -46,6 +48,7 @@ Public Class Importers053to069
             Assert.Equal("My Euro Card", CStr(Account(form)("Name")))
             Assert.Equal("EUR", CStr(Account(form)("Currency")))
             Assert.Equal(95.4D, CDec(Account(form)("Balance")))
+            Assert.Contains(form.payeeTable.Rows.Cast(Of DataRow), Function(p) CStr(p("NAME")) = "CAFE DE PARIS")
         End Using
     End Sub
 
