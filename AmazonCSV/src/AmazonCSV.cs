@@ -288,6 +288,16 @@ namespace AmazonCSV
                         }
                     }
 
+                    // Rows that could not be read are reported, whether or not others were added.
+                    if (errorMessages.Count > 0)
+                    {
+                        StringBuilder sb;
+                        sb = new StringBuilder();
+                        Array.ForEach(errorMessages.Keys.ToArray(), x => sb.Append(x + " (" + Conversions.ToString(errorMessages[x]) + ")\r\n"));
+                        MessageBox.Show(sb.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
+                        sb.Length = 0;
+                    }
+
                     if (co.Rows.Count > 0)
                     {
                         // One accounts row per distinct "Account" value. Rows with null accounts
@@ -308,10 +318,6 @@ namespace AmazonCSV
                         // carry a zero-padded counter, so they sort in the order they were added.
                         co.DefaultView.Sort = "Date,FITID ASC";
 
-                        // Rows that could not be read are reported as when no row was added.
-                        if (errorMessages.Count > 0)
-                            MessageBox.Show(string.Concat(errorMessages.Keys.Select(x => x + " (" + Conversions.ToString(errorMessages[x]) + ")\r\n")), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
-
                         progress.Text = "Ready ...";
                         return new Dictionary<string, object>()
                     {
@@ -321,16 +327,6 @@ namespace AmazonCSV
                         {"multiCurrency",false },
                         { "accountNumber", null}
                     };
-                    }
-
-                    // Reached only when no rows were added.
-                    if (errorMessages.Count > 0)
-                    {
-                        StringBuilder sb;
-                        sb = new StringBuilder();
-                        Array.ForEach(errorMessages.Keys.ToArray(), x => sb.Append(x + " (" + Conversions.ToString(errorMessages[x]) + ")\r\n"));
-                        MessageBox.Show(sb.ToString(), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Asterisk);
-                        sb.Length = 0;
                     }
                 }
                 finally

@@ -229,6 +229,25 @@ namespace ComDirect
                 }               // Loop through lines
             }
 
+            // Only the first five distinct error messages are shown, whether or not rows were
+            // read; with none, the caller then receives null.
+            if (iDict.Keys.Count > 0)
+            {
+                try
+                {
+                    _ = MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", iDict.Keys.ToArray().Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                }
+                catch (InvalidEnumArgumentException ex)
+                {
+                }
+                catch (InvalidOperationException ex)
+                {
+                }
+                catch (ArgumentNullException ex)
+                {
+                }
+            }
+
             if (iTable.Rows.Count > 0)
             {
                 DataRow accRow = null;
@@ -251,9 +270,6 @@ namespace ComDirect
                 var cCodes = iTable.Rows.Cast<object>().Where(x => !Information.IsDBNull(((DataRow)x)["Currency"])).Select(x => Conversions.ToString(((DataRow)x)["Currency"])).ToArray().Distinct().ToList();
                 // When all rows share one currency, that currency becomes the primary one.
                 if (cCodes.Count == 1 && !cCodes.First().Equals(currCode)) currCode = cCodes.First();
-                // Lines that could not be read are reported as when no row was read.
-                if (iDict.Keys.Count > 0)
-                    _ = MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", iDict.Keys.ToArray().Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
 
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
@@ -273,24 +289,6 @@ namespace ComDirect
             }
             else
             {
-                // Only the first five distinct error messages are shown, and the caller then
-                // receives null.
-                if (iDict.Keys.Count > 0)
-                {
-                    try
-                    {
-                        _ = MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", iDict.Keys.ToArray().Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-                    }
-                    catch (InvalidEnumArgumentException ex)
-                    {
-                    }
-                    catch (InvalidOperationException ex)
-                    {
-                    }
-                    catch (ArgumentNullException ex)
-                    {
-                    }
-                }
                 return null;
             }
         }

@@ -118,6 +118,23 @@ namespace Discover
                 }
             }
 
+            // The first five distinct error messages are shown, whether or not rows were
+            // imported; with none, null is returned.
+            if (errMessage.Keys.Count > 0)
+            {
+                try
+                {
+                    MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", (from x in errMessage.Keys.ToArray()
+                                                                                                                                      select x).Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                }
+                catch (Exception ex1)
+                {
+                    ProjectData.SetProjectError(ex1);
+                    Exception ex2 = ex1;
+                    ProjectData.ClearProjectError();
+                }
+            }
+
             if (table.Rows.Count > 0)
             {
                 DataRow dataRow = accounts.NewRow();
@@ -150,10 +167,6 @@ namespace Discover
                 if (allCurrencies.Count == 1 && !allCurrencies.First().Equals(currency))
                     currency = allCurrencies.First();
 
-                // Rows that could not be read are reported as when nothing is imported.
-                if (errMessage.Keys.Count > 0)
-                    MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", errMessage.Keys.Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
 
@@ -168,25 +181,6 @@ namespace Discover
                 returnArgs.Add("multiCurrency", allCurrencies.Union(new string[] { currency }).Distinct().Count() > 1);
                 returnArgs.Add("accountNumber", null);
                 return returnArgs;
-            }
-            else
-            {
-                // Nothing is imported here; the first five distinct error messages are shown, and
-                // null is returned either way.
-                if (errMessage.Keys.Count > 0)
-                {
-                    try
-                    {
-                        MessageBox.Show(string.Format("The following errors occured:{0}{1}{2}{3}", "\r\n", "\r\n", string.Join("\r\n", (from x in errMessage.Keys.ToArray()
-                                                                                                                                          select x).Take(5)), "\r\n"), "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-                    }
-                    catch (Exception ex1)
-                    {
-                        ProjectData.SetProjectError(ex1);
-                        Exception ex2 = ex1;
-                        ProjectData.ClearProjectError();
-                    }
-                }
             }
             return null;
         }

@@ -276,6 +276,21 @@ public class USAAUS : IBasicInterface
                 }
             }
 
+            // The errors are shown whether or not anything parsed; with nothing, null is
+            // returned.
+            if (errors.Keys.Count > 0)
+            {
+                try
+                {
+                    MessageBox.Show($"The following errors occured:{Environment.NewLine}{Environment.NewLine}{string.Join(Environment.NewLine, Enumerable.Take(Enumerable.ToArray(errors.Keys), 5))}{Environment.NewLine}", "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                }
+                catch (Exception ex3)
+                {
+                    ProjectData.SetProjectError(ex3);
+                    ProjectData.ClearProjectError();
+                }
+            }
+
             if (table.Rows.Count > 0)
             {
                 DataRow accountRow = null;
@@ -319,10 +334,6 @@ public class USAAUS : IBasicInterface
                     currency = Enumerable.First(currencyList);
                 }
 
-                // Rows that could not be read are reported as when nothing parsed.
-                if (errors.Keys.Count > 0)
-                    MessageBox.Show($"The following errors occured:{Environment.NewLine}{Environment.NewLine}{string.Join(Environment.NewLine, Enumerable.Take(Enumerable.ToArray(errors.Keys), 5))}{Environment.NewLine}", "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-
                 // A forced collection after the import runs.
                 GC.WaitForPendingFinalizers();
                 GC.Collect();
@@ -345,20 +356,6 @@ public class USAAUS : IBasicInterface
                     },
                     { "accountNumber", null }
                 };
-            }
-
-            // Nothing parsed: the errors are shown and null is returned.
-            if (errors.Keys.Count > 0)
-            {
-                try
-                {
-                    MessageBox.Show($"The following errors occured:{Environment.NewLine}{Environment.NewLine}{string.Join(Environment.NewLine, Enumerable.Take(Enumerable.ToArray(errors.Keys), 5))}{Environment.NewLine}", "Error parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Hand);
-                }
-                catch (Exception ex3)
-                {
-                    ProjectData.SetProjectError(ex3);
-                    ProjectData.ClearProjectError();
-                }
             }
 
             return null;
