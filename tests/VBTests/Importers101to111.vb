@@ -58,26 +58,12 @@ Public Class Importers101to111
             Dim table As DataTable = TheProgram.Rows(form).Clone, payees As New DataTable
             payees.Columns.Add("NAME")
             ' Its own file dialog is answered with the sample.
-            Using answerer As New Timer With {.Interval = 100}
-                AddHandler answerer.Tick, Sub()
-                                              For Each dialog In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal).ToList
-                                                  Dim fileName = TheProgram.All(dialog).OfType(Of ComboBox).FirstOrDefault(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
-                                                  If fileName Is Nothing Then
-                                                      dialog.Close()
-                                                  Else
-                                                      fileName.Text = TheProgram.Data("106/106a.csv")
-                                                      TheProgram.All(dialog).OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
-                                                  End If
-                                              Next
-                                          End Sub
-                answerer.Start()
-                For pass = 1 To 2
-                    type.GetMethod("LoadFile").Invoke(importer, {New Dictionary(Of String, Object) From {
-                        {"table", table}, {"filePath", Nothing}, {"currency", "SGD"}, {"accounts", TheProgram.Accounts(form).Clone}, {"payeeTable", payees},
-                        {"defAccount", "1"}, {"progress", New ToolStripStatusLabel}, {"balances", New Dictionary(Of String, Double)}}})
-                    Assert.Equal({-12.5D, 1000D}, table.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray)
-                Next
-            End Using
+            For pass = 1 To 2
+                TheProgram.Answering(TheProgram.Data("106/106a.csv"), Sub() type.GetMethod("LoadFile").Invoke(importer, {New Dictionary(Of String, Object) From {
+                    {"table", table}, {"filePath", Nothing}, {"currency", "SGD"}, {"accounts", TheProgram.Accounts(form).Clone}, {"payeeTable", payees},
+                    {"defAccount", "1"}, {"progress", New ToolStripStatusLabel}, {"balances", New Dictionary(Of String, Double)}}}))
+                Assert.Equal({-12.5D, 1000D}, table.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray)
+            Next
         End Using
     End Sub
 

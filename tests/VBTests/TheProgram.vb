@@ -39,16 +39,21 @@ Public Module TheProgram
         Dim button As ToolStripButton = Form1.LoadPlugins(Path.Combine(Application.StartupPath, "plugins", dll))
         Dim type As Type = AppDomain.CurrentDomain.GetAssemblies.Where(Function(a) a.FullName = CStr(button.Tag)).First.GetTypes.First(Function(t) t.IsClass AndAlso t.GetInterface("IBasicInterface") IsNot Nothing)
         Dim own As Boolean = type.GetField("ownDialog") IsNot Nothing
-        answerFile = If(own, file, Nothing)
+        Answering(If(own, file, Nothing), Sub() GetType(Form1).GetMethod("FinalLoad", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {button, type, If(own, Nothing, file)}))
+        Return button
+    End Function
+
+    ''' <summary>Runs the action while dialogs are answered; the first file dialog gets the file.</summary>
+    Public Sub Answering(file As String, action As Action)
+        answerFile = file
         Using answerer As New Timer With {.Interval = 100}
             AddHandler answerer.Tick, AddressOf Answer
             answerer.Start()
-            GetType(Form1).GetMethod("FinalLoad", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(form, {button, type, If(own, Nothing, file)})
+            action()
             Pump(Function() True)
         End Using
         answerFile = Nothing
-        Return button
-    End Function
+    End Sub
 
     Public Function Rows(form As Form1) As DataTable
         Return CType(form.DataGridView1.DataSource, DataTable)
