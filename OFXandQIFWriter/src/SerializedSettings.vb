@@ -122,6 +122,8 @@ Public Class SerializedSettings
                             originalError = ex
                         Catch ex As ArgumentException
                             originalError = ex
+                        Catch se As Runtime.Serialization.SerializationException
+                            originalError = se
 
                         End Try
 
@@ -180,6 +182,8 @@ Public Class SerializedSettings
                                 originalError = ex
                             Catch ex As ArgumentException
                                 originalError = ex
+                            Catch se As Runtime.Serialization.SerializationException
+                                originalError = se
                             End Try
 
                             ' After a failed read the set is empty, and the next save writes that
@@ -231,6 +235,8 @@ Public Class SerializedSettings
                                 originalError = ex
                             Catch ex As ArgumentException
                                 originalError = ex
+                            Catch se As Runtime.Serialization.SerializationException
+                                originalError = se
                             End Try
 
                             If Not IsNothing(originalError) Then
@@ -278,6 +284,8 @@ Public Class SerializedSettings
                                 originalError = ex
                             Catch ex As ArgumentException
                                 originalError = ex
+                            Catch se As Runtime.Serialization.SerializationException
+                                originalError = se
                             End Try
 
                             If Not IsNothing(originalError) Then

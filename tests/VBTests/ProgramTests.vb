@@ -9,6 +9,23 @@ Public Class ProgramTests
         End Using
     End Sub
 
+    ''' <summary>A stored account set that cannot be read gives way to an empty one, and the program starts.</summary>
+    <Fact>
+    Public Sub StartsWhenTheStoredAccountsAreUnreadable()
+        Dim field As Reflection.FieldInfo = GetType(SerializedSettings).GetField("_accountsDictionary", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+        Dim stored As String = OFX_and_QIF_Writer.My.MySettings.Default.SerializedAcs
+        Try
+            OFX_and_QIF_Writer.My.MySettings.Default.SerializedAcs = "{""Shop"":"
+            field.SetValue(Nothing, Nothing)
+            Using form = TheProgram.Start()
+                Assert.Empty(SerializedSettings.AccountsDictionary)
+            End Using
+        Finally
+            OFX_and_QIF_Writer.My.MySettings.Default.SerializedAcs = stored
+            field.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
     ''' <summary>Renaming one account in the accounts grid renames only that account's transactions.</summary>
     <Fact>
     Public Sub RenamingAnAccountRenamesOnlyItsTransactions()
