@@ -96,18 +96,16 @@ Public Class RegularOFX
                 Try
                     newacc = AccountsTable.NewRow()
                     newacc.ItemArray = {"1234567890", "1234567890", "Current / Checking", "USD"}
-                    If IsNothing(result) Then
+                    If result.Length = 0 Then
                         result = {newacc}
                     End If
                 Catch ex As Exception
                 End Try
-                Dim _bankacctto = (From x In AccountsTable.Rows
-                                   Where CStr(CType(x, DataRow)("Name")).Trim().Equals(_Account)
-                                   Select CStr(CType(x, DataRow)("AcType")).Trim()).FirstOrDefault()
+                Dim _bankacctto = (From x In result
+                                   Select CStr(x("AcType")).Trim()).FirstOrDefault()
                 ' "Current / Checking" and "Current Account" map to CHECKING, "Credit Card"
                 ' maps to CREDITCARD, and any other type maps to SAVINGS. If no account row
-                ' has this name, the value is Nothing, Equals throws, and the outer Catch ends
-                ' the whole method.
+                ' has this name, the default row above stands in, a Current / Checking account.
                 Dim _actype = If(_bankacctto.Equals("Current / Checking") OrElse _bankacctto.Equals("Current Account"), "CHECKING",
                            If(_bankacctto = "Credit Card",
                               "CREDITCARD", "SAVINGS"))

@@ -44,6 +44,18 @@ Public Class WriterTests
         Return file
     End Function
 
+    ''' <summary>Rows whose account row the user deleted from the accounts grid are written under a checking account.</summary>
+    <Fact>
+    Public Sub OfxWritesRowsWhoseAccountRowWasDeleted()
+        Using form As Form1 = LoadAbn()
+            form.OFX2.Checked = True
+            TheProgram.Accounts(form).Rows(0).Delete()
+            Dim ofx = XDocument.Load(Save(form.OFX, ".ofx"))
+            Assert.Equal("CHECKING", ofx.Descendants("ACCTTYPE").Single().Value)
+            Assert.Equal("-12.50", ofx.Descendants("TRNAMT").Single().Value)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Ofx202HoldsIncludedRowsAndLedgerBalance()
         Using form As Form1 = LoadAbn()
