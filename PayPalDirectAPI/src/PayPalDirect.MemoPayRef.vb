@@ -65,7 +65,7 @@ Partial Public Class PayPalDirect
                         Not String.IsNullOrEmpty(w.Value)).Select(Function(w) w.Value).FirstOrDefault
             ' Card purchases take the merchant details from the item name. The first 22 characters
             ' are the merchant name, and from index 23 onward is the location.
-            If paymentPageType.Equals("PayPal Access Card") Then
+            If paymentPageType = "PayPal Access Card" Then
                 Dim payeeRow As DataRow = payeeTable.NewRow
                 Dim paymentDescription As String = dXML.Descendants.Where(Function(w) w.Parent.Name.LocalName = "PaymentItem" AndAlso
                                                                           w.Name.LocalName = "Name" AndAlso

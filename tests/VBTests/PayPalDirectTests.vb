@@ -68,9 +68,9 @@ Public Class PayPalDirectTests
     End Function
 
     ''' <summary>
-    ''' March 2024 of "shop_api1.example.com": three payments (February's and April's are left out),
-    ''' two with a fee row; the pending one is ticked; the balance is 100.00 opening plus every
-    ''' payment's gross and fee = 222.01.
+    ''' March 2024 of "shop_api1.example.com": four payments (February's and April's are left out),
+    ''' three with a fee row, one from a payer without a display name; the pending one is ticked; the
+    ''' balance is 100.00 opening plus every payment's gross and fee = 250.81.
     ''' </summary>
     <Fact>
     Public Sub ConnectLoadsTheChosenDatesWithPayeesFeesAndBalance()
@@ -79,7 +79,7 @@ Public Class PayPalDirectTests
             Using form As Form1 = TheProgram.Start()
                 Dim settings = Run(form, "QW7ZK2PL9XBN4DR5", Sub(dialog) Connect(dialog, New Date(2024, 3, 1), New Date(2024, 3, 31, 23, 59, 59)))
                 Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToDictionary(Function(r) CStr(r("FITID")))
-                Assert.Equal({"2JX90417VE3386912", "6MB77311PZ0415286", "6MB77311PZ0415286_fee", "8KD24511BX6617400", "8KD24511BX6617400_fee"}, rows.Keys.OrderBy(Function(k) k).ToArray)
+                Assert.Equal({"2JX90417VE3386912", "5QN38264RC1150773", "5QN38264RC1150773_fee", "6MB77311PZ0415286", "6MB77311PZ0415286_fee", "8KD24511BX6617400", "8KD24511BX6617400_fee"}, rows.Keys.OrderBy(Function(k) k).ToArray)
                 Dim ann As DataRow = rows("8KD24511BX6617400")
                 Assert.Equal(Date.Parse("2024-03-02T10:30:00Z"), CDate(ann("Date")))
                 Assert.Equal(25D, CDec(ann("Amount")))
@@ -100,7 +100,7 @@ Public Class PayPalDirectTests
                 Dim account As DataRow = TheProgram.Accounts(form).Rows.Cast(Of DataRow).Single
                 Assert.Equal("Shop", CStr(account("Name")))
                 Assert.Equal("GBP", CStr(account("Currency")))
-                Assert.Equal(222.01D, CDec(account("Balance")))
+                Assert.Equal(250.81D, CDec(account("Balance")))
                 Assert.Empty(Messages)
                 ' Started again, the program reads the same address and account from user.config.
                 settings.Reload()
