@@ -307,7 +307,7 @@ Public Class QIFFile : Implements IBasicInterface
                                         nrow("cb") = True
                                         If CDbl(oqitems.Item("Amount")) <> 0 Then delList.Add(nrow)
                                     Catch ex As Exception
-                                        splitTRW.Append(String.Join(",", {oqitems("Date"), oqitems(k), oqitems(k.Replace("S", "$"))}) & vbCr & vbLf)
+                                        splitTRW.Append(String.Join(",", {oqitems("Date"), oqitems(k), If(oqitems.ContainsKey(k.Replace("S", "$")), oqitems(k.Replace("S", "$")), Nothing)}) & vbCr & vbLf)
                                     End Try
                                 Next
                                 oqc = 0

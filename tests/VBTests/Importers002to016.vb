@@ -87,6 +87,18 @@ Public Class Importers002to016
         End Using
     End Sub
 
+    ''' <summary>A split line without its amount line is reported, and the next record loads as it stands.</summary>
+    <Fact>
+    Public Sub QIFFileReportsSplitWithoutAmountAndLoadsTheNextRecord()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "QIFFile.dll", TheProgram.Data("005/splits.qif"))
+            Dim acme As DataRow = TheProgram.Rows(form).Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Payee")) = "ACME PAYROLL")
+            Assert.Equal(New Date(2023, 3, 16), CDate(acme("Date")))
+            Assert.Equal(1000D, CDec(acme("Amount")))
+            Assert.Contains(TheProgram.Dialogs, Function(d) d.Contains("Unable to load the following split transactions"))
+        End Using
+    End Sub
+
     ''' <summary>The account comes from the file name; the Type code gives TRNTYPE; an undated line is reported.</summary>
     <Fact>
     Public Sub DaltazaUKLoadsTypedLayout()
