@@ -256,7 +256,7 @@ Public Class CyvaZa
                                                 ' A single-field description is split at a fixed
                                                 ' width of 24 characters into payee and memo. IOF
                                                 ' lines of 24 or more characters get no payee.
-                                                row.Item("Payee") = If(totalCoins.Count > 1, totalCoins.First.Trim, If(totalCoins.First.StartsWith("IOF") AndAlso totalCoins.First.Length >= 24, String.Empty, totalCoins.First.Substring(0, 24).Trim))
+                                                row.Item("Payee") = If(totalCoins.Count > 1, totalCoins.First.Trim, If(totalCoins.First.StartsWith("IOF") AndAlso totalCoins.First.Length >= 24, String.Empty, Left(totalCoins.First, 24).Trim))
                                                 row.Item("Memo") = If(totalCoins.Count = 1, totalCoins.First.Trim, If(IsDBNull(row.Item("Payee")), line.Substring(codes.First + 23, codes.Last - 24), line.Substring(codes.First, codes.Last).Replace(CType(row("Payee"), String), String.Empty))).Trim
                                             Else
                                                 Continue Do

@@ -35,6 +35,28 @@ Public Class Importers018to026
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A text statement: a one-field description shorter than 24 characters is loaded with that
+    ''' text as payee and memo, beside one of 24 or more whose payee is its first 24 characters.
+    ''' </summary>
+    <Fact>
+    Public Sub CyvaZaLoadsShortTextDescription()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "CyvaZa.dll", TheProgram.Data("018/bbtexto.txt"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).OrderBy(Function(r) CDate(r("Date"))).ToList
+            Assert.Equal(2, rows.Count)
+            Assert.Equal(15, CDate(rows(0)("Date")).Day)
+            Assert.Equal(-12.5D, CDec(rows(0)("Amount")))
+            Assert.Equal("BRL", CStr(rows(0)("Currency")))
+            Assert.Equal("PADARIA CENTRAL", CStr(rows(0)("Payee")))
+            Assert.Equal("PADARIA CENTRAL", CStr(rows(0)("Memo")))
+            Assert.Equal(-50D, CDec(rows(1)("Amount")))
+            Assert.Equal("SUPERMERCADO EXEMPLO LTD", CStr(rows(1)("Payee")))
+            Assert.Equal("1234.XXXX.XXXX.5678", CStr(TheProgram.Account(form)("Name")))
+            Assert.Equal(62.5D, CDec(TheProgram.Account(form)("Balance")))
+        End Using
+    End Sub
+
     ''' <summary>Without the ACE/Jet OLE DB provider the Excel-only importer reports its driver message and loads nothing.</summary>
     <Fact>
     Public Sub CaltaTiaReportsTheMissingExcelDriver()
