@@ -206,9 +206,9 @@ Public Class DALLALIN
                     Return Nothing
                 End Try
 
-                ' Rows are read only when exactly one culture parsed some amount. If both cultures
-                ' parse a value such as "12", Count is 2 and no transactions are imported.
-                If cultureDictionary.Count = 1 Then
+                ' Rows are read when a culture parsed some amount. The culture that parsed the most
+                ' lines is used; on a tie the later one, fr-CA, since en-CA reads "12,50" as 1250.
+                If cultureDictionary.Count > 0 Then
                     'Handle account details: Account number.
                     defAccount = (From line In fileLines
                                  Where line.StartsWith("Account Number")
@@ -226,7 +226,7 @@ Public Class DALLALIN
                               Select If(line.Split(",")(1).Trim.Contains("Sav acc"), "Savings / Deposit", acType)).DefaultIfEmpty(acType).FirstOrDefault
 
                     'Parse date formats.
-                    Dim fileCulture = CultureInfo.GetCultureInfo(cultureDictionary.Keys.First)
+                    Dim fileCulture = CultureInfo.GetCultureInfo(cultureDictionary.OrderBy(Function(x) x.Value).Last.Key)
                     Dim number As Decimal = 0
                     Dim testDate As Date = Nothing
                     Dim testDateSplit As String() = Nothing

@@ -98,6 +98,21 @@ Public Class Importers053to069
         End Using
     End Sub
 
+    ''' <summary>Comma decimals, which en-CA would also read (as thousands), load as fr-CA amounts.</summary>
+    <Fact>
+    Public Sub DALLALINLoadsCommaDecimals()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "DALLALIN.dll", TheProgram.Data("061/061fr.csv"))
+            Dim rows = ByFitid(form)
+            Assert.Equal(2, rows.Count)
+            Assert.Equal(New Date(2024, 3, 15), CDate(rows("FITID20240315001")("Date")))
+            Assert.Equal(100.5D, CDec(rows("FITID20240315001")("Amount")))
+            Assert.Equal(-50.25D, CDec(rows("FITID20240316001")("Amount")))
+            Assert.Equal("HYDRO ONE", CStr(rows("FITID20240316001")("Payee")))
+            Assert.Equal(1100.5D, CDec(Account(form)("Balance")))
+        End Using
+    End Sub
+
     ''' <summary>An undated line continues the memo; the last entry, closed by no later line, is loaded too.</summary>
     <Fact>
     Public Sub DALTAZAFRLoadsEveryEntry()
