@@ -120,12 +120,13 @@ namespace CapitalOnTap
 									transactionRow["Payee"] = fields[6].Trim();
 									// The sign is flipped, so a positive export amount becomes a
 									// debit.
-									transactionRow["Amount"] = decimal.Multiply(decimal.Parse(fields[4].Trim(), NumberStyles.Any, CultureInfo.CurrentUICulture), decimal.MinusOne);
-									// Currency is set only for a three-character code; otherwise
-									// the column keeps its default.
+									transactionRow["Amount"] = decimal.Multiply(decimal.Parse(fields[3].Trim(), NumberStyles.Any, CultureInfo.CurrentUICulture), decimal.MinusOne);
+									// The amount is the account's, so a row with a three-character
+									// original currency is booked in the account currency too;
+									// otherwise the column keeps its default.
 									if (!string.IsNullOrEmpty(fields[5].Trim()) && fields[5].Trim().Length == 3)
 									{
-										transactionRow["Currency"] = fields[5].Trim();
+										transactionRow["Currency"] = currency;
 									}
 									transactionRow["TRNTYPE"] = (Operators.ConditionalCompareObjectLess(transactionRow["Amount"], 0, false) ? "DEBIT" : "CREDIT");
 									if (counter.ContainsKey(date))

@@ -85,8 +85,8 @@ namespace CitiCostco
                                 newRow["FITID"] = string.Format("FITID{0}{1:D3}", Strings.Format(transDate, "yyyyMMdd"), recountFITID[transDate]);
                                 // The fourth field is used unless it is blank, in which case the
                                 // fifth is used. The sign is flipped, so an issuer amount of 25.00
-                                // is stored as -25.00. A FormatException from Parse is not among
-                                // the caught types and leaves the method.
+                                // is stored as -25.00. A row with neither is counted as an error
+                                // by the FormatException catch below.
                                 newRow["Amount"] = decimal.Parse(fields[string.IsNullOrEmpty(fields[3].Trim()) ? 4 : 3].Trim()) * -1;
                                 newRow["Memo"] = Regex.Replace(fields[2].Trim(), "\\s+", " ");
                                 // The payee is the text after the last '*', else the text before
@@ -108,6 +108,12 @@ namespace CitiCostco
                     {
                         // Errors are grouped by message with a count, and the row is dropped while
                         // parsing continues.
+                        if (!errorCount.ContainsKey(ex.Message))
+                            errorCount.Add(ex.Message, 1);
+                        else errorCount[ex.Message] += 1;
+                    }
+                    catch (FormatException ex)
+                    {
                         if (!errorCount.ContainsKey(ex.Message))
                             errorCount.Add(ex.Message, 1);
                         else errorCount[ex.Message] += 1;
@@ -138,6 +144,15 @@ namespace CitiCostco
                     }
                 }
             }
+
+            // The error summary appears whether or not other rows were loaded.
+            if (errorCount.Count > 0)
+                MessageBox.Show(string.Format("Error(s) processing {0} transaction{1}. Error messages:{2}{3}{4}",
+                    errorCount.Count,
+                    errorCount.Count > 0 ? "s" : string.Empty,
+                    Environment.NewLine, Environment.NewLine,
+                    string.Join(Environment.NewLine, errorCount.Keys.Select(x => x + " => " + errorCount[x]).ToArray())),
+                    "Error(s) parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Error);
 
             if (dt.Rows.Count > 0)
             {
@@ -171,15 +186,6 @@ namespace CitiCostco
             }
             else
             {
-                // The error summary appears only when no rows were loaded, and null is returned
-                // either way.
-                if (errorCount.Count > 0)
-                    MessageBox.Show(string.Format("Error(s) processing {0} transaction{1}. Error messages:{2}{3}{4}",
-                        errorCount.Count,
-                        errorCount.Count > 0 ? "s" : string.Empty,
-                        Environment.NewLine, Environment.NewLine,
-                        string.Join(Environment.NewLine, errorCount.Keys.Select(x => x + " => " + errorCount[x]).ToArray())),
-                        "Error(s) parsing file.", MessageBoxButtons.OK, MessageBoxIcon.Error);
                 return null;
             }
         }

@@ -62,9 +62,35 @@ namespace CSTests
             Assert.Equal(new DateTime(2024, 3, 6), (DateTime)grid.Rows[1].Cells[1].Value);
         }
 
+        /// <summary>A purchase made in a foreign currency is booked at the account amount, not the original one.</summary>
+        [Fact]
+        public void CapitalOnTapForeignPurchaseTakesAccountAmount()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "CapitalOnTap.dll", TheProgram.Data("039/039fx.csv"));
+            var rows = TheProgram.ByFitid(form);
+            var cafe = rows["FITID20240307120000001"];
+            Assert.Equal(-8.60m, (decimal)cafe["Amount"]);
+            Assert.Equal(TheProgram.Account(form)["Currency"], cafe["Currency"]);
+            Assert.Equal(-12.99m, (decimal)rows["FITID20240306120000001"]["Amount"]);
+            Assert.Equal(-21.59m, (decimal)TheProgram.Account(form)["Balance"]);
+        }
+
+        /// <summary>Citi Costco: a dated row with neither debit nor credit is reported, and the other rows load.</summary>
+        [Fact]
+        public void CitiCostcoReportsRowWithoutAmountBesideLoadedOnes()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "CitiCostco.dll", TheProgram.Data("041/041blank.csv"));
+            var rows = TheProgram.ByFitid(form);
+            Assert.Equal(new[] { "FITID20240305001", "FITID20240307001" }, rows.Keys.OrderBy(k => k));
+            Assert.Equal(145.79m, (decimal)TheProgram.Account(form)["Balance"]);
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Error(s) parsing file."));
+        }
+
         /// <summary>A bad amount, an empty file and a file without transactions load nothing and are reported.</summary>
         [Theory]
-        [InlineData("CitiCostco.dll", "041/041bad.csv", "Citi Costco Script Error")]
+        [InlineData("CitiCostco.dll", "041/041bad.csv", "Error(s) parsing file.")]
         [InlineData("CoventryBS.dll", "050/050empty.csv", "Error parsing file.")]
         [InlineData("CoventryBS.dll", "050/050nohdr.csv", "No transactions found.")]
         public void BadFileIsReported(string dll, string file, string report)
