@@ -74,7 +74,7 @@ namespace DBS_SG
                             // Reads forward to the column header row, picking up the ledger
                             // balance on the way. Blank rows still reach the loop test through
                             // continue.
-                            do
+                            do try
                             {
                                 currentRow = txtReader.ReadFields();
                                 if (string.IsNullOrEmpty(currentRow[0].Trim())) { continue; }
@@ -86,9 +86,16 @@ namespace DBS_SG
                                     // exception is caught below and only counted as an error.
                                     balances.Add(currency, Conversions.ToDouble(currentRow[1].Trim()));
                                 }
-                            } while (!currentRow[0].Trim().Contains("Transaction Date"));
+                            }
+                            catch (Exception x)
+                            {
+                                // A failing row is counted as in the outer catch, and the section
+                                // goes on with its next row.
+                                errorList[x.Message] = errorList.ContainsKey(x.Message) ? errorList[x.Message] + 1 : 1;
+                            }
+                            while (!currentRow[0].Trim().Contains("Transaction Date"));
 
-                            while (!txtReader.EndOfData)
+                            while (!txtReader.EndOfData) try
                             {
                                 currentRow = txtReader.ReadFields();
                                 // Both short and long date forms are accepted. Any row that is not
@@ -145,6 +152,12 @@ namespace DBS_SG
 
                                     transactionList.Rows.Add(newRow);
                                 }
+                            }
+                            catch (Exception x)
+                            {
+                                // A failing row is counted as in the outer catch, and the section
+                                // goes on with its next row.
+                                errorList[x.Message] = errorList.ContainsKey(x.Message) ? errorList[x.Message] + 1 : 1;
                             }
                             // The sectioned layout reads to the end of the file in the inner loop,
                             // so the outer loop stops here.

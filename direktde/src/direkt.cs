@@ -81,9 +81,9 @@ namespace direktde
                     }
                     progress.Text = "Loading 1822 Direkt file .... line: " + Conversions.ToString(parser.LineNumber);
                     // Only rows whose second field parses as a day.month.year hour:minute date
-                    // become transactions, so header, footer and blank lines fall through
-                    // silently.
-                    if (DateTime.TryParseExact(fields[1].Trim(), "d.M.yyyy H:mm", null, DateTimeStyles.AssumeLocal, out dt))
+                    // become transactions, so header, footer, blank and one-field lines fall
+                    // through silently.
+                    if (fields.Length > 1 && DateTime.TryParseExact(fields[1].Trim(), "d.M.yyyy H:mm", null, DateTimeStyles.AssumeLocal, out dt))
                     {
                         try
                         {

@@ -46,6 +46,23 @@ namespace CSTests
             Assert.Equal((new DateTime(2024, 3, 5), new DateTime(2024, 3, 6)), Period(form));
         }
 
+        /// <summary>A row that cannot be read, or a second ledger balance, in the sectioned layout is reported and the section loads on.</summary>
+        [Theory]
+        [InlineData("054/054badrow.csv")]
+        [InlineData("054/054twobal.csv")]
+        public void DBSSectionGoesOnAfterUnreadableLine(string file)
+        {
+            using var form = TheProgram.Start();
+            var rows = Load(form, "DBSSG.dll", file);
+            Assert.Equal(new[] { "FITID20240305001", "FITID20240306001" }, rows.Keys.OrderBy(k => k));
+            Assert.Equal(-12.5m, (decimal)rows["FITID20240305001"]["Amount"]);
+            Assert.Equal(3000m, (decimal)rows["FITID20240306001"]["Amount"]);
+            Assert.Equal("123-45678-9", rows["FITID20240306001"]["Account"]);
+            Assert.Equal("123-45678-9", TheProgram.Account(form)["Name"]);
+            Assert.Equal(1000m, (decimal)TheProgram.Account(form)["Balance"]);
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Errors loading file."));
+        }
+
         /// <summary>Two bookings on one day get the day's first and second FITID.</summary>
         [Fact]
         public void DirektLoadsTwoBookingsOnOneDay()
@@ -65,6 +82,17 @@ namespace CSTests
             Assert.Equal("CREDIT", credit["TRNTYPE"]);
             Assert.Equal("1234567890", TheProgram.Account(form)["Name"]);
             Assert.Equal(55m, (decimal)TheProgram.Account(form)["Balance"]);
+        }
+
+        /// <summary>A one-field note line after the bookings is passed over and the bookings load.</summary>
+        [Fact]
+        public void DirektPassesOverOneFieldNoteLine()
+        {
+            using var form = TheProgram.Start();
+            var rows = Load(form, "direktde.dll", "055/055footer.csv");
+            Assert.Equal(new[] { "FITID20240305001", "FITID20240305002" }, rows.Keys.OrderBy(k => k));
+            Assert.Equal(55m, (decimal)TheProgram.Account(form)["Balance"]);
+            Assert.DoesNotContain(TheProgram.Dialogs, d => d.Contains("Script Error"));
         }
 
         /// <summary>Charges are negated and named; a payment is a credit with no payee.</summary>
