@@ -102,7 +102,7 @@ namespace AugustBank
                                     row["Memo"] = fields[9].Trim();
                                     row["Reference"] = fields[8].Trim();
                                     row["Account"] = fields[1].Trim();
-                                    row["Amount"] = Conversions.ToDouble(string.IsNullOrEmpty(fields[4].Trim()) || Conversions.ToDouble(fields[4].Trim()) == 0 ? fields[5].Trim() : fields[4].Trim()) * (string.IsNullOrEmpty(fields[4].Trim()) || Conversions.ToDouble(fields[4].Trim()) == 0 ? -1 : 1);
+                                    row["Amount"] = double.Parse(string.IsNullOrEmpty(fields[4].Trim()) || double.Parse(fields[4].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) == 0 ? fields[5].Trim() : fields[4].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) * (string.IsNullOrEmpty(fields[4].Trim()) || double.Parse(fields[4].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) == 0 ? -1 : 1);
                                     // A zero amount is labelled DEBIT. The code switch below
                                     // overrides this default for known codes.
                                     row["TRNTYPE"] = Conversions.ToDecimal(row["Amount"]) > 0 ? "CREDIT" : "DEBIT";
@@ -179,7 +179,7 @@ namespace AugustBank
                                     // read only when a fifth field exists.
                                     if (fields.Count() > 4)
                                         row["Reference"] = fields[4].Trim();
-                                    row["Amount"] = Conversions.ToDouble(string.IsNullOrEmpty(fields[2].Trim()) || Conversions.ToDouble(fields[2].Trim()) == 0 ? fields[3].Trim() : fields[2].Trim()) * (string.IsNullOrEmpty(fields[2].Trim()) || Conversions.ToDouble(fields[2].Trim()) == 0 ? -1 : 1);
+                                    row["Amount"] = double.Parse(string.IsNullOrEmpty(fields[2].Trim()) || double.Parse(fields[2].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) == 0 ? fields[3].Trim() : fields[2].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) * (string.IsNullOrEmpty(fields[2].Trim()) || double.Parse(fields[2].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) == 0 ? -1 : 1);
                                     row["TRNTYPE"] = Conversions.ToDecimal(row["Amount"]) > 0 ? "CREDIT" : "DEBIT";
                                     if (fields[1].Trim().Equals("CHECK"))
                                         row["TRNTYPE"] = "CHECK";
@@ -216,11 +216,12 @@ namespace AugustBank
                 }
             }
 
-            // When no rows were added the caller gets null instead of a result dictionary, after a
-            // message showing how many rows failed.
+            // A message shows how many rows failed, whether or not others were added. When no rows
+            // were added the caller gets null instead of a result dictionary.
+            if (data.Rows.Count == 0 || badRecords > 0)
+                MessageBox.Show("Error processing " + Conversions.ToString(badRecords) + " transactions.", data.Rows.Count == 0 ? "File does not contain any transactions." : "Errors loading file.");
             if (data.Rows.Count == 0)
             {
-                MessageBox.Show("Error processing " + Conversions.ToString(badRecords) + " transactions.", "File does not contain any transactions.");
                 return null;
             }
 

@@ -119,7 +119,7 @@ namespace MetroUK
                                     // A non-empty, non-zero Money Out wins and is negated;
                                     // otherwise Money In is taken as positive. A row with 12.50
                                     // out gives -12.5, a row with blank out and 40 in gives 40.
-                                    row["Amount"] = Conversions.ToDouble(string.IsNullOrEmpty(currentRow[4].Trim()) || Conversions.ToDouble(currentRow[4].Trim()) == 0 ? currentRow[5].Trim() : currentRow[4].Trim()) * (string.IsNullOrEmpty(currentRow[4].Trim()) || Conversions.ToDouble(currentRow[4].Trim()) == 0 ? 1 : -1);
+                                    row["Amount"] = double.Parse(string.IsNullOrEmpty(currentRow[4].Trim()) || double.Parse(currentRow[4].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) == 0 ? currentRow[5].Trim() : currentRow[4].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) * (string.IsNullOrEmpty(currentRow[4].Trim()) || double.Parse(currentRow[4].Trim(), System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture) == 0 ? 1 : -1);
                                     // Zero counts as DEBIT in both layouts.
                                     row["TRNTYPE"] = Conversions.ToDecimal(row["Amount"]) > 0 ? "CREDIT" : "DEBIT";
                                     // Only a three-character value is accepted as a currency code;
@@ -133,7 +133,7 @@ namespace MetroUK
                                     if (lastDay.ToOADate() < dateValue.ToOADate())
                                     {
                                         lastDay = dateValue;
-                                        lastBalance = double.Parse(currentRow[6].Trim());
+                                        lastBalance = double.Parse(currentRow[6].Trim(), System.Globalization.CultureInfo.InvariantCulture);
                                     }
                                 }
                             }
@@ -175,7 +175,7 @@ namespace MetroUK
                                     if (lastDay.ToOADate() < dateValue.ToOADate())
                                     {
                                         lastDay = dateValue;
-                                        lastBalance = double.Parse(currentRow[7].Trim());
+                                        lastBalance = double.Parse(currentRow[7].Trim(), System.Globalization.CultureInfo.InvariantCulture);
                                     }
                                 }
 
@@ -191,11 +191,12 @@ namespace MetroUK
                 }
             }
 
-            // Returning null tells the caller nothing was imported; the message reports how many
-            // lines threw.
+            // The message reports how many lines threw, whether or not others were imported;
+            // returning null tells the caller nothing was imported.
+            if (table.Rows.Count == 0 || errorLines > 0)
+                MessageBox.Show("Error processing " + errorLines.ToString() + " transactions.", table.Rows.Count == 0 ? "File does not contain any transactions." : "Errors loading file.");
             if (table.Rows.Count == 0)
             {
-                MessageBox.Show("Error processing " + errorLines.ToString() + " transactions.", "File does not contain any transactions.");
                 return null;
             }
 

@@ -51,7 +51,7 @@ namespace PNCBankUS
 						Record = parser.ReadFields();
 						// With "Default" both single and two-digit day forms are accepted;
 						// otherwise only the caller's format is tried.
-						if (DateTime.TryParseExact(Record[0].Trim(), (dtFormat ?? "") == ("Default" ?? "") ? new string[] { "M/d/yyyy", "M/dd/yyyy" } : new string[] { dtFormat }, null, DateTimeStyles.None, out startDate))
+						if (DateTime.TryParseExact(Record[0].Trim(), (dtFormat ?? "") == ("Default" ?? "") ? new string[] { "M/d/yyyy", "M/dd/yyyy" } : new string[] { dtFormat }, culture, DateTimeStyles.None, out startDate))
 						{
 							DataRow row = T.NewRow();
 							row["Date"] = startDate;

@@ -183,7 +183,7 @@ namespace postfinanceCH
                 // Column order must match the accounts table: two account fields, type, currency,
                 // balance, then 1.
                 row = tblAccounts.NewRow();
-                row.ItemArray = new object[] { acct, acct, "Current / Checking", Currency, bank, (int)1 };
+                row.ItemArray = new object[] { acct, acct, "Current / Checking", tbl.Rows.Cast<DataRow>().First(x => x[("Account")].Equals(acct))[("Currency")], bank, (int)1 };
                 tblAccounts.Rows.Add(row);
             }
 

@@ -39,6 +39,16 @@ namespace CSTests
             Assert.Equal(987.50m, (decimal)account["Balance"]);
         }
 
+        /// <summary>A row whose amount cannot be read is reported, though the others load.</summary>
+        [Fact]
+        public void AugustBankReportsUnreadableRowBesideLoadedOnes()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "AugustBank.dll", TheProgram.Data("017/august-bad.csv"));
+            Assert.Equal(new[] { "FITID20230315001", "FITID20230317001" }, TheProgram.ByFitid(form).Keys.OrderBy(k => k));
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Errors loading file.: Error processing 1 transactions."));
+        }
+
         /// <summary>Its own dialog; the "Conta" line names the account, the last Saldo is the balance.</summary>
         [Fact]
         public void BancoInterLoadsStatement()

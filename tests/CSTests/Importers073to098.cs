@@ -86,6 +86,16 @@ namespace CSTests
             Assert.Equal(1222.06m, (decimal)TheProgram.Account(form)["Balance"]);
         }
 
+        /// <summary>A line whose amount cannot be read is reported, though the others load.</summary>
+        [Fact]
+        public void MetroReportsUnreadableLineBesideLoadedOnes()
+        {
+            using var form = TheProgram.Start();
+            var rows = TheProgram.LoadRows(form, "MetroUK.dll", "076/076b-bad.csv");
+            Assert.Equal(new[] { "TX0001", "TX0003" }, rows.Select(r => (string)r["FITID"]));
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Errors loading file.: Error processing 1 transactions."));
+        }
+
         /// <summary>Each payment gives a credit and a fee row; a payment at 13:15 loads like one at 10:15; the header gives no row.</summary>
         [Fact]
         public void GoCardlessLoadsPaymentsAndFees()
@@ -382,6 +392,17 @@ namespace CSTests
             var accounts = TheProgram.Accounts(form).Rows.Cast<DataRow>().ToList();
             Assert.Equal(new[] { "CH11", "CH22" }, accounts.Select(a => (string)a["Name"]));
             Assert.Equal(new[] { 1234.56m, 99m }, accounts.Select(a => (decimal)a["Balance"]));
+        }
+
+        /// <summary>Each account keeps the currency of the "Währung:" line above its rows.</summary>
+        [Fact]
+        public void PostFinanceAccountsKeepTheirCurrency()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.LoadRows(form, "postfinanceCH.dll", "086/086c.csv");
+            var accounts = TheProgram.Accounts(form).Rows.Cast<DataRow>().ToList();
+            Assert.Equal(new[] { "CH11", "DE22" }, accounts.Select(a => (string)a["Name"]));
+            Assert.Equal(new[] { "CHF", "EUR" }, accounts.Select(a => (string)a["Currency"]));
         }
 
         /// <summary>Without the account line: the type column gives TRNTYPE.</summary>
