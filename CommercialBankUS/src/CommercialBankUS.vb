@@ -111,7 +111,7 @@ Public Class CommercialBankUS
                 ' neither, such as headers and blanks, are skipped without being counted as
                 ' errors.
                 If IsDate(x(1)) OrElse _
-                        DateTime.TryParseExact(CStr(x(1)), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transDate) Then
+                        DateTime.TryParseExact(x(1).ToString, "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transDate) Then
                     If IsDate(x(1)) Then
                         transDate = CDate(x(1))
                     End If
@@ -126,7 +126,7 @@ Public Class CommercialBankUS
                         ' whichever is filled. NumberStyles.Any with en-US accepts "$1,234.56" and
                         ' "(5.00)".
                         transAmount = Decimal.Parse _
-                            ((If(String.IsNullOrEmpty(CStr(x(4))), CStr(x(5)), CStr(x(4)))), NumberStyles.Any, CultureInfo.GetCultureInfo("en-US"))
+                            ((If(String.IsNullOrEmpty(x(4).ToString), CStr(x(5)), CStr(x(4)))), NumberStyles.Any, CultureInfo.GetCultureInfo("en-US"))
 
                         currentRow = accountTable.NewRow
 
@@ -136,15 +136,15 @@ Public Class CommercialBankUS
                             ' three digits. The second row on a day ends in 002, and the
                             ' thousandth ends in 1000.
                             .Item("FITID") = "FITID" & Format(transDate, "yyyyMMdd") & FITIDList(transDate).ToString("D3")
-                            If Not String.IsNullOrEmpty(CStr(x(2)).Trim()) Then
+                            If Not String.IsNullOrEmpty(x(2).ToString.Trim()) Then
                                 .Item("Reference") = CStr(x(2)).Trim()
                                 ' A numeric reference below 9999 marks a check. Larger or
                                 ' non-numeric references fall back to credit or debit by column 4.
                                 .Item("TRNTYPE") = If(IsNumeric(CStr(x(2))),
-                                                If(CDec(CStr(x(2))) < 9999, "CHECK", If(String.IsNullOrEmpty(CStr(x(4))), "CREDIT", "DEBIT")),
-                                                If(String.IsNullOrEmpty(CStr(x(4))), "CREDIT", "DEBIT"))
+                                                If(CDec(CStr(x(2))) < 9999, "CHECK", If(String.IsNullOrEmpty(x(4).ToString), "CREDIT", "DEBIT")),
+                                                If(String.IsNullOrEmpty(x(4).ToString), "CREDIT", "DEBIT"))
                             Else
-                                .Item("TRNTYPE") = If(String.IsNullOrEmpty(CStr(x(4))), "CREDIT", "DEBIT")
+                                .Item("TRNTYPE") = If(String.IsNullOrEmpty(x(4).ToString), "CREDIT", "DEBIT")
                             End If
 
                             .Item("Memo") = CStr(x(3)).Trim()
@@ -155,7 +155,7 @@ Public Class CommercialBankUS
 
                             ' A debit of 12.50 is stored as -12.50, and a credit of 12.50 as
                             ' 12.50.
-                            .Item("Amount") = If(String.IsNullOrEmpty(CStr(x(4))), transAmount, (transAmount * -1))
+                            .Item("Amount") = If(String.IsNullOrEmpty(x(4).ToString), transAmount, (transAmount * -1))
                             ' Only the exact, case-sensitive status "Pending" sets the flag.
                             .Item("cb") = CStr(x(6)).Trim.Equals("Pending")
                             .Item("Currency") = currency
@@ -183,7 +183,7 @@ Public Class CommercialBankUS
                 While Not MyReader.EndOfData
                     lineFields = MyReader.ReadFields()
                     progress.Text = "Loading Commercial Bank file .... line: " & MyReader.LineNumber
-                    If DateTime.TryParseExact(lineFields(1).Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transDate) Then
+                    If lineFields.Length > 1 AndAlso DateTime.TryParseExact(lineFields(1).Trim(), "M/d/yyyy", CultureInfo.InvariantCulture, DateTimeStyles.AssumeLocal, transDate) Then
                         Try
                             If FITIDList.ContainsKey(transDate) Then
                                 FITIDList(transDate) += 1

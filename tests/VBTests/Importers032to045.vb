@@ -113,6 +113,18 @@ Public Class Importers032to045
         End Using
     End Sub
 
+    ''' <summary>A title line above the header is skipped like the header; the row under it loads.</summary>
+    <Fact>
+    Public Sub CommercialBankSkipsTitleLine()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "CommercialBankUS.dll", TheProgram.Data("044/044title.csv"))
+            Dim row As DataRow = TheProgram.Rows(form).Rows.Cast(Of DataRow).Single
+            Assert.Equal(-45D, CDec(row("Amount")))
+            Assert.Equal("SHELL OIL", CStr(row("Payee")))
+            Assert.DoesNotContain(TheProgram.Dialogs, Function(d) d.Contains("Error"))
+        End Using
+    End Sub
+
     ''' <summary>The "Common CSV" button uses the program's built-in map: Details is the payee, MEMO the memo, Amount (Single) the signed amount.</summary>
     <Fact>
     Public Sub CommonCsvLoadsWithBuiltInMap()
