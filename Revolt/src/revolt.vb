@@ -461,6 +461,7 @@ Public Class Revolt
                                     nr("TRNTYPE") = If(String.IsNullOrEmpty(parse(2).Trim), "CREDIT", "DEBIT")
                                     nr("Memo") = parse(1).Trim
                                     nr("Amount") = ParseAmount(parse(If(dataColumn, 3, 2))) * If(dataColumn, 1, -1)
+                                    nr("Currency") = currency
                                     ' With no exchange data, only outgoing rows get the
                                     ' description as payee.
                                     If String.IsNullOrEmpty(parse(4).Trim) AndAlso String.IsNullOrEmpty(parse(5).Trim) Then

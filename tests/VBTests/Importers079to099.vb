@@ -155,6 +155,17 @@ Public Class Importers079to099
         End Using
     End Sub
 
+    ''' <summary>The nine-column layout in EUR (a header other than layout C's GBP one): the rows take the header's currency, as does an outgoing row's memo.</summary>
+    <Fact>
+    Public Sub RevolutWideLayoutRowsTakeHeaderCurrency()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "Revolt.dll", "091/091e.csv")
+            Assert.Equal({"EUR", "EUR"}, rows.Select(Function(r) CStr(r("Currency"))).ToArray)
+            Assert.Equal("Tesco - EUR: -12.5", CStr(rows(0)("Memo")))
+            Assert.Equal("EUR", CStr(TheProgram.Account(form)("Currency")))
+        End Using
+    End Sub
+
     ''' <summary>The account line gives the account; debits, credits, cheques and interest are typed; the newest balance closes; payees join the payee list.</summary>
     <Fact>
     Public Sub FensanorLoadsStatement()
