@@ -130,10 +130,10 @@ Public Class UOB_SG
                                                             row("Currency") = ccy
                                                             row("Account") = If(ChkHeader("Account Number"), line(actionDictionary("Account Number")), acctNumber)
                                                             If {0, 1}.Contains(dates.Count) AndAlso Not dates.Contains(dt_) Then dates.Add(dt_)
-                                                            ' Any non-empty Deposit cell is used, even a zero.
-                                                            ' Otherwise the Withdrawal value is negated, so a
+                                                            ' The Deposit is used when the Withdrawal cell is empty or
+                                                            ' "0.00". Otherwise the Withdrawal value is negated, so a
                                                             ' withdrawal of 12.50 becomes -12.50.
-                                                            row("Amount") = Decimal.Parse(line(actionDictionary(If(ChkHeader("Deposit"), "Deposit", "Withdrawal"))), Globalization.NumberStyles.Any, enUSCulture) * If(ChkHeader("Deposit"), 1, -1)
+                                                            row("Amount") = If(Not ChkHeader("Withdrawal") OrElse line(actionDictionary("Withdrawal")).Trim.Equals("0.00"), Decimal.Parse(line(actionDictionary("Deposit")), Globalization.NumberStyles.Any, enUSCulture), Decimal.Parse(line(actionDictionary("Withdrawal")), Globalization.NumberStyles.Any, enUSCulture) * -1)
                                                             ' A zero amount is typed DEBIT.
                                                             row("TRNTYPE") = If(CDec(row("Amount")) > 0, "CREDIT", "DEBIT")
                                                             If line(hour).Trim.StartsWith("Misc DR-Debit") Then

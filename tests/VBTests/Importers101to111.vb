@@ -48,6 +48,17 @@ Public Class Importers101to111
         End Using
     End Sub
 
+    ''' <summary>Both amount cells filled, one of them "0.00": a withdrawal stays money out and a deposit money in.</summary>
+    <Fact>
+    Public Sub UobTakesTheNonZeroAmountCell()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "UOBSG.dll", TheProgram.Data("106/106c.csv"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Assert.Equal({-12.5D, 1000D}, rows.Select(Function(r) CDec(r("Amount"))).ToArray)
+            Assert.Equal({"DEBIT", "DIRECTDEP"}, rows.Select(Function(r) CStr(r("TRNTYPE"))).ToArray)
+        End Using
+    End Sub
+
     ''' <summary>One importer object loads the marker file twice: the second load finds the column headers again and gives the same rows.</summary>
     <Fact>
     Public Sub UobLoadsTwiceWithOneImporter()
