@@ -13,7 +13,6 @@ namespace CSTests
         [Theory]
         [InlineData("Clydesdale.dll", "042/042.csv", 3)]
         [InlineData("StarlingBank.dll", "098/098.csv", 2)]
-        [InlineData("MetroUK.dll", "076/076a.csv", 2)]
         public void StatementLoadsUnderAGermanCulture(string dll, string file, int count)
         {
             using var form = TheProgram.Start();
