@@ -74,7 +74,7 @@ Public Class QIFFile : Implements IBasicInterface
         Dim flipValues As Boolean = False
 
         ' The question is asked on every load. The flip is applied where a record's Amount is
-        ' copied into its row.
+        ' copied into its row or its split rows, and to opening balances.
         Dim comResult = MessageBox.Show("Some Credit Card QIF files have payments as DEBITS and purchases as CREDITS. " &
                                         "This will result in an incorrect OFX file if you do not flip the values." & vbCr &
                                         "(PS. You can apply the values' flip for Bank files too if need be.)" & vbCr & vbCr &
@@ -97,8 +97,8 @@ Public Class QIFFile : Implements IBasicInterface
 
                 If actypes.ContainsKey(line.Trim) Then
                     ' Builds a map from category name to description using N lines followed by a D
-                    ' line. A repeated category name makes Add throw. The loop stops at the next
-                    ' "!" header.
+                    ' line. A repeated category name keeps its last description. The loop stops at
+                    ' the next "!" header.
                     If line.Trim() = "!Type:Cat" Then
                         Do
                             line = st.ReadLine
@@ -107,7 +107,7 @@ Public Class QIFFile : Implements IBasicInterface
                                 cflag = line.Substring(1).Trim
                                 line = st.ReadLine
                                 If Not IsNothing(line) AndAlso line.StartsWith("D") Then
-                                    If line.Trim.Length > 1 Then cflagc.Add(cflag, line.Substring(1).Trim)
+                                    If line.Trim.Length > 1 Then cflagc(cflag) = line.Substring(1).Trim
                                 End If
                             End If
                         Loop Until st.EndOfStream
@@ -117,8 +117,10 @@ Public Class QIFFile : Implements IBasicInterface
                         If Not secFlags.Contains(actypes(line.Trim)) Then secFlags.Add(actypes(line.Trim))
                     End If
                 ElseIf line.Contains("!Account") Then
+                    ' Each block starts without the number, balance and type of the block before.
                     ' A section read earlier seeds the account type only when this block has none
                     ' yet.
+                    pboj.Remove("number") : pboj.Remove("balance") : pboj.Remove("type")
                     If Not IsNothing(accType) AndAlso Not pboj.ContainsKey("type") Then pboj.Add("type", If(accType = "Current / Checking", "!Type:Bank", If(accType = "Credit Card", "!Type:CCard", "!Type:Oth L")))
                     Do
                         line = st.ReadLine
@@ -133,7 +135,7 @@ Public Class QIFFile : Implements IBasicInterface
                                 acrw = accTab.NewRow()
                                 ' Columns are name, name, type, currency, balance and 1. The
                                 ' balance comes from the first B or $ line, otherwise 0.
-                                acrw.ItemArray = {defAccount, defAccount, If(IsNothing(accType), If(line = "!Type:Bank", "Current / Checking", "Credit Card"), accType), currency, If(pboj.ContainsKey("balance"), CStr(pboj("balance")), CStr(0)), 1}
+                                acrw.ItemArray = {defAccount, defAccount, If(line = "!Type:Bank", "Current / Checking", If(line = "!Type:Oth L", "Savings / Deposit", "Credit Card")), currency, If(pboj.ContainsKey("balance"), CStr(pboj("balance")), CStr(0)), 1}
                                 accTab.Rows.Add(acrw)
 
                             End If
@@ -157,7 +159,7 @@ Public Class QIFFile : Implements IBasicInterface
                             ' A T line naming an unsupported type ends the block without adding an
                             ' account, and the block is only listed in the warning.
                             If knownTypes.Contains(line.Substring(1).Trim) Then
-                                Dim frmr As String = actypes.Keys.Where(Function(q) q.Split(":").Last = line.Substring(1)).Select(Function(g) g).FirstOrDefault
+                                Dim frmr As String = actypes.Keys.Where(Function(q) q.Split(":").Last = line.Substring(1).Trim).Select(Function(g) g).FirstOrDefault
                                 If Not secFlags.Contains(actypes(frmr)) Then
                                     secFlags.Add(actypes(frmr))
                                 End If
@@ -181,7 +183,7 @@ Public Class QIFFile : Implements IBasicInterface
                 ElseIf sfdt.Contains(line.Trim) Then
                     ' Bank maps to Current / Checking, Oth L to Savings / Deposit, and Cash, CC
                     ' and CCard to Credit Card.
-                    accType = If(line.Trim = "!Type:Bank", "Current / Checking", If(line = "!Type:Oth L", "Savings / Deposit", "Credit Card"))
+                    accType = If(line.Trim = "!Type:Bank", "Current / Checking", If(line.Trim = "!Type:Oth L", "Savings / Deposit", "Credit Card"))
                     Dim oqc As Integer = 0
                     Dim oac As Integer = 0
                     While True
@@ -191,7 +193,7 @@ Public Class QIFFile : Implements IBasicInterface
                             If String.IsNullOrEmpty(line) Then
                                 Continue While
                             ElseIf actypes.ContainsKey(line.Trim) OrElse line.Contains("!Account") OrElse sfdt.Contains(line.Trim) Then
-                                If sfdt.Contains(line.Trim) Then accType = If(line = "!Type:Bank", "Current / Checking", If(line = "!Type:Oth L", "Savings / Deposit", "Credit Card"))
+                                If sfdt.Contains(line.Trim) Then accType = If(line.Trim = "!Type:Bank", "Current / Checking", If(line.Trim = "!Type:Oth L", "Savings / Deposit", "Credit Card"))
                                 nobule = True
                                 Exit While
                             End If
@@ -273,7 +275,7 @@ Public Class QIFFile : Implements IBasicInterface
                                         For Each s In {"Date", "Payee"}
                                             nrow(s) = delList.Last()(s)
                                         Next
-                                        nrow("Amount") = CDbl(oqitems(k.Replace("S", "$")))
+                                        nrow("Amount") = CDbl(oqitems(k.Replace("S", "$"))) * If(flipValues, -1, 1)
 
                                         ' A split FITID is the parent FITID with "_" and the key
                                         ' appended, e.g. the parent FITID followed by "_S2".
@@ -380,9 +382,9 @@ Public Class QIFFile : Implements IBasicInterface
                                                 defAccount = line.Substring(2).Replace("]", String.Empty).Trim
                                                 If pboj.ContainsKey("balancelist") Then
                                                     Dim ob = CType(pboj("balancelist"), Dictionary(Of Integer, Dictionary(Of String, Object)))
-                                                    ob.Add(ob.Keys.Count + 1, New Dictionary(Of String, Object) From {{"accnt", defAccount}, {"obal", oqitems("Amount")}})
+                                                    ob.Add(ob.Keys.Count + 1, New Dictionary(Of String, Object) From {{"accnt", defAccount}, {"obal", CDbl(oqitems("Amount")) * If(flipValues, -1, 1)}})
                                                 Else
-                                                    Dim ob = New Dictionary(Of String, Object) From {{"accnt", defAccount}, {"obal", oqitems("Amount")}}
+                                                    Dim ob = New Dictionary(Of String, Object) From {{"accnt", defAccount}, {"obal", CDbl(oqitems("Amount")) * If(flipValues, -1, 1)}}
                                                     pboj.Add("balancelist", New Dictionary(Of Integer, Dictionary(Of String, Object)) From {{1, ob}})
                                                 End If
                                                 oqitems.Clear()
@@ -458,15 +460,15 @@ Public Class QIFFile : Implements IBasicInterface
                     End While
                     ' This runs only when the section reached the end of file, because a section
                     ' ended by a header leaves nobule True. Balance is the opening amount plus
-                    ' every queued amount for that account. For example, 100 with rows -30 and 50
-                    ' gives 120.
+                    ' every queued amount for that account, split rows left out as their parent
+                    ' holds their total. For example, 100 with rows -30 and 50 gives 120.
                     If pboj.ContainsKey("balancelist") AndAlso Not nobule Then
                         Dim ballist = CType(pboj("balancelist"), Dictionary(Of Integer, Dictionary(Of String, Object)))
                         For Each x In ballist.Keys
                             Try
                                 Dim accbal = ballist(x)
                                 Dim bal As Double = If(accbal.ContainsKey("obal"), CDbl(accbal("obal")), 0)
-                                bal += delList.Where(Function(trw) trw("Account").Equals(accbal("accnt"))).Select(Function(trw) CDbl(trw("Amount"))).Sum()
+                                bal += delList.Where(Function(trw) trw("Account").Equals(accbal("accnt")) AndAlso Not CBool(trw("cb"))).Select(Function(trw) CDbl(trw("Amount"))).Sum()
                                 acrw = accTab.NewRow()
                                 acrw.ItemArray = {accbal("accnt"), accbal("accnt"), accType, currency, bal, 1}
                                 accTab.Rows.Add(acrw)

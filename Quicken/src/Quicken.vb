@@ -150,7 +150,7 @@ Public Class Quicken
                                             ' When repeat is False, the previous pass has already
                                             ' read the line to examine.
                                             If repeat Then currentLine = parser.ReadFields
-                                            If Date.TryParseExact(currentLine(0).Trim, "d/M/yyyy", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, newDate) Then
+                                            If currentLine Is Nothing OrElse Date.TryParseExact(currentLine(0).Trim, "d/M/yyyy", CultureInfo.InvariantCulture, Globalization.DateTimeStyles.AssumeLocal, newDate) Then
                                                 Exit While
                                             ElseIf Not (String.IsNullOrEmpty(currentLine(5).Trim) AndAlso String.IsNullOrEmpty(currentLine(3).Trim)) Then
                                                 ' Child rows continue the parent's per-day counter,
@@ -171,18 +171,19 @@ Public Class Quicken
                                                 newRow.Item("Account") = "1234567890"
                                                 newRow.Item("Date") = CDate(originaltrans(1))
                                                 newRow.Item("Reference") = originaltrans(6)
+                                                newRow.Item("Payee") = originaltrans(5)
                                                 currentLine = parser.ReadFields
                                                 ' A non-empty first column means a new transaction,
-                                                ' so the pending child is stored and the group ends.
-                                                If Not String.IsNullOrEmpty(currentLine(0).Trim) Then
+                                                ' and the end of the file ends the group too, so the
+                                                ' pending child is stored and the group ends.
+                                                If currentLine Is Nothing OrElse Not String.IsNullOrEmpty(currentLine(0).Trim) Then
                                                     newRows.Add(newRow)
                                                     Exit While
                                                 End If
                                                 repeat = False
                                             Else
                                                 ' A line without amounts completes the pending
-                                                ' child, adding the parent's payee and more memo
-                                                ' text.
+                                                ' child with more memo text.
                                                 If Not IsNothing(newRow) Then
                                                     newRow.Item("Payee") = originaltrans(5)
                                                     newRow.Item("Memo") = String.Join(" ", {CStr(newRow.Item("Memo")), currentLine(2).Trim})
@@ -198,7 +199,7 @@ Public Class Quicken
                                     Else
                                         transTable.Rows.Add(newRow)
                                     End If
-                                    If Not IsNothing(payee) AndAlso Not payeeList.Contains(payee) AndAlso Not currentLine(1).Trim.Equals("DEP") Then
+                                    If Not IsNothing(payee) AndAlso Not payeeList.Contains(payee) AndAlso (currentLine Is Nothing OrElse Not currentLine(1).Trim.Equals("DEP")) Then
                                         payeeList.Add(payee)
                                         payee = Nothing
                                     End If

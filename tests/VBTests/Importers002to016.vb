@@ -99,6 +99,51 @@ Public Class Importers002to016
         End Using
     End Sub
 
+    ''' <summary>Answering "Yes" to the flip question flips split rows and the opening balance too; the balance counts a split once.</summary>
+    <Fact>
+    Public Sub QIFFileFlipsSplitsAndOpeningBalance()
+        Using form As Form1 = TheProgram.Start(), yes As New Timer With {.Interval = 1}
+            AddHandler yes.Tick, Sub()
+                                     For Each box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.Modal AndAlso f.Text = "Credit Card QIF Values").ToList
+                                         box.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = "Yes").PerformClick()
+                                     Next
+                                 End Sub
+            yes.Start()
+            TheProgram.Load(form, "QIFFile.dll", TheProgram.Data("005/flip.qif"))
+            yes.Stop()
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow)
+            Assert.Equal(-30D, CDec(rows.Single(Function(r) CStr(r("Payee")) = "SHOP")("Amount")))
+            Assert.Equal(-20D, CDec(rows.Single(Function(r) CStr(r("Payee")) = "Food")("Amount")))
+            Assert.Equal(-10D, CDec(rows.Single(Function(r) CStr(r("Payee")) = "Home")("Amount")))
+            Assert.Equal(-130D, CDec(Account(form, "Visa")("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>A category list repeating a name, and type lines ending in spaces, still load; the padded unsupported type is only warned of.</summary>
+    <Fact>
+    Public Sub QIFFileLoadsRepeatedCategoryAndPaddedTypeLines()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "QIFFile.dll", TheProgram.Data("005/padded.qif"))
+            Dim tesco As DataRow = TheProgram.Rows(form).Rows.Cast(Of DataRow).Single()
+            Assert.Equal("Groceries", CStr(tesco("Memo")))
+            Assert.Equal("Savings / Deposit", CStr(TheProgram.Account(form)("AcType")))
+            Assert.Contains(TheProgram.Dialogs, Function(d) d.Contains("Investment account"))
+        End Using
+    End Sub
+
+    ''' <summary>Each account block gives its own account, of its own type, to the records after it.</summary>
+    <Fact>
+    Public Sub QIFFileKeepsEachAccountBlock()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "QIFFile.dll", TheProgram.Data("005/accounts.qif"))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow)
+            Assert.Equal("Checking", CStr(rows.Single(Function(r) CStr(r("Payee")) = "TESCO STORES")("Account")))
+            Assert.Equal("Visa", CStr(rows.Single(Function(r) CStr(r("Payee")) = "SHOP")("Account")))
+            Assert.Equal("Current / Checking", CStr(Account(form, "Checking")("AcType")))
+            Assert.Equal("Credit Card", CStr(Account(form, "Visa")("AcType")))
+        End Using
+    End Sub
+
     ''' <summary>The account comes from the file name; the Type code gives TRNTYPE; an undated line is reported.</summary>
     <Fact>
     Public Sub DaltazaUKLoadsTypedLayout()

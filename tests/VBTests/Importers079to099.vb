@@ -86,7 +86,8 @@ Public Class Importers079to099
     End Sub
 
     ''' <summary>The test answers "Yes" to the split question: split rows keep the parent's payee, memo, type and reference;
-    ''' debit splits are negative; a split after a split is kept; the line after a split group at the end loads.</summary>
+    ''' debit splits are negative; a split after a split is kept; the line after a split group at the end loads;
+    ''' a split group that ends the file loads, each split with the parent's payee.</summary>
     <Fact>
     Public Sub QuickenLoadsSplitTransactions()
         Using form As Form1 = TheProgram.Start(), yes As New Timer With {.Interval = 1}
@@ -121,6 +122,12 @@ Public Class Importers079to099
             yes.Stop()
             Assert.Equal({"FITID20240305001", "FITID20240306001", "FITID20240307002", "FITID20240307003", "FITID20240308001"}, rows.Select(Function(r) CStr(r("FITID"))).OrderBy(Function(f) f).ToArray)
             Assert.Equal({-12.5D, 1000D, -20D, -10D, -5D}, rows.OrderBy(Function(r) CStr(r("FITID"))).Select(Function(r) CDec(r("Amount"))).ToArray)
+
+            yes.Start()
+            rows = LoadRows(form, "Quicken.dll", "088/088c.txt")
+            yes.Stop()
+            Assert.Equal({-20D, -10D}, rows.OrderBy(Function(r) CStr(r("FITID"))).Select(Function(r) CDec(r("Amount"))).ToArray)
+            Assert.All(rows, Sub(r) Assert.Equal("SHOP", CStr(r("Payee"))))
         End Using
     End Sub
 
