@@ -479,8 +479,9 @@ Public Class Revolt
                                             searchBack = parse(If(String.IsNullOrEmpty(parse(4).Trim), 5, 4)).Trim().Trim().Split(" "c)
                                             amountS = parse(If(String.IsNullOrEmpty(parse(4).Trim), 5, 4))
                                             amountv = ParseAmount(amountS.Replace(searchBack.First.Trim(), String.Empty).Trim())
-                                            nr("Payee") = If(parse(1).Contains("FX Rate"), parse(1).Split("F").First,
-                                                If(parse(1).Trim().StartsWith("To"), parse(1).Split("T").Last.Trim, parse(1).Trim))
+                                            ' The payee is the text before "FX Rate", or the name after a leading "To".
+                                            nr("Payee") = If(parse(1).Contains("FX Rate"), parse(1).Substring(0, parse(1).IndexOf("FX Rate")).Trim,
+                                                If(parse(1).Trim().StartsWith("To "), parse(1).Trim().Substring(2).Trim, parse(1).Trim))
                                             nr("Memo") = $"{parse(1).Trim()} - {searchBack.First.Trim()}: {amountv * If(dataColumn, 1, -1)} @ {If(parse.Count > 7, parse(7).Trim(), Nothing)}"
                                         End If
                                     End If

@@ -192,10 +192,14 @@ Public Class UOB_SG
                                                             End If
 
                                                             ' The row is added only if every step above
-                                                            ' succeeded. The empty Catch drops a failed row
-                                                            ' without counting it in errors.
+                                                            ' succeeded. A failed row is counted in errors.
                                                             table.Rows.Add(row)
                                                         Catch ex As Exception
+                                                            If errors.ContainsKey(ex.Message) Then
+                                                                errors(ex.Message) += 1
+                                                            Else
+                                                                errors.Add(ex.Message, 1)
+                                                            End If
                                                         End Try
                                                     End If
                                                 End If
@@ -207,6 +211,14 @@ Public Class UOB_SG
                                         If MyReader.EndOfData Then Continue While
                                         line = MyReader.ReadFields()
                                     Catch ex As Exception
+                                        If errors.ContainsKey(ex.Message) Then
+                                            errors(ex.Message) += 1
+                                        Else
+                                            errors.Add(ex.Message, 1)
+                                        End If
+                                        ' The failed line is counted and left behind: an empty line
+                                        ' matches no Case, so the next pass reads the following one.
+                                        line = {String.Empty}
                                     End Try
                                 Loop
                             End If
@@ -247,6 +259,9 @@ Public Class UOB_SG
                                 ' is used only when the withdrawal text is exactly "0.00", so
                                 ' "12.50","0.00" gives -12.50.
                                 row("Amount") = If(line(2).Trim.Equals("0.00"), Decimal.Parse(line(3).Trim, Globalization.NumberStyles.Any, enUSCulture), Decimal.Parse(line(2).Trim, Globalization.NumberStyles.Any, enUSCulture) * -1)
+                                ' As in the first layout, a zero amount is typed DEBIT; the
+                                ' descriptions below may set a more specific type.
+                                row("TRNTYPE") = If(CDec(row("Amount")) > 0, "CREDIT", "DEBIT")
                                 If line(1).Trim.StartsWith("Chq Wdl") Then
                                     row("Reference") = line(1).Split(" ").Last
                                     row("TRNTYPE") = "CHECK"
@@ -319,6 +334,14 @@ Public Class UOB_SG
                     Next
                 End If
 
+                ' Lines that could not be read are reported, whether or not others were loaded.
+                If errors.Count > 0 Then
+                    Dim errString As New StringBuilder
+                    Array.ForEach(errors.Keys.ToArray, Sub(x) errString.Append(x & " (" & errors(x) & ")" & vbCrLf))
+                    MessageBox.Show(errString.ToString, "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    errString.Length = 0
+                End If
+
                 ' Both tables have already been cleared, so a file with no transactions leaves
                 ' them empty.
                 If table.Rows.Count = 0 Then
@@ -333,12 +356,6 @@ Public Class UOB_SG
                 accountEntry.ItemArray = {acctNumber, acctNumber, accountType, ccy, balances(ccy)}
                 accountTable.Rows.Add(accountEntry)
                 status.Text = "Ready ..."
-                If errors.Count > 0 Then
-                    Dim errString As New StringBuilder
-                    Array.ForEach(errors.Keys.ToArray, Sub(x) errString.Append(x & " (" & errors(x) & ")" & vbCrLf))
-                    MessageBox.Show(errString.ToString, "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    errString.Length = 0
-                End If
                 ' First and Last follow insertion order, not the earliest and latest dates. In the
                 ' second layout they come from the header period.
                 Return New Dictionary(Of String, Object) From {

@@ -173,6 +173,15 @@ Public Class Importers079to099
         End Using
     End Sub
 
+    ''' <summary>Outgoing exchange rows: "To Tom Taylor" pays Tom Taylor, "Tokyo Sushi" keeps its name, and a payee before "FX Rate" keeps its capital F.</summary>
+    <Fact>
+    Public Sub RevolutExchangeRowsKeepWholePayee()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = LoadRows(form, "Revolt.dll", "091/091f.csv")
+            Assert.Equal({"Tom Taylor", "Tokyo Sushi", "Fiverr"}, rows.Select(Function(r) CStr(r("Payee"))).ToArray)
+        End Using
+    End Sub
+
     ''' <summary>The account line gives the account; debits, credits, cheques and interest are typed; the newest balance closes; payees join the payee list.</summary>
     <Fact>
     Public Sub FensanorLoadsStatement()

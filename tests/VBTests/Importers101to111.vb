@@ -59,6 +59,25 @@ Public Class Importers101to111
         End Using
     End Sub
 
+    ''' <summary>A marker-layout row whose text does not parse (stray quote) and a row missing its balance cell are reported as errors; neither drops silently nor repeats the row before.</summary>
+    <Fact>
+    Public Sub UobReportsMarkerRowsItCannotRead()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = TheProgram.LoadRows(form, "UOBSG.dll", "106/106d.csv")
+            Assert.Equal({"NETS Debit-Consumer", "Funds Transfer"}, rows.Select(Function(r) CStr(r("Memo"))).ToArray)
+            Assert.Contains(TheProgram.Dialogs, Function(d) d.StartsWith("Errors loading file.") AndAlso d.Contains("cannot be parsed") AndAlso d.Contains("Index was outside"))
+        End Using
+    End Sub
+
+    ''' <summary>In the account-number layout a row with no typed description is typed by its sign, so a deposit is a CREDIT.</summary>
+    <Fact>
+    Public Sub UobTypesPlainRowsBySign()
+        Using form As Form1 = TheProgram.Start()
+            Dim rows = TheProgram.LoadRows(form, "UOBSG.dll", "106/106e.csv")
+            Assert.Equal({"DEBIT", "CREDIT"}, rows.Select(Function(r) CStr(r("TRNTYPE"))).ToArray)
+        End Using
+    End Sub
+
     ''' <summary>One importer object loads the marker file twice: the second load finds the column headers again and gives the same rows.</summary>
     <Fact>
     Public Sub UobLoadsTwiceWithOneImporter()
