@@ -107,8 +107,11 @@ namespace Cooperative
                                 csvNewRow["Reference"] = csvFields[2].Trim();
                             }
                         }
-                        catch (Exception)
+                        catch (Exception ex)
                         {
+                            // A dated line whose amount cannot be read is counted in the error report.
+                            if (errorCounts.ContainsKey(ex.Message))
+                                errorCounts[ex.Message] = errorCounts[ex.Message] + 1; else errorCounts.Add(ex.Message, 1);
                         }
 
                         // If the amount parse failed, csvNewRow still refers to the previous

@@ -172,9 +172,8 @@ namespace MWEF
                     var acc = Conversions.ToString(account);
                     var row = AccountsT.NewRow();
 
-                    // The balance summed here covers every row in the table, not only this
-                    // account's rows.
-                    row.ItemArray = new object[] { acc, acc, "Current / Checking", currency, table.Rows.Cast<DataRow>().Select(w => Conversions.ToDouble( w["Amount"])).Sum() };
+                    // The balance is the sum of this account's rows only.
+                    row.ItemArray = new object[] { acc, acc, "Current / Checking", currency, table.Rows.Cast<DataRow>().Where(w => Conversions.ToString(w["Account"]) == acc).Select(w => Conversions.ToDouble( w["Amount"])).Sum() };
 
                     AccountsT.Rows.Add(row);
                 }

@@ -150,6 +150,8 @@ Public Class Scripts
                         End Try
                         wClient.DownloadFileAsync(downloadloc, saveloc, New String() {saveloc, CStr(addedRow.Cells.Item(0).Value)})
                     Catch ex As WebException
+                        clickedList.Remove(selButCell.RowIndex)
+                        MessageBox.Show(String.Format("Error downloading: {0}{1}", vbCr, ex.Message))
                     Catch ex As UriFormatException
                     Catch ex As ArgumentOutOfRangeException
                     Catch ex As ArgumentNullException
@@ -190,6 +192,9 @@ Public Class Scripts
                         Dim oldCommVers = (From vers As Object In My.Settings.CommonScripts Where CStr(vers).StartsWith(ScriptEntry.Split(CChar("|")).First) Select CStr(vers)).FirstOrDefault
                         If Not IsNothing(oldCommVers) Then My.Settings.CommonScripts.Remove(oldCommVers)
                         My.Settings.CommonScripts.Add(ScriptEntry)
+                    Catch ex As WebException
+                        clickedList.Remove(selButCell.RowIndex)
+                        MessageBox.Show("Error getting script:" & vbCr & ex.Message)
                     Catch ex As ArgumentNullException
                     Catch err As InvalidOperationException
                     Catch argExc As ArgumentOutOfRangeException

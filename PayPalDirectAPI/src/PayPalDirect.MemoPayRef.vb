@@ -151,11 +151,11 @@ Partial Public Class PayPalDirect
             Try
                 Dim transactionID As String = dXML.Descendants.Where(Function(w) w.Parent.Name.LocalName = "PaymentInfo" AndAlso
                     w.Name.LocalName = "ParentTransactionID").Select(Function(w) w.Value).FirstOrDefault
-                ' ParentTransactionID becomes the reference only when no reference was added
-                ' above.
+                ' ParentTransactionID becomes the reference only when no reference, or an empty
+                ' one, was added above.
                 If Not IsNothing(transactionID) OrElse Not String.IsNullOrEmpty(transactionID) Then
-                    If Not genericMemPayRefDict.ContainsKey("reference") Then
-                        genericMemPayRefDict.Add("reference", transactionID)
+                    If Not genericMemPayRefDict.ContainsKey("reference") OrElse String.IsNullOrEmpty(genericMemPayRefDict("reference")) Then
+                        genericMemPayRefDict("reference") = transactionID
                     End If
                 End If
             Catch ex As Exception

@@ -90,7 +90,7 @@ Module PayPalApi
                             New XElement(ebl + "PayerCountry", t(20)),
                             New XElement(ebl + "Address", New XElement(ebl + "Name", t(10)), New XElement(ebl + "Street1", t(16)), New XElement(ebl + "CityName", t(17)),
                                 New XElement(ebl + "StateOrProvince", t(18)), New XElement(ebl + "Country", t(20)), New XElement(ebl + "PostalCode", t(19)))),
-                        New XElement(ebl + "PaymentInfo", New XElement(ebl + "TransactionID", t(2)), New XElement(ebl + "ParentTransactionID"), New XElement(ebl + "TransactionType", t(11)),
+                        New XElement(ebl + "PaymentInfo", New XElement(ebl + "TransactionID", t(2)), New XElement(ebl + "ParentTransactionID", If(t.Length > 21, t(21), "")), New XElement(ebl + "TransactionType", t(11)),
                             New XElement(ebl + "PaymentType", "instant"), New XElement(ebl + "PaymentDate", t(3)), Money(ebl + "GrossAmount", t(6), t(8)), Money(ebl + "FeeAmount", t(7), t(8)),
                             New XElement(ebl + "PaymentStatus", t(5))),
                         New XElement(ebl + "PaymentItemInfo", New XElement(ebl + "InvoiceID", t(15)), New XElement(ebl + "Custom"), New XElement(ebl + "Memo", t(14)),

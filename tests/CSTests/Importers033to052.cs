@@ -88,6 +88,16 @@ namespace CSTests
             Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Error(s) parsing file."));
         }
 
+        /// <summary>Cooperative: a dated line whose amount cannot be read is reported, and the other lines load.</summary>
+        [Fact]
+        public void CooperativeReportsUnreadableAmountBesideLoadedOnes()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "Cooperative.dll", TheProgram.Data("048/048bad.csv"));
+            Assert.Equal(new[] { "FITID20240305001", "FITID20240307001" }, TheProgram.ByFitid(form).Keys.OrderBy(k => k));
+            Assert.Contains(TheProgram.Dialogs, d => d.StartsWith("Errors loading file."));
+        }
+
         /// <summary>A bad amount, an empty file and a file without transactions load nothing and are reported.</summary>
         [Theory]
         [InlineData("CitiCostco.dll", "041/041bad.csv", "Error(s) parsing file.")]

@@ -115,6 +115,17 @@ namespace CSTests
             Assert.Equal(29.5m, (decimal)account["Balance"]);
         }
 
+        /// <summary>Payments to two payout accounts: each account's balance is the sum of its own rows.</summary>
+        [Fact]
+        public void GoCardlessGivesEachAccountItsOwnBalance()
+        {
+            using var form = TheProgram.Start();
+            TheProgram.Load(form, "MWEF.dll", TheProgram.Data("077/077accounts.csv"));
+            var balances = TheProgram.Accounts(form).Rows.Cast<DataRow>().ToDictionary(a => (string)a["Name"], a => (decimal)a["Balance"]);
+            Assert.Equal(9.75m, balances["ACC1"]);
+            Assert.Equal(19.5m, balances["ACC2"]);
+        }
+
         /// <summary>The program gets the statement's dates back; an empty payment reference gives a memo of type, account and partner.</summary>
         [Fact]
         public void N26LoadsAndSetsDates()

@@ -68,7 +68,7 @@ Public Class PayPalDirectTests
     End Function
 
     ''' <summary>
-    ''' March 2024 of "shop_api1.example.com": four payments (February's and April's are left out),
+    ''' March 2024 of "shop_api1.example.com": four payments (January's, February's and April's are left out),
     ''' three with a fee row, one from a payer without a display name; the pending one is ticked; the
     ''' balance is 100.00 opening plus every payment's gross and fee = 250.81.
     ''' </summary>
@@ -106,6 +106,22 @@ Public Class PayPalDirectTests
                 settings.Reload()
                 Assert.Equal("http://127.0.0.1:18443/2.0/", CStr(settings("ApiUrl")))
                 Assert.Contains(CType(settings("pdsettings"), Specialized.StringCollection).Cast(Of String), Function(a) a.StartsWith("Shop^"))
+            End Using
+        Finally
+            api.Kill()
+        End Try
+    End Sub
+
+    ''' <summary>January 2024: a refund without an invoice ID or custom value takes its parent payment's ID as reference.</summary>
+    <Fact>
+    Public Sub RefundWithoutInvoiceTakesItsParentAsReference()
+        Dim api As Process = StartStandIn()
+        Try
+            Using form As Form1 = TheProgram.Start()
+                Run(form, "QW7ZK2PL9XBN4DR5", Sub(dialog) Connect(dialog, New Date(2024, 1, 1), New Date(2024, 1, 31, 23, 59, 59)))
+                Dim rows = TheProgram.ByFitid(form)
+                Assert.Equal("3HP11624KM7750128", CStr(rows("7WR40958JD2281645")("Reference")))
+                Assert.Equal("INV-0999", CStr(rows("3HP11624KM7750128")("Reference")))
             End Using
         Finally
             api.Kill()

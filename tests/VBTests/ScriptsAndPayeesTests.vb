@@ -110,6 +110,27 @@ Public Class ScriptsAndPayeesTests
         End Using
     End Sub
 
+    ''' <summary>With the host gone, a Download or Install click is reported, and the row can be clicked again.</summary>
+    <Fact>
+    Public Sub UnreachableHostIsReportedOnEveryClick()
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "scripthost-gone")).FullName
+        File.Copy(Path.Combine(Plugins, "BBandT.dll"), Path.Combine(folder, "BBandT.dll"), True)
+        Using form = TheProgram.Start()
+            Dim s As Scripts
+            Using host As New Host(folder)
+                s = ListScripts(form, "BB and T (US)")
+            End Using
+            Using s
+                TheProgram.Dialogs.Clear()
+                For Each name In {"BB and T (US)", "BB and T (US)", "Amount First CSV"}
+                    TheProgram.Answering(Nothing, Sub() ClickAction(s.DataGridView1, Row(s.DataGridView1, name)))
+                Next
+                Assert.Equal(2, TheProgram.Dialogs.Where(Function(d) d.Contains("Error downloading:")).Count)
+                Assert.Contains(TheProgram.Dialogs, Function(d) d.Contains("Error getting script:"))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub InstalledCommonScriptLoadsWithItsMap()
         Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "scripthost-empty")).FullName
