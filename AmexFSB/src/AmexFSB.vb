@@ -128,7 +128,7 @@ Public Class AmexFSB
                             amexDataRow("Payee") = CStr(amexRow(3)).Trim()
                             amexDataRow("Amount") = amount
                             amexDataRow("Currency") = currency
-                            amexDataRow("Account") = "1234567890"
+                            amexDataRow("Account") = defaultAccount
                             amexDataRow("cb") = amount.Equals(0D)
                             dataTable.Rows.Add(amexDataRow)
                         Catch ex As Exception
@@ -181,7 +181,7 @@ Public Class AmexFSB
                                 amexRow("TRNTYPE") = If(amount < 0, "CREDIT", "POS")
                                 amexRow("Amount") = amount * -1
                                 amexRow("Currency") = currency
-                                amexRow("Account") = "1234567890"
+                                amexRow("Account") = defaultAccount
                                 amexRow("Memo") = fields(2).Trim()
                                 Try
                                     If CDec(amexRow("Amount")) < 0 AndAlso Not String.IsNullOrEmpty(fields(2).Trim()) _
@@ -244,7 +244,7 @@ Public Class AmexFSB
                                 amexRow("Payee") = fields(3).Trim()
                                 amexRow("Amount") = amount
                                 amexRow("Currency") = currency
-                                amexRow("Account") = "1234567890"
+                                amexRow("Account") = defaultAccount
                                 amexRow("cb") = amount.Equals(0D)
                                 dataTable.Rows.Add(amexRow)
                             Catch ex As Exception
@@ -285,7 +285,7 @@ Public Class AmexFSB
         Next
         dataTable.DefaultView.Sort = "Date, FITID ASC"
         tsProgress.Text = "Ready ..."
-        Return New Dictionary(Of String, Object) From {{"startDate", spArr.First()}, {"endDate", spArr.Last()}, {"acType", "CC"}, {"multiCurrency", False}, {"accountNumber", Nothing}}
+        Return New Dictionary(Of String, Object) From {{"startDate", spArr.First()}, {"endDate", spArr.Last()}, {"acType", If(isCreditCard, "CC", "CR")}, {"multiCurrency", False}, {"accountNumber", Nothing}}
     End Function
 
     Public Function GetButton(args As Dictionary(Of String, Object)) As ToolStripButton Implements IBasicInterface.GetButton

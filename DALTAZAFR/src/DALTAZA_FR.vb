@@ -154,8 +154,10 @@ Public Class DALTAZA_FR
                         End If
                     End If
                 Catch ex As Exception
-                    ' A failing row is skipped. Errors are grouped by message with a count and
-                    ' shown once after loading.
+                    ' A failing row is skipped: its entry is dropped, and the next dated row
+                    ' starts a new one. Errors are grouped by message with a count and shown once
+                    ' after loading.
+                    tRow = Nothing
                     If ExceptionList.ContainsKey(ex.Message) Then
                         ExceptionList(ex.Message) += 1
                     Else
@@ -181,9 +183,13 @@ Public Class DALTAZA_FR
                             Continue While
 
 
-                        ElseIf lastReaded = Date.MinValue AndAlso Date.TryParse(line(0), lastReaded) Then
+                        ElseIf lastReaded = Date.MinValue AndAlso Date.TryParse(line(0), CultureInfo.GetCultureInfo("fr-FR"), DateTimeStyles.None, lastReaded) Then
                             ' A new entry starts only when none is in progress and column 0 parses
-                            ' as a date.
+                            ' as a French (day first) date. '?' characters are stripped from the
+                            ' amount first. The fr-CA culture reads a comma as the decimal
+                            ' separator. The amount is read before the entry is made, so a line
+                            ' whose amount fails makes none.
+                            Dim amount As Double = Double.Parse((If(String.IsNullOrEmpty(line(3)), line(4), line(3))).Replace("?", String.Empty).Trim, nStyle, culture)
                             tRow = table.NewRow
                             tRow("Date") = lastReaded
 
@@ -194,9 +200,7 @@ Public Class DALTAZA_FR
                             End If
 
                             tRow("FITID") = "FITID" + Format(lastReaded, "yyyyMMdd") + FIDict(lastReaded).ToString("D3")
-                            ' '?' characters are stripped first. The fr-CA culture reads a comma
-                            ' as the decimal separator.
-                            tRow("Amount") = Double.Parse((If(String.IsNullOrEmpty(line(3)), line(4), line(3))).Replace("?", String.Empty).Trim, nStyle, culture)
+                            tRow("Amount") = amount
                             tRow("TRNTYPE") = If(tRow("Amount") > 0, "CREDIT", "DEBIT")
                             tRow("Payee") = line(2)
 
@@ -229,6 +233,9 @@ Public Class DALTAZA_FR
                         End If
 
                     Catch ex As Exception
+                        ' A line that failed to start an entry leaves none in progress, so the
+                        ' next dated line starts one.
+                        If IsNothing(tRow) Then lastReaded = Nothing
                         If ExceptionList.ContainsKey(ex.Message) Then
                             ExceptionList(ex.Message) += 1
                         Else

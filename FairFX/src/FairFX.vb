@@ -78,9 +78,9 @@ Public Class FairFX
                             transRow = OFXTable.NewRow
                             transRow("Date") = tstamp
                             transRow("FITID") = "FITID" & Format(tstamp, "yyyyMMdd") & TransCounter(tstamp.Date).ToString("D3")
-                            ' Column 11 holds the amount, negated when column 9 is blank. For
-                            ' example, "12.50" with column 9 empty becomes -12.50.
-                            transRow("Amount") = Decimal.Parse(dataArr(11).Trim) * If(String.IsNullOrEmpty(dataArr(9).Trim()), -1, 1)
+                            ' Column 11 holds the amount, read in en-GB and negated when column 9
+                            ' is blank. For example, "12.50" with column 9 empty becomes -12.50.
+                            transRow("Amount") = Decimal.Parse(dataArr(11).Trim, culture) * If(String.IsNullOrEmpty(dataArr(9).Trim()), -1, 1)
                             transRow("TRNTYPE") = If(String.IsNullOrEmpty(dataArr(10).Trim()), "CREDIT", "DEBIT")
                             transRow("Currency") = dataArr(8).Trim()
                             ' Runs of whitespace collapse to one space and the name is cut to 22
@@ -98,7 +98,7 @@ Public Class FairFX
                                 transRow = OFXTable.NewRow
                                 transRow("Date") = tstamp
                                 transRow("FITID") = String.Format("FITID{0}_FEE", Format(tstamp, "yyyyMMdd") & TransCounter(tstamp.Date).ToString("D3"))
-                                transRow("Amount") = Decimal.Parse(dataArr(12).Trim) * If(String.IsNullOrEmpty(dataArr(9).Trim()), -1, 1)
+                                transRow("Amount") = Decimal.Parse(dataArr(12).Trim, culture) * If(String.IsNullOrEmpty(dataArr(9).Trim()), -1, 1)
                                 transRow("TRNTYPE") = "FEE"
                                 transRow("Currency") = dataArr(8).Trim()
                                 transRow("Account") = clscoma.Match(Regex.Replace(dataArr(2).Trim, "\s+", " ")).Value.Trim
@@ -176,13 +176,13 @@ Public Class FairFX
                     'In this sum we want to exclude only the amounts taken in a different currency.
                     Dim vRow As DataRow = AccountTable.NewRow
                     ' Item order must match the account table's columns: account twice, type,
-                    ' currency, balance as text, rate. The rate is 1 for the primary currency or
+                    ' currency, balance, rate. The rate is 1 for the primary currency or
                     ' when no stored rate exists.
                     vRow.ItemArray = {acc,
                                       acc,
                                     "Current / Checking", 'TYPE
                                     currency,
-                                    CStr(Total),
+                                    Total,
                         If(currency.Equals(PriCurrency) OrElse Not conversionRates.ContainsKey(PriCurrency) OrElse Not conversionRates(PriCurrency).ContainsKey(currency), 1, conversionRates(PriCurrency)(currency))}
                     AccountTable.Rows.Add(vRow)
                 Next

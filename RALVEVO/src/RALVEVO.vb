@@ -320,8 +320,12 @@ Public Class RALVEVO
                 differentDelims("sc") += CountCharacter(currentLine, ";"c)
                 differentDelims("tb") += CountCharacter(currentLine, ControlChars.Tab)
             Loop
-            ' Rewinds the base stream so later reads start at the beginning.
+            ' Rewinds the base stream, and drops what the reader has buffered, so later reads start
+            ' at the beginning. A byte order mark is then read again as a U+FEFF character, so it
+            ' is skipped: the first line starts with its first cell, as it did on the first read.
             BaseStream.Seek(0, SeekOrigin.Begin)
+            DiscardBufferedData()
+            If Peek() = &HFEFF Then Read()
 
             'now determining the kind of delimiter
             Select Case differentDelims.Aggregate(Function(l, r) If(l.Value > r.Value, l, r)).Key

@@ -194,9 +194,10 @@ Public Class Importers002to016
         Assert.Equal(("Un-Known PID" & "Un-Known BID" & "Un-Known MAddr" & "Un-Known VolSer").GetHashCode.ToString, CStr(helper.GetUserId()))
     End Sub
 
-    ''' <summary>The Dutch layout signs by "Af Bij"; the Belgian one has signed amounts and no such column.</summary>
+    ''' <summary>The Dutch layout signs by "Af Bij", with or without a byte order mark; the Belgian one has signed amounts and no such column.</summary>
     <Theory>
     <InlineData("009/ing.csv", "NL00INGB0001234567", "ACME BV", 1234.56)>
+    <InlineData("009/ing_bom.csv", "NL00INGB0001234567", "ACME BV", 1234.56)>
     <InlineData("009/ing_be.csv", "1234567890", "STORTING", 987.5)>
     Public Sub RalvevoLoadsBothLayouts(file As String, accountName As String, salaryPayee As String, balance As Double)
         Using form As Form1 = TheProgram.Start()
@@ -258,6 +259,24 @@ Public Class Importers002to016
             Assert.Equal("DIRECTDEP", CStr(pay("TRNTYPE")))
             Assert.Equal(1450D, CDec(Account(form, "1234567890")("Balance")))
         End Using
+    End Sub
+
+    ''' <summary>The account number stored for the button names the rows and the account.</summary>
+    <Fact>
+    Public Sub AmexFSBTakesTheStoredAccountNumber()
+        Dim stored As Dictionary(Of String, String) = Nothing
+        SerializedSettings.AccountsDictionary.TryGetValue("Amex FSB (US)", stored)
+        SerializedSettings.AccountsDictionary("Amex FSB (US)") = New Dictionary(Of String, String) From {{"Number", "55512345"}, {"Currency", "GBP"}}
+        Try
+            Using form As Form1 = TheProgram.Start()
+                TheProgram.Load(form, "AmexFSB.dll", TheProgram.Data("015/amexfsb.csv"))
+                Assert.Equal({"55512345", "55512345"}, TheProgram.Rows(form).Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Account"))))
+                Assert.Equal(1450D, CDec(Account(form, "55512345")("Balance")))
+            End Using
+        Finally
+            SerializedSettings.AccountsDictionary.Remove("Amex FSB (US)")
+            If stored IsNot Nothing Then SerializedSettings.AccountsDictionary.Add("Amex FSB (US)", stored)
+        End Try
     End Sub
 
     ''' <summary>Charges in the Date/Description/Amount layout are positive in the file and become debits.</summary>

@@ -26,13 +26,21 @@ Public Class Importers053to069
         End Using
     End Sub
 
-    ''' <summary>Two card lines on one day at different times both load; a fee gets its own row.</summary>
-    <Fact>
-    Public Sub FairFXLoadsTwoLinesOnOneDay()
+    ''' <summary>Two card lines on one day at different times both load; a fee gets its own row. The file's "." amounts are read as such under a "," culture too.</summary>
+    <Theory>
+    <InlineData("en-GB")>
+    <InlineData("de-DE")>
+    Public Sub FairFXLoadsTwoLinesOnOneDay(culture As String)
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
         Using form As Form1 = TheProgram.Start()
             ' The payee list is kept between runs, so an earlier run's entry is taken out first.
             form.payeeTable.Rows.Cast(Of DataRow).Where(Function(p) CStr(p("NAME")) = "CAFE DE PARIS").ToList.ForEach(Sub(p) form.payeeTable.Rows.Remove(p))
-            TheProgram.Load(form, "FairFX.dll", TheProgram.Data("057/057.csv"))
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+            Try
+                TheProgram.Load(form, "FairFX.dll", TheProgram.Data("057/057.csv"))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = before
+            End Try
             Dim rows = ByFitid(form)
             Assert.Equal(3, rows.Count)
             Dim cafe As DataRow = rows("FITID20240305001")
@@ -113,11 +121,19 @@ Public Class Importers053to069
         End Using
     End Sub
 
-    ''' <summary>An undated line continues the memo; the last entry, closed by no later line, is loaded too.</summary>
-    <Fact>
-    Public Sub DALTAZAFRLoadsEveryEntry()
+    ''' <summary>An undated line continues the memo; the last entry, closed by no later line, is loaded too. The file's day-first dates are read as such under a month-first culture too.</summary>
+    <Theory>
+    <InlineData("en-GB")>
+    <InlineData("en-US")>
+    Public Sub DALTAZAFRLoadsEveryEntry(culture As String)
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
         Using form As Form1 = TheProgram.Start()
-            TheProgram.Load(form, "DALTAZAFR.dll", TheProgram.Data("062/062.txt"))
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+            Try
+                TheProgram.Load(form, "DALTAZAFR.dll", TheProgram.Data("062/062.txt"))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = before
+            End Try
             Dim rows = ByFitid(form)
             Assert.Equal(3, rows.Count)
             Dim card As DataRow = rows("FITID20240305001")
@@ -132,6 +148,19 @@ Public Class Importers053to069
             Assert.Equal("CREDIT", CStr(salary("TRNTYPE")))
             Assert.Equal("VIR SALAIRE", CStr(salary("Payee")))
             Assert.Equal(0D, CDec(Account(form)("Balance")))
+        End Using
+    End Sub
+
+    ''' <summary>An entry whose amount cannot be read is reported and left out, with its memo line; the next entry loads.</summary>
+    <Fact>
+    Public Sub DALTAZAFRLeavesOutAnEntryWithABadAmount()
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "DALTAZAFR.dll", TheProgram.Data("062/062bad.txt"))
+            Dim cheque As DataRow = TheProgram.Rows(form).Rows.Cast(Of DataRow).Single()
+            Assert.Equal("FITID20240306001", CStr(cheque("FITID")))
+            Assert.Equal(-80D, CDec(cheque("Amount")))
+            Assert.True(IsDBNull(cheque("Memo")))
+            Assert.Contains(TheProgram.Dialogs, Function(d) d.StartsWith("Errors loading file."))
         End Using
     End Sub
 
