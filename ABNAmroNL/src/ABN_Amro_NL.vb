@@ -203,8 +203,13 @@ Click on the help button below to download and install the Microsoft Access Data
 
 
                                     Catch ex As Exception
-                                        ' Any failure while building a row drops that row without
-                                        ' a message.
+                                        ' Any failure while building a row drops that row and is
+                                        ' counted for the error report.
+                                        If errors.ContainsKey(ex.Message) Then
+                                            errors(ex.Message) += 1
+                                        Else
+                                            errors.Add(ex.Message, 1)
+                                        End If
                                         Continue For
                                     End Try
                                 End If
@@ -274,14 +279,27 @@ Click on the help button below to download and install the Microsoft Access Data
                                         balances.Add(parsedText(0).Trim, Convert.ToDouble(Decimal.Parse(parsedText(5).Trim, Globalization.NumberStyles.Any, cultureInfo)))
                                     End If
                                 Catch ex As Exception
-                                    ' Any failure on a text line skips that line without a
-                                    ' message. If the failure comes after the row was added, the
-                                    ' row stays in the table.
+                                    ' Any failure on a text line skips that line and is counted
+                                    ' for the error report. If the failure comes after the row was
+                                    ' added, the row stays in the table.
+                                    If errors.ContainsKey(ex.Message) Then
+                                        errors(ex.Message) += 1
+                                    Else
+                                        errors.Add(ex.Message, 1)
+                                    End If
                                     Continue Do
                                 End Try
                             End If
                         Loop
                     End Using
+                End If
+
+                ' Lines that could not be read are reported, whether or not others were loaded.
+                If errors.Count > 0 Then
+                    Dim message As New Text.StringBuilder
+                    Array.ForEach(errors.Keys.ToArray, Sub(x) message.Append(x & " (" & errors(x) & ")" & vbNewLine))
+                    MessageBox.Show(message.ToString, "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    message.Length = 0
                 End If
 
                 ' An empty result is reported in the status bar, and Nothing is returned instead
@@ -314,12 +332,6 @@ Click on the help button below to download and install the Microsoft Access Data
 
                     progress.Text = "Ready ..."
 
-                    If errors.Count > 0 Then
-                        Dim message As New Text.StringBuilder
-                        Array.ForEach(errors.Keys.ToArray, Sub(x) message.Append(x & " (" & errors(x) & ")" & vbNewLine))
-                        MessageBox.Show(message.ToString, "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                        message.Length = 0
-                    End If
                     ' startDate and endDate are the earliest and latest dates found, whatever
                     ' the order of the file.
                     Return New Dictionary(Of String, Object) From {

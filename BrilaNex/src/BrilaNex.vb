@@ -405,7 +405,18 @@ Public Class BrilaNex
                             ' header, and this inner loop then reads every remaining row, so the
                             ' outer loop never sees another row after it.
                             While Not tp.EndOfData
-                                rowON = tp.ReadFields()
+                                ' A malformed line is counted and skipped, and reading goes on
+                                ' with the next line.
+                                Try
+                                    rowON = tp.ReadFields()
+                                Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
+                                    If errorList.ContainsKey(ex.Message) Then
+                                        errorList(ex.Message) += 1
+                                    Else
+                                        errorList.Add(ex.Message, 1)
+                                    End If
+                                    Continue While
+                                End Try
                                 If rowON.Count > lastcol Then dlc += 1
                                 For Each field In ColumnIndexes.Keys.ToArray
                                     Try
@@ -515,6 +526,12 @@ Public Class BrilaNex
                     End If
                 End Try
             End Using
+        End If
+        ' Rows and lines that could not be read are reported, whether or not others were loaded.
+        If errorList.Count > 0 Then
+            Dim errMessage As New System.Text.StringBuilder()
+            Array.ForEach(errorList.Keys.ToArray(), Sub(x) errMessage.Append(x & " (" & errorList(x) & ")" & vbCrLf))
+            MessageBox.Show(errMessage.ToString, "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
         If dt.Rows.Count > 0 Then
             progress.Text = "Ready ... "

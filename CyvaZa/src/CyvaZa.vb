@@ -123,7 +123,9 @@ Public Class CyvaZa
                                         ' IDs.
                                         row("FITID") = "FITID" & Format(billingDate, "yyyyMMdd") & countOccur.Item(billingDate).ToString("D3")
 
-                                        currentLine = parser.ReadFields()
+                                        ' A dollar item on the file's last record has no next
+                                        ' record, and its memo is then left empty.
+                                        currentLine = If(parser.ReadFields(), New String() {})
 
                                         ' A purely numeric memo is kept as the reference. Any
                                         ' other memo is appended to the payee, because the memo is
@@ -243,8 +245,8 @@ Public Class CyvaZa
                                                 row.Item("cb") = True
 
                                                 ' A dollar item's next line is consumed and appended
-                                                ' to its memo.
-                                                row.Item("Memo") = totalCoins.Last.Trim() & " " & Regex.Replace(parser.ReadLine(), "\s{2,}", " ").Trim()
+                                                ' to its memo; on the file's last line there is none.
+                                                row.Item("Memo") = (totalCoins.Last.Trim() & " " & Regex.Replace(If(parser.ReadLine(), String.Empty), "\s{2,}", " ").Trim()).Trim()
                                                 ' The payee is every description field except the
                                                 ' last; with two or fewer fields it is only the
                                                 ' first.

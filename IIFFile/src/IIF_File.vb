@@ -31,6 +31,7 @@ Public Class IIF_File
         Dim currentDate As DateTime = Nothing
 
         Dim parseErrors = New Dictionary(Of String, Integer)
+        Dim rowErrors = New Dictionary(Of String, Integer)
 
         ' link Type of Data OFX file import to standard QBO/OFX TYPE.
         Dim acTypeDict As Dictionary(Of String, String) = New Dictionary(Of String, String) From {
@@ -57,10 +58,9 @@ Public Class IIF_File
         Dim JEsTRNS As New Dictionary(Of Integer, String())
         Dim JEsSPL As New Dictionary(Of Integer, String())
 
-        ' Commas split fields as well as tabs, so an unquoted comma inside a memo starts a new
-        ' column.
+        ' IIF fields are split on tabs only, so a comma inside a name or memo stays in its field.
         Using stReader As New TextFieldParser(fileName, System.Text.Encoding.GetEncoding(1252)) With {.HasFieldsEnclosedInQuotes = True,
-            .Delimiters = New String() {vbTab, ","}}
+            .Delimiters = New String() {vbTab}}
             Do While Not stReader.EndOfData
                 ' When incrementReader is False, the header line already read inside the !ACCNT
                 ' loop is handled on this pass instead of reading a new line.
@@ -135,9 +135,13 @@ Public Class IIF_File
                                                 ' read as a number, incremented and appended without
                                                 ' padding, and the row is rebuilt. A second
                                                 ' collision here propagates, and any other exception
-                                                ' drops the row unreported.
+                                                ' drops the row and is counted for the report below.
                                                 jeRow("FITID") = CStr(jeRow("FITID")).Substring(0, CStr(jeRow("FITID")).Length - 3) & (CDec(CStr(jeRow("FITID")).Substring(CStr(jeRow("FITID")).Length - 3)) + 1)
                                                 dt.Rows.Add(getRow(jeRow, JEsTRNS(1), headersTRNS, counterDict, fileCounterDict))
+                                            ElseIf rowErrors.ContainsKey(ex.Message) Then
+                                                rowErrors(ex.Message) += 1
+                                            Else
+                                                rowErrors.Add(ex.Message, 1)
                                             End If
                                         End Try
                                     Else
@@ -185,6 +189,12 @@ Public Class IIF_File
                 MessageBox.Show("Could not parse dates in " & parseErrors.Values.Select(Function(x) x).Sum & " transactions." & vbNewLine & vbNewLine & "Please select / enter a date format from the dropdown above the script stack before re-loading the file." & vbNewLine & vbNewLine & "Sample dates that could not be parsed:" & vbNewLine & vbNewLine & String.Join(", ", parseErrors.Keys.Select(Function(x) x).Take(5)), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End If
 
+            ' Transactions dropped while building their row are reported by message and count,
+            ' whether or not other rows loaded.
+            If rowErrors.Count > 0 Then
+                MessageBox.Show(String.Join(vbNewLine, rowErrors.Keys.Select(Function(x) x & " (" & rowErrors(x) & ")")), "Errors loading file.", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            End If
+
             If dt.Rows.Count = 0 Then
                 iProgress.Text = "ERROR: File does not contain any transactions."
                 ' Callers must handle Nothing when no row was imported.
@@ -223,9 +233,9 @@ Public Class IIF_File
 
     Public Function getRow(drow As DataRow, values As String(), dict As Dictionary(Of String, Integer), FIDict As Dictionary(Of DateTime, Integer), fileDICT As Dictionary(Of String, Integer)) As DataRow
         drow("Date") = values(dict("DATE"))
-        ' Double.Parse uses the current culture and throws on a blank or malformed amount, which
-        ' the caller's Try turns into a skipped row.
-        drow("Amount") = Double.Parse(values(dict("AMOUNT")))
+        ' IIF amounts use a "." decimal point whatever the culture. Double.Parse throws on a blank
+        ' or malformed amount, which the caller's Try turns into a skipped, reported row.
+        drow("Amount") = Double.Parse(values(dict("AMOUNT")), CultureInfo.InvariantCulture)
         ' Bounds checks cover lines with fewer fields than their header. The memo falls back to
         ' NAME, then to an empty string.
         drow("Memo") = If(dict.ContainsKey("MEMO") AndAlso dict("MEMO") < values.Length, values(dict("MEMO")), If(dict.ContainsKey("NAME") AndAlso dict("NAME") < values.Length, values(dict("NAME")), String.Empty))

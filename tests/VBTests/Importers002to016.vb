@@ -314,6 +314,18 @@ Public Class Importers002to016
         End Using
     End Sub
 
+    ''' <summary>A line that cannot be read is reported beside the lines loaded before and after it.</summary>
+    <Theory>
+    <InlineData("ABNAmroNL.dll", "010/abn_bad.tab")>
+    <InlineData("BrilaNex.dll", "016/brilanex_bad.csv")>
+    Public Sub ReportsUnreadableLine(dll As String, file As String)
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, dll, TheProgram.Data(file))
+            Assert.Equal(2, TheProgram.Rows(form).Rows.Count)
+            Assert.Single(TheProgram.Dialogs, Function(d) d.StartsWith("Errors loading file.") AndAlso d.Contains("(1)"))
+        End Using
+    End Sub
+
     ''' <summary>Without the OLE DB provider an Excel file ends in the program's load-error box.</summary>
     <Theory>
     <InlineData("AmexFSB.dll")>

@@ -57,6 +57,19 @@ Public Class Importers018to026
         End Using
     End Sub
 
+    ''' <summary>A dollar item on the file's last line, with no next line for its memo, loads too.</summary>
+    <Theory>
+    <InlineData("018/bbtexto_usd.txt", 3)>
+    <InlineData("018/bb_eof.csv", 2)>
+    Public Sub CyvaZaLoadsDollarItemAtEndOfFile(file As String, count As Integer)
+        Using form As Form1 = TheProgram.Start()
+            TheProgram.Load(form, "CyvaZa.dll", TheProgram.Data(file))
+            Dim rows = TheProgram.Rows(form).Rows.Cast(Of DataRow).ToList
+            Assert.Equal(count, rows.Count)
+            Assert.Equal(-10D, CDec(rows.Single(Function(r) CStr(r("Currency")) = "USD")("Amount")))
+        End Using
+    End Sub
+
     ''' <summary>Without the ACE/Jet OLE DB provider the Excel-only importer reports its driver message and loads nothing.</summary>
     <Fact>
     Public Sub CaltaTiaReportsTheMissingExcelDriver()

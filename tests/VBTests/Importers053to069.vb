@@ -189,6 +189,33 @@ Public Class Importers053to069
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Fields are split on tabs only, so a comma stays in its name and memo; the "." amount is read
+    ''' as such under a "," culture too; a TRNS with a blank amount is reported beside the one loaded.
+    ''' </summary>
+    <Theory>
+    <InlineData("en-GB")>
+    <InlineData("de-DE")>
+    Public Sub IIFFileKeepsCommasAndReportsBlankAmount(culture As String)
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
+        Using form As Form1 = TheProgram.Start()
+            Dim dateBox = DirectCast(DirectCast(form.Controls.Find("ToolStrip1", True).Single(), ToolStrip).Items("ToolStripComboBox1"), ToolStripComboBox)
+            dateBox.Text = "M/d/yyyy"
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+            Try
+                TheProgram.Load(form, "IIFFile.dll", TheProgram.Data("064/064comma.iif"))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = before
+            End Try
+            Dim rent As DataRow = ByFitid(form).Values.Single()
+            Assert.Equal(New Date(2024, 3, 6), CDate(rent("Date")))
+            Assert.Equal(-75.25D, CDec(rent("Amount")))
+            Assert.Equal("Smith, John", CStr(rent("Payee")))
+            Assert.Equal("Rent, March", CStr(rent("Memo")))
+            Assert.Single(TheProgram.Dialogs, Function(d) d.StartsWith("Errors loading file.") AndAlso d.Contains("(1)"))
+        End Using
+    End Sub
+
     ''' <summary>The card layout (one account per card; "." or "," decimals) and the current-account layout (balance from the last line).</summary>
     <Theory>
     <InlineData("068/068cc.csv", 2, "*****4321", -45.6, "COUNTDOWN AUCKLAND", "Credit Card", 54.4)>
